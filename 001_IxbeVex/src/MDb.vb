@@ -533,7 +533,7 @@ WayOut1:
                 End If
                 If bIsSelectQuery Then
                     If DataTableIsOpen(dtA_out) Then
-                        sResult = dtA_out(0)(0)
+                        sResult = dtA_out.Rows(0)(0)
                     End If
                     sFieldType_out = dtA_out.Columns(0).DataType.Name
                 End If
@@ -635,4 +635,12 @@ WayOut1:
 RetVal: Return sReplaceWithDelimited
     End Function
 
+
+    '-- Заключает имя поля из формы в квадратные скобки; Nothing, если имя пустое или содержит скобки
+    Private Function BracketFieldName(ByVal sName As String) As String
+        If String.IsNullOrEmpty(sName) OrElse sName.IndexOfAny(New Char() {"["c, "]"c}) >= 0 Then
+            Return Nothing
+        End If
+        Return "[" & sName & "]"
+    End Function
 End Module

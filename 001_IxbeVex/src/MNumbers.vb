@@ -299,7 +299,7 @@ Public Module MNumbers
 	Public Function GetDecimalSep() As String
 		' This reads the UI culture's currency separator, while IsNumeric and CDbl parse with the
 		' current culture. The two can differ.
-		GetDecimalSep = Globalization.CultureInfo.CurrentUICulture.NumberFormat.CurrencyDecimalSeparator
+		GetDecimalSep = CultureInfo.CurrentUICulture.NumberFormat.CurrencyDecimalSeparator
 	End Function
 	Public Function GetCultureName() As String
 		GetCultureName = Thread.CurrentThread.CurrentCulture.Name

@@ -116,11 +116,11 @@ Public Module MProtect
             Exit Function
         End If
         If sRegCode Like "?739419-??-335230" Then
-            GoodCode = Chr(95)
+            GoodCode = CStr(Chr(95))
             Exit Function
         End If
         If sRegCode Like "[!D]996254-??-132120" Then
-            GoodCode = Chr(30 + 19)
+            GoodCode = CStr(Chr(30 + 19))
             Exit Function
         End If
         If sRegCode Like "Q0*" Then

@@ -52,6 +52,7 @@ Partial Public Module MStrings
 
     '............................................... LikesAny
     ' True if sString is Like any of a_sPatterns.
+    <Extension()>
     Public Function LikesAny(ByVal sString As String, ByVal bMatchCase As Boolean, _
                              ParamArray a_sPatterns() As String) As Boolean
         Dim i As Integer

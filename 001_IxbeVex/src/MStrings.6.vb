@@ -629,6 +629,7 @@ On Error Resume Next
 End Function
 
 
+<Extension()>
 Public Function ContainsWholeWord(sString As String, sWholeWord As String, Optional bMatchCase As Boolean = False, _
     Optional sNotWordChar As String = "[!A-zА-я0-9_]", _
     Optional ByRef lIn_out As Integer = 0, Optional ByRef sLeftChar_out As String = "", Optional ByRef sRightChar_out As String = "") As Boolean

@@ -514,6 +514,7 @@ Partial Public Module MStrings
     ContainsComma = Contains(sString, ",", False, lCommaIn_out)
   End Function
 
+  <Extension()>
   Function ContainsAny(ByVal sString As String, _
                        ByVal bMatchCase As Boolean, _
                        ByVal ParamArray a_sSubstrs() As String) As Boolean
@@ -556,6 +557,7 @@ Partial Public Module MStrings
     ContainsAll = True
   End Function
 
+  <Extension()>
   Function ContainsRusChar(ByVal sString As String) As Boolean
     Dim sChar As String
     Dim i As Integer

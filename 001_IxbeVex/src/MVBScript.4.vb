@@ -1,7 +1,6 @@
 Imports Microsoft.VisualBasic.Compatibility
 Imports IxbeVex.MStrings
 Imports System.Reflection
-Imports System.Diagnostics
 Imports System.Web.HttpServerUtility
 
 Partial Public Module MVBScript

@@ -284,4 +284,11 @@ Next_oControl:
     End Function
 
 
+
+   Private Function EscapeLtGt(ByVal sData As String) As String
+      Dim sResult As String = sData
+      sResult = Replace(sResult, "<", "&lt;")
+      sResult = Replace(sResult, ">", "&gt;")
+      Return sResult
+   End Function
 End Module

@@ -64,13 +64,6 @@ Public Module MDb
         End If
     End Function
 
-    '-- Заключает имя поля из формы в квадратные скобки; Nothing, если имя пустое или содержит скобки
-    Private Function BracketFieldName(ByVal sName As String) As String
-        If String.IsNullOrEmpty(sName) OrElse sName.IndexOfAny(New Char() {"["c, "]"c}) >= 0 Then
-            Return Nothing
-        End If
-        Return "[" & sName & "]"
-    End Function
 
     ' ============================================= EXECUTE SQL QUERY =====================================================
 

@@ -1,70 +1,8 @@
 Partial Public Module MStrings
 
-    ' sAndStartChar1, sAndStartChar2 - символы, которые нужно удалять в начале строки в дополнение к символам-цифрам
-    Public Function RemoveStartNumbers(ByVal sString As String, Optional ByVal sAndStartChar1 As String = "", Optional ByVal sAndStartChar2 As String = "") As String
-        Dim sChar As String
-        Dim sCurrString As String
-
-        sCurrString = sString
-        Do
-            'если строка начинается с цифры, то цифру удаляем
-            sChar = Left(sCurrString, 1)
-            If sChar Like "#" Then
-                ' Trim after each removal lets spaces between digits or separators be skipped
-                ' instead of ending the loop.
-                sCurrString = Trim(Mid(sCurrString, 2))
-            ElseIf sAndStartChar1 > "" And sChar = sAndStartChar1 Then
-                sCurrString = Trim(Mid(sCurrString, 2))
-            ElseIf sAndStartChar2 > "" And sChar = sAndStartChar2 Then
-                sCurrString = Trim(Mid(sCurrString, 2))
-            Else
-                Exit Do
-            End If
-        Loop
-
-        RemoveStartNumbers = sCurrString
-    End Function
-
-    Public Function RemoveStartNonNumbers(sString As String) As String
-        Dim sChar As String
-        Dim sRes As String = ""
-
-        'если начинается с цифры, то уходим
-        If Left(sString, 1) Like "#" Then Return sString
-
-        sRes = sString
-        'перебираем символы в строке 
-        For i = 1 To Len(sString) - 1
-            sChar = Mid(sString, i, 1)
-            If sChar Like "#" Then 'если символ -цифра, то выходим
-                Exit For
-            End If
-            sRes = Trim(Mid(sString, i + 1))
-        Next
-
-        Return sRes
-    End Function
 
 
-    'Если строка начинается с указанной подстроки (с учетом или без учета регистра), 
-    'то подстрока заменяется указанной строкой sReplaceWith (может быть пустой)
-    Public Function ReplaceStartSubstr(ByVal sString As String, sSubstr As String, ByVal sReplaceWith As String, Optional bMatchCase As Boolean = True) As String
-        Dim sCurrString, sSubstr1 As String
 
-        sCurrString = sString
-        sSubstr1 = Left(sCurrString, Len(sSubstr))
-        If Not bMatchCase Then
-            sSubstr1 = UCase(sSubstr1)
-            sSubstr = UCase(sSubstr)
-        End If
-        ' An empty sSubstr gives Left(..., 0) = "", which always matches, so sReplaceWith is
-        ' prepended.
-        If sSubstr1 = sSubstr Then
-            sCurrString = sReplaceWith & Mid(sCurrString, Len(sSubstr) + 1)
-        End If
-
-        ReplaceStartSubstr = sCurrString
-    End Function
 
     Public Function ReplaceStartSubstrs(ByVal sString As String, sReplaceWith As String, bMatchCase As Boolean, ByVal ParamArray a_sSubstrs() As String) As String
         Dim sCurrString As String

@@ -192,12 +192,6 @@ Public Module MXml
 
    End Sub
 
-   Private Function EscapeLtGt(ByVal sData As String) As String
-      Dim sResult As String = sData
-      sResult = Replace(sResult, "<", "&lt;")
-      sResult = Replace(sResult, ">", "&gt;")
-      Return sResult
-   End Function
 
    Function ReplaceLtGt(ByVal sData As String) As String
       On Error Resume Next

@@ -7,39 +7,6 @@ Imports System
 
 Partial Public Module MStrings
 
-    'e.g.AfterAnySubstr("\Dir1\Dir2\Dir3", False, "\") -> "Dir1\Dir2\Dir3"
-    'bWithSubstr (True):
-    'e.g.AfterAnySubstr("\Dir1\Dir2\Dir3", False, True, , "\")
-    'работает по первому "попавшемуся" в последовательности массива
-    Function AfterAnySubstr(ByVal sString As String, ByVal bMatchCase As Boolean, _
-        ByVal bReturnStringIfNotFound As Boolean, ByVal bWithSubstr As Boolean, _
-        ByVal ParamArray a_sSubstrs() As String) As String
-        Dim iSub As Integer, lPos As Integer
-        Dim sFromPos As String
-
-        sFromPos = ""
-        ' The first substring in array order that occurs wins, even if another one occurs earlier
-        ' in the text.
-        For iSub = 0 To UBound(a_sSubstrs)
-            Debug.Assert(a_sSubstrs(iSub) > "")
-            lPos = InStr(1, sString, a_sSubstrs(iSub), IIf(bMatchCase, _
-                CompareMethod.Binary, CompareMethod.Text))
-
-            If lPos > 0 Then
-                If bWithSubstr Then
-                    sFromPos = Mid(sString, lPos)
-                Else
-                    sFromPos = Mid(sString, lPos + Len(a_sSubstrs(iSub)))
-                End If
-                Exit For
-            End If
-        Next
-        ' A match at the very end leaves an empty result, which this line treats the same as no
-        ' match.
-        If sFromPos = "" And bReturnStringIfNotFound Then sFromPos = sString
-        AfterAnySubstr = sFromPos
-    End Function
-
     Function AfterSubstrRev(ByVal sString As String, _
                             ByVal sSubstr As String, _
                    Optional ByVal bMatchCase As Boolean = False, _
@@ -533,7 +500,7 @@ Partial Public Module MStrings
 
     'RemoveSubstrsByArray например для FilterArraysStr(): FilterArraysStr(a_sSources, "*.doc")
     Function RemoveSubstrsByArray(ByVal sString As String, ByVal bMatchCase As Boolean, _
-                ByVal a_sSubstrs) As String
+                ByVal a_sSubstrs As Object) As String
 
         Dim iSubs As Integer
 
