@@ -10,9 +10,6 @@ Imports IxbeVex.MFieldProperties
 Imports System.Drawing
 
 Partial Public Class CDb
-    Public Const ROWD As String = "<~>"
-    Public Const COLD As String = "<|>"
-    Private Shared d As Single
 
 #Region "Props"
     Public Shared Sub FillVariablesWithFieldValues(ByVal sDbTable As String, ByVal sWhereCrit As String, ByVal sField1 As String, ByRef oField1Value As Object, Optional ByVal sField2 As String = "", Optional ByRef oField2Value As Object = Nothing, Optional ByVal sField3 As String = "", Optional ByRef oField3Value As Object = Nothing)
