@@ -1151,6 +1151,7 @@ ERM:
     ''' <summary>
     ''' Возвращает True если тип поля - Числовой без учета типов даты и Boolean
     ''' </summary>
+    <Extension()>
     Public Function NumericFieldType(ByVal sFieldType As String, Optional ByVal bIncludeBoolean As Boolean = False, Optional ByVal bIncludeDateTime As Boolean = False, _
                 Optional ByRef bFractional_out As Boolean = False) As Boolean
         ' Нужно проверять по всевозможным вариантам
@@ -1207,6 +1208,7 @@ ERM:
     ''' <summary>
     ''' Возвращает True если поле дробного числового типа
     ''' </summary>
+    <Extension()>
     Public Function FractionalNumericFieldType(ByVal sFieldType As String) As Boolean
         ' Нужно проверять по всевозможным вариантам
         If IsNumeric(sFieldType) Then

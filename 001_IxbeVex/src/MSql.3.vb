@@ -129,6 +129,7 @@ Partial Public Module MSql
 
     End Function
 
+    <Extension()>
     Public Function PrepareMaskForSql(ByVal sSqlOrExp As String) As String
         Dim lChar As Integer
         Dim sWhat As String

@@ -147,6 +147,7 @@ Partial Public Module MSql
 
     End Function
 
+    <Extension()>
     Public Function GetEndingExp(sString As String, Optional bOnlyInParenthesis As Boolean = True) As String
         'from Manager.vbtools.GetEndingExp()
 

@@ -377,6 +377,7 @@ GoNextU:
 
 #Region "InStr"
 
+    <Extension()>
     Function BeforeSpace(sString As String) As String
         Dim sOK As String, lSp As Integer
         sOK = sString

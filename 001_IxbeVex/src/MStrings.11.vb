@@ -7,6 +7,7 @@ Imports System
 
 Partial Public Module MStrings
 
+    <Extension()>
     Function AfterSubstrRev(ByVal sString As String, _
                             ByVal sSubstr As String, _
                    Optional ByVal bMatchCase As Boolean = False, _
@@ -514,6 +515,7 @@ Partial Public Module MStrings
         Next
     End Function
 
+    <Extension()>
     Function RemoveStartSubstr(ByVal sString As String, _
                                ByVal sSubstr As String, _
                      Optional ByVal bMatchCase As Boolean = False, _

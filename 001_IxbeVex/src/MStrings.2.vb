@@ -136,6 +136,7 @@ Partial Public Module MStrings
     End Function
 
     '............................................... BeforeSubstr
+    <Extension()>
     Public Function BeforeSubstr(ByVal sString As String, _
                                  ByVal sSubstr As String, _
                                  Optional ByVal bMatchCase As Boolean = False, _
@@ -367,6 +368,7 @@ Partial Public Module MStrings
     End Function
 
     '............................................... BeforeSubstrRev
+    <Extension()>
     Public Function BeforeSubstrRev(ByVal sString As String, _
                                  ByVal sSubstr As String, _
                                  Optional ByVal bMatchCase As Boolean = False, _
@@ -431,6 +433,7 @@ Partial Public Module MStrings
     End Function
 
     '............................................... BeforeAnySubstr
+    <Extension()>
     Public Function BeforeAnySubstr(ByVal sString As String, _
                                     ByVal bMatchCase As Boolean, _
                                     ParamArray a_sSubstrs() As String) As String
@@ -458,6 +461,7 @@ Partial Public Module MStrings
 
     '............................................... BeforeNearestSubstr
     ' Return string in sString before the nearest substring in a_sSubstrs occuring in sString.
+    <Extension()>
     Public Function BeforeNearestSubstr(ByVal sString As String, _
                                         ByVal bMatchCase As Boolean, _
                                         ParamArray a_sSubstrs() As String) As String
@@ -701,6 +705,7 @@ Partial Public Module MStrings
 
     '............................................... AfterSubstr
     ' Get string after sSubstr.
+    <Extension()>
     Public Function AfterSubstr(ByVal sString As String, _
                                 ByVal sSubstr As String, _
                                 Optional ByVal bMatchCase As Boolean = False, _
@@ -787,6 +792,7 @@ Partial Public Module MStrings
     End Function
 
     '............................................... AfterAnySubstr
+    <Extension()>
     Public Function AfterAnySubstr(ByVal sString As String, _
                                 ByVal bMatchCase As Boolean, _
                                 ByVal bReturnStringIfNotFound As Boolean, _

@@ -29,6 +29,7 @@ Partial Public Module MStrings
     ''' <param name="a_sSubstrs"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+    <Extension()>
     Public Function RemoveAllStartSubstrs(sString As String, bMatchCase As Boolean, ParamArray a_sSubstrs() As String) As String
         Dim i As Integer
         RemoveAllStartSubstrs = MyTrim(sString, "")

@@ -99,6 +99,7 @@ Partial Public Module MStrings
         RightByPercent = Right(sString, CInt(Len(sString) * lPercent / 100))
     End Function
 
+    <Extension()>
     Public Function MyTrim(ByVal sString As String, Optional ByVal sStartAndEndCharToDelete As String = "") As String
         'del spaces, tabs and n rows
         Dim sResult As String
@@ -566,6 +567,7 @@ Partial Public Module MStrings
     ''' <param name="sRight"></param>
     ''' <returns></returns>
     ''' <remarks>Can add brackets to string "relations(id_relation [Bigint,Null], date_fk [Datetime,Null])" if string contains none of its</remarks>
+    <Extension()>
     Public Function Brackets(ByVal sString As String, Optional ByVal sLeft As String = "[", Optional ByVal sRight As String = "]") As String
         ' Only the two ends are checked, so "[a] and [b]" is returned unchanged. "x" becomes
         ' "[x]".
@@ -576,6 +578,7 @@ Partial Public Module MStrings
         End If
     End Function
 
+    <Extension()>
     Public Function IsInBrackets(ByVal sString As String, Optional ByVal sLeft As String = "[", Optional ByVal sRight As String = "]", Optional ByVal bNoInner As Boolean = True) As Boolean
         If Left(sString, Len(sLeft)) = sLeft And Right(sString, Len(sRight)) = sRight Then
             If Not bNoInner Then

@@ -5,6 +5,7 @@ Partial Public Module MStrings
 
 #Region "Finding nearest substring"
 
+    <Extension()>
     Public Function GetNearestSubstrIn(ByVal sString As String, _
                                      ByVal bMatchCase As Boolean, _
                                      ByVal ParamArray a_sSubstrs() As String) As Integer

@@ -79,6 +79,7 @@ Partial Public Module MStrings
         End If
     End Function
 
+    <Extension()>
     Public Function EndsWithQuote(ByVal sExpression As String, _
     Optional ByRef sQuoteChar_out As String = "") As Boolean
         On Error Resume Next
@@ -484,10 +485,12 @@ Partial Public Module MStrings
         End If
     End Function
 
+    <Extension()>
     Public Function BeforeDot(ByVal sString As String) As String
         BeforeDot = BeforeSubstr(sString, ".", True, 1, True, True, False, 0)
     End Function
 
+    <Extension()>
     Public Function AfterDot(ByVal sString As String) As String
         AfterDot = AfterSubstr(sString, ".", True, 1, False, False, 1, 0)
     End Function
@@ -714,6 +717,7 @@ Label_NEXT_I:
         End If
     End Function
 
+    <Extension()>
     Public Function BeforeEqual(ByVal sString As String, Optional ByVal bDoTrim As Boolean = False) As String
         BeforeEqual = BeforeSubstr(sString, "=", False, 1, True, True, False, 0)
         If bDoTrim Then

@@ -415,6 +415,7 @@ Partial Public Module MStrings
     End If
   End Function
 
+  <Extension()>
   Function StartsWithAny(ByVal sString As String, _
                          ByVal ParamArray a_sSubstrs() As String) As Boolean
     Dim i As Integer

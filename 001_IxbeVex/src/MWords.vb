@@ -333,6 +333,7 @@ Public Module MWords
 	'				iCount - число проходов замены слова в строке
 	'Procedure Calls: Contains(), SpecialCharPresent(), ReplaceWholeWord()
 	'-------------------------------------------------------------------------------
+	<Extension()>
 	Public Function ReplaceWholeWord(ByVal sString As String, ByVal sWord As String, _
 							ByVal sReplaceWith As String, _
 							Optional ByVal bMatchCase As Boolean = False, _

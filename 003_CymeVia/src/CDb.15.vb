@@ -281,7 +281,7 @@ ExitFunction:
         ' spaces into two.
         sSession = Replace(sSession, " = ", "=")
         sSession = Replace(sSession, "  ", " ")
-        sSession = RemoveSubstrs(sSession, , "[", "]")
+        sSession = RemoveSubstrs(sSession, False, "[", "]")
 
         ' These tails are taken from the original text and serve only as extra places where a
         ' table counts as used. Only GROUP BY is re-appended at the end.
@@ -344,7 +344,7 @@ ExitFunction:
                     ' "tblA".
                     sFirstJoinTable = RemoveAllStartSubstrs( _
                         RemoveEndSubstr(sMemberOfJoinTablesLeftRight, _
-                            sLeftPartOfJoinExpressionForm, False, True), , "(")
+                            sLeftPartOfJoinExpressionForm, False, True), False, "(")
                 End If
 
 

@@ -71,7 +71,7 @@ Partial Public Class CDb
             ExecExpression = ""
             Exit Function
         End If
-        sExp = MSql.ArrangeExpression(sExp)
+        sExp = IxbeVex.MSql.ArrangeExpression(sExp)
         If Trim(sExp) = "" Then
             ExecExpression = sExp
             Exit Function
@@ -84,7 +84,7 @@ Partial Public Class CDb
             ExecExpression = MStrings.RemoveQuotes(sExp, False, False)
             Exit Function
         Else
-            If Not MSql.IsExpression(sExp, False, "", "", "") Then
+            If Not IxbeVex.MSql.IsExpression(sExp, False, "", "", "") Then
                 ExecExpression = sExp
                 Exit Function
             End If
@@ -109,7 +109,7 @@ Partial Public Class CDb
                                     MStrings.Contains(sExp, "select ", False, 0) Then
                         sExp = MReplace.ReplaceSomethingInBracketsByDataTable(sExp, dtA, Nothing)
                         If MsSqlCurrent Then
-                            sExp = MSql.ReplaceDigitsForFloatWhenDividing(sExp)
+                            sExp = IxbeVex.MSql.ReplaceDigitsForFloatWhenDividing(sExp)
                         End If
                         If sExp = "" Then
                             ExecExpression = ""
@@ -121,7 +121,7 @@ Partial Public Class CDb
                         If Not dtA Is Nothing AndAlso dtA.Rows.Count > 0 AndAlso dtA.Columns.Contains("ID") Then
                             sId = CStr(IxbeVex.MDatasets.GetFieldValue(dtA, "ID", -1, "", "", False, Nothing, False, False, "", False, "", False, -1))
                             sWhere = "ID=" & sId
-                            If sId <> "0" Then sQuery = MSql.AddExpToWhere(sQuery, sWhere)
+                            If sId <> "0" Then sQuery = IxbeVex.MSql.AddExpToWhere(sQuery, sWhere)
                         End If
 
                         sFinalExp_out = sQuery
@@ -149,7 +149,7 @@ Partial Public Class CDb
                                         If MStrings.SubstringCount(sExp, sCondition, False, Nothing) = 1 And Not MStrings.ContainsAny(sExp, False, " AND ", " OR ") Then
                                             sLeft = Trim(MStrings.BeforeSubstr(sExp, sCondition, False, 1, True, True, False, 0))
                                             sRight = Trim(MStrings.AfterSubstr(sExp, sCondition, False, 1, False, False, 1, 0))
-                                            If Not MSql.IsExpression(sLeft, False, "", "", "") AndAlso Not MSql.IsExpression(sRight, False, "", "", "") Then
+                                            If Not IxbeVex.MSql.IsExpression(sLeft, False, "", "", "") AndAlso Not IxbeVex.MSql.IsExpression(sRight, False, "", "", "") Then
                                                 sLeft = MStrings.RemoveSurround(sLeft, Chr(34), "'", "#")
                                                 sRight = MStrings.RemoveSurround(sRight, Chr(34), "'", "#")
                                                 If IsNumeric(sLeft) And IsNumeric(sRight) _
@@ -195,7 +195,7 @@ Partial Public Class CDb
                 If MsSqlCurrent Then
                     sSql = MSqlServer.PrepareSqlForMSSQL(sSql, "", "", False)
                 Else
-                    sSql = MSql.PrepareMaskForSql(sSql)
+                    sSql = IxbeVex.MSql.PrepareMaskForSql(sSql)
                 End If
                 dt = MDatasets.MyOpenDataTable(sSql, "")
                 If IxbeVex.MDatasets.DataTableIsOpen(dt, True, False, 0) Then

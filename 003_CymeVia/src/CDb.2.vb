@@ -89,7 +89,7 @@ Partial Public Class CDb
             End If
             ' Abs turns True (-1 in VB) into 1, so an item reads e.g. "Amount|Сумма|1". With no
             ' caption setting, the internal name is repeated: "Amount|Amount|0".
-            vllOneField = sInternalName & "|" & IIf(sOneRozpLine > "", sOneRozpLine, sInternalName) & "|" & Abs(bCheck)
+            vllOneField = sInternalName & "|" & IIf(sOneRozpLine > "", sOneRozpLine, sInternalName) & "|" & Abs(CInt(bCheck))
             sReturn = sReturn & IIf(sReturn > "", "~", "") & vllOneField
         Next
         GetFieldsFullString = sReturn
@@ -173,7 +173,7 @@ Partial Public Class CDb
                     Else
                         sOneRozpLine = IIf(bFieldCaptions, sFieldCaption, sFieldName)
                         If bWithFieldTypes Then sOneRozpLine = sOneRozpLine & "|" & sFieldType
-                        If bAddCheckedFlag Then sOneRozpLine = sOneRozpLine & "|" & Abs(bCheck)
+                        If bAddCheckedFlag Then sOneRozpLine = sOneRozpLine & "|" & Abs(CInt(bCheck))
                         sReturn = sReturn & IIf(sReturn > "", sDelim, "") & sOneRozpLine
                     End If
                 End If

@@ -192,7 +192,7 @@ Partial Public Class CDb
         If sDbTable = "" Or sField = "" Then Return ""
         Dim s As String = ReadDbSetting(sDbTable & "." & sField & ".Format", "", Nothing, Nothing, False, False, False)
         ' Stored formats are translated into English notation before use.
-        s = MLocalization.TranslateFormatInEng(s)
+        s = IxbeVex.MLocalization.TranslateFormatInEng(s)
         Return s
     End Function
     Public Shared Function GetFieldCaptions(ByVal sDbTable As String) As String
@@ -248,7 +248,7 @@ Partial Public Class CDb
                 ' raw field name.
                 If (Captions(i)) = sFieldCaption Then
                     sFirstField = Fields(i)
-                    sFieldType_out = MLocalization.TranslateFieldTypeInEng(FieldTypes(i))
+                    sFieldType_out = IxbeVex.MLocalization.TranslateFieldTypeInEng(FieldTypes(i))
                     Exit For
                 End If
             Next i
@@ -257,7 +257,7 @@ Partial Public Class CDb
                 For i = 0 To UBound(Fields)
                     If Fields(i) = sFieldCaption Then
                         sFirstField = Fields(i)
-                        sFieldType_out = MLocalization.TranslateFieldTypeInEng(FieldTypes(i))
+                        sFieldType_out = IxbeVex.MLocalization.TranslateFieldTypeInEng(FieldTypes(i))
                         Exit For
                     End If
                 Next i
@@ -322,10 +322,10 @@ Partial Public Class CDb
             ' codes are translated.
             If bTranslateToMyFieldType Then
                 If IsNumeric(sFieldType) Then
-                    sFieldType = MLocalization.TranslateToMyFieldType(sFieldType, 0)
+                    sFieldType = IxbeVex.MLocalization.TranslateToMyFieldType(sFieldType, 0)
                 End If
             ElseIf bTranslateInEng Then
-                If IsNumeric(sFieldType) Then sFieldType = MLocalization.TranslateFieldTypeInEng(Val(sFieldType))
+                If IsNumeric(sFieldType) Then sFieldType = IxbeVex.MLocalization.TranslateFieldTypeInEng(Val(sFieldType))
             End If
         End If
         Return sFieldType
@@ -372,7 +372,7 @@ Partial Public Class CDb
             End If
         End If
         If bTranslateInEng And sFieldType > "" AndAlso IsNumeric(sFieldType) Then
-            sFieldType = MLocalization.TranslateFieldTypeInEng(Val(sFieldType))
+            sFieldType = IxbeVex.MLocalization.TranslateFieldTypeInEng(Val(sFieldType))
         End If
         Return sFieldType
     End Function

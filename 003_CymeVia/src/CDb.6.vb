@@ -351,7 +351,7 @@ L_ErrorHandler:
             sAnyField = a_sFields(i)
             ' Accepts sort expressions: "[Name] DESC" is checked as "Name". An empty list returns
             ' False.
-            sAnyField = Trim(RemoveSubstrs(sAnyField, , " DESC", " ASC"))
+            sAnyField = Trim(RemoveSubstrs(sAnyField, False, " DESC", " ASC"))
             sAnyField = RemoveBrackets(sAnyField)
             If FieldExistsInDbTable(sDbTable, sAnyField) Then
                 AnyFieldExistsInDbTable = True

@@ -139,7 +139,7 @@ ErrorHandler:
                 'Поскольку уникальный индекс в БД не создается напрямую из приложения, необходимо сначала проверить наличие повторяющихся значений, а затем уже предлагать пользователю получить ошибку при невозможности его создания
 
                 If n <> 1 Then
-                    sKeyField = GetKeyFieldByDbTable(sBaseDbTable, , )
+                    sKeyField = GetKeyFieldByDbTable(sBaseDbTable)
                     If sKeyField > "" Then
                         sql = "SELECT * FROM " & Brackets(sBaseDbTable, "[", "]") & " T1 WHERE"
                         sql = sql & " EXISTS ("

@@ -23,27 +23,27 @@ Imports IxbeVex.CVBScript
 Public Class CService1
     '---------------------------для вызова в Compass
     Public shared Function OpenDb() As String
-        Return IxbeVex.CDb.OpenDb()
+        Return CDb.OpenDb()
     End Function
     Public shared Sub CloseDb() 
-        IxbeVex.CDb.CloseDb()
+        CDb.CloseDb()
     End Sub
     Public shared Sub ClearStructureVariables() 
-        IxbeVex.CDb.ClearStructureVariables()
+        CDb.ClearStructureVariables()
     End Sub
     Public shared Function SetCurrentDb(bMsSql As Boolean, sAccessDb As String, bWriteInConfigFile As Boolean, sMsSqlServer As String, sMsSqlLogin As String, sMsSqlPassword As String, sMsSqlDb As String, bExpressEdition As Boolean, sMsSqlConnectionString As String) As String
-        Return IxbeVex.CDb.SetCurrentDb(bMsSql, sAccessDb, bWriteInConfigFile, sMsSqlServer, sMsSqlLogin, sMsSqlPassword, sMsSqlDb, bExpressEdition, sMsSqlConnectionString)
+        Return CDb.SetCurrentDb(bMsSql, sAccessDb, bWriteInConfigFile, sMsSqlServer, sMsSqlLogin, sMsSqlPassword, sMsSqlDb, bExpressEdition, sMsSqlConnectionString)
     End Function
     Public shared Function TestMsSqlConnection(sMsSqlServer As String, sMsSqlDb As String, sMsSqlLogin As String, sMsSqlPassword As String, bExpressEdition As String, sMsSqlConnectionString As String) As String
-        Return IxbeVex.CDb.TestMsSqlConnection(sMsSqlServer, sMsSqlDb, sMsSqlLogin, sMsSqlPassword, bExpressEdition, sMsSqlConnectionString)
+        Return CDb.TestMsSqlConnection(sMsSqlServer, sMsSqlDb, sMsSqlLogin, sMsSqlPassword, bExpressEdition, sMsSqlConnectionString)
     End Function
 
     '---------------------------для веб сервиса ASP.NET
     Public Shared Sub  ApplicationStart(sAppFolder As String)
-         IxbeVex.MApp.ApplicationStart(sAppFolder)
+         MApp.ApplicationStart(sAppFolder)
     End Sub
     Public Shared Sub SessionStart()
-         IxbeVex.MApp.SessionStart()
+         MApp.SessionStart()
     End Sub
     Public Shared Function GetNews(ByRef Session As Object) As Data.DataSet
         Return MApp.GetNews(Session)
@@ -387,7 +387,7 @@ Public Class CService1
     End Function
     '---------------------------------VBScript
     Public Shared Function ParseCodeLineAndCall(sCodeLine As String, bArrayOrObjectSuit As Boolean, dicVarsTable As Object, dtA As Data.DataTable, ByRef oCollection As Object) As Object
-        Return IxbeVex.CVBScript.ParseCodeLineAndCall(sCodeLine, bArrayOrObjectSuit, dicVarsTable, dtA, False, oCollection)
+        Return CVBScript.ParseCodeLineAndCall(sCodeLine, bArrayOrObjectSuit, dicVarsTable, dtA, False, oCollection)
     End Function
     '---------------------------------Email
     Public Shared Function SendEmail(sTo As String, sFrom As String, sSender As String, sSubject As String, sBody As String, sAttachment As String, sSmtpServer As String, sSmtpLogin As String, sSmtpPassword As String, iSmtpPort As Integer, sSSL As String, sProxyServer As String, sFormat As String, sCharset As String, sDbTable As String, sEmailField As String, sUpdateAfterSendFullString As String, sUserIdOrRole As String) As String

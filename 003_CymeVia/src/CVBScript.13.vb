@@ -108,7 +108,7 @@ Partial Public Class CVBScript
 
         GetForNextConstructionBody = curCycleBody
 
-        Debug.Assert(LikesAny(AfterSubstrRev(MyTrim(curCycleBody), vbCr), , "*Next*") Or Day(Now) = 0)
+        Debug.Assert(LikesAny(AfterSubstrRev(MyTrim(curCycleBody), vbCr), False, "*Next*") Or Day(Now) = 0)
 
     End Function
 
@@ -303,7 +303,7 @@ Partial Public Class CVBScript
                     Debug.Assert(True)
                 End If
 
-            ElseIf LikesAny(sLine, , "End If", "EndIf") Then
+            ElseIf LikesAny(sLine, False, "End If", "EndIf") Then
 
                 If lNestedConditions = 0 Then
                     lBlockEndIn_out = lOffsetI
@@ -352,7 +352,7 @@ Partial Public Class CVBScript
 
         Dim sRemained As String
 
-        Debug.Assert(Not ContainsAny(sSelectCaseConditionLine, , " AND ", " OR "))
+        Debug.Assert(Not ContainsAny(sSelectCaseConditionLine, False, " AND ", " OR "))
 
         sLeft_out = ""
         sRight_out = ""
@@ -414,7 +414,7 @@ Partial Public Class CVBScript
 
         If oDictionary Is Nothing Then
             oDictionary = CreateObject("Scripting.Dictionary")
-            oDictionary.CompareMode = vbText
+            oDictionary.CompareMode = vbTextCompare
         Else
             If bClearExistent Then
                 oDictionary.RemoveAll()

@@ -13,7 +13,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
         Dim sBefore As String, sConstantValue As String, sDefault As String, sLastErrorDescription As String, sOR As String
         Dim sCodeLine As String, sExpression As String, sFoundSubstr As String, sOperator As String, sProcedureDeclaration As String
         Dim sProcedureName As String, sValue As String, sDataTypeName As String, sDelimiter As String, sSuccess As String
-        Dim sTitle As String, sUndeclaredVariable As String
+        Dim sTitle As String, sUndeclaredVariable As String, sAssigned As String
         Dim a_vValues() As Object, a_vParams() As Object
         Dim a_sLines() As String, a_sParamNames() As String, a_sParamValues() As String
         Dim bIsCode As Boolean, bExecuteSql As Boolean, bCallByName As Boolean, bIsFractional As Boolean, bExists As Boolean
@@ -89,7 +89,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
             m_sAllText = sCode
             m_a_sAllLines = Split(sCode, vbCr)
             Debug.Assert(UBound(m_a_sAllLines) >= -1)
-            If MWords.ContainsAnyWholeWord(sCode, False, "Execute", "Open") Then
+            If IxbeVex.MWords.ContainsAnyWholeWord(sCode, False, "Execute", "Open") Then
                 bSqlCommandsWas_out = True
             End If
         End If
@@ -344,7 +344,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                                 If Not IxbeVex.MSql.IsExpression(sName, False, "", "", "") Then
                                     sMessage = GetUndeclaredVariableMessage(sCodeLine, sName)
                                     MsgBox(sMessage, MsgBoxStyle.Exclamation, "ERROR")
-                                    If MWords.IsCorrectFieldName(sName) Then
+                                    If IxbeVex.MWords.IsCorrectFieldName(sName) Then
                                         DicArr(sName) = oObject
                                     End If
                                 End If
@@ -815,7 +815,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                                     If sDataTypeName = "" Then
                                         sDataTypeName = TypeName(vResult)
                                     End If
-                                    bIsFractional = MDatasets.FractionalNumericFieldTypeByTypeName(sDataTypeName)
+                                    bIsFractional = IxbeVex.MDatasets.FractionalNumericFieldTypeByTypeName(sDataTypeName)
                                     If bIsFractional Then
                                         sIsSqlCommand = CStr(MNumbers.MyAbs(IxbeVex.MSql.IsSqlCommand(MStrings.MyTrim(MStrings.RemoveAllStartSubstrs(sCodeLine, False, "(", "ExecuteSQL", """"), ""), True, "")))
                                         If sIsSqlCommand = "1" Then

@@ -111,7 +111,7 @@ Partial Public Class CVBScript
 
 
         '-Analyse fields and set each one with quotes if is necessary
-        asStrings = MySplitEx(sSql2, "&", True, QuoteChar:="""")
+        asStrings = MySplitEx(sSql2, "&", True, sQuote:="""")
 
         ' With a single piece there is nothing to join, so the text is returned and
         ' bCombinationFound_out stays False.
@@ -142,7 +142,7 @@ Partial Public Class CVBScript
                 asStrings(iVar) = MXml.EvalVbConstant(sCurrentString)
             ElseIf IsNumeric(sCurrentString) Then
                 asStrings(iVar) = sCurrentString
-            ElseIf IsKnownFunction(BeforeParenthesis(sCurrentString, sStringBeginning:="(", sStringEndings:=""), sFunctionName:=sFunctionName) Then
+            ElseIf IsKnownFunction(BeforeParenthesis(sCurrentString, "(", ""), sFunctionName) Then
                 asStrings(iVar) = ParseCodeLineAndCall(sCurrentString, False, dicVarsTable, Nothing, False, Nothing)
             ElseIf dicVarsTable.ContainsKey(sCurrentString) Then
                 '-Try to read value

@@ -130,7 +130,7 @@ Partial Public Class CVBScript
 
             ' For numeric field types, an empty or missing result becomes 0, while DBNull is
             ' passed through unchanged.
-            If NumericFieldType(sFieldType_out, , , bIsValueEmpty:=False) Then
+            If NumericFieldType(sFieldType_out) Then
 
                 If IsDBNull(sQueryReturn) Then
                     Debug.Assert(True)
@@ -182,7 +182,7 @@ Partial Public Class CVBScript
             Exit Function
         End If
 
-        If ContainsAny(sCodeLineNew, , "'", """", "#") = True Then
+        If ContainsAny(sCodeLineNew, False, "'", """", "#") = True Then
             Dim sCode_DelComms As String
             sCode_DelComms = sCodeLineNew
             ' Quoted text is masked so an apostrophe inside a string is not taken as a comment

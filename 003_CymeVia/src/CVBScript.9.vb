@@ -50,8 +50,8 @@ Partial Public Class CVBScript
     End If
 
     sAfterEqual = Replace(sAfterEqual, "' & '", "") ' для случаев, когда между кавычек очевидно был пробел или точка, а программа просто сняла кавычки по краям и поставила конкатенацию
-    bIsSql = MSql.IsSqlCommand(sAfterEqual)
-    bIsExpression = MNumbers.MyAbs(MSql.IsExpression(sAfterEqual))
+    bIsSql = IxbeVex.MSql.IsSqlCommand(sAfterEqual)
+    bIsExpression = MNumbers.MyAbs(IxbeVex.MSql.IsExpression(sAfterEqual))
 
     Dim bOpenCloseParenthesisSafe As Boolean
     Dim nOpenParenthesisCount As Integer
@@ -120,7 +120,7 @@ Partial Public Class CVBScript
       ' Mid from 9 skips the 8 characters of "REPLACE(".
       sReplaceParams = MStrings.RemoveEndSubstr(Mid(sAfterEqual, 9), ")")
 
-      sTemp = MSql.ReplaceContentInDblQuotesWithChars(sReplaceParams, True, "X")
+      sTemp = IxbeVex.MSql.ReplaceContentInDblQuotesWithChars(sReplaceParams, True, "X")
 
       vParams = MArraysAndCollections.MySplitEx(sReplaceParams, ",", True, False, """", sTemp)
 
@@ -164,7 +164,7 @@ Partial Public Class CVBScript
       ' Mid from 8 skips the 7 characters of "FORMAT(".
       sParams = MStrings.RemoveEndSubstr(Mid(sAfterEqual, 8), ")")
 
-      sValue = MSql.ReplaceContentInDblQuotesWithChars(sParams, True, "X")
+      sValue = IxbeVex.MSql.ReplaceContentInDblQuotesWithChars(sParams, True, "X")
 
       ' The last comma is searched in the copy where double-quoted content is replaced by X, so a
       ' comma inside a quoted argument is not taken as the separator.
@@ -175,7 +175,7 @@ Partial Public Class CVBScript
 
       ' A computed first argument is evaluated first. Its result is then rejoined with ", " so
       ' that the split below yields exactly two parts.
-      If MSql.IsExpression(sFormat) Then
+      If IxbeVex.MSql.IsExpression(sFormat) Then
         sFormat = FindAndReplaceVariablesWithValues(sFormat, m_dicVarsTable, "1", False)
 
         sParams = CDb.ExecExpression(sFormat, , , , , , , , "0", "DateTime") & ", " & sExpression
@@ -337,7 +337,7 @@ Partial Public Class CVBScript
           End If
         End If
 
-        sValue = MSql.ReplaceContentInDblQuotesWithChars(sAfterEqual, False, "X", True)
+        sValue = IxbeVex.MSql.ReplaceContentInDblQuotesWithChars(sAfterEqual, False, "X", True)
 
         bIsNumericFieldType = ContainsMathOperator(sValue, sOperator)
 
@@ -369,7 +369,7 @@ Partial Public Class CVBScript
 
             ParseAfterEqual = ParseCodeLineAndCall(sParams, True, m_dicVarsTable, , False)
           End If
-        ElseIf MSql.IsExpression(sValue) And MSql.ContainsMathOperator(sValue, sMathOperator) Then
+        ElseIf IxbeVex.MSql.IsExpression(sValue) And IxbeVex.MSql.ContainsMathOperator(sValue, sMathOperator) Then
           sParams = sAfterEqual
 
           If MSql.ContainsBookmarksInAngles(sParams) Then
@@ -386,10 +386,10 @@ Partial Public Class CVBScript
 
           ' Text that starts with an SQL keyword, is a date or starts with "<tr>" is not evaluated
           ' here.
-          If MSql.ContainsMathOperator(sParams, sOperator) Then
+          If IxbeVex.MSql.ContainsMathOperator(sParams, sOperator) Then
             If StartsWithSqlKeyword(RemoveQuotes(sParams)) Then
               Debug.Assert(True)
-            ElseIf MDateTime.MyIsDate(sParams) Then
+            ElseIf IxbeVex.MDateTime.MyIsDate(sParams) Then
               Debug.Assert(True)
             Else
               If StartsWithAny(sParams, "<tr>") Then
@@ -629,7 +629,7 @@ Partial Public Class CVBScript
           Else
             Debug.Assert(Day(Now) = 1)
           End If
-        ElseIf MSql.IsExpression(sValue, , , , sExpressionOperator) Then
+        ElseIf IxbeVex.MSql.IsExpression(sValue, , , , sExpressionOperator) Then
           Dim sItem0 As String
 
           Dim sItem As String

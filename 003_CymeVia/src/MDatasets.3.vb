@@ -206,17 +206,17 @@ Partial Public Module MDatasets
 
                             Select Case Trim(sOp)
                                 Case "Contains", "Содержит"
-                                    sExpWhere = sField.Brackets("[", "]") & " LIKE " & CStr("%" & sValue & "%").Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & " LIKE " & Quotes(CStr("%" & sValue & "%"), "'", False, True, "", False)
                                 Case "Not contains", "Не содержит"
-                                    sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & CStr("%" & sValue & "%").Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & Quotes(CStr("%" & sValue & "%"), "'", False, True, "", False)
                                 Case "Starts with", "Начинается с"
-                                    sExpWhere = sField.Brackets("[", "]") & " LIKE " & CStr(sValue & "%").Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & " LIKE " & Quotes(CStr(sValue & "%"), "'", False, True, "", False)
                                 Case "Not starts with", "Не начинается с"
-                                    sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & CStr(sValue & "%").Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & Quotes(CStr(sValue & "%"), "'", False, True, "", False)
                                 Case "Ends with", "Кончается на"
-                                    sExpWhere = sField.Brackets("[", "]") & " LIKE " & CStr("%" & sValue).Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & " LIKE " & Quotes(CStr("%" & sValue), "'", False, True, "", False)
                                 Case "Not ends with", "Не кончается на"
-                                    sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & CStr("%" & sValue).Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & Quotes(CStr("%" & sValue), "'", False, True, "", False)
 
                                 Case Else
                                     sExpWhere = sField.Brackets("[", "]") & TransformOp(sOp) & sValue
@@ -229,7 +229,7 @@ Partial Public Module MDatasets
                                 Case "=", "<=", ">", "<>", "<", ">="
                                     sExpWhere = "0 = 1"
                                 Case Else
-                                    sExpWhere = sField.Brackets("[", "]") & TransformOp(sOp) & sValue.Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & TransformOp(sOp) & Quotes(sValue, "'", False, True, "", False)
                             End Select
                         End If
                     End If
@@ -260,17 +260,17 @@ Partial Public Module MDatasets
             ElseIf sType = "String" Then
                 Select Case Trim(sOp)
                     Case "Contains", "Содержит"
-                        sExpWhere = sField.Brackets("[", "]") & " LIKE " & CStr("%" & sValue & "%").Quotes("'", False, True, "", False)
+                        sExpWhere = sField.Brackets("[", "]") & " LIKE " & Quotes(CStr("%" & sValue & "%"), "'", False, True, "", False)
                     Case "Not contains", "Не содержит"
-                        sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & CStr("%" & sValue & "%").Quotes("'", False, True, "", False)
+                        sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & Quotes(CStr("%" & sValue & "%"), "'", False, True, "", False)
                     Case "Starts with", "Начинается с"
-                        sExpWhere = sField.Brackets("[", "]") & " LIKE " & CStr(sValue & "%").Quotes("'", False, True, "", False)
+                        sExpWhere = sField.Brackets("[", "]") & " LIKE " & Quotes(CStr(sValue & "%"), "'", False, True, "", False)
                     Case "Not starts with", "Не начинается с"
-                        sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & CStr(sValue & "%").Quotes("'", False, True, "", False)
+                        sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & Quotes(CStr(sValue & "%"), "'", False, True, "", False)
                     Case "Ends with", "Кончается на"
-                        sExpWhere = sField.Brackets("[", "]") & " LIKE " & CStr("%" & sValue).Quotes("'", False, True, "", False)
+                        sExpWhere = sField.Brackets("[", "]") & " LIKE " & Quotes(CStr("%" & sValue), "'", False, True, "", False)
                     Case "Not ends with", "Не кончается на"
-                        sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & CStr("%" & sValue).Quotes("'", False, True, "", False)
+                        sExpWhere = sField.Brackets("[", "]") & " NOT LIKE " & Quotes(CStr("%" & sValue), "'", False, True, "", False)
 
                     Case Else
                         If sExpWhere = "" Then
@@ -280,7 +280,7 @@ Partial Public Module MDatasets
                                 If bValueCanBeExp And IsExpression(sValue, True, "", "", "") Then
                                     sExpWhere = sField & sOp & sValue
                                 Else
-                                    sExpWhere = sField.Brackets("[", "]") & sOp & sValue.Quotes("'", False, True, "", False)
+                                    sExpWhere = sField.Brackets("[", "]") & sOp & Quotes(sValue, "'", False, True, "", False)
                                 End If
                             End If
                         End If
@@ -294,7 +294,7 @@ Partial Public Module MDatasets
                 If IsNumeric(sValue) Then
                     sExpWhere = sField.Brackets("[", "]") & sOp & sValue
                 Else
-                    sExpWhere = sField.Brackets("[", "]") & sOp & sValue.Quotes("'", False, True, "", False)
+                    sExpWhere = sField.Brackets("[", "]") & sOp & Quotes(sValue, "'", False, True, "", False)
                 End If
             End If
             If (bIsAdding Or bIsInsert) AndAlso MStrings.StartsWith(sExpWhere, sField.Brackets("[", "]") & " = ", True) Then

@@ -49,8 +49,8 @@ Partial Public Module MDatasets
         End If
 
         sEditProperties = CDb.ReadDbSetting(sDbTable & ".EditProperties", "", Nothing, Nothing, False, False, False)
-        bShowHiddenFields = CBoolPS(IxbeVex.MApp.GetCustomProperty(sEditProperties, "ShowHiddenFields"))
-        bShowCalcFields = CBoolPS(IxbeVex.MApp.GetCustomProperty(sEditProperties, "ShowCalcFields"))
+        bShowHiddenFields = CBoolPS(MApp.GetCustomProperty(sEditProperties, "ShowHiddenFields"))
+        bShowCalcFields = CBoolPS(MApp.GetCustomProperty(sEditProperties, "ShowCalcFields"))
 
         If IsSelectQuery(sKeyFieldValue, False, 0, "") Then
             sKeyFieldValue = CStr(ExecSqlQuery(sKeyFieldValue, Nothing, Nothing, 0, False, "", False, "", False, False, False, "", "", False))

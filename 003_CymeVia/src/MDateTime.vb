@@ -61,26 +61,26 @@ Public Module MDateTime
 
                     If sNewValue = "Сейчас" Or UCase(sNewValue) = "NOW" Then
                         sNewValue = Now
-                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd hh:mm')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd hh:mm"))
+                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd hh:mm')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd hh:mm"))
                     ElseIf LikesAny(sNewValue, False, "DATE", "GETDATE") Then
                         sNewValue = Now
-                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
+                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
 
                     ElseIf LikesAny(MStrings.RemoveSubstrs(sNewValue, True, "()", " "), False, _
                             "NOW[+-]#", "NOW[+-]##", "NOW[+-]###") Then
                         iNum = GetFirstIntegerNumber(sNewValue)
                         bIsValueInPast = ContainsAny(sNewValue, False, "-")
                         sNewValue = DateAdd("d", iNum * IIf(bIsValueInPast, -1, 1), Now)
-                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd hh:mm')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd hh:mm"))
+                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd hh:mm')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd hh:mm"))
                     ElseIf LikesAny(sNewValue, False, "За *") Then
                         sResult = DateTimeSpellValueBeforeForSql(sNewValue, sField, sOp)
                     ElseIf LikesAny(sNewValue, False, "Ближайши? *") Then
                         sResult = DateTimeSpellValueNearTermForSql(sNewValue, sField, sOp)
 
-                    ElseIf ContainsAnySubstrOfLine(sNewValue, , g_sTodayYesterdayBeforeYesterdayTomorrowAfterTomorrowRu, "|") Then
+                    ElseIf ContainsAnySubstrOfLine(sNewValue, False, g_sTodayYesterdayBeforeYesterdayTomorrowAfterTomorrowRu, "|") Then
                         iNum = TodayYesterdayBeforeYesterdayTomorrowAfterTomorrow(sNewValue)
                         sNewValue = DateAdd("d", iNum, Now)
-                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
+                        sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
 
                     ElseIf LikesAny(sNewValue, False, _
                             "Текущая дата плюс *", _
@@ -96,11 +96,11 @@ Public Module MDateTime
                         dDate = DateAdd(sTimeInterval, iNum * IIf(bIsValueInPast, -1, 1), Now)
                         Select Case sTimeInterval
                             Case "s"
-                                sResult = "FORMAT(" & sField & ", 'dd.MM.yyyy HH:mm:ss')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(dDate, "dd.MM.yyyy HH:mm:ss"))
+                                sResult = "FORMAT(" & sField & ", 'dd.MM.yyyy HH:mm:ss')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(dDate, "dd.MM.yyyy HH:mm:ss"))
                             Case "h", "n"
-                                sResult = "FORMAT(" & sField & ", 'dd.MM.yyyy HH:mm')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(dDate, "dd.MM.yyyy HH:mm"))
+                                sResult = "FORMAT(" & sField & ", 'dd.MM.yyyy HH:mm')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(dDate, "dd.MM.yyyy HH:mm"))
                             Case Else
-                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(dDate, "yyyy-MM-dd"))
+                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(dDate, "yyyy-MM-dd"))
                         End Select
                     ElseIf sNewValue Like "* неделя" Then
                         Select Case sNewValue
@@ -135,41 +135,41 @@ Public Module MDateTime
 
                     ElseIf sNewValue = "Текущая дата и месяц любого года" Then
                         sNewValue = Now
-                        sResult = "FORMAT(" & sField & ", 'MM-dd')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "MM-dd"))
+                        sResult = "FORMAT(" & sField & ", 'MM-dd')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "MM-dd"))
                     ElseIf sNewValue = "Текущая дата любого месяца и года" Then
                         sNewValue = Day(Now)
                         sResult = "DAY(" & sField & ")" & TransformOp(sOp) & sNewValue
                     ElseIf sNewValue = "Текущее время любой даты" Then
                         sNewValue = Now
-                        sResult = "FORMAT(" & sField & ", 'hh:mm')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "hh:mm"))
+                        sResult = "FORMAT(" & sField & ", 'hh:mm')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "hh:mm"))
 
-                    ElseIf ContainsAnySubstrOfLine(sNewValue, , g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
+                    ElseIf ContainsAnySubstrOfLine(sNewValue, False, g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
                         And sNewValue Like "*месяц любого года" _
                     Then
                         iNum = CurrentLastBeforeLastNext(sNewValue)
                         sNewValue = DateAdd("m", iNum, Now)
-                        sResult = "FORMAT(" & sField & ", 'MM')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "MM"))
-                    ElseIf ContainsAnySubstrOfLine(sNewValue, , g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
+                        sResult = "FORMAT(" & sField & ", 'MM')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "MM"))
+                    ElseIf ContainsAnySubstrOfLine(sNewValue, False, g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
                         And ContainsWholeWord(sNewValue, "месяц") _
                     Then
                         iNum = CurrentLastBeforeLastNext(sNewValue)
                         sNewValue = DateAdd("m", iNum, Now)
-                        sResult = "FORMAT(" & sField & ", 'yyyy-MM')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM"))
+                        sResult = "FORMAT(" & sField & ", 'yyyy-MM')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM"))
                     ElseIf sNewValue Like "[12][8901]##" Then
                         sResult = "YEAR(" & sField & ")" & TransformOp(sOp) & sNewValue
-                    ElseIf ContainsAnySubstrOfLine(sNewValue, , g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
+                    ElseIf ContainsAnySubstrOfLine(sNewValue, False, g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
                         And ContainsWholeWord(sNewValue, "год") _
                     Then
                         iNum = CurrentLastBeforeLastNext(sNewValue)
                         sNewValue = Year(DateAdd("yyyy", iNum, Now))
                         sResult = "YEAR(" & sField & ")" & TransformOp(sOp) & sNewValue
 
-                    ElseIf ContainsAnySubstrOfLine(sNewValue, , g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
+                    ElseIf ContainsAnySubstrOfLine(sNewValue, False, g_sCurrentLastBeforeLastNextBeforeNextRu, "|") _
                         And ContainsWholeWord(sNewValue, "квартал") _
                     Then
                         iNum = CurrentLastBeforeLastNext(sNewValue)
                         sNewValue = DateAdd("q", iNum, Now)
-                        sResult = "FORMAT(" & sField & ", 'yyyy-q')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-q"))
+                        sResult = "FORMAT(" & sField & ", 'yyyy-q')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-q"))
                     ElseIf ContainsWholeWord(g_sWeekdays, sNewValue) Then
                         sNewValue = GetWeekDayNumberByName(sNewValue)
                         sResult = "WEEKDAY(" & sField & ", 2)" & TransformOp(sOp) & sNewValue
@@ -185,7 +185,7 @@ Public Module MDateTime
                         If sDateTimeFormat > "" And sNewValue > "" Then
                             If sNewValue Like _
                                     ReplaceAllNumbersAndLetters( _
-                                            MMisc.MyFormat(Now, sDateTimeFormat), _
+                                            IxbeVex.MMisc.MyFormat(Now, sDateTimeFormat), _
                                             "?") Then
                                 bIsValueInPast = True
                             End If
@@ -196,14 +196,14 @@ Public Module MDateTime
                             If sNewValue Like "##.##.####" _
                                     Or sNewValue Like "#.##.####" _
                                     Then
-                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
+                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
                             ElseIf sNewValue Like "##.##.##" Then
-                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
+                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd"))
                             ElseIf sNewValue Like "##.##.#### ##:##" Then
-                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd HH:mm')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd HH:mm"))
+                                sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd HH:mm')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd HH:mm"))
                             ElseIf sNewValue Like "##.##.#### ##:##:##" Then
                                 If CDb.MsSqlCurrent Then
-                                    sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd HH:mm:ss')" & TransformOp(sOp) & Quotes(MMisc.MyFormat(sNewValue, "yyyy-MM-dd HH:mm:ss"))
+                                    sResult = "FORMAT(" & sField & ", 'yyyy-MM-dd HH:mm:ss')" & TransformOp(sOp) & Quotes(IxbeVex.MMisc.MyFormat(sNewValue, "yyyy-MM-dd HH:mm:ss"))
                                 Else
                                     sResult = sField & TransformOp(sOp) & AbsDateTimeFormat(sNewValue)
                                 End If

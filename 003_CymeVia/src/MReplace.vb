@@ -494,7 +494,7 @@ Cont:
             sTable = MStrings.RemoveAnyBrackets(MStrings.BeforeSubstr(sBookmark, "."))
             Debug.Assert(sTable Like "[tq][bd][lf]*")
             sFieldNameWithoutTbl = MStrings.RemoveAnyBrackets(MStrings.AfterSubstr(sBookmark, "."))
-            Debug.Assert(MWords.IsFieldOrTableName(sFieldNameWithoutTbl))
+            Debug.Assert(IxbeVex.MWords.IsFieldOrTableName(sFieldNameWithoutTbl))
 
             For k = 0 To dtsDbTables.Tables.Count - 1
                 If dtsDbTables.Tables(k).TableName = sTable Then
@@ -995,7 +995,7 @@ Cont:
                             If bSelectInside Then
                                 sResult = MDatasets.Surround(sResult, sFieldType, "NULL", True, , sSurrChar)
                             Else
-                                If MWords.IsCorrectVariableName(Trim(RemoveEndSubstr(Trim(sLeft), "="))) And sOperation = "VBScript" And sResult Like "##.##.####" Then
+                                If IxbeVex.MWords.IsCorrectVariableName(Trim(RemoveEndSubstr(Trim(sLeft), "="))) And sOperation = "VBScript" And sResult Like "##.##.####" Then
                                     sResult = IxbeVex.MSql.AbsDateFormat(sResult)
                                 Else
                                     Debug.Assert(True)

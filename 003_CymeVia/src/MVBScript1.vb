@@ -4,6 +4,7 @@ Imports IxbeVex.MVBScript
 Imports IxbeVex.MSql
 
 Public Module MVBScript1
+    <Extension()>
     Public Function StartsWithKnownFunction(ByVal sText As String, _
                                          Optional ByRef sFunctionType_out As String = "", _
                                          Optional ByRef sFunctionName_out As String = "", _
