@@ -358,7 +358,7 @@ Partial Public Class CDb
         End If
 
         ' Produces "field=value" pairs joined by ";". Any error skips this and returns no line.
-        GetTotalsLine = FullStringByDictionary(oColls, , ";", , , "=")
+        GetTotalsLine = GetFullStringByDictionary(oColls, ";", "=")
         oColls = Nothing
 
         Exit Function

@@ -468,6 +468,15 @@ ErrHandler:
 
         GetFormAddTable = oDs
     End Function
+    ''' <summary>First free name sBaseName1, sBaseName2, ... with the caption sBaseCaption and the same number.</summary>
+    Public Shared Sub BuildNewTableNameAndCaption(ByRef sNewDbTable_out As String, ByRef sNewTableCaption_out As String, ByVal sBaseName As String, ByVal sBaseCaption As String)
+        Dim i As Integer = 1
+        Do While DbTableExists(sBaseName & i)
+            i += 1
+        Loop
+        sNewDbTable_out = sBaseName & i
+        sNewTableCaption_out = sBaseCaption & i
+    End Sub
     Public Shared Function GetDbTableByCaption(ByVal sCaption As String, Optional ByVal bBaseDbTable As Boolean = False, Optional ByRef Con As OleDbConnection = Nothing) As String
         Dim sDbTable As String
         If sCaption = "" Then
