@@ -6,6 +6,13 @@ Public Class StringsTests
         Assert.Equal("def", MStrings.AfterSubstr("abc=def", "="))
         Assert.Equal("[x]", MStrings.Brackets("x"))
         Assert.True("one two".ContainsAny(False, "two"))
+        Assert.True("Abc".LikesAny(False, "x*", "a*"))
+        Assert.Equal("'O''Brien'", MStrings.Quotes("O'Brien"))
+        Assert.Equal("a(b)c", MStrings.GetContentInParenthesis("f(a(b)c) d"))
+        Assert.Equal("a b c", MStrings.ReplaceAllSubstr("a  b   c", "  ", " "))
+        Assert.Equal(2, MStrings.NumberOfSubstr("aaa", "aa"))
+        Assert.Equal("AB1", MStrings.GetSubstrByPattern("xxAB1yy", "AB#"))
+        Assert.Equal("first", MStrings.BeforeCR("first" & vbLf & "second"))
     End Sub
 
 End Class

@@ -414,7 +414,7 @@ Public Module MDateTime
                 sDate = Mid(sReturnValue, iFindIndx, iLen)
                 sDate = RemoveSharps(sDate)
                 If IsDate(sDate) Then
-                    sResDate = Format(sDate, sFormat)
+                    sResDate = Format(CDate(sDate), sFormat)
                     sReturnValue = Left(sReturnValue, iFindIndx - 1) & sResDate & _
                                    Mid(sReturnValue, iFindIndx + iLen)
                 End If

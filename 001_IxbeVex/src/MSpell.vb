@@ -602,11 +602,11 @@ Public Function ProcessEndings(vAmountOrOther As Object, Optional sEndingType As
     ' sSpellMale the teens, sSpellFemale the tens and sSpellNumerals the hundreds. They are passed
     ' by position into SpellNumber's sSpellMale through sSpellHundreds slots, so every list must
     ' stay in digit order.
-    sCurrencyLevel1 = "один,два,тpи,четыpе,пять,шесть,семь,восемь,девять"
-    sCurrencyLevel2 = "одна,две,тpи,четыpе,пять,шесть,семь,восемь,девять"
+    sCurrencyLevel1 = "один,два,три,четыре,пять,шесть,семь,восемь,девять"
+    sCurrencyLevel2 = "одна,две,три,четыре,пять,шесть,семь,восемь,девять"
     sSpellMale = "десять,одиннадцать,двенадцать,тринадцать,четырнадцать,пятнадцать,шестнадцать,семнадцать,восемнадцать,девятнадцать"
-    sSpellFemale = "десять,двадцать,тpидцать,сорок,пятьдесят,шестьдесят,семьдесят,восемьдесят,девяносто"
-    sSpellNumerals = "сто,двести,тpиста,четыреста,пятьсот,шестьсот,семьсот,восемьсот,девятьсот"
+    sSpellFemale = "десять,двадцать,тридцать,сорок,пятьдесят,шестьдесят,семьдесят,восемьдесят,девяносто"
+    sSpellNumerals = "сто,двести,триста,четыреста,пятьсот,шестьсот,семьсот,восемьсот,девятьсот"
     sSpellThousands = "тысяча,тысячи,тысяч"
     sSpellMillions = "миллион,миллиона,миллионов"
     sSpellBillions = "миллиард,миллиарда,миллиардов"

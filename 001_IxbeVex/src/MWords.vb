@@ -77,8 +77,8 @@ Public Module MWords
 			Case "контакты" : sReturn = "Контакт"
 			Case "мероприятия" : sReturn = "Мероприятие"
 			Case "услуги" : sReturn = "Услуга"
-			Case "Продукты" : sReturn = "Продукт"
-			Case "Заказы" : sReturn = "Заказ"
+			Case "продукты" : sReturn = "Продукт"
+			Case "заказы" : sReturn = "Заказ"
 			Case "сделки" : sReturn = "Сделка"
 			Case "договоры", "договора" : sReturn = "Договор"
 			Case "счета" : sReturn = "Счет"
@@ -1373,11 +1373,11 @@ Public Module MWords
 
 		' Index 0 of the units, tens and hundreds lists is empty, so a zero digit adds no word.
 		' The Trim calls below close the gaps this leaves.
-		psaUnits = Split(",один,два,тpи,четыpе,пять,шесть,семь,восемь,девять", ",")
-		psaTwoUnits = Split(",одна,две,тpи,четыpе,пять,шесть,семь,восемь,девять", ",")
+		psaUnits = Split(",один,два,три,четыре,пять,шесть,семь,восемь,девять", ",")
+		psaTwoUnits = Split(",одна,две,три,четыре,пять,шесть,семь,восемь,девять", ",")
 		psaTeens = Split("десять,одиннадцать,двенадцать,тринадцать,четырнадцать,пятнадцать,шестнадцать,семнадцать,восемнадцать,девятнадцать", ",")
-		psaTens = Split(",десять,двадцать,тpидцать,сорок,пятьдесят,шестьдесят,семьдесят,восемьдесят,девяносто", ",")
-		psaHundreds = Split(",сто,двести,тpиста,четыреста,пятьсот,шестьсот,семьсот,восемьсот,девятьсот", ",")
+		psaTens = Split(",десять,двадцать,тридцать,сорок,пятьдесят,шестьдесят,семьдесят,восемьдесят,девяносто", ",")
+		psaHundreds = Split(",сто,двести,триста,четыреста,пятьсот,шестьсот,семьсот,восемьсот,девятьсот", ",")
 
 
 		' A group of three zeros returns an empty string, so SpellNumber adds no scale word for

@@ -1,0 +1,23 @@
+Public Class WordsTests
+
+    <Fact>
+    Public Sub L2_WholeWordsPluralsAndDeclension()
+        Assert.Equal("SELECT x FROM y", MWords.ReplaceWholeWord("SELECT a FROM y", "a", "x"))
+        Assert.Equal("band b", MWords.ReplaceWholeWord("band a", "a", "b"))
+        Assert.True(MWords.ContainsAnyWholeWord("one, two", False, "three", "two"))
+        Assert.False(MWords.ContainsAnyWholeWord("network", False, "net"))
+        Assert.Equal("Categories", MWords.Plural("Category"))
+        Assert.Equal("Client", MWords.Singular("Clients"))
+        Assert.Equal("категория", MWords.Singular("категории"))
+        Assert.Equal("записи", MWords.DeclineRusWordRecord(1002))
+        Assert.Equal("лет", MWords.DeclineRusWordYears(215))
+    End Sub
+
+    <Fact>
+    Public Sub L2_SingularRusListedWordsIgnoreCase()
+        ' Listed words give a capitalised singular whatever the input case.
+        Assert.Equal("Продукт", MWords.SingularRus("продукты"))
+        Assert.Equal("Заказ", MWords.SingularRus("ЗАКАЗЫ"))
+    End Sub
+
+End Class
