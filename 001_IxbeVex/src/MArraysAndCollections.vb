@@ -665,7 +665,7 @@ Public Module MArraysAndCollections
     End Function
 
     Public Function SplitExpressionByAndOr(ByVal sExpression As String, _
-                                           Optional ByVal sDividersLine_out As String = "") As String()
+                                           Optional ByRef sDividersLine_out As String = "") As String()
 
         ' ----------------------------------------------------------------------
         ' Purpose:   When it spplits an expression it takes 'AND'|'OR' as dividers only

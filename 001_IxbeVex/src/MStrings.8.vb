@@ -13,7 +13,7 @@ Partial Public Module MStrings
         Dim lNearestPos As Integer
 
         For i = 0 To UBound(a_sSubstrs)
-            lPos = InStr(sString, a_sSubstrs(i))
+            lPos = InStr(1, sString, a_sSubstrs(i), IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
             If lPos > 0 And (lPos < lNearestPos Or lNearestPos = 0) Then lNearestPos = lPos
         Next
 
@@ -28,7 +28,7 @@ Partial Public Module MStrings
         Dim lNearestPos As Integer
 
         For i = 0 To UBound(a_sSubstrs)
-            lPos = InStrRev(sString, a_sSubstrs(i))
+            lPos = InStrRev(sString, a_sSubstrs(i), -1, IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
             If lPos > 0 And (lPos > lNearestPos Or lNearestPos = 0) Then lNearestPos = lPos
         Next
 
@@ -46,7 +46,7 @@ Partial Public Module MStrings
         Dim lNearestPos As Integer
 
         For i = 0 To UBound(a_sSubstrs)
-            lPos = InStr(lStart, sString, a_sSubstrs(i))
+            lPos = InStr(lStart, sString, a_sSubstrs(i), IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
             If lPos > 0 And (lPos < lNearestPos Or lNearestPos = 0) Then lNearestPos = lPos
         Next
 

@@ -170,7 +170,7 @@ Exit_Function:
 
     End Function
 
-    Public Function ConsiderIIfSwitch(ByVal sParams As String, _
+    Public Function ConsiderIIfSwitch(ByRef sParams As String, _
                             Optional ByRef dtA As DataTable = Nothing, _
                             Optional ByVal dicVarsTable As Object = Nothing _
                             ) As String

@@ -133,6 +133,7 @@ Partial Public Module MVBScript
             If Not sProcName Like "*[!A-z0-9_]*" Then
                 DivideProcedureAndParams(PrepareCodeSideForCompare, sProcName, sParams)
                 a_oParams = ParseParamsIntoArray(sParams, dicVarsTable)
+                oProcResult = MyCallByNameStandardVbaFunction(sProcName, GetArrayElement(a_oParams, 0), GetArrayElement(a_oParams, 1), GetArrayElement(a_oParams, 2), GetArrayElement(a_oParams, 3))
                 If CStr(oProcResult) > "" Then
                     PrepareCodeSideForCompare = CStr(oProcResult)
                 End If
