@@ -389,9 +389,9 @@ Public Module MNumbers
 			bVal1 = DoCompare(vValue1, vValue2, sOp)
 		Else
 			' A quoted empty literal ("" or '') counts the same as an empty value.
-			If vValue1 = "" And (vValue2 = """""" Or vValue2 = "''") Then
+			If CStr(vValue1) = "" And (CStr(vValue2) = """""" Or CStr(vValue2) = "''") Then
 				vValue2 = ""
-			ElseIf (vValue1 = """""" Or vValue1 = "''") And vValue2 = "" Then
+			ElseIf (CStr(vValue1) = """""" Or CStr(vValue1) = "''") And CStr(vValue2) = "" Then
 				vValue1 = ""
 			End If
 			' BETWEEN on fractional types is compared before the MyCDbl conversion further down,

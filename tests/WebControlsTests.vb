@@ -1,0 +1,26 @@
+Public Class WebControlsTests
+
+    <Fact>
+    Public Sub L12_ListsFormsAndControls()
+        Dim ddl As New System.Web.UI.WebControls.DropDownList()
+        MList.FillDropDownByFullString(ddl, "red~green~blue", "~", False, True)
+        Assert.Equal(4, ddl.Items.Count)
+        Assert.Equal(2, MList.GetListIndexByText(ddl, "green"))
+        Dim chk As New System.Web.UI.WebControls.CheckBoxList()
+        chk.Items.Add("a") : chk.Items.Add("b") : chk.Items.Add("bc")
+        MList.SetChecked(chk, "a;bc")
+        Assert.Equal("a;bc", MList.GetChecked(chk))
+        Dim iLeft, iTop, iWidth, iHeight As Integer
+        MControlsAndObjects.ParseLeftTopWidthHeight("*10,20,300,40", iLeft, iTop, iWidth, iHeight)
+        Assert.Equal({10, 20, 300, 40}, {iLeft, iTop, iWidth, iHeight})
+        Assert.Equal("/app/files/doc.txt", MWeb.TranslateToWebUrl("C:\inetpub\wwwroot\app\files", "C:\temp\doc.txt"))
+        Dim oPage As New System.Web.UI.Page()
+        Dim lbl As New System.Web.UI.WebControls.Label() With {.ID = "lblTitle"}
+        oPage.Controls.Add(lbl)
+        Dim ds As New DataSet()
+        ds.ExtendedProperties("Title") = "Заказы"
+        MXml.FillFormByDataSet(oPage, ds)
+        Assert.Equal("Заказы", lbl.Text)
+    End Sub
+
+End Class
