@@ -5,7 +5,7 @@ Imports System.Web
 Public Module MDb
 
     Function AddInTableByHtmlForm(ByRef oRequest As System.Web.HttpRequest, sDbTable As String, Optional ByVal sTableFields As String = "", Optional sDbOrConn As String = "", Optional ByRef iAffected_out As Integer = Nothing, Optional ByRef sError_out As String = "", Optional ByRef vAddedId_out As Object = Nothing) As String
-        Dim sqlQry As String = "", sDbName As String = "", dbCnn As OleDb.OleDbConnection = Nothing, dbCmd As OleDb.OleDbCommand = Nothing, dbRead As OleDb.OleDbDataReader = Nothing
+        Dim sqlQry As String = "", sDbName As String = "", dbCnn As OleDbConnection = Nothing, dbCmd As OleDbCommand = Nothing, dbRead As OleDbDataReader = Nothing
         Dim lErr As Integer, vValue As String, iCount As Integer, vFields() As String, vCount As Integer, sValues As String = ""
         Dim sKey As String, sFields As String = ""
         Dim vResult As Object = Nothing
@@ -49,7 +49,7 @@ Public Module MDb
     Optional bExecuteScalar As Boolean = False, Optional ByRef sError_out As String = "", _
     Optional ByRef sDbOrConn As Object = Nothing, Optional ByRef vAddedId_out As Object = Nothing)
 
-        Dim cnDb As New OleDb.OleDbConnection, cmdDb As New OleDb.OleDbCommand, rdDb As OleDb.OleDbDataReader = Nothing
+        Dim cnDb As New OleDbConnection, cmdDb As New OleDbCommand, rdDb As OleDbDataReader = Nothing
         Dim bDbConnIsLocal As Boolean, sDbConnStr As String, bDbCnnStarted As Boolean
         Dim bIsTempDb As Boolean, sTableForIdent As String = ""
         Dim vResult As Object = Nothing
@@ -66,6 +66,7 @@ Public Module MDb
             Thread.CurrentThread.CurrentCulture = customCulture
             Thread.CurrentThread.CurrentUICulture = customCulture
         End If
+        If sDbOrConn Is Nothing Then sDbOrConn = ""
         Dim sTypeDbOrConn$ = TypeName(sDbOrConn)
         If sTypeDbOrConn = "String" Then
             If sDbOrConn = "" Then
@@ -259,7 +260,7 @@ WayOut:
     End Function
 
     Function DbGetDataSetBySql(ByVal sSql As String, Optional ByVal bAddEmptyRow As Boolean = False, Optional ByRef oDbNameOrConn As Object = Nothing, Optional ByRef sError_out As String = "") As DataSet
-        Dim cnDb As New OleDb.OleDbConnection, cmdDb As New OleDb.OleDbCommand, cbDb As New OleDb.OleDbDataAdapter
+        Dim cnDb As New OleDbConnection, cmdDb As New OleDbCommand, cbDb As New OleDbDataAdapter
         Dim dsTbl As DataSet, dtTbl As DataTable, drEmpty As DataRow = Nothing, sDbConnStr As String, bDbCnnStarted As Boolean
         Dim bIsTempDb As Boolean, bDbConnIsLocal As Boolean
         Dim sTableName As String = ""

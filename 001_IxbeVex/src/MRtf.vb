@@ -19,7 +19,7 @@ Public Function ExportToRtf(ByVal sUserIdOrRole As String, _
                             Optional ByVal bEachRecord As Boolean = False, _
                             Optional ByVal sInTable As String = "", _
                             Optional ByRef dsData As DataSet = Nothing, _
-                            Optional ByRef oCon As OleDb.OleDbConnection = Nothing) As String
+                            Optional ByRef oCon As OleDbConnection = Nothing) As String
     On Error GoTo err_
     Dim dt As DataTable
     Dim i As Integer
@@ -104,7 +104,7 @@ Private Function InsertIntoRtfBookmarksAndWithRepeat(ByVal sUserIdOrRole As Stri
                                               Optional ByVal bTableFieldHeaders As Boolean = True, _
                                               Optional ByVal bTableFieldFooters As Boolean = False, _
                                               Optional ByRef lFilledBookmarksCount_out As Integer = 0, _
-                                              Optional ByRef oCon As OleDb.OleDbConnection = Nothing) As String
+                                              Optional ByRef oCon As OleDbConnection = Nothing) As String
     On Error GoTo err_
     Dim i As Integer
     Dim rs As DataTable

@@ -437,8 +437,8 @@ ErrorHandler:
 
     '----------------------------------------------------------------------
     Public Shared Sub WriteBinaryIntoField(ByVal sDbTable As String, ByVal sField As String, ByVal a_bytData() As Byte, ByVal sKeyField As String, ByVal sKeyFieldValue As String)
-        Dim oOleDbCommand As OleDb.OleDbCommand
-        Dim oOleDbParameter As OleDb.OleDbParameter
+        Dim oOleDbCommand As OleDbCommand
+        Dim oOleDbParameter As OleDbParameter
         Dim sParameterName As String
         Dim sKeyParameterName As String
         Dim sQuery As String
@@ -454,10 +454,10 @@ ErrorHandler:
 
         ' The command runs on the shared connection, which must already be open for
         ' ExecuteNonQuery.
-        oOleDbCommand = New OleDb.OleDbCommand(sQuery, Con)
+        oOleDbCommand = New OleDbCommand(sQuery, Con)
 
         ' Here we create a variable for a parameter object.
-        oOleDbParameter = New OleDb.OleDbParameter
+        oOleDbParameter = New OleDbParameter
         oOleDbParameter.ParameterName = sParameterName
         oOleDbParameter.OleDbType = OleDb.OleDbType.LongVarBinary
         oOleDbParameter.Size = a_bytData.Length

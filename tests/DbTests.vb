@@ -1,0 +1,38 @@
+Public Class DbTests
+
+    ' A new, empty database file (an SQLite file under the Access name, as the stand-in reads it),
+    ' named with backslashes as the code joins paths (runs set MONO_IOMAP=all).
+    Friend Shared Function NewDbFile(ByVal sPrefix As String) As String
+        Dim sDb As String = IO.Path.Combine(IO.Path.GetTempPath(), sPrefix & Guid.NewGuid.ToString("N") & ".mdb")
+        IO.File.Create(sDb).Close()
+        Return sDb.Replace("/", "\")
+    End Function
+
+    ' An HttpContext with a session whose AccessDb names sDb, as the web service sets it.
+    Friend Shared Sub SetSessionDb(ByVal sDb As String)
+        Dim oContext As New System.Web.HttpContext(New System.Web.HttpRequest("", "http://localhost/", ""), New System.Web.HttpResponse(New IO.StringWriter))
+        System.Web.SessionState.SessionStateUtility.AddHttpSessionStateToContext(oContext, New System.Web.SessionState.HttpSessionStateContainer("L10", New System.Web.SessionState.SessionStateItemCollection, New System.Web.HttpStaticObjectsCollection, 20, True, System.Web.HttpCookieMode.UseCookies, System.Web.SessionState.SessionStateMode.InProc, False))
+        System.Web.HttpContext.Current = oContext
+        oContext.Session("AccessDb") = sDb
+    End Sub
+
+    <Fact>
+    Public Sub L10_WritesAndReadsRowsThroughMDb()
+        Dim sDb As String = NewDbFile("L10_"), sError As String = "", vAddedId As Object = 0
+        SetSessionDb(sDb)
+        MDb.DbExecSqlQuery("CREATE TABLE tblSettings (ID INTEGER PRIMARY KEY, SettingName TEXT(50), SettingValue MEMO, Changed DATETIME)", , , , sError, sDb)
+        Assert.Equal("", sError)
+        Assert.Equal(1, MDb.DbExecSqlQuery("INSERT INTO tblSettings (SettingName, SettingValue, Changed) VALUES ('Title', ""Клиенты"", #03/15/2024#)", , , , sError, sDb, vAddedId))
+        Assert.Equal(1L, vAddedId)
+        MDb.DbExecSqlQuery("INSERT INTO tblSettings (SettingName, SettingValue, Changed) VALUES ('Theme', 'Blue', Now())", , , , sError, sDb)
+
+        Assert.Equal("Клиенты", MDb.DbGetDbSetting("Title", sDb))
+        Assert.Equal("2", MDb.GetIdentity("tblSettings"))
+        Assert.Equal("Theme=Blue", MDb.DbGetFullStringBySql("SELECT TOP 1 SettingName & '=' & SettingValue FROM tblSettings WHERE SettingName LIKE 'T[h]*' ORDER BY ID", , , sDb))
+        Dim dt As DataTable = MDb.DbGetDataTableBySql("SELECT * FROM tblSettings WHERE Changed <= Now() ORDER BY ID", sDb)
+        Assert.Equal(2, dt.Rows.Count)
+        Assert.Equal(New Date(2024, 3, 15), dt.Rows(0)("Changed"))
+        Assert.Equal("tblSettings", MDb.DbGetDataSetBySql("SELECT * FROM tblSettings", , sDb).Tables(0).TableName)
+    End Sub
+
+End Class
