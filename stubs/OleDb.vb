@@ -270,7 +270,8 @@ End Class
 Friend Module JetSql
 
     ' Double-quoted strings become single-quoted, #date# a date string, & becomes ||, TOP n a
-    ' LIMIT n at the end, @@IDENTITY last_insert_rowid(); ? and @name parameters are numbered
+    ' LIMIT n at the end, @@IDENTITY last_insert_rowid(), Jet's WITH IGNORE NULL goes (SQLite's
+    ' unique indexes let NULLs repeat); ? and @name parameters are numbered
     ' @p1, @p2, ... in order (iParams_out counts them). [Names] and LIKE (through the registered
     ' like()) are SQLite's own, Now() and IIf() are registered functions.
     Function Translate(ByVal sSql As String, ByRef iParams_out As Integer) As String
@@ -338,6 +339,7 @@ Friend Module JetSql
             End If
         Loop
         Dim sResult As String = sb.ToString
+        sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\s+WITH\s+IGNORE\s+NULL\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         If sLimit > "" Then sResult = sResult.TrimEnd(" "c, ";"c, vbCr, vbLf) & " LIMIT " & sLimit
         Return sResult
     End Function
@@ -408,7 +410,7 @@ Friend Module SqliteSchema
 
     ' Tables and views (name, type, sql), the SQLite's own left out.
     Function Objects(ByVal oCon As Mono.Data.Sqlite.SqliteConnection) As DataTable
-        Return Query(oCon, "SELECT name, type, sql FROM sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite[_]%' ORDER BY name")
+        Return Query(oCon, "SELECT name, type, sql FROM sqlite_master WHERE type IN ('table', 'view') AND substr(name, 1, 7) <> 'sqlite_' ORDER BY name")
     End Function
 
     ' Columns of a table or view: cid, name, type, notnull, dflt_value, pk.
@@ -446,6 +448,38 @@ Friend Module SqliteSchema
             Case Else : Return ADODB.DataTypeEnum.adVarWChar
         End Select
     End Function
+
+    ' Makes the table anew with the columns given (rows of PRAGMA table_info, in the order wanted,
+    ' with notnull, dflt_value changed as wanted), keeping its rows and indexes: SQLite alters no
+    ' column in place. Rows that break a new NOT NULL make it fail, and nothing changes.
+    Sub RebuildTable(ByVal oCon As Mono.Data.Sqlite.SqliteConnection, ByVal sTable As String, ByVal dtCols As DataTable)
+        Dim sQuoted As String = "'" & Replace(sTable, "'", "''") & "'"
+        Dim sOldSql As String = Query(oCon, "SELECT sql FROM sqlite_master WHERE type = 'table' AND name = " & sQuoted).Rows(0)(0)
+        Dim dtIndexes As DataTable = Query(oCon, "SELECT sql FROM sqlite_master WHERE type = 'index' AND sql IS NOT NULL AND tbl_name = " & sQuoted)
+        Dim aPk() As DataRow = dtCols.Select("pk > 0", "pk"), sDefs As String = "", sCols As String = ""
+        For Each r As DataRow In dtCols.Rows
+            sDefs &= IIf(sDefs > "", ", ", "") & "[" & r("name") & "] " & r("type") & IIf(CInt(r("notnull")) = 1, " NOT NULL", "") & IIf(IsDBNull(r("dflt_value")), "", " DEFAULT " & r("dflt_value").ToString)
+            If aPk.Length = 1 AndAlso aPk(0) Is r Then sDefs &= " PRIMARY KEY" & IIf(UCase(sOldSql) Like "*AUTOINCREMENT*", " AUTOINCREMENT", "")
+            sCols &= IIf(sCols > "", ", ", "") & "[" & r("name") & "]"
+        Next
+        If aPk.Length > 1 Then sDefs &= ", PRIMARY KEY (" & String.Join(", ", aPk.Select(Function(r) "[" & r("name") & "]")) & ")"
+        Dim sSql As String = "PRAGMA legacy_alter_table = ON; BEGIN; CREATE TABLE [" & sTable & "__new] (" & sDefs & "); " &
+            "INSERT INTO [" & sTable & "__new] (" & sCols & ") SELECT " & sCols & " FROM [" & sTable & "]; DROP TABLE [" & sTable & "]; " &
+            "ALTER TABLE [" & sTable & "__new] RENAME TO [" & sTable & "]; "
+        For Each r As DataRow In dtIndexes.Rows
+            sSql &= r("sql") & "; "
+        Next
+        Using oCmd As New Mono.Data.Sqlite.SqliteCommand(sSql & "COMMIT; PRAGMA legacy_alter_table = OFF;", oCon)
+            Try
+                oCmd.ExecuteNonQuery()
+            Catch
+                Using oRollback As New Mono.Data.Sqlite.SqliteCommand("ROLLBACK; PRAGMA legacy_alter_table = OFF;", oCon)
+                    oRollback.ExecuteNonQuery()
+                End Using
+                Throw
+            End Try
+        End Using
+    End Sub
 
     Function BeforeParen(ByVal s As String) As String
         If InStr(s, "(") > 0 Then s = Left(s, InStr(s, "(") - 1)
