@@ -855,6 +855,7 @@ Public Function DataTableToRtfTable(ByVal dtA As DataTable, ByVal sFields As Str
 
     lRowCount = dtA.Rows.Count
     If lRowCount <= 0 Then Return ""
+    If Trim(sFields) = "*" Then sFields = Join(dtA.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray(), ";")
 
     bHasH = bTableFieldHeaders
     If bHasH Then
@@ -1115,9 +1116,6 @@ Private Function SearchBookmarksAndInsert(ByVal sText As String, ByVal dtA As Da
                     bFilled = True
                 ElseIf sBkFullName = sDbTable Then
                     sFieldValue = GetTableDataRtf(dtA, "", bTableFieldHeaders, bTableFieldFooters, "", "")
-                    If bIsRtf Then
-                        sFieldValue = PrepareValueForRTF(sFieldValue)
-                    End If
                     sResult = sPreText & sFieldValue & sPostText
                     bFilled = True
                 ElseIf FieldExistsInDataTable(dtA, sBkFullName) Then
