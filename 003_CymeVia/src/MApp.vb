@@ -36,7 +36,7 @@ Partial Public Module MApp
 
         oSession("StartTime") = Now
         oSession("AppFolder") = g_sAppFolder
-        oSession("AccessDb") = g_oConfig.AccessDb
+        oSession("AccessDb") = CorrectPhysicalPath(g_oConfig.AccessDb)
         oSession("UserID") = 0
         oSession("UserName") = ""
         oSession("UserRole") = ""

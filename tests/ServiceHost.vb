@@ -1,0 +1,16 @@
+' Test helper: a copy of the application folder (settings and demo database) in a new temp folder,
+' started through the example host as the web service starts CService1.
+Friend Module ServiceHost
+
+    Friend Function StartNew() As String
+        Dim sSource As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ServiceHost).Assembly.Location), "app")
+        Dim sAppFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "app" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(sAppFolder)
+        For Each sFile As String In IO.Directory.GetFiles(sSource)
+            If Not sFile.EndsWith(".mdb") Then IO.File.Copy(sFile, IO.Path.Combine(sAppFolder, IO.Path.GetFileName(sFile)))
+        Next
+        Example.Host.Start(sAppFolder)
+        Return sAppFolder
+    End Function
+
+End Module
