@@ -3,7 +3,7 @@
 Friend Module ServiceHost
 
     Friend Function StartNew() As String
-        Dim sSource As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ServiceHost).Assembly.Location), "app")
+        Dim sSource As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "app")
         Dim sAppFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "app" & Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(sAppFolder)
         For Each sFile As String In IO.Directory.GetFiles(sSource)
