@@ -1,15 +1,7 @@
-Public Module MSecurity
+Partial Public Module MSecurity
 
     Public Function Authenticate(ByVal sLogin As String, ByVal sPassword As String) As DataSet
         Throw New NotImplementedException("PLACEHOLDER Authenticate")
-    End Function
-
-    Public Function GetFormSettings(ByVal sUserIdOrRole As String) As DataSet
-        Throw New NotImplementedException("PLACEHOLDER GetFormSettings")
-    End Function
-
-    Public Function UpdateSettings(ByVal sUserIdOrRole As String, ByVal sUserName As String, ByVal dtSettings As DataTable) As String
-        Throw New NotImplementedException("PLACEHOLDER UpdateSettings")
     End Function
 
 End Module
