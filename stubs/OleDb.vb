@@ -19,6 +19,7 @@ Public Class OleDbConnection
         Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetLike))
         Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetNow))
         Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetIIf))
+        For Each oType As Type In {GetType(JetVal), GetType(JetMid), GetType(JetRight)} : Mono.Data.Sqlite.SqliteFunction.RegisterFunction(oType) : Next
     End Sub
 
     Public Property ConnectionString As String
@@ -329,6 +330,8 @@ Friend Module JetSql
                     Dim m = System.Text.RegularExpressions.Regex.Match(sSql.Substring(j), "^\s+(\d+)")
                     sLimit = m.Groups(1).Value
                     j += m.Length
+                ElseIf UCase(sWord) = "RIGHT" AndAlso j < n AndAlso sSql(j) = "("c Then
+                    sb.Append("RightText")
                 Else
                     sb.Append(sWord)
                 End If
@@ -401,6 +404,38 @@ Friend Class JetIIf
     Public Overrides Function Invoke(ByVal args() As Object) As Object
         If Not IsDBNull(args(0)) AndAlso Val(CStr(args(0))) <> 0 Then Return args(1)
         Return args(2)
+    End Function
+End Class
+
+' Val(text), Mid(text, start[, length]) and Right(text, length) as VBA's (RIGHT is SQLite's join
+' keyword, so Right( becomes RightText(.
+<Mono.Data.Sqlite.SqliteFunction(Name:="Val", Arguments:=1, FuncType:=Mono.Data.Sqlite.FunctionType.Scalar)>
+Friend Class JetVal
+    Inherits Mono.Data.Sqlite.SqliteFunction
+
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        Return Val(CStr(args(0) & ""))
+    End Function
+End Class
+
+<Mono.Data.Sqlite.SqliteFunction(Name:="Mid", Arguments:=-1, FuncType:=Mono.Data.Sqlite.FunctionType.Scalar)>
+Friend Class JetMid
+    Inherits Mono.Data.Sqlite.SqliteFunction
+
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If IsDBNull(args(0)) Then Return DBNull.Value
+        If args.Length > 2 Then Return Mid(CStr(args(0)), CInt(args(1)), CInt(args(2)))
+        Return Mid(CStr(args(0)), CInt(args(1)))
+    End Function
+End Class
+
+<Mono.Data.Sqlite.SqliteFunction(Name:="RightText", Arguments:=2, FuncType:=Mono.Data.Sqlite.FunctionType.Scalar)>
+Friend Class JetRight
+    Inherits Mono.Data.Sqlite.SqliteFunction
+
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If IsDBNull(args(0)) Then Return DBNull.Value
+        Return Right(CStr(args(0)), CInt(args(1)))
     End Function
 End Class
 

@@ -5,9 +5,10 @@ Friend Module ServiceHost
     Friend Function StartNew() As String
         Dim sSource As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "app")
         Dim sAppFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "app" & Guid.NewGuid.ToString("N"))
-        IO.Directory.CreateDirectory(sAppFolder)
-        For Each sFile As String In IO.Directory.GetFiles(sSource)
-            If Not sFile.EndsWith(".mdb") Then IO.File.Copy(sFile, IO.Path.Combine(sAppFolder, IO.Path.GetFileName(sFile)))
+        For Each sFile As String In IO.Directory.GetFiles(sSource, "*", IO.SearchOption.AllDirectories)
+            Dim sTarget As String = IO.Path.Combine(sAppFolder, sFile.Substring(sSource.Length + 1))
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sTarget))
+            If Not sFile.EndsWith(".mdb") Then IO.File.Copy(sFile, sTarget)
         Next
         Example.Host.Start(sAppFolder)
         Return sAppFolder

@@ -114,7 +114,7 @@ L0:
         If sFile = "" Then
             IsShortFileName = False
         Else
-            IsShortFileName = Not Contains(sFile, "\", False, 0)
+            IsShortFileName = Not Contains(sFile, "\", False, 0) And Not Contains(sFile, "/", False, 0)
         End If
     End Function
 

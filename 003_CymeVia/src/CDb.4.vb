@@ -357,7 +357,7 @@ Partial Public Class CDb
         Return iType
     End Function
     Public Shared Function GetFieldType2(ByVal sDbTable As String, Optional ByVal sField As String = "", Optional ByVal iFieldIndex As Integer = -1, _
-                                         Optional ByVal bTranslateInEng As Boolean = True) As Integer
+                                         Optional ByVal bTranslateInEng As Boolean = True) As String
         ' And binds tighter than Or. The function exits when the table is empty, or when neither a
         ' field name nor an index was given.
         If sDbTable = "" Or sField = "" And iFieldIndex = -1 Then Return Nothing

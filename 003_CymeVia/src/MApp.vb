@@ -47,7 +47,7 @@ Partial Public Module MApp
         oSession("MultiuserForAll") = CBoolPS(CDb.ReadDbSetting("MultiuserForAll", "0"))
         oSession("WebPageSize") = CInt(Val(CDb.ReadDbSetting("WebPageSize", "20")))
         GetTemplatesFolder()
-        GetDocumentsFolder()
+        If Not FolderExists(GetDocumentsFolder()) Then CreateFolder(GetDocumentsFolder())
         GetBackupFolder()
 
         ' The trial counts from the first session of the install, kept in the database.

@@ -19,7 +19,82 @@ Public Module MExcel
      ByVal bSubTablesFieldHeaders As Boolean, ByVal bSubTablesFieldFooters As Boolean, ByVal bSubTablesCaptions As Boolean, _
      ByVal sFieldsRools As String, ByVal bAlignSameFields As Boolean) As String
 
-        Return ""
+        On Error GoTo L2
+
+        Dim oExcelApp As Object = Nothing, oExcelBook As Object = Nothing, oExcelSheet As Object = Nothing
+        Dim iRow As Integer = 1, i As Integer, j As Integer
+        Dim sTotals As String, sType As String, sFormat As String
+
+        If Trim(sFile) = "" Then Return ""
+        If IsShortFileName(sFile) Then sFile = BuildPath(GetDocumentsFolder(), sFile)
+        Dim dtA As DataTable = GetCheckedFieldsTable(sDbTable, sSql, sCheckedFieldsCaptions)
+
+        oExcelApp = CreateObject("Excel.Application")
+        oExcelBook = oExcelApp.Workbooks.Add()
+        oExcelSheet = oExcelBook.Worksheets(1)
+
+        If sDocumentCaption > "" Then
+            oExcelSheet.Cells(iRow, 1).Value = sDocumentCaption
+            oExcelSheet.Cells(iRow, 1).Font.Bold = True
+            iRow += 2
+        End If
+        If bFieldHeaders Then
+            For j = 0 To dtA.Columns.Count - 1
+                oExcelSheet.Cells(iRow, j + 1).Value = dtA.Columns(j).Caption
+                oExcelSheet.Cells(iRow, j + 1).Font.Bold = True
+            Next
+            iRow += 1
+        End If
+        For i = 0 To dtA.Rows.Count - 1
+            For j = 0 To dtA.Columns.Count - 1
+                sType = dtA.Columns(j).DataType.Name
+                sFormat = ReadExtendedProperty(dtA.Columns(j), "Format", False)
+                oExcelSheet.Cells(iRow, j + 1).Value = FormatValueForExcel(dtA.Rows(i)(j), dtA.Columns(j).ColumnName, sType, sFormat)
+                FormatExcelCell(oExcelSheet.Cells(iRow, j + 1), dtA.Columns(j).ColumnName, sType, sFormat)
+            Next
+            ' Правила раскраски "Поле|Оператор|Значение|Свойство|Цвет~...": строка красится, если условие выполнено
+            If bUseColorize Then
+                For Each sRool As String In Split(sFieldsRools, "~")
+                    Dim asRool() As String = Split(sRool & "||||", "|")
+                    If dtA.Columns.Contains(asRool(0)) AndAlso CompareTwoValues(dtA.Rows(i)(asRool(0)), asRool(2), asRool(1), dtA.Columns(asRool(0)).DataType.Name) Then
+                        ColorizeExcelRow(sRool, dtA, oExcelSheet.Range("A" & iRow & ":" & Chr(64 + Min(dtA.Columns.Count, 26)) & iRow))
+                    End If
+                Next
+            End If
+            iRow += 1
+        Next
+        If bFieldFooters Then
+            sTotals = GetTotalsLine(sDbTable, sKeyFieldValue, dtA)
+            For j = 0 To dtA.Columns.Count - 1
+                If ("~" & sTotals) Like "*~" & dtA.Columns(j).ColumnName & "=*" Then
+                    oExcelSheet.Cells(iRow, j + 1).Value = AfterAndBeforeSubstr("~" & sTotals & "~", "~" & dtA.Columns(j).ColumnName & "=", "~", True, False, False, False, 1, "")
+                    oExcelSheet.Cells(iRow, j + 1).Font.Bold = True
+                End If
+            Next
+        End If
+
+        oExcelBook.SaveAs(sFile)
+        oExcelBook.Close()
+        oExcelApp.Quit()
+
+        Return sFile
+
+L2:
+        If oExcelApp IsNot Nothing Then oExcelApp.Quit()
+        Return "ОШИБКА в ExportTableToExcel: " & Err.Number & " " & Err.Description
+    End Function
+
+    ''' <summary>Данные запроса (или всей таблицы) с подписями полей; если заданы подписи отмеченных полей (через ";") - только эти поля.</summary>
+    Public Function GetCheckedFieldsTable(ByVal sDbTable As String, ByVal sSql As String, ByVal sCheckedFieldsCaptions As String) As DataTable
+        If Trim(sSql) = "" Then sSql = "SELECT * FROM " & Brackets(sDbTable)
+        Dim dtA As DataTable = MDatasets.GetDataTableBySql(sSql, Nothing, Nothing, False, True, True, Nothing, "", "", "", 0)
+        Dim sFields As String = CStr(CDb.GetFieldNamesByCaptions(sDbTable, sCheckedFieldsCaptions, ";"))
+        If sFields > "" Then
+            For j As Integer = dtA.Columns.Count - 1 To 0 Step -1
+                If Not ContainsWholeWord(sFields, dtA.Columns(j).ColumnName, False, "[!A-zА-я0-9_]", 0, "", "") Then dtA.Columns.RemoveAt(j)
+            Next
+        End If
+        Return dtA
     End Function
 
     Public Function ExportToExcelByTemplate(ByVal sUserIdOrRole As String, ByVal sDbTable As String, ByVal sKeyFieldValue As String, _
@@ -32,7 +107,45 @@ Public Module MExcel
         Dim iLine As Integer
 
         On Error GoTo L2
-        Return ""
+
+        Dim sTemplateName As String = sTemplate
+        If IsShortFileName(sTemplate) Then sTemplate = GetExistentFileName(GetTemplatesFolder() & sTemplate)
+        iLine = 1
+        If Not FileExists(sTemplate) Then Return "ОШИБКА: Файл-шаблон """ & sTemplateName & """ не найден!"
+        If Trim(sTargetFile) = "" Then Return ""
+        If IsShortFileName(sTargetFile) Then sTargetFile = BuildPath(GetDocumentsFolder(), sTargetFile)
+        CopyFile(sTemplate, sTargetFile)
+        iLine = 2
+        If Not FileExists(sTargetFile) Then Return "ОШИБКА: Невозможно создать целевой файл!"
+
+        Dim dsData As DataSet = MDatasets.GetDataSetBySql("SELECT * FROM " & Brackets(sDbTable) & " WHERE ID = " & CLng(Val(sKeyFieldValue)), Nothing, Nothing, False, True, True, Nothing, "", "", False, "", False, True)
+        iLine = 3
+        oExcelApp = CreateObject("Excel.Application")
+        oExcelBook = oExcelApp.Workbooks.Open(sTargetFile)
+        oExcelSheet = oExcelBook.Worksheets(1)
+        iLine = 4
+
+        ' В ячейках шаблона - закладки [Поле]; ячейка из одной закладки заменяется значением целиком
+        For Each oBufRange In oExcelSheet.UsedRange
+            s = CStr(oBufRange.Value & "")
+            Dim asBookmarks As New List(Of String)
+            k = InStr(s, "[")
+            Do While k > 0 AndAlso InStr(k, s, "]") > 0
+                asBookmarks.Add(Mid(s, k + 1, InStr(k, s, "]") - k - 1))
+                k = InStr(InStr(k, s, "]"), s, "[")
+            Loop
+            For i = 0 To asBookmarks.Count - 1
+                bResult = SearchAndInsertToExcel(sUserIdOrRole, sDbTable, sKeyFieldValue, dsData, oExcelApp, oExcelSheet, oBufRange, asBookmarks(i), bTableFieldHeaders, bTableFieldFooters, s <> "[" & asBookmarks(i) & "]")
+            Next
+        Next
+        iLine = 5
+
+        oExcelBook.Save()
+        oExcelBook.Close()
+        oExcelApp.Quit()
+        oExcelApp = Nothing
+
+        Return sTargetFile
 
 L2:
         oExcelBook = Nothing
@@ -365,7 +478,7 @@ L2:
         sFolder = GetDocumentsFolder()
         sTargetFile = BuildPath(sFolder, sFile)
         If FileExists(sTargetFile) Then DeleteFile(sTargetFile)
-        dtA = MDatasets.GetDataTableBySql(sSql, Nothing, Nothing, False, False, False, Nothing, "", "", "", 0)
+        dtA = MDatasets.GetDataTableBySql(sSql, Nothing, Nothing, False, True, False, Nothing, "", "", "", 0)
         sFieldNames = CStr(CDb.GetFieldNamesByCaptions(sDbTable, sCheckedFieldsCaptions, ";"))
         WriteToTextFileByDataTable(dtA, sTargetFile, sDelimiter, bFieldHeaders, bFieldFooters, sFieldNames)
         If FileExists(sTargetFile) Then Return sTargetFile

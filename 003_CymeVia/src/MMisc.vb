@@ -241,7 +241,7 @@ L0:
                     sRes, True, "/", "*", "?", Chr(34), _
                         "<", ">", "|", vbTab, "[", "]", "!")
 
-                If Not AfterSubstrRev(sRes, ".") Like sExt & "*" Then
+                If Not AfterSubstrRev(sRes, ".", False, False, True) Like sExt & "*" Then
 
                     If Not LikesAny(AfterSubstrRev(sRes, "."), True, "*.???", "*.????") Then
                         sRes = sRes & sExt

@@ -56,6 +56,17 @@ Public Module MWord
         Dim owdApp As Object = Nothing
         Dim owdDoc As Object = Nothing
 
+        owdApp = CreateObject("Word.Application")
+        iLine = 9
+        owdDoc = owdApp.Documents.Open(sTargetFile)
+        iLine = 10
+        InsertDataIntoBookmarks(CInt(Val(sUserIdOrRole)), sDbTable, sKeyFieldValue, owdDoc, bTableFieldHeaders, bTableFieldFooters)
+        iLine = 11
+        owdDoc.Save()
+        owdDoc.Close()
+        owdApp.Quit()
+        owdDoc = Nothing : owdApp = Nothing
+
         Return sTargetFile
 
 PROC_ERR:
@@ -368,9 +379,25 @@ PROC_ERR:
 
     Public Function ExportTableToWord(ByVal sUserIdOrRole As String, ByVal sDbTable As String, ByVal sKeyFieldValue As String, ByVal sSql As String, ByVal sFile As String, ByVal bOrientLandscape As Boolean, ByVal sDocumentCaption As String, ByVal bFieldHeaders As Boolean, ByVal bFieldFooters As Boolean, ByVal sCheckedFieldsCaptions As String, ByVal sCheckedSubTablesCaptions As String, ByVal bSubTablesFieldHeaders As Boolean, ByVal bSubTablesFieldFooters As Boolean, ByVal bSubTablesCaptions As Boolean, ByVal sFieldsRools As String) As String
         On Error GoTo PROC_ERR
-        Return ""
         Dim sErr As String
-        Dim owdDoc As Object
+        Dim owdApp As Object = Nothing
+        Dim owdDoc As Object = Nothing
+
+        If Trim(sFile) = "" Then Return ""
+        If IsShortFileName(sFile) Then sFile = BuildPath(GetDocumentsFolder(), sFile)
+        Dim dtData As DataTable = MExcel.GetCheckedFieldsTable(sDbTable, sSql, sCheckedFieldsCaptions)
+
+        owdApp = CreateObject("Word.Application")
+        owdDoc = owdApp.Documents.Add()
+        If bOrientLandscape Then owdDoc.PageSetup.Orientation = 1
+        If sDocumentCaption > "" Then owdApp.Selection.TypeText(sDocumentCaption)
+        InsertWordTable(owdApp, owdDoc, Nothing, owdApp.Selection.Range, sDbTable, sKeyFieldValue, dtData, bFieldHeaders, bFieldFooters)
+        owdDoc.SaveAs(sFile)
+        owdDoc.Close()
+        owdApp.Quit()
+        owdDoc = Nothing : owdApp = Nothing
+
+        Return sFile
 
 PROC_ERR:
         sErr = "ОШИБКА в ExportTableToWord: " & CStr(Err.Number) & " " & Err.Description
