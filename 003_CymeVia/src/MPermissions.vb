@@ -31,7 +31,7 @@ Public Module MPermissions
 			End If
 
 		Else
-			dr = PS.MDatasets.FindInDataTable(dtUsers, "UserName", sUserIdOrRole)
+			dr = PS.MDatasets.FindInDataTable(dtUsers, "ID", sUserIdOrRole)
 			If Not dr Is Nothing Then
 				sUser = dr("UserName").ToString
 				iReadFromSetting = CInt(dr("ID").ToString)
