@@ -1,3 +1,22 @@
+-- system tables
 CREATE TABLE tblSettings (ID INTEGER PRIMARY KEY AUTOINCREMENT, SettingName TEXT(255), SettingValue MEMO);
 CREATE TABLE tblUsers (ID INTEGER PRIMARY KEY AUTOINCREMENT, UserName TEXT(50), UserPassword TEXT(50), UserRole TEXT(50), UserEmail TEXT(100), UserPhone TEXT(50), LastLoginTime DATETIME, LastLogoutTime DATETIME);
+CREATE TABLE tblProcedures (ID INTEGER PRIMARY KEY AUTOINCREMENT, ProcedureName TEXT(255), ProcedureType TEXT(50), ProcedureCode MEMO);
+CREATE TABLE tblEmailAccounts (ID INTEGER PRIMARY KEY AUTOINCREMENT, SmtpServer TEXT(100), SmtpUserName TEXT(100), SmtpPassword TEXT(100), SmtpPort INTEGER, UseSSL TEXT(10));
+CREATE TABLE tblEmailsTemplates (ID INTEGER PRIMARY KEY AUTOINCREMENT, EmailSubject TEXT(255), EmailBody MEMO, EmailAttachement TEXT(255), EmailFrom TEXT(100));
+CREATE TABLE tblWebRequests (ID INTEGER PRIMARY KEY AUTOINCREMENT, RequestName TEXT(100), Request MEMO, OutInFile BIT, ReturnResult TEXT(100));
+CREATE TABLE tblWebRequestsResults (ID INTEGER PRIMARY KEY AUTOINCREMENT, RequestID INTEGER, FieldName TEXT(100), AfterText TEXT(255), FoundInfo TEXT(255));
 INSERT INTO tblUsers (UserName, UserPassword, UserRole, UserEmail) VALUES ('admin', 'admin', 'Администратор', 'admin@localhost');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('Roles', 'Администратор~Пользователь');
+INSERT INTO tblEmailAccounts (SmtpServer, SmtpUserName, SmtpPassword, SmtpPort, UseSSL) VALUES ('127.0.0.1', '', '', 2525, '0');
+-- demo data
+CREATE TABLE tblClients (ID INTEGER PRIMARY KEY AUTOINCREMENT, ClientName TEXT(100), City TEXT(50), Phone TEXT(50), Email TEXT(100), Amount CURRENCY, FirstOrder DATETIME);
+INSERT INTO tblClients (ClientName, City, Phone, Email, Amount, FirstOrder) VALUES ('ООО "Ромашка"', 'Москва', '+7 495 1234567', 'info@romashka.example', 15000.50, '2023-02-14');
+INSERT INTO tblClients (ClientName, City, Phone, Email, Amount, FirstOrder) VALUES ('ИП Иванов И.И.', 'Казань', '+7 843 7654321', 'ivanov@mail.example', 4200, '2023-05-03');
+INSERT INTO tblClients (ClientName, City, Phone, Email, Amount, FirstOrder) VALUES ('АО "Северный ветер"', 'Санкт-Петербург', '+7 812 5550101', 'office@sever.example', 98000, '2024-01-22');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblClients.Caption', 'Клиенты');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblClients.ClientName.Caption', 'Клиент');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblClients.City.Caption', 'Город');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblClients.Phone.Caption', 'Телефон');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblClients.Amount.Caption', 'Сумма');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblClients.FirstOrder.Caption', 'Первый заказ');
