@@ -36,6 +36,7 @@ Partial Public Module MApp
 
         oSession("StartTime") = Now
         oSession("AppFolder") = g_sAppFolder
+        oSession("AppDataFolder") = g_sAppFolder
         oSession("AccessDb") = CorrectPhysicalPath(g_oConfig.AccessDb)
         oSession("UserID") = 0
         oSession("UserName") = ""
@@ -43,7 +44,7 @@ Partial Public Module MApp
         oSession("UserIdOrRole") = ""
         CDb.OpenDb()
         CDb.UpgradeWebDbStructure()
-        oSession("PermissionsByRoles") = CBoolPS(CDb.ReadDbSetting("PermissionsByRoles", "0"))
+        oSession("PermissionsByRoles") = CDb.PermissionsByRoles
         oSession("MultiuserForAll") = CBoolPS(CDb.ReadDbSetting("MultiuserForAll", "0"))
         oSession("WebPageSize") = CInt(Val(CDb.ReadDbSetting("WebPageSize", "20")))
         GetTemplatesFolder()
