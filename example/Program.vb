@@ -56,7 +56,10 @@ Public Module Host
                 aoArgs.Add(IIf(oType.IsValueType, Activator.CreateInstance(oType), Nothing))
             ElseIf oType Is GetType(DataSet) Or oType Is GetType(DataTable) Then
                 Dim ds As New DataSet
+                Dim oContext As HttpContext = HttpContext.Current
+                HttpContext.Current = Nothing ' Mono's schema inference reads web.config when a request is current
                 ds.ReadXml(Mid(asArgs(aoArgs.Count), 2))
+                HttpContext.Current = oContext
                 aoArgs.Add(IIf(oType Is GetType(DataSet), ds, ds.Tables(0)))
             ElseIf oType Is GetType(Object) Then
                 aoArgs.Add(asArgs(aoArgs.Count))
@@ -67,7 +70,7 @@ Public Module Host
         Return oMethod.Invoke(Nothing, aoArgs.ToArray())
     End Function
 
-    ''' <summary>A DataSet or DataTable as XML, anything else as text.</summary>
+    ''' <summary>A DataSet or DataTable as XML (and a DataSet's Message), anything else as text.</summary>
     Public Function ResultText(ByVal oResult As Object) As String
         Dim oWriter As New IO.StringWriter
         If TypeOf oResult Is DataTable Then
@@ -77,6 +80,7 @@ Public Module Host
         End If
         If TypeOf oResult Is DataSet Then
             CType(oResult, DataSet).WriteXml(oWriter)
+            If CType(oResult, DataSet).ExtendedProperties.Contains("Message") Then oWriter.WriteLine(vbLf & "Message: " & CType(oResult, DataSet).ExtendedProperties("Message"))
             Return oWriter.ToString()
         End If
         Return CStr(oResult & "")
