@@ -147,6 +147,7 @@ PROC_ERR:
         End If
 
         If Not bMsSql Then 'Access
+            MApp.g_oConfig.MsSqlCurrent = False
             ' A bare file name is resolved against the session's AppDataFolder, and a full path is
             ' used as given.
             If IsShortFileName(sAccessDb) Then
