@@ -78,7 +78,7 @@ Partial Public Module MApp
 
         If sUserName = "" Then Return "ОШИБКА: Не задано имя пользователя."
         If CDb.GetUserIdByName(sUserName) > 0 Then Return "ОШИБКА: Пользователь " & sUserName & " уже существует."
-        If dsA.Tables(0).Columns.Contains("UserRole") AndAlso Not CDb.RoleIsAdministrator(CDb.GetUserRole(sUserIdOrRole:=sUserIdOrRole)) Then dr("UserRole") = DBNull.Value
+        If dsA.Tables(0).Columns.Contains("UserRole") AndAlso Not CDb.RoleIsAdministrator(CDb.GetUserRoleByID(sUserIdOrRole)) Then dr("UserRole") = DBNull.Value
         dr("UserName") = sUserName
 
         For Each oCol As DataColumn In dsA.Tables(0).Columns
