@@ -9,6 +9,7 @@ Friend Module ServiceHost
         For Each sFile As String In IO.Directory.GetFiles(sSource)
             If Not sFile.EndsWith(".mdb") Then IO.File.Copy(sFile, IO.Path.Combine(sAppFolder, IO.Path.GetFileName(sFile)))
         Next
+        CymeVia.CService1.CloseDb() ' the shared connection of an earlier start, left open, would be used again
         Example.Host.Start(sAppFolder)
         Return sAppFolder
     End Function
