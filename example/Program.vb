@@ -53,7 +53,7 @@ Public Module Host
         For Each oParam As Reflection.ParameterInfo In oMethod.GetParameters()
             Dim oType As Type = IIf(oParam.ParameterType.IsByRef, oParam.ParameterType.GetElementType(), oParam.ParameterType)
             If aoArgs.Count >= asArgs.Length Then
-                aoArgs.Add(IIf(oType.IsValueType, Activator.CreateInstance(oType), Nothing))
+                aoArgs.Add(If(oType.IsValueType, Activator.CreateInstance(oType), Nothing))
             ElseIf oType Is GetType(DataSet) Or oType Is GetType(DataTable) Then
                 Dim ds As New DataSet
                 Dim oContext As HttpContext = HttpContext.Current
