@@ -1,5 +1,7 @@
 ' Test helper: a copy of the application folder (settings and demo database) in a new temp folder,
 ' started through the example host as the web service starts CService1.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Friend Module ServiceHost
 
     Friend Function StartNew() As String
