@@ -1,6 +1,14 @@
-' Service jobs S5, S6, S13, S17-S20, S27 through CService1 on the demo database (admin has ID 1, operator ID 2).
-<Collection("Service")>
+' Service jobs S5, S6, S13, S17-S20, S27 through CService1 on the demo database (admin has ID 1).
 Public Class DataJobsATests
+
+    ' A second user, "operator" with ID 2, registered by the admin.
+    Private Shared Sub RegisterOperator()
+        Dim ds As DataSet = CymeVia.CService1.GetFormRegistration("1", "tblUsers")
+        ds.Tables(0).Rows(0)("UserName") = "operator"
+        ds.Tables(0).Rows(0)("UserPassword") = "operator"
+        ds.Tables(0).Rows(0)("UserRole") = "Пользователь"
+        Assert.Equal("1", CymeVia.CService1.RegisterUser(ds, "1"))
+    End Sub
 
     Private Shared Function Rows(ByVal dt As DataTable) As IEnumerable(Of DataRow)
         Return dt.Rows.Cast(Of DataRow)()
@@ -9,6 +17,7 @@ Public Class DataJobsATests
     <Fact>
     Public Sub S5_MenuIsSavedCopiedToAUserAndTheTopMenuKept()
         ServiceHost.StartNew()
+        RegisterOperator()
         Dim dtMenu As DataTable = CymeVia.CService1.GetFormMenu("1").Tables("Menu")
         Assert.Contains(Rows(dtMenu), Function(r) r("Command") = "BulkUpdate")
         dtMenu.Rows(1)("Visible") = "0"
@@ -30,6 +39,7 @@ Public Class DataJobsATests
     <Fact>
     Public Sub S6_ToolbarIsSavedAndCopiedToAUser()
         ServiceHost.StartNew()
+        RegisterOperator()
         Dim ds As DataSet = CymeVia.CService1.GetFormToolbar("1", "tblClients")
         Assert.Contains(Rows(ds.Tables("DbTables")), Function(r) CStr(r("DbTable")).Contains("tblClients"))
         Dim dtToolbar As DataTable = ds.Tables("Toolbar")
@@ -53,7 +63,7 @@ Public Class DataJobsATests
         Assert.Equal("Новая база данных ""NewDb1.mdb"" успешно создана.", CymeVia.CService1.CreateAccessDb("1", "NewDb1.mdb", "tblClients", False))
         Dim sNewDb As String = IO.Path.Combine(sApp, "NewDb1.mdb").Replace("/", "\"), sError As String = ""
         Assert.Equal(0, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM tblClients", , , , sError, sNewDb)))
-        Assert.Equal(2, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM tblUsers", , , , sError, sNewDb)))
+        Assert.Equal(1, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM tblUsers", , , , sError, sNewDb)))
         Assert.Equal("NewDb2.mdb", CymeVia.CService1.GetFormNewDb("1", sApp).ExtendedProperties("NewDbFile"))
 
         Assert.Equal("Имя файла для целевой БД не задан.", CymeVia.CService1.CreateAccessDb("1", "", "", False))
@@ -127,6 +137,7 @@ Public Class DataJobsATests
     <Fact>
     Public Sub S20_PermissionsOfAUserAreSavedAndShown()
         ServiceHost.StartNew()
+        RegisterOperator()
         Assert.Equal("Настройки успешно сохранены", CymeVia.CService1.UpdatePermissions("1", "operator", "tblClients|Phone|NO~tblClients|Amount|RO", "tblClients|City|=|Тула|RO"))
         Dim ds As DataSet = CymeVia.CService1.GetFormPermissions("2")
         Assert.Equal("operator", ds.ExtendedProperties("SettingsUser"))

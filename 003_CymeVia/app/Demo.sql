@@ -37,7 +37,6 @@ INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Век
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Вектор"', 'Тула', '+7 487 1110002', 800);
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Вектор"', 'Москва', '+7 495 1110003', 300);
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ЗАО "Полюс"', 'Тула', '+7 487 2220001', 500);
-INSERT INTO tblUsers (UserName, UserPassword, UserRole, UserEmail) VALUES ('operator', 'operator', 'Пользователь', 'operator@localhost');
 -- the code reads tblSettings' first two columns as SettingName and SettingValue (SELECT * into a dictionary, Item(0)): no ID column before them
 CREATE TABLE tblSettingsByName (SettingName TEXT(255), SettingValue MEMO);
 INSERT INTO tblSettingsByName SELECT SettingName, SettingValue FROM tblSettings;
