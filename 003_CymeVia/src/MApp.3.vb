@@ -1,5 +1,3 @@
-Imports System.Web
-
 Partial Public Module MApp
 
     ''' <summary>The form "Удалить дубли...": the tables with their fields and field captions, and the operations.</summary>
@@ -122,7 +120,7 @@ ErrorHandler:
         dtFields.Columns.Add("FieldCaption", GetType(String))
         dtFields.Columns.Add("FieldType", GetType(String))
         For Each sField In Split(CDb.GetFieldsLine(sDbTable), ";")
-            If sField > "" Then dtFields.Rows.Add(sField, CDb.GetFieldCaption(sDbTable, sField), CDb.GetFieldType(sDbTable, sField))
+            If sField > "" Then dtFields.Rows.Add(sField, CDb.GetFieldCaption(sDbTable, sField), CDb.GetFieldType(sDbTable, sField, False, True))
         Next
         dsResult.Tables.Add(dtFields)
         dtFields = New DataTable("Update")
@@ -179,7 +177,7 @@ ErrorHandler:
         Dim dsResult As New DataSet
         Dim i As Integer = 1
 
-        If sAppFolder = "" Then sAppFolder = HttpContext.Current.Session("AppFolder")
+        If sAppFolder = "" Then sAppFolder = System.Web.HttpContext.Current.Session("AppFolder")
         Do While IO.File.Exists(sAppFolder & "\NewDb" & i & ".mdb")
             i += 1
         Loop

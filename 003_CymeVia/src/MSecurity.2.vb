@@ -1,5 +1,3 @@
-Imports System.Web
-
 Partial Public Module MSecurity
 
     ''' <summary>Settings of the application that the form "Настройки..." shows: name, caption, default.</summary>
@@ -42,7 +40,7 @@ Partial Public Module MSecurity
     ''' </summary>
     Public Function UpdateSettings(ByVal sUserIdOrRole As String, ByVal sUserName As String, ByVal dtSettings As DataTable) As String
         On Error GoTo ErrorHandler
-        Dim oSession As SessionState.HttpSessionState = HttpContext.Current.Session
+        Dim oSession As System.Web.SessionState.HttpSessionState = System.Web.HttpContext.Current.Session
 
         If CDb.GetUserIdByName(sUserName) = 0 Then Return "ОШИБКА: Пользователь " & Quotes(sUserName) & " не найден."
         For Each dr As DataRow In dtSettings.Rows
