@@ -34,6 +34,10 @@ Public Module Host
                 End Using
             End Using
         End If
+        ' The application's paths, as ASP.NET gives them to a hosted application: without them the
+        ' configuration that framework classes read while a request runs (SmtpClient's) can't be opened.
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appPath", sAppFolder & IO.Path.DirectorySeparatorChar)
         NewRequest()
         CService1.ApplicationStart(sAppFolder)
         CService1.SessionStart()

@@ -80,11 +80,11 @@ Module MEmails
             sSubject = ReplaceFieldsWithValues(sSubject, sDbTable, sEmailField, sTo)
             sBody = ReplaceFieldsWithValues(sBody, sDbTable, sEmailField, sTo)
 
-            SendEmail = IxbeVex.MEmails.SendMail(sTo, sFrom, "", sSubject, sBody, sAttachment, sSmtpServer, sSmtpServerLogin, sSmtpServerPassword, iSmtpServerPort,
-            sSmtpServerSSL, sProxyServer, sFormat, sCharset, bBccToAdmin)
-
             Current.Session("LastEmailSentTo") = sTo
             Current.Session("LastEmailSentTime") = Now
+
+            SendEmail = IxbeVex.MEmails.SendMail(sTo, sFrom, "", sSubject, sBody, sAttachment, sSmtpServer, sSmtpServerLogin, sSmtpServerPassword, iSmtpServerPort,
+            sSmtpServerSSL, sProxyServer, sFormat, sCharset, bBccToAdmin)
 
             If sUpdateAfterSendFullString > "" And Not SendEmail Like "ОШИБКА*" Then
                 sUpdateAfterSendFieldname = BeforeSubstr(sUpdateAfterSendFullString, "|")

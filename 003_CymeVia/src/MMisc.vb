@@ -43,7 +43,7 @@ Public Module MMisc
                 vbCr & vbCr & "Just in case SQL: " & sSql & vbCr & vbCr & "Time: " & Now()
 
         SendEmail("support@vendor.example", "info@vendor.example", "", sProcName, _
-            sEmailBody, sServerPort, sServerLogin, sServerPassword, iPort)
+            sEmailBody, "", sServerPort, sServerLogin, sServerPassword, iPort)
 
     End Sub
 

@@ -97,7 +97,7 @@ Module MSms
                     If sSmsWay = "HTTP POST" Then
                         If (sSmsProvider = "sms16.ru") Then
                             'This is for sms16.ru
-                            Dim abonents As Object = CreateObject("System.Collections.ArrayList", "")
+                            Dim abonents As Object = New ArrayList
                             Dim abonent As Object = CreateObject("Scripting.Dictionary", "")
 
                             abonent("phone") = sTo
@@ -209,7 +209,7 @@ Module MSms
         Else
             If sSmsWay = "HTTP POST" Then
                 If (sProvider = "sms16.ru") Then
-                    Dim abonents As Object = CreateObject("System.Collections.ArrayList", "")
+                    Dim abonents As Object = New ArrayList
                     Dim abonent As Object = CreateObject("Scripting.Dictionary", "")
 
                     abonent("phone") = sSmsTo
@@ -483,7 +483,7 @@ ErrHandler:
         Call xml.InsertBefore(xmlRoot, xml.ChildNodes(0))
 
         Dim h : h = CreateObject("MSXML2.XMLHTTP", "")
-        Call h.Open("POST", "http://xml.sms16.ru/xml/", False)
+        Call h.Open("POST", CDb.ReadDbSetting("SmsPostUrl", "http://xml.sms16.ru/xml/"), False)
         Call h.setRequestHeader("Content-Type", "text/xml")
         Call h.setRequestHeader("charset", "utf-8")
         Call h.send(xml)
