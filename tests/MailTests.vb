@@ -118,6 +118,14 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub L15_MyDebugAssert_MailsTheErrorThroughTheApplicationsServer()
+        ServiceHost.StartNew()
+        IxbeVex.MEmails.MyDebugAssert("ExecSqlQuery line 5", "ОШИБКА: no such table")
+        Dim sMail As String = Mails("admin@mail.example").Single()
+        Assert.Contains("ExecSqlQuery line 5", sMail)
+    End Sub
+
+    <Fact>
     Public Sub S16_GetFormSmsing_GivesThePhonesAndSettingsThatSendSmsUses()
         Using oGateway As New SmsGateway("http://127.0.0.1:2526/")
             ServiceHost.StartNew()

@@ -177,6 +177,12 @@ ErrHand:
         sErrMsg = sErrMsg & vbCrLf & "User: " & sUser & " " & sUserName
         sErrMsg = sErrMsg & vbCrLf & "Version: " & sAppVersion
         sErrMsg = sErrMsg & vbCrLf & "Time: " & Now()
+        ' A session that names the application's SMTP server sends through that server.
+        If Not (mySes Is Nothing) AndAlso CStr(mySes("SmtpServer")) > "" Then
+            SendMail("admin@mail.example", "sender@mail.example", "", sErrTitle, sErrMsg, sSmtpServer:=mySes("SmtpServer"), _
+                iSmtpPort:=mySes("SmtpPort"), bSSL:=mySes("SmtpUseSsl"), bBccToAdmin:=True)
+            Exit Sub
+        End If
         SendMail("admin@mail.example", "sender@mail.example", "", sErrTitle, sErrMsg, _
                 sSmtpServer:="smtp.yandex.ru", _
                 sSmtpLogin:="mailuser", sSmtpPassword:="<SMTP_PASSWORD>", iSmtpPort:=587, bSSL:=True, bBccToAdmin:=True)

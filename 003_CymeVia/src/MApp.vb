@@ -41,6 +41,10 @@ Partial Public Module MApp
         oSession("UserName") = ""
         oSession("UserRole") = ""
         oSession("UserIdOrRole") = ""
+        ' The library's error mail (MEmails.MyDebugAssert) goes through the application's SMTP server.
+        oSession("SmtpServer") = g_oConfig.SmtpServer
+        oSession("SmtpPort") = g_oConfig.SmtpPort
+        oSession("SmtpUseSsl") = g_oConfig.SmtpUseSsl
         CDb.OpenDb()
         CDb.UpgradeWebDbStructure()
         oSession("PermissionsByRoles") = CBoolPS(CDb.ReadDbSetting("PermissionsByRoles", "0"))
