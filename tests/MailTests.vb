@@ -2,6 +2,12 @@
 ' machine (Debian's python3-aiosmtpd, each message written to a Maildir folder) on 127.0.0.1:2525,
 ' where the demo settings point, and reads what arrived; SMS tests run the gateway stand-in on
 ' 127.0.0.1:2526 and read what it took.
+' The servers take mail from every test that runs meanwhile: these tests run alone.
+<CollectionDefinition("Mail", DisableParallelization:=True)>
+Public Class MailCollection
+End Class
+
+<Collection("Mail")>
 Public Class MailTests
     Implements IDisposable
 
