@@ -12,6 +12,7 @@ Friend Module ServiceHost
             If Not sFile.EndsWith(".mdb") Then IO.File.Copy(sFile, IO.Path.Combine(sAppFolder, IO.Path.GetFileName(sFile)))
         Next
         CymeVia.CService1.CloseDb() ' the shared connection of an earlier start, left open, would be used again
+        CymeVia.CService1.ClearStructureVariables() ' and so would its cached outline of the tables
         Example.Host.Start(sAppFolder)
         Return sAppFolder
     End Function

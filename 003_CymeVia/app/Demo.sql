@@ -1,5 +1,5 @@
 -- system tables
-CREATE TABLE tblSettings (ID INTEGER PRIMARY KEY AUTOINCREMENT, SettingName TEXT(255), SettingValue MEMO);
+CREATE TABLE tblSettings (SettingName TEXT(255), SettingValue MEMO);
 CREATE TABLE tblUsers (ID INTEGER PRIMARY KEY AUTOINCREMENT, UserName TEXT(50), UserPassword TEXT(50), UserRole TEXT(50), UserEmail TEXT(100), UserPhone TEXT(50), LastLoginTime DATETIME, LastLogoutTime DATETIME);
 CREATE TABLE tblProcedures (ID INTEGER PRIMARY KEY AUTOINCREMENT, ProcedureName TEXT(255), ProcedureType TEXT(50), ProcedureCode MEMO);
 CREATE TABLE tblEmailsTemplates (ID INTEGER PRIMARY KEY AUTOINCREMENT, EmailSubject TEXT(255), EmailBody MEMO, EmailAttachement TEXT(255), EmailFrom TEXT(100));
@@ -37,8 +37,3 @@ INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Век
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Вектор"', 'Тула', '+7 487 1110002', 800);
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Вектор"', 'Москва', '+7 495 1110003', 300);
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ЗАО "Полюс"', 'Тула', '+7 487 2220001', 500);
--- the code reads tblSettings' first two columns as SettingName and SettingValue (SELECT * into a dictionary, Item(0)): no ID column before them
-CREATE TABLE tblSettingsByName (SettingName TEXT(255), SettingValue MEMO);
-INSERT INTO tblSettingsByName SELECT SettingName, SettingValue FROM tblSettings;
-DROP TABLE tblSettings;
-ALTER TABLE tblSettingsByName RENAME TO tblSettings;
