@@ -19,6 +19,7 @@ Public Class OleDbConnection
         Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetLike))
         Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetNow))
         Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetIIf))
+        Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetInStr))
     End Sub
 
     Public Property ConnectionString As String
@@ -203,6 +204,7 @@ Public Class OleDbCommand
 
 End Class
 
+
 Public Class OleDbDataReader
     Private ReadOnly m_oInner As Mono.Data.Sqlite.SqliteDataReader
 
@@ -340,6 +342,9 @@ Friend Module JetSql
         Loop
         Dim sResult As String = sb.ToString
         sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\s+WITH\s+IGNORE\s+NULL\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        ' Jet's DDL: an AutoIncrement key column is SQLite's INTEGER PRIMARY KEY AUTOINCREMENT; WITH COMP (Unicode compression) goes.
+        sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "(\]\s+)(AutoIncrement|COUNTER)(\s+CONSTRAINT\s+\w+)?\s+PRIMARY\s+KEY\b", "$1INTEGER PRIMARY KEY AUTOINCREMENT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\s+WITH\s+COMP(RESSION)?\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         If sLimit > "" Then sResult = sResult.TrimEnd(" "c, ";"c, vbCr, vbLf) & " LIMIT " & sLimit
         Return sResult
     End Function
@@ -401,6 +406,17 @@ Friend Class JetIIf
     Public Overrides Function Invoke(ByVal args() As Object) As Object
         If Not IsDBNull(args(0)) AndAlso Val(CStr(args(0))) <> 0 Then Return args(1)
         Return args(2)
+    End Function
+End Class
+
+' Jet's InStr(start, text, sought); SQLite's own instr(text, sought) stays for two arguments.
+<Mono.Data.Sqlite.SqliteFunction(Name:="InStr", Arguments:=3, FuncType:=Mono.Data.Sqlite.FunctionType.Scalar)>
+Friend Class JetInStr
+    Inherits Mono.Data.Sqlite.SqliteFunction
+
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If IsDBNull(args(1)) Or IsDBNull(args(2)) Then Return DBNull.Value
+        Return InStr(CInt(args(0)), CStr(args(1)), CStr(args(2)))
     End Function
 End Class
 
