@@ -118,6 +118,11 @@ Partial Public Class CDb
 
         If dsResult Is Nothing Then
             dsResult = New DataSet
+            ' Called on its own, the parent record is read by its key, so the sub tables bind to it.
+            Dim oAdapter As New OleDbDataAdapter With {.SelectCommand = New OleDbCommand("SELECT * FROM " & Brackets(sDbTable, "[", "]") & " WHERE " & Brackets(GetKeyFieldByDbTable(sDbTable), "[", "]") & " = ?", Con())}
+            oAdapter.SelectCommand.Parameters.AddWithValue("?", sKeyFieldValue)
+            dtParentRecord = New DataTable
+            oAdapter.Fill(dtParentRecord)
         Else
             ' A passed dataset must hold the parent record under sDbTable. Its first column is the
             ' key used by FindInDataTable below. Without a dataset there is no parent row, and the

@@ -230,7 +230,7 @@ Public Class CService1
         Return MDatasets.GetTableDataset(sDbTable, sFields, sSort, sFilters, iPageIndex, iPageSize, sProcedure, sKeyField, sKeyFieldValue, bChooseMode, 0)
     End Function
     Public Shared Function GetSubTablesDataSet(sUserIdOrRole As String, sDbTable As String, sKeyFieldValue As String, sSubTableSort As String) As Data.DataSet
-        Return CDb.GetSubTablesDataSet(sUserIdOrRole, CInt(sDbTable), sKeyFieldValue, sSubTableSort, "", Nothing, "")
+        Return CDb.GetSubTablesDataSet(sUserIdOrRole, CInt(Val(sUserIdOrRole)), sDbTable, sKeyFieldValue, sSubTableSort, Nothing, "")
     End Function
     Public Shared Function GetFormAddTable(sUserIdOrRole As String) As Data.DataSet
         Return CDb.GetFormAddTable(sUserIdOrRole)

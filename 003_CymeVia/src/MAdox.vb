@@ -26,6 +26,8 @@ Function GetViewsFullLineByADO( _
   Dim sViewsLine As String = ""
 
   '---------------------------------------------------------------------------------------------------
+  ' The catalog is kept open, so views made or dropped since are seen only after a Refresh.
+  CDb.Cat.Tables.Refresh() : CDb.Cat.Views.Refresh() : CDb.Cat.Procedures.Refresh()
   iCount = CDb.Cat.Tables.Count
   ' This only writes to the response. Execution continues, and an empty catalog yields an empty
   ' result.

@@ -81,10 +81,10 @@ Partial Public Module MDatasets
         ImportedTable = xTbl.TableName
         DbTable = GetBaseDbTable(ImportedTable)
 
-        KeyField = ReadExtendedProperty(dsMain.Tables(0), "KeyField")
+        KeyField = ReadExtendedProperty(dsMain, "KeyField")
         Debug.Assert(KeyField > "")
-        KeyFieldValue = ReadExtendedProperty(dsMain.Tables(0), "KeyFieldValue")
-        KeyFieldType = ReadExtendedProperty(dsMain.Tables(0), "KeyFieldType")
+        KeyFieldValue = ReadExtendedProperty(dsMain, "KeyFieldValue")
+        KeyFieldType = ReadExtendedProperty(dsMain, "KeyFieldType")
         Debug.Assert(KeyFieldType > "")
 
         Dim bIDField As Boolean = (KeyFieldValue = "" Or KeyFieldValue = "0")
@@ -498,7 +498,7 @@ Partial Public Module MDatasets
             End If
 
             '------------------------------------------------------------------------------
-            dsMain.ExtendedProperties.Add("KeyFieldValue", retCode)
+            dsMain.ExtendedProperties("KeyFieldValue") = retCode
             'Add a message to the dataset for the return client
             '------------------------------------------------------------------------------
             dsMain.ExtendedProperties.Add("Message", Trim(sMsg))

@@ -426,6 +426,7 @@ Partial Public Module MDatasets
         End If
 
         DsGrid.Tables(sDbTable).ExtendedProperties.Add("FieldsFullString", sFieldsFullStr)
+        HttpContext.Current.Session(sDbTable & ".FieldsFullString") = sFieldsFullStr
 
         If sProcedure <> "Load" Then
             CDb.SaveFilters(sDbTable, CType(iUserID, String), sFilters)
