@@ -1,4 +1,4 @@
-CREATE TABLE tblSettings (SettingName TEXT(255), SettingValue MEMO);
+CREATE TABLE tblSettings (SettingName TEXT(255), SettingValue LONGTEXT);
 CREATE TABLE tblUsers (ID INTEGER PRIMARY KEY AUTOINCREMENT, UserName TEXT(50), UserPassword TEXT(50), UserRole TEXT(50), UserEmail TEXT(100), UserPhone TEXT(50), LastLoginTime DATETIME, LastLogoutTime DATETIME);
 INSERT INTO tblUsers (UserName, UserPassword, UserRole, UserEmail) VALUES ('admin', 'admin', 'Администратор', 'admin@localhost');
 -- data jobs B
@@ -16,3 +16,15 @@ INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.OrderName
 INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.Caption', 'Заказчик');
 INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Amount.Caption', 'Сумма');
 INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.SubTables', 'tblOrderItems|OneToMany|OrderID||ID');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.DefaultValue', 'Новый клиент');
+CREATE TABLE tblCustomers (ID INTEGER PRIMARY KEY AUTOINCREMENT, CustomerName TEXT(255) NOT NULL DEFAULT '', City TEXT(255) NOT NULL DEFAULT '');
+INSERT INTO tblCustomers (CustomerName, City) VALUES ('Иванов', 'Москва');
+INSERT INTO tblCustomers (CustomerName, City) VALUES ('Петров', 'Тверь');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblCustomers.Caption', 'Заказчики');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblCustomers.CustomerName.Caption', 'Заказчик');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblCustomers.City.Caption', 'Город');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.LookupsTable', 'tblCustomers');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.LookupsTableField', 'CustomerName');
+CREATE TABLE tblProcedures (ID INTEGER PRIMARY KEY AUTOINCREMENT, ProcedureName TEXT(255), ProcedureType TEXT(50), ProcedureCode LONGTEXT);
+INSERT INTO tblProcedures (ProcedureName, ProcedureType, ProcedureCode) VALUES ('ArchiveSmallOrders', 'SQL', 'UPDATE tblOrders SET Customer = ''Архив'' WHERE Amount < 80');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('WebDocumentsFolder', '~/Documents');

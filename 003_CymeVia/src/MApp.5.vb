@@ -201,7 +201,7 @@ ErrHandler:
             dtProps.Columns.Add(sColumn, GetType(Boolean))
         Next
         dtTypes.Columns.Add("MyFieldType", GetType(String))
-        For Each sType As String In Split("Текстовый|Большой текст|Числовой целый|Числовой дробный|Да/Нет|Дата и время|Картинка", "|")
+        For Each sType As String In Split("Текстовый|Большой текст|Числовой|Числовой дробный|Да/Нет|Дата и время|Картинка", "|")
             dtTypes.Rows.Add(sType)
         Next
         If sDbTable = "" OrElse Not CDb.DbTableExists(sDbTable) Then
