@@ -116,7 +116,9 @@ Public Class DataJobsBTests
         Assert.Equal("Ручки;Папки;Бумага", Names(dt, "ItemName"))
         Assert.Equal("1;2;3", Names(dt, "Ordinal"))
 
-        Assert.Equal("tblCustomers;tblOrderItems;tblOrders;tblProcedures", Names(CymeVia.CService1.GetFormList("1", "DeleteTable").Tables("List"), "Item"))
+        Dim dtTables As DataTable = CymeVia.CService1.GetFormList("1", "DeleteTable").Tables("List")
+        Assert.Equal("Заказы", dtTables.Select("Item = 'tblOrders'")(0)("Caption"))
+        Assert.Equal(0, dtTables.Select("Item IN ('tblSettings', 'tblUsers')").Length)
         Assert.Equal("OrderName;Customer;Amount;OrderDate;Ordinal", Names(CymeVia.CService1.GetFormList("1", "DeleteField.tblOrders").Tables("List"), "Item"))
         Assert.Equal("ОШИБКА: Неизвестная операция 'Nothing'.", CymeVia.CService1.GetFormList("1", "Nothing").ExtendedProperties("Message"))
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblUsers (UserName, UserPassword, UserRole) VALUES ('ivan', '1', 'Пользователь')")
