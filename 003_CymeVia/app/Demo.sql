@@ -1,9 +1,9 @@
 -- system tables
-CREATE TABLE tblSettings (SettingName TEXT(255), SettingValue MEMO);
+CREATE TABLE tblSettings (SettingName TEXT(255), SettingValue LONGTEXT);
 CREATE TABLE tblUsers (ID INTEGER PRIMARY KEY AUTOINCREMENT, UserName TEXT(50), UserPassword TEXT(50), UserRole TEXT(50), UserEmail TEXT(100), UserPhone TEXT(50), LastLoginTime DATETIME, LastLogoutTime DATETIME);
-CREATE TABLE tblProcedures (ID INTEGER PRIMARY KEY AUTOINCREMENT, ProcedureName TEXT(255), ProcedureType TEXT(50), ProcedureCode MEMO);
-CREATE TABLE tblEmailsTemplates (ID INTEGER PRIMARY KEY AUTOINCREMENT, EmailSubject TEXT(255), EmailBody MEMO, EmailAttachement TEXT(255), EmailFrom TEXT(100));
-CREATE TABLE tblWebRequests (ID INTEGER PRIMARY KEY AUTOINCREMENT, RequestName TEXT(100), Request MEMO, OutInFile BIT, ReturnResult TEXT(100));
+CREATE TABLE tblProcedures (ID INTEGER PRIMARY KEY AUTOINCREMENT, ProcedureName TEXT(255), ProcedureType TEXT(50), ProcedureCode LONGTEXT);
+CREATE TABLE tblEmailsTemplates (ID INTEGER PRIMARY KEY AUTOINCREMENT, EmailSubject TEXT(255), EmailBody LONGTEXT, EmailAttachement TEXT(255), EmailFrom TEXT(100));
+CREATE TABLE tblWebRequests (ID INTEGER PRIMARY KEY AUTOINCREMENT, RequestName TEXT(100), Request LONGTEXT, OutInFile BIT, ReturnResult TEXT(100));
 CREATE TABLE tblWebRequestsResults (ID INTEGER PRIMARY KEY AUTOINCREMENT, RequestID INTEGER, FieldName TEXT(100), AfterText TEXT(255), FoundInfo TEXT(255));
 INSERT INTO tblUsers (UserName, UserPassword, UserRole, UserEmail) VALUES ('admin', 'admin', 'Администратор', 'admin@localhost');
 INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('Roles', 'Администратор~Пользователь');
@@ -37,3 +37,29 @@ INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Век
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Вектор"', 'Тула', '+7 487 1110002', 800);
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ООО "Вектор"', 'Москва', '+7 495 1110003', 300);
 INSERT INTO tblClients (ClientName, City, Phone, Amount) VALUES ('ЗАО "Полюс"', 'Тула', '+7 487 2220001', 500);
+-- data jobs B
+CREATE TABLE tblOrders (ID INTEGER PRIMARY KEY AUTOINCREMENT, OrderName TEXT(255) NOT NULL DEFAULT '', Customer TEXT(255) NOT NULL DEFAULT '', Amount DOUBLE, OrderDate DATETIME, Ordinal INTEGER);
+CREATE TABLE tblOrderItems (ID INTEGER PRIMARY KEY AUTOINCREMENT, OrderID INTEGER, ItemName TEXT(255) NOT NULL DEFAULT '', Qty INTEGER);
+INSERT INTO tblOrders (OrderName, Customer, Amount, OrderDate, Ordinal) VALUES ('Заказ 1', 'Иванов', 100.5, '2024-01-10 00:00:00', 1);
+INSERT INTO tblOrders (OrderName, Customer, Amount, OrderDate, Ordinal) VALUES ('Заказ 2', 'Петров', 250, '2024-02-15 00:00:00', 2);
+INSERT INTO tblOrders (OrderName, Customer, Amount, OrderDate, Ordinal) VALUES ('Заказ 3', 'Иванов', 75, '2024-03-20 00:00:00', 3);
+INSERT INTO tblOrderItems (OrderID, ItemName, Qty) VALUES (1, 'Бумага', 10);
+INSERT INTO tblOrderItems (OrderID, ItemName, Qty) VALUES (1, 'Ручки', 5);
+INSERT INTO tblOrderItems (OrderID, ItemName, Qty) VALUES (2, 'Папки', 3);
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Caption', 'Заказы');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrderItems.Caption', 'Позиции заказа');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.OrderName.Caption', 'Наименование');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.Caption', 'Заказчик');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Amount.Caption', 'Сумма');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.SubTables', 'tblOrderItems|OneToMany|OrderID||ID');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.DefaultValue', 'Новый клиент');
+CREATE TABLE tblCustomers (ID INTEGER PRIMARY KEY AUTOINCREMENT, CustomerName TEXT(255) NOT NULL DEFAULT '', City TEXT(255) NOT NULL DEFAULT '');
+INSERT INTO tblCustomers (CustomerName, City) VALUES ('Иванов', 'Москва');
+INSERT INTO tblCustomers (CustomerName, City) VALUES ('Петров', 'Тверь');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblCustomers.Caption', 'Заказчики');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblCustomers.CustomerName.Caption', 'Заказчик');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblCustomers.City.Caption', 'Город');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.LookupsTable', 'tblCustomers');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('tblOrders.Customer.LookupsTableField', 'CustomerName');
+INSERT INTO tblProcedures (ProcedureName, ProcedureType, ProcedureCode) VALUES ('ArchiveSmallOrders', 'SQL', 'UPDATE tblOrders SET Customer = ''Архив'' WHERE Amount < 80');
+INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('WebDocumentsFolder', '~/Documents');
