@@ -36,14 +36,19 @@ Partial Public Module MApp
 
         oSession("StartTime") = Now
         oSession("AppFolder") = g_sAppFolder
+        oSession("AppDataFolder") = g_sAppFolder
         oSession("AccessDb") = CorrectPhysicalPath(g_oConfig.AccessDb)
         oSession("UserID") = 0
         oSession("UserName") = ""
         oSession("UserRole") = ""
         oSession("UserIdOrRole") = ""
+        ' The library's error mail (MEmails.MyDebugAssert) goes through the application's SMTP server.
+        oSession("SmtpServer") = g_oConfig.SmtpServer
+        oSession("SmtpPort") = g_oConfig.SmtpPort
+        oSession("SmtpUseSsl") = g_oConfig.SmtpUseSsl
         CDb.OpenDb()
         CDb.UpgradeWebDbStructure()
-        oSession("PermissionsByRoles") = CBoolPS(CDb.ReadDbSetting("PermissionsByRoles", "0"))
+        oSession("PermissionsByRoles") = CDb.PermissionsByRoles
         oSession("MultiuserForAll") = CBoolPS(CDb.ReadDbSetting("MultiuserForAll", "0"))
         oSession("WebPageSize") = CInt(Val(CDb.ReadDbSetting("WebPageSize", "20")))
         GetTemplatesFolder()
