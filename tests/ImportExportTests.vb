@@ -36,6 +36,7 @@ Public Class ImportExportTests
     <Fact>
     Public Sub S11_ExportRecordToRtfByTemplate()
         ServiceHost.StartNew()
+        CymeVia.CService1.Authenticate("admin", "admin")
         Dim dsForm As DataSet = CymeVia.CService1.GetFormExportToRtf("tblClients", "2", "1")
         Dim sTemplate As String = dsForm.ExtendedProperties("Template")
         Assert.EndsWith("шаблон.rtf", sTemplate)
@@ -102,7 +103,7 @@ Public Class ImportExportTests
     Public Sub S10_TablePrintToWordAndExcel()
         ServiceHost.StartNew()
         Dim dsForm As DataSet = CymeVia.CService1.GetFormExportTable("tblClients", "Word", ".docx", "", "1")
-        Dim sFile As String = CymeVia.CService1.ExportTableToWord("1", "tblClients", "", "SELECT * FROM tblClients ORDER BY ID", dsForm.ExtendedProperties("File"), True, "Список клиентов", True, False, "Клиент;Город", "", False, False, False, "")
+        Dim sFile As String = CymeVia.CService1.ExportTableToWord("1", "tblClients", "", "SELECT * FROM tblClients WHERE ID <= 3 ORDER BY ID", dsForm.ExtendedProperties("File"), True, "Список клиентов", True, False, "Клиент;Город", "", False, False, False, "")
         Using oDoc = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(sFile, False)
             Dim oTable = oDoc.MainDocumentPart.Document.Body.Elements(Of DocumentFormat.OpenXml.Wordprocessing.Table).Single()
             Assert.Equal(4, oTable.Elements(Of DocumentFormat.OpenXml.Wordprocessing.TableRow).Count())
@@ -111,7 +112,7 @@ Public Class ImportExportTests
             Assert.StartsWith("Список клиентов", oDoc.MainDocumentPart.Document.Body.InnerText)
         End Using
 
-        sFile = CymeVia.CService1.ExportTableToExcel("1", "tblClients", "", "SELECT * FROM tblClients ORDER BY ID", "clients.xlsx", False, "", True, False, True, "Клиент;Сумма", "", False, False, False, "Amount|>|10000|FontBold|0", False)
+        sFile = CymeVia.CService1.ExportTableToExcel("1", "tblClients", "", "SELECT * FROM tblClients WHERE ID <= 3 ORDER BY ID", "clients.xlsx", False, "", True, False, True, "Клиент;Сумма", "", False, False, False, "Amount|>|10000|FontBold|0", False)
         Assert.Equal("Клиент|Сумма|ООО ""Ромашка""|15000.5|ИП Иванов И.И.|4200|АО ""Северный ветер""|98000", ExcelCells(sFile))
     End Sub
 
