@@ -181,7 +181,7 @@ Partial Public Class CVBScript
             ' The call receives the still-empty sParams and sBookmarksContent, because the line's
             ' arguments are not parsed for this command.
             Return CMenu.DocumentByTemplate(sParams, False, "", sBookmarksContent, "")
-        ElseIf UCase(sCodeLineWoutQuotes) Like "DATEADD('?', *, *)" Then
+        ElseIf UCase(sCodeLine) Like "DATEADD('?', *, *)" Then
             DivideProcedureAndParams(sCodeLine, sCodeLineFirstChunk, sParams, Nothing, Nothing, Nothing)
             If Contains(sParams, " & ") Then sParams = ConsiderConcatenations(sParams, "&", dicVarsTable)
 
@@ -191,7 +191,7 @@ Partial Public Class CVBScript
             ' vParams holds.
             Debug.Assert(UBound(vParams) = 2)
 
-            ParseCodeLineAndCall = DateAdd(vParams(0), vParams(1), IxbeVex.MNumbers.MyCDate(vParams(2)))
+            ParseCodeLineAndCall = DateAdd(vParams(0), CDbl(vParams(1)), IxbeVex.MNumbers.MyCDate(vParams(2)))
 
             Debug.Assert(True)
         ElseIf UCase(sCodeLineFirstChunk) = "SENDEMAIL" Then

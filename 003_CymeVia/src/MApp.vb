@@ -51,6 +51,8 @@ Partial Public Module MApp
         oSession("PermissionsByRoles") = CDb.PermissionsByRoles
         oSession("MultiuserForAll") = CBoolPS(CDb.ReadDbSetting("MultiuserForAll", "0"))
         oSession("WebPageSize") = CInt(Val(CDb.ReadDbSetting("WebPageSize", "20")))
+        ' The names of the stored procedures that code lines may call (MVBScript.ProcedureExists reads them).
+        oSession("ProceduresLine") = IxbeVex.MDatasets.EnumFieldValues(MDatasets.GetDataTableBySql("SELECT ProcedureName FROM tblProcedures"), "ProcedureName", False, ";")
         GetTemplatesFolder()
         GetDocumentsFolder()
         GetBackupFolder()
