@@ -52,14 +52,14 @@ Namespace Excel
     End Class
 
     Public Class Workbook
+        Inherits OfficeFile
 
-        Public ReadOnly Property FullName As String
         Private ReadOnly m_oBooks As Workbooks
-        Friend ReadOnly m_oPackage As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument
         Friend ReadOnly m_oBookPart As DocumentFormat.OpenXml.Packaging.WorkbookPart
 
         Friend Sub New(ByVal oBooks As Workbooks, ByVal oPackage As DocumentFormat.OpenXml.Packaging.SpreadsheetDocument, ByVal sFullName As String)
-            m_oBooks = oBooks : m_oPackage = oPackage : FullName = sFullName
+            MyBase.New(oPackage, sFullName)
+            m_oBooks = oBooks
             m_oBookPart = oPackage.WorkbookPart
             ' Cell formats are kept in the styles part, which a new workbook still lacks.
             If m_oBookPart.WorkbookStylesPart Is Nothing Then
@@ -86,21 +86,7 @@ Namespace Excel
             End Get
         End Property
 
-        Public Sub SaveAs(ByVal Filename As String, Optional ByVal FileFormat As Object = Nothing)
-            m_oPackage.Save()
-            Using oFile As IO.FileStream = IO.File.Create(Filename)
-                m_oPackage.Clone(oFile).Dispose()
-            End Using
-            _FullName = Filename
-        End Sub
-
-        Public Sub Save()
-            SaveAs(FullName)
-        End Sub
-
-        Public Sub Close(Optional ByVal SaveChanges As Object = Nothing)
-            If SaveChanges IsNot Nothing AndAlso CBool(SaveChanges) AndAlso FullName > "" Then Save()
-            m_oPackage.Dispose()
+        Protected Overrides Sub Forget()
             m_oBooks.m_oList.Remove(Me)
         End Sub
 

@@ -67,14 +67,14 @@ Namespace Word
     End Class
 
     Public Class Document
+        Inherits OfficeFile
 
         Public ReadOnly Property Application As Application
-        Public ReadOnly Property FullName As String
-        Friend ReadOnly m_oPackage As DocumentFormat.OpenXml.Packaging.WordprocessingDocument
         Friend ReadOnly m_oBody As DocumentFormat.OpenXml.Wordprocessing.Body
 
         Friend Sub New(ByVal oApp As Application, ByVal oPackage As DocumentFormat.OpenXml.Packaging.WordprocessingDocument, ByVal sFullName As String)
-            Application = oApp : m_oPackage = oPackage : FullName = sFullName
+            MyBase.New(oPackage, sFullName)
+            Application = oApp
             m_oBody = oPackage.MainDocumentPart.Document.Body
             If Not m_oBody.Elements(Of DocumentFormat.OpenXml.Wordprocessing.Paragraph)().Any() Then m_oBody.PrependChild(New DocumentFormat.OpenXml.Wordprocessing.Paragraph())
         End Sub
@@ -99,21 +99,7 @@ Namespace Word
             End Get
         End Property
 
-        Public Sub SaveAs(ByVal FileName As String, Optional ByVal FileFormat As Object = Nothing)
-            m_oPackage.Save()
-            Using oFile As IO.FileStream = IO.File.Create(FileName)
-                m_oPackage.Clone(oFile).Dispose()
-            End Using
-            _FullName = FileName
-        End Sub
-
-        Public Sub Save()
-            SaveAs(FullName)
-        End Sub
-
-        Public Sub Close(Optional ByVal SaveChanges As Object = Nothing)
-            If SaveChanges IsNot Nothing AndAlso CBool(SaveChanges) AndAlso FullName > "" Then Save()
-            m_oPackage.Dispose()
+        Protected Overrides Sub Forget()
             Application.Documents.m_oList.Remove(Me)
         End Sub
 
