@@ -48,14 +48,9 @@ Partial Public Module MApp
         oSession("SmtpUseSsl") = g_oConfig.SmtpUseSsl
         CDb.OpenDb()
         CDb.UpgradeWebDbStructure()
-        oSession("PermissionsByRoles") = CDb.PermissionsByRoles
-        oSession("MultiuserForAll") = CBoolPS(CDb.ReadDbSetting("MultiuserForAll", "0"))
-        oSession("WebPageSize") = CInt(Val(CDb.ReadDbSetting("WebPageSize", "20")))
+        ApplySessionSettings()
         ' The names of the stored procedures that code lines may call (MVBScript.ProcedureExists reads them).
         oSession("ProceduresLine") = IxbeVex.MDatasets.EnumFieldValues(MDatasets.GetDataTableBySql("SELECT ProcedureName FROM tblProcedures"), "ProcedureName", False, ";")
-        GetTemplatesFolder()
-        If Not FolderExists(GetDocumentsFolder()) Then CreateFolder(GetDocumentsFolder())
-        GetBackupFolder()
 
         ' The trial counts from the first session of the install, kept in the database.
         sFirstStart = CDb.ReadDbSetting("WebFirstStart", "")
@@ -71,10 +66,27 @@ Partial Public Module MApp
         End If
     End Sub
 
+    ''' <summary>Puts the database's settings that the session holds into the session, and makes the documents folder.</summary>
+    Public Sub ApplySessionSettings()
+        Dim oSession As SessionState.HttpSessionState = HttpContext.Current.Session
+        Dim sDocumentsFolder As String
+
+        oSession("PermissionsByRoles") = "" ' CDb.PermissionsByRoles reads its setting again when this is empty
+        oSession("PermissionsByRoles") = CDb.PermissionsByRoles
+        oSession("MultiuserForAll") = CBoolPS(CDb.ReadDbSetting("MultiuserForAll", "0"))
+        oSession("WebPageSize") = CInt(Val(CDb.ReadDbSetting("WebPageSize", "20")))
+        GetTemplatesFolder()
+        sDocumentsFolder = GetDocumentsFolder()
+        If Not FolderExists(sDocumentsFolder) Then CreateFolder(sDocumentsFolder)
+        GetBackupFolder()
+    End Sub
+
     ''' <summary>Value of one "Name=Value" item of a line such as "ShowHiddenFields=1;ShowCalcFields=0".</summary>
     Public Function GetCustomProperty(ByVal sProperties As String, ByVal sName As String) As String
+        Dim iEqual As Integer
         For Each sItem As String In Split(sProperties, ";")
-            If InStr(sItem, "=") > 0 AndAlso StrComp(Trim(Left(sItem, InStr(sItem, "=") - 1)), sName, CompareMethod.Text) = 0 Then Return Trim(Mid(sItem, InStr(sItem, "=") + 1))
+            iEqual = InStr(sItem, "=")
+            If iEqual > 0 AndAlso StrComp(Trim(Left(sItem, iEqual - 1)), sName, CompareMethod.Text) = 0 Then Return Trim(Mid(sItem, iEqual + 1))
         Next
         Return ""
     End Function

@@ -1,7 +1,7 @@
 Partial Public Module MSecurity
 
     ''' <summary>Settings of the application that the form "Настройки..." shows: name, caption, default.</summary>
-    Private Const APP_SETTINGS As String = "PermissionsByRoles|Права доступа по ролям|0" & _
+    Private Const APP_SETTINGS As String = "PermissionsBy|Права доступа (ByRoles - по ролям)|" & _
         "~MultiuserForAll|Многопользовательский режим для всех|0" & _
         "~WebPageSize|Записей на странице|20" & _
         "~LookupsDropDownMaxRows|Строк в выпадающем списке подстановок|100" & _
@@ -40,18 +40,11 @@ Partial Public Module MSecurity
     ''' </summary>
     Public Function UpdateSettings(ByVal sUserIdOrRole As String, ByVal sUserName As String, ByVal dtSettings As DataTable) As String
         On Error GoTo ErrorHandler
-        Dim oSession As System.Web.SessionState.HttpSessionState = System.Web.HttpContext.Current.Session
-
         If CDb.GetUserIdByName(sUserName) = 0 Then Return "ОШИБКА: Пользователь " & Quotes(sUserName) & " не найден."
         For Each dr As DataRow In dtSettings.Rows
             CDb.WriteDbSetting(dr("SettingName"), dr("SettingValue") & "")
         Next
-        oSession("PermissionsByRoles") = CBoolPS(CDb.ReadDbSetting("PermissionsByRoles", "0"))
-        oSession("MultiuserForAll") = CBoolPS(CDb.ReadDbSetting("MultiuserForAll", "0"))
-        oSession("WebPageSize") = CInt(Val(CDb.ReadDbSetting("WebPageSize", "20")))
-        GetTemplatesFolder()
-        GetDocumentsFolder()
-        GetBackupFolder()
+        ApplySessionSettings()
         Return "Настройки успешно сохранены"
 
 ErrorHandler:
