@@ -60,11 +60,11 @@ Partial Public Module MApp
                 If iRowIndex < 0 Or iRowIndex >= dtDuplicates.Rows.Count Then
                     sMsg = "ОШИБКА: В списке дублей нет строки " & iRowIndex & "."
                 Else
-                    iDeleted = DeleteByKey(sDbTable, sKeyField, dtDuplicates.Rows(iRowIndex)(sKeyField))
+                    If CDb.DeleteRecord(sDbTable, sKeyField, dtDuplicates.Rows(iRowIndex)(sKeyField)) Then iDeleted = 1
                 End If
             Case "DeleteAll"
                 For Each dr As DataRow In GetDuplicates(sDbTable, sField, sField2, sKeyField, False).Rows
-                    iDeleted += DeleteByKey(sDbTable, sKeyField, dr(sKeyField))
+                    If CDb.DeleteRecord(sDbTable, sKeyField, dr(sKeyField)) Then iDeleted += 1
                 Next
         End Select
 
@@ -102,12 +102,6 @@ ErrorHandler:
             sPrevKey = sKey
         Next
         Return dtResult
-    End Function
-
-    Private Function DeleteByKey(ByVal sDbTable As String, ByVal sKeyField As String, ByVal oKeyValue As Object) As Integer
-        Dim oCmd As New OleDbCommand("DELETE FROM " & Brackets(sDbTable) & " WHERE " & Brackets(sKeyField) & " = ?", CDb.Con)
-        oCmd.Parameters.AddWithValue(sKeyField, oKeyValue)
-        Return oCmd.ExecuteNonQuery()
     End Function
 
     ''' <summary>The form "Групповое обновление...": the fields of sDbTable and empty tables of what to set and where.</summary>
