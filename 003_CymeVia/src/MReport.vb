@@ -16,13 +16,13 @@ Public Module MReport
 
         On Error Resume Next
 
-        Dim dsForm As DataSet = MImport.GetFormImport()
+        Dim dsForm As New DataSet
+        Dim dtTables As DataTable = dsForm.Tables.Add("DbTables")
         Dim dtTemplates As New DataTable("Templates")
 
-        dsForm.Tables.Remove("Mapping")
-        dsForm.Tables("DbTables").Rows.Clear()
+        dtTables.Columns.Add("DbTable", GetType(String))
         For Each oItem As Object In CDb.GetColOfDbTables(True, True, 0, "tblSettings", "~*", "_Tmp*", False)
-            dsForm.Tables("DbTables").Rows.Add(oItem)
+            dtTables.Rows.Add(oItem)
         Next
         dsForm.Tables.Add(CDb.GetColOfReports())
 
@@ -243,8 +243,8 @@ EH:
             sField = ReportField(dtData, BeforeSubstr(sItem, "|", False, 1, True, True, False, 0))
             If sField > "" Then
                 dValue = Val(Replace(CStr(If(drRow Is Nothing, dtData.Compute("SUM(" & Brackets(sField) & ")", sFilter), drRow(sField)) & ""), ",", "."))
-                dMax = Val(Replace(CStr(dtData.Compute("MAX(" & Brackets(sField) & ")", "") & ""), ",", "."))
-                If drRow Is Nothing And sFilter > "" Then dMax = Val(Replace(CStr(dtData.Compute("SUM(" & Brackets(sField) & ")", "") & ""), ",", "."))
+                ' A record's bar is measured against the largest record, a group's against the whole sum.
+                dMax = Val(Replace(CStr(dtData.Compute(IIf(drRow Is Nothing And sFilter > "", "SUM", "MAX") & "(" & Brackets(sField) & ")", "") & ""), ",", "."))
                 iBar += 1
                 sbChart.Append("<tr><td>" & HttpUtility.HtmlEncode(sLabel & " - " & dtData.Columns(sField).Caption) & "</td><td><div class=""ChartBar" & IIf(iBar > 1, CStr(iBar), "") & """ style=""width: " & CInt(IIf(dMax > 0, Max(dValue, 0) / dMax * 300, 0)) & "px;"">&nbsp;</div></td><td align=""right"">" & HttpUtility.HtmlEncode(FormatReportValue(dtData.Columns(sField), dValue)) & "</td></tr>" & vbCrLf)
             End If
