@@ -16,11 +16,9 @@ Public Class OleDbConnection
     Private m_sDataSource As String = ""
 
     Shared Sub New()
-        Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetLike))
-        Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetNow))
-        Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetIIf))
-        For Each oType As Type In {GetType(JetVal), GetType(JetMid), GetType(JetRight)} : Mono.Data.Sqlite.SqliteFunction.RegisterFunction(oType) : Next
-        Mono.Data.Sqlite.SqliteFunction.RegisterFunction(GetType(JetInStr))
+        For Each oType As Type In {GetType(JetLike), GetType(JetNow), GetType(JetIIf), GetType(JetVal), GetType(JetMid), GetType(JetRight), GetType(JetInStr)}
+            Mono.Data.Sqlite.SqliteFunction.RegisterFunction(oType)
+        Next
     End Sub
 
     Public Property ConnectionString As String
