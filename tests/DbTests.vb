@@ -10,10 +10,7 @@ Public Class DbTests
 
     ' An HttpContext with a session whose AccessDb names sDb, as the web service sets it.
     Friend Shared Sub SetSessionDb(ByVal sDb As String)
-        Dim oContext As New System.Web.HttpContext(New System.Web.HttpRequest("", "http://localhost/", ""), New System.Web.HttpResponse(New IO.StringWriter))
-        System.Web.SessionState.SessionStateUtility.AddHttpSessionStateToContext(oContext, New System.Web.SessionState.HttpSessionStateContainer("L10", New System.Web.SessionState.SessionStateItemCollection, New System.Web.HttpStaticObjectsCollection, 20, True, System.Web.HttpCookieMode.UseCookies, System.Web.SessionState.SessionStateMode.InProc, False))
-        System.Web.HttpContext.Current = oContext
-        oContext.Session("AccessDb") = sDb
+        WebContext.NewSession()("AccessDb") = sDb
     End Sub
 
     <Fact>
