@@ -23,9 +23,7 @@ Partial Public Module MApp
             sBody = sBody & "Имя пользователя: " & dr("UserName") & vbCrLf & "Пароль: " & dr("UserPassword") & vbCrLf & vbCrLf
         Next
 
-        sResult = MEmails.SendEmail(sEmail, g_oConfig.EmailAddress, "", "Напоминание пароля", sBody, "",
-                                    g_oConfig.SmtpServer, g_oConfig.SmtpLogin, g_oConfig.SmtpPassword, g_oConfig.SmtpPort,
-                                    IIf(g_oConfig.SmtpUseSsl, "1", "0"), g_oConfig.ProxyServer)
+        sResult = SendEmailByConfig(sEmail, "Напоминание пароля", sBody)
         If sResult Like "ОШИБКА*" Then Return sResult
         Return "Пароль отправлен на адрес " & sEmail & "."
 

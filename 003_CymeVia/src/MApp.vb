@@ -121,9 +121,16 @@ Partial Public Module MApp
         If Not DataTableIsOpen(dt) Then Exit Sub
         For Each dr As DataRow In dt.Rows
             If CStr(dr("UserEmail") & "") > "" Then
-                MEmails.SendEmail(dr("UserEmail"), g_oConfig.EmailAddress, "", "Error: " & sProcedure, sBody, "", g_oConfig.SmtpServer, g_oConfig.SmtpLogin, g_oConfig.SmtpPassword, g_oConfig.SmtpPort)
+                SendEmailByConfig(dr("UserEmail"), "Error: " & sProcedure, sBody)
             End If
         Next
     End Sub
+
+    ''' <summary>Sends a mail from the application's address through the SMTP server of Web.config.</summary>
+    Public Function SendEmailByConfig(ByVal sTo As String, ByVal sSubject As String, ByVal sBody As String) As String
+        Return MEmails.SendEmail(sTo, g_oConfig.EmailAddress, "", sSubject, sBody, "",
+                                 g_oConfig.SmtpServer, g_oConfig.SmtpLogin, g_oConfig.SmtpPassword, g_oConfig.SmtpPort,
+                                 IIf(g_oConfig.SmtpUseSsl, "1", "0"), g_oConfig.ProxyServer)
+    End Function
 
 End Module
