@@ -13,6 +13,13 @@ Public Class StringsTests
         Assert.Equal(2, MStrings.NumberOfSubstr("aaa", "aa"))
         Assert.Equal("AB1", MStrings.GetSubstrByPattern("xxAB1yy", "AB#"))
         Assert.Equal("first", MStrings.BeforeCR("first" & vbLf & "second"))
+        Assert.Equal("a dog sat on the dog", MStrings.ReplaceSubstr("a cat sat on the cat", "cat", "dog"))
+        Assert.Equal("x := 1, y := 2", MStrings.ReplaceSubstr("x = 1, y = 2", "=", ":="))
+        Assert.Equal("IDabc", MStrings.RemovePattern("ID123abc", False, "#"))
+        Assert.Equal("", MStrings.RemoveStartNonNumbers("street"))
+        Dim sHits As String = ""
+        Assert.Equal(2, MStrings.SubstringCount("a,b,c", ",", False, sHits))
+        Assert.Equal("2|4", sHits)
     End Sub
 
 End Class

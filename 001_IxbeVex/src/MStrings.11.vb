@@ -237,7 +237,7 @@ Partial Public Module MStrings
     ' e.g.  SubstringCount(""qwerty \n", ",") = 0
     Function SubstringCount(ByVal sString As String, ByVal sSubstring As String, _
                             Optional ByVal bMatchCase As Boolean = False, _
-                            Optional ByVal vInLine_out As Object = Nothing) As Integer
+                            Optional ByRef vInLine_out As Object = Nothing) As Integer
 
         Dim lSubstr As Integer, lCount As Integer, sLine As String
         ' Empty input returns 0 before Split or InStr run.
@@ -417,8 +417,8 @@ Partial Public Module MStrings
 
         sPattern = ""
         ' When sFind starts or ends with a letter, digit or underscore, a negated Like class is
-        ' added on that side so only whole-word occurrences match. The match then includes that
-        ' border character, which is why the positions below shift by the border flags.
+        ' added on that side so only whole-word occurrences match. The match then includes the
+        ' left border character, which is why the start below shifts by the left border flag.
         If sFind Like "[A-zА-я0-9_]*" Then
             sPattern = "[!A-zА-я0-9_]" & sPattern
             bBorderLeft = True
@@ -436,15 +436,16 @@ Partial Public Module MStrings
             If lPos > 0 Then
                 lFirst = lPos - IIf(bBorderLeft, 0, 1)
                 sPart1 = Left(sString, lFirst)
-                lSecond = lFirst + Len(sFind) + IIf(bBorderRight, 0, 1)
+                lSecond = lFirst + Len(sFind) + 1
                 sPart2 = Mid(sString, lSecond)
                 sString = sPart1 & sReplaceWith & sPart2
+                lPos = lFirst + Len(sReplaceWith)
             Else
                 Exit Do
             End If
             If Not bAll Then Exit Do
-            ' The loop stops after 1000 passes. Each new search starts one past the previous match
-            ' position in the already rewritten string.
+            ' The loop stops after 1000 passes. Each new search starts after the inserted text in
+            ' the already rewritten string.
             iCount = iCount + 1
         Loop While iCount <= 999
         Debug.Assert(iCount < 999)

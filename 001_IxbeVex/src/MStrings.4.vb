@@ -625,7 +625,7 @@ Partial Public Module MStrings
 
         sRes = sString
         'перебираем символы в строке 
-        For i = 1 To Len(sString) - 1
+        For i = 1 To Len(sString)
             sChar = Mid(sString, i, 1)
             If sChar Like "#" Then 'если символ -цифра, то выходим
                 Exit For

@@ -448,7 +448,7 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
        sResult = sString
        lLength = Len(sString)
        ' At most Len(sString) replacements happen, so the loop ends even if sReplaceWith
-       ' recreates the pattern. GetPatternIn is given one past the previous match position in the
+       ' recreates the pattern. GetPatternIn is given the position after the inserted text in the
        ' changed text.
        For lAt = 1 To lLength
            lPositionIn = GetPatternIn(sResult, sPattern, bMatchCase, lPositionIn + 1)
@@ -463,6 +463,7 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
            sResult = Left(sResult, lPositionIn - 1 + iRightIndent) & _
                sReplaceWith & _
                Mid(sTest, lMinLenghtOfSubstring + 1)
+           lPositionIn = lPositionIn - 1 + iRightIndent + Len(sReplaceWith)
            lCount = lCount + 1
            ' An iCount of -1 means no limit other than that one. Because the check follows a
            ' replacement, an iCount of 0 still replaces once.
