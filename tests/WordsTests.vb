@@ -11,6 +11,10 @@ Public Class WordsTests
         Assert.Equal("категория", MWords.Singular("категории"))
         Assert.Equal("записи", MWords.DeclineRusWordRecord(1002))
         Assert.Equal("лет", MWords.DeclineRusWordYears(215))
+        Assert.Equal("brownfox", MWords.GetWholeWord("brownfox jumps", "fox"))
+        Assert.False(MWords.IsCorrectFieldName("Price%"))
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("ru-RU")
+        Assert.Equal("#2023-12-25#", MWords.FindDate("счёт от 25.12.2023"))
     End Sub
 
     <Fact>

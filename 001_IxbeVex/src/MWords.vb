@@ -634,10 +634,7 @@ Public Module MWords
 			End If
 		Next
 
-		If lWordStart = 0 Then
-			GetWholeWord = ""
-			Exit Function
-		End If
+		If lWordStart = 0 Then lWordStart = 1
 
 		' Mid past the end returns "", which the Else branch uses to mark the end of the string.
 		For i = lWordEnd To 32766
@@ -1473,24 +1470,24 @@ Public Module MWords
 					' These patterns contain spaces, so they can match only when sCharToSplitBy is
 					' not a space, for example when splitting on commas. The month name is read
 					' from the third character on, and the day from the first two characters,
-					' trimmed. The result is month/day/year.
+					' trimmed. The result is day/month/year.
 					If LikesAny(a_sWord(lIterator), True, "# ?*? 20##", "## ?*? 20##") Then
-						FindDate = GetMonthNumberByName(Mid(a_sWord(lIterator), 3)) & _
-									"/" & Trim(Left(a_sWord(lIterator), 2)) & "/" & Right(a_sWord(lIterator), 4)
+						FindDate = Trim(Left(a_sWord(lIterator), 2)) & "/" & _
+									GetMonthNumberByName(Mid(a_sWord(lIterator), 3)) & "/" & Right(a_sWord(lIterator), 4)
 					ElseIf LikesAny(a_sWord(lIterator), True, "##.##.20##", "#.##.20##", "##-##-20##", "#-##-20##") Then
 						lTemp = CInt(RemoveNonNumbers(Left(a_sWord(lIterator), 2), "", "", "", "", "", ""))
 						lTemp2 = CInt(RemoveNonNumbers(Mid(a_sWord(lIterator), 3, 3), "", "", "", "", "", ""))
 						' The first number comes from the first two characters and the second from
 						' characters 3 to 5, with separators dropped. A value over 12 can only be
 						' the day, which settles the order. When neither is over 12, the text is
-						' read as day then month. Examples: "25.12.2023" gives "12/25/2023",
-						' "12.25.2023" gives "12/25/2023", and "03.04.2024" gives "4/3/2024".
+						' read as day then month. Examples: "25.12.2023" gives "25/12/2023",
+						' "12.25.2023" gives "25/12/2023", and "03.04.2024" gives "3/4/2024".
 						If lTemp > 12 And lTemp <= 31 And lTemp2 > 0 And lTemp2 <= 12 Then
-							FindDate = lTemp2 & "/" & lTemp & "/" & Right(a_sWord(lIterator), 4)
-						ElseIf lTemp2 > 12 And lTemp2 <= 31 And lTemp > 0 And lTemp <= 12 Then
 							FindDate = lTemp & "/" & lTemp2 & "/" & Right(a_sWord(lIterator), 4)
-						Else
+						ElseIf lTemp2 > 12 And lTemp2 <= 31 And lTemp > 0 And lTemp <= 12 Then
 							FindDate = lTemp2 & "/" & lTemp & "/" & Right(a_sWord(lIterator), 4)
+						Else
+							FindDate = lTemp & "/" & lTemp2 & "/" & Right(a_sWord(lIterator), 4)
 						End If
 					ElseIf LikesAny(a_sWord(lIterator), True, "##:##") Then
 						' A bare "hh:mm" word is taken as a time on today's date.
@@ -2220,7 +2217,7 @@ Public Module MWords
             If Not sExp Like "#*" Then    '-- Обходим запись select * from table (sname)
                 If Not sExp Like "[tq][bd][lf]*" Then
                     '-- Исключаем выражения, содержащие скобки, точку, запятую и т.д.
-                    For lIterator = 1 To Len(sExp) - 1
+                    For lIterator = 1 To Len(sExp)
                         sOne = Mid(sExp, lIterator, 1)
                         If IsEngChar(sOne) Then
                             Debug.Assert(True)
