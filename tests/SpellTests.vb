@@ -16,6 +16,14 @@ Public Class SpellTests
         Assert.Equal("abc", MSpell.ProcessEndings("abcdef", "_LEFT3"))
         Dim sSpelled As String = MSpell.ProcessEndings("1234,50", "_SPELL")
         Assert.StartsWith("Одна тысяча двести тридцать четыре рубля 50 копеек", sSpelled)
+        Assert.Equal("Пять рублей 12 копеек", MSpell.ProcessEndings("5.12", "_SPELL"))
+        Assert.Equal("00 копеек", MSpell.ProcessEndings("123", "_SPELLMONEYDEC"))
+        Dim sEnding As String = ""
+        Assert.True(MSpell.HasStandardEnding("Sum_SPELL", sEnding))
+        Assert.Equal("SPELL", sEnding)
+        sEnding = ""
+        Assert.Equal("Sum", MSpell.RemoveStandardEnding("Sum_SPELL", sEnding))
+        Assert.Equal("SPELL", sEnding)
     End Sub
 
     <Fact>

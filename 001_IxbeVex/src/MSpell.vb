@@ -142,7 +142,7 @@ Public Function GetStandardEnding(ByVal sFieldWithEnding As String) As String
 
 End Function
 
-Public Function HasStandardEnding(ByVal sFieldWithEnding As String, Optional ByVal sEnding_out As String = "") As Boolean
+Public Function HasStandardEnding(ByVal sFieldWithEnding As String, Optional ByRef sEnding_out As String = "") As Boolean
     On Error Resume Next
 
     sEnding_out = ""
@@ -152,7 +152,7 @@ Public Function HasStandardEnding(ByVal sFieldWithEnding As String, Optional ByV
 
 End Function
 
-Public Function RemoveStandardEnding(ByVal sFieldWithEnding As String, Optional ByVal sEnding_out As String = "") As String
+Public Function RemoveStandardEnding(ByVal sFieldWithEnding As String, Optional ByRef sEnding_out As String = "") As String
     On Error Resume Next
 
     sEnding_out = ""
@@ -373,9 +373,9 @@ Private Function SpellNumber(sAmount As String, _
     End If
 
     ' The fraction stays as digits, not words. Its word form follows the last digit: 1 takes the
-    ' first form, 2-4 the second, anything else the third.
+    ' first form, 2-4 the second, anything else, and 11-19, the third.
     If bShowZeroKopecks = True Then
-        If sFract = "0" Or sFract = "00" Then
+        If sFract = "0" Or sFract = "00" Or sFract Like "1#" Then
             sFract = sFract & " " & asCurrencyLevel2(2)
         Else
             sLastChar = Right(sFract, 1)
@@ -703,7 +703,7 @@ Public Function ProcessEndings(vAmountOrOther As Object, Optional sEndingType As
         Case "SPELLMONEYDEC"
             ' The integer part is replaced by zero so that only the fraction and its currency word
             ' are produced.
-            sAmount = "0," & AfterAnySubstrRev(sAmount, True, ",", ".")
+            sAmount = "0," & AfterSubstrRev(Replace(sAmount, ".", ","), ",")
             ProcessEndings = SpellNumber(sAmount, True, True, "", sFractCurrency, _
                                          sCurrencyLevel1, sCurrencyLevel2, sSpellMale, sSpellFemale, sSpellNumerals, sSpellThousands, sSpellMillions, sSpellBillions, False)
 
