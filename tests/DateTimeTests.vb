@@ -11,6 +11,7 @@ Public Class DateTimeTests
         Assert.False(MDateTime.MyIsDate("-5"))
         Assert.Equal(3, MDateTime.GetMonthNumberByName("Март"))
         Assert.Equal(5, MDateTime.GetMonthNumberByName("May"))
+        Assert.Equal(5, MDateTime.GetMonthNumberByName("мая"))
         Assert.Equal(-1, MDateTime.GetMonthNumberByName("xyz"))
         Assert.Equal(7, MDateTime.GetWeekDayNumberByName("Воскресенье"))
         Assert.Equal("с 15.03.2024 по 01.04.2024", MDateTime.ChangeDateFormatsInText("с #2024-03-15# по #2024-04-01#"))

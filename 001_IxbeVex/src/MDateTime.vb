@@ -343,7 +343,7 @@ Public Module MDateTime
                 Case "апр", "apr", "ap"
                     GetMonthNumberByName = 4
                     Exit Function
-                Case "май", "may"
+                Case "май", "мая", "may"
                     GetMonthNumberByName = 5
                 Case "июн", "jun"
                     GetMonthNumberByName = 6
