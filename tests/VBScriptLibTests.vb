@@ -4,6 +4,8 @@ Public Class VBScriptLibTests
     Public Sub L8_ExpressionsAndCalls()
         Assert.True(MVBScript.CompareLogicalLine("If 5 > 3 And 'a' = 'a' Then"))
         Assert.False(MVBScript.CompareLogicalLine("If 2 >= 3 Or Not 1 = 1 Then"))
+        Assert.True(MVBScript.CompareLogicalLine("If 2 + 3 = 5 Then", New Dictionary(Of String, String)))
+        Assert.Equal("abcd", MVBScript.TryRemoveSimpleConcatenations("""ab"" & ""cd"""))
         Assert.Equal("ab", MVBScript.ConsiderConcatenations("'a' & 'b'"))
         Assert.Equal("x", MVBScript.MyCallByNameStandardVbaFunction("trim", " x "))
         Assert.Equal("A", MVBScript.MyCallByNameStandardVbaFunction("CHR", "65"))

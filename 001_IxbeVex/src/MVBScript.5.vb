@@ -140,6 +140,7 @@ Partial Public Module MVBScript
             End If
         ElseIf bIsExpression Then
             If bContainsMathOperator Then
+                oEvalResult = EvalVbConstant(PrepareCodeSideForCompare)
                 If CStr(oEvalResult) > "" And Not CStr(oEvalResult) = PrepareCodeSideForCompare Then
                     PrepareCodeSideForCompare = CStr(oEvalResult)
                 Else
@@ -354,7 +355,7 @@ Partial Public Module MVBScript
             End If
         End If
 
-        sCodeLineRetVal = sCodeLine
+        sCodeLineRetVal = IIf(bHasSimplifications, sCodeLineRetVal, sCodeLine)
         ' # matches exactly one digit, so "a" & 7 & "b" becomes "a7b". The ## and ### patterns
         ' below cover two and three digits. Longer numbers match none of them.
         sSearchQuotsConcat2QuotsAndStringBetween = "*" & sQuoteOrAp & " " & sConcatChar & " # " & sConcatChar & " " & sQuoteOrAp & "*"
