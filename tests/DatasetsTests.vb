@@ -9,6 +9,13 @@ Public Class DatasetsTests
         MDatasets.SetFieldValue(dt, "Name", "Vera", 1)
         Assert.Equal("1|Anna" & vbCr & "2|Vera", MDatasets.GetFullStringByDataTable(dt))
         Assert.Equal("Anna", MDatasets.FindInDataTable(dt, "ID", "1")("Name"))
+        Dim dtNums As New DataTable()
+        dtNums.Columns.Add("SettingName") : dtNums.Columns.Add("SettingValue", GetType(Integer))
+        dtNums.Rows.Add("PageSize", 25)
+        Assert.Equal(25, MDatasets.FindValue(dtNums, "PageSize", "none"))
+        Dim col As New Collection() From {New System.Web.UI.WebControls.ListItem("a", "1")}
+        Assert.True(MArraysAndCollections.ItemExists(col, "1", "Value"))
+        Assert.False(MArraysAndCollections.ItemExists(col, "1", "NoSuchProperty"))
         Assert.True(MDatasets.NumericFieldType("Int32"))
         Assert.False(MDatasets.NumericFieldType("Boolean"))
         Assert.Equal({"a", "'b,c'", "d"}, MArraysAndCollections.MySplitEx("a, 'b,c', d", ","))

@@ -21,8 +21,8 @@ Public Module MArraysAndCollections
 
         For Each oItem In oCollection
             ' Both sides are compared as strings, so a numeric property matches its text form.
-            If CStr(CallByName(oItem, sPropName, vbGet)) = sPropValue Then
-                ItemExists = True
+            ItemExists = (CStr(CallByName(oItem, sPropName, vbGet)) = sPropValue)
+            If ItemExists Then
                 Exit Function
             End If
         Next

@@ -861,7 +861,7 @@ ERM:
         End If
         If IsDBNull(oRes) Then
             oRes = oDefault
-        ElseIf oRes = "" Then
+        ElseIf CStr(oRes) = "" Then
             oRes = oDefault
         End If
         Return oRes
