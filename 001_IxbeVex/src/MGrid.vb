@@ -752,7 +752,6 @@ Public Module MGrid
             ' DataGrid, hence two levels up.
             Dim gObj As System.Web.UI.WebControls.DataGrid = eObj.Parent.Parent
             sCellValue = GetCellValue(gObj, e.Cells(iColIndex))
-            eObj.Parent.Parent = gObj
             oCellObj = sCellValue
         ElseIf sType = "DataRow" Then
             '---27may2007
