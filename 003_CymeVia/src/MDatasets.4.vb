@@ -71,7 +71,7 @@ Partial Public Module MDatasets
 
         If sGridColVisible = "" Then
             sGridColVisible = GetFieldsFullStringByDbTable(sDbTable, ";")
-            sGridColVisible = Replace(sGridColVisible, ";", "=1;")
+            sGridColVisible = Replace(sGridColVisible, ";", "=1;") & "=1"
         End If
 
         sGridColProperties = CDb.ReadDbSetting(sGridID, "", Nothing, Nothing, False, False, False)
