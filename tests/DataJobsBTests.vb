@@ -99,8 +99,11 @@ Public Class DataJobsBTests
         ' A record is read, changed and saved, copied, deleted.
         ds = CymeVia.CService1.GetDetailedRecord("tblOrders", "ID", "2", "", True)
         ds.Tables("tblOrders").Rows(0)("Amount") = 300
+        ds.Tables("tblOrders").Rows(0)("OrderDate") = #6/7/2025#
         CymeVia.CService1.UpdateByDataset(ds)
         Assert.Equal(300.0, Scalar("SELECT Amount FROM tblOrders WHERE ID = 2"))
+        Assert.Equal(#6/7/2025#, Scalar("SELECT OrderDate FROM tblOrders WHERE ID = 2"))
+        Assert.Equal(2, CymeVia.CService1.GetDetailedRecord("tblOrders", "ID", "2", "", True).Tables("tblOrders").Rows(0)("Ordinal"))
         CymeVia.CService1.Duplicate("tblOrders", "ID", "2", "1")
         Assert.Equal("Заказ 2", Scalar("SELECT OrderName FROM tblOrders WHERE ID = 4"))
         CymeVia.CService1.DeleteRecord("tblOrders", "ID", "3")

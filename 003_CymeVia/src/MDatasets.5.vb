@@ -147,7 +147,7 @@ Partial Public Module MDatasets
                             If sFormat > "" Then
                                 DefaultValue = MyFormat(xTbl.Rows(0)(i), sFormat)
                             Else
-                                PropValue = xTbl.Rows(0)(i)
+                                DefaultValue = xTbl.Rows(0)(i)
                             End If
                         End If
                         '--------------------------------------------------
@@ -272,7 +272,7 @@ Partial Public Module MDatasets
                             If sFormat > "" Then
                                 DefaultValue = MyFormat(xTbl.Rows(0)(i), sFormat)
                             Else
-                                PropValue = xTbl.Rows(0)(i)
+                                DefaultValue = xTbl.Rows(0)(i)
                             End If
                         End If
 
