@@ -12,6 +12,12 @@ Public Class ImportExportTests
 
         Assert.Equal("Импорт успешно завершен. Всего было добавлено записей: 2", CymeVia.CService1.DoImport(sFile, dsImport.Tables("Mapping"), "tblClients", "", False))
         Assert.Equal(1000.0, CDbl(CymeVia.CService1.ExecSqlQuery("SELECT SUM(Amount) FROM tblClients WHERE City = 'Омск'")))
+
+        ' A second file in the same session; with bUpdate a row whose "Клиент" is in the table updates it.
+        IO.File.WriteAllText(sFile, "Клиент;Сумма" & vbCrLf & "ИП Петров;900" & vbCrLf & "ООО ""Новый"";100" & vbCrLf, Text.Encoding.GetEncoding(1251))
+        dsImport = CymeVia.CService1.ReadImportFile("1", sFile, True, ";", "tblClients")
+        Assert.Equal("Импорт успешно завершен. Всего было добавлено записей: 1", CymeVia.CService1.DoImport(sFile, dsImport.Tables("Mapping"), "tblClients", "Клиент", True))
+        Assert.Equal("1|900|Омск", String.Join("|", CymeVia.CService1.GetDataTableBySql("SELECT COUNT(*), SUM(Amount), MAX(City) FROM tblClients WHERE ClientName = 'ИП Петров'", "1").Rows(0).ItemArray))
     End Sub
 
     <Fact>

@@ -165,6 +165,7 @@ Public Module MImport
         Dim i As Integer, j As Integer
         Dim nTotalAdded As Integer
         Dim bEmptyTable As Boolean = (ndtTargetTable.Rows.Count = 0)
+        Dim oCmd As OleDbCommand, drFound As DataRow, drRow As DataRow
 
         If Not ndtTmpImport Is Nothing Then
 
@@ -184,9 +185,8 @@ Public Module MImport
                 sValuesList = ""
                 nRows = 0
 
-                If Not bUpdate Then
-
-                End If
+                drFound = Nothing
+                oCmd = New OleDbCommand("", CDb.Con)
 
                 For i = 0 To ndtTargetTable.Columns.Count - 1
 
@@ -214,9 +214,16 @@ Public Module MImport
                             oValue = ndtTmpImport.Rows(j)(sTargetField)
                             sValueType = ndtTargetTable.Columns(i).DataType.Name
 
+                            If bUpdate And sImportField = sKeyFieldName Then
+                                For Each drRow In ndtTargetTable.Rows
+                                    If drRow(sImportField) & "" = oValue & "" Then drFound = drRow
+                                Next
+                            End If
+
                             If StringFieldType(sValueType) Then
 
                                 sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & Quotes(oValue, , , True)
+                                oCmd.Parameters.AddWithValue(sImportField, oValue)
 
                             Else
 
@@ -232,6 +239,7 @@ Public Module MImport
                                         sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & oValue
 
                                     End If
+                                    oCmd.Parameters.AddWithValue(sImportField, IIf(IsNumeric(oValue), oValue, DBNull.Value))
 
                                 ElseIf sValueType = "Boolean" Then
 
@@ -241,6 +249,7 @@ Public Module MImport
                                         If oValue = "Нет" Then oValue = False
 
                                         sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & Abs(CInt(oValue))
+                                        oCmd.Parameters.AddWithValue(sImportField, Abs(CInt(oValue)))
 
                                     End If
 
@@ -249,6 +258,7 @@ Public Module MImport
                                     If oValue <> "" Then
 
                                         sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & Surround(CStr(MyCDate(CStr(oValue))), sValueType, "NULL", True, True)
+                                        oCmd.Parameters.AddWithValue(sImportField, MyCDate(CStr(oValue)))
 
                                     End If
 
@@ -265,6 +275,14 @@ Public Module MImport
                     End If
 
                 Next
+
+                ' With bUpdate, a row whose key field value is already in the table updates that record.
+                If Not drFound Is Nothing Then
+                    oCmd.CommandText = "UPDATE " & Brackets(sDbTable) & " SET " & String.Join(", ", oCmd.Parameters.Cast(Of OleDbParameter).Select(Function(p) Brackets(p.ParameterName) & " = ?")) & " WHERE " & Brackets(sKeyFieldName) & " = ?"
+                    oCmd.Parameters.AddWithValue(sKeyFieldName, drFound(sKeyFieldName))
+                    oCmd.ExecuteNonQuery()
+                    Continue For
+                End If
 
                 sSql = "INSERT INTO " & Brackets(sDbTable) & " (" & sFieldsList & ") VALUES (" & sValuesList & ")"
 
@@ -337,7 +355,7 @@ EH:
 
                     j = UBound(asLine)
 
-                    If CDb.DbTableExists(sDbTable, False) Then
+                    If CDb.DbTableExists(sDbTable, True) Then
 
                         ExecSqlQuery("DELETE FROM " & Brackets(sDbTable))
                         CDb.DropTableOrView(sDbTable, False)
