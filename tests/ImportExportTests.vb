@@ -103,6 +103,13 @@ Public Class ImportExportTests
         dsForm = CymeVia.CService1.GetFormExportByTemplate("tblClients", "Excel", ".xlsx", "3", "1")
         sFile = CymeVia.CService1.ExportToExcelByTemplate("1", "tblClients", "3", IO.Path.GetFileName(dsForm.ExtendedProperties("Template")), dsForm.ExtendedProperties("FileOrFolder"), True, False, False)
         Assert.Equal(ExcelCells(sFile), "Клиент|АО ""Северный ветер""|Город|Санкт-Петербург|Сумма|98000")
+
+        ' A cell with text and two fields keeps its text and gets both values.
+        Dim oBook As Excel.Workbook = New Excel.Application().Workbooks.Add()
+        oBook.Worksheets(1).Cells(1, 1).Value = "Клиент [ClientName] из [City]"
+        oBook.SaveAs(IO.Path.Combine(IO.Path.GetDirectoryName(dsForm.ExtendedProperties("Template")), "text.xlsx"))
+        sFile = CymeVia.CService1.ExportToExcelByTemplate("1", "tblClients", "2", "text.xlsx", "text2.xlsx", True, False, False)
+        Assert.Equal("Клиент ИП Иванов И.И. из Казань", ExcelCells(sFile))
     End Sub
 
     <Fact>

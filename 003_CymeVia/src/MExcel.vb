@@ -227,7 +227,7 @@ L2:
             If sField = "" Then sField = IxbeVex.MDatasets.GetExistingField(dsData, sBookmark)
             If sField = "" AndAlso CDb.GetFieldCaption(sDbTable, sBookmark, False) > "" Then sField = sBookmark
             If sField = "" And Not EndsWith(sBookmark, "Calc", False) Then sField = IxbeVex.MDatasets.GetExistingField(dsData, sBookmark & "Calc")
-            If sField > "" Then bResult = InsertIntoExcelRange(oExcelApp, oExcelSheet, oRange, dsData, sField, Nothing, False, "", bSpellNumber)
+            If sField > "" Then bResult = InsertIntoExcelRange(oExcelApp, oExcelSheet, oRange, dsData, sField, Nothing, bManyBookmarksInCell, sBookmark, bSpellNumber)
             If sField = "" Then
                 sConstant = CDb.GetGlobalConstant(sBookmark, "", False, "", "", Nothing, Nothing)
                 If sConstant > "" Then
