@@ -445,9 +445,9 @@ L2:
         sFile = sTableCaption & ".csv"
         sFolder = GetDocumentsFolder()
         sTargetFile = BuildPath(sFolder, sFile)
-        bAddFieldsHeaders = CBool(CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsFooters", "1", Nothing, Nothing, False, False, False))
+        bAddFieldsHeaders = CBool(CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsHeaders", "1", Nothing, Nothing, False, False, False))
         bAddFieldsFooters = CBool(CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsFooters", "0", Nothing, Nothing, False, False, False))
-        sDelimiter = CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsFooters", ";", Nothing, Nothing, False, False, False)
+        sDelimiter = CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.Delimiter", ";", Nothing, Nothing, False, False, False)
 
         dsA.ExtendedProperties.Add("TableCaption", sTableCaption)
         dsA.ExtendedProperties.Add("TargetFile", sTargetFile)
