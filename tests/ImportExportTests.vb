@@ -50,6 +50,13 @@ Public Class ImportExportTests
         Dim sRtf As String = IO.File.ReadAllText(sFile, Text.Encoding.GetEncoding(1251))
         Assert.Contains("ИП Иванов И.И.", sRtf)
         Assert.Contains("Город: Казань", sRtf)
+
+        ' Each record of order 1's sub table "Позиции заказа" goes into a file of its own.
+        Dim sItems As String = IO.Path.Combine(IO.Path.GetDirectoryName(sTemplate), "items.rtf")
+        IO.File.WriteAllText(sItems, "{\rtf1\ansi [ItemName]: [Qty]\par }", Text.Encoding.GetEncoding(1251))
+        Dim asFiles() As String = Split(CymeVia.CService1.ExportToRtf("1", "tblOrders", "1", sItems, "", True, False, False, "", True, "Позиции заказа", False), ", ")
+        Assert.EndsWith("_ID_2.rtf", asFiles(1))
+        Assert.Contains("Ручки: 5", IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(sFile), asFiles(1)), Text.Encoding.GetEncoding(1251)))
     End Sub
 
     <Fact>

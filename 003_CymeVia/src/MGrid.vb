@@ -27,7 +27,7 @@ Module MGrid
         sDbTable = CStr(HttpContext.Current.Session("DbTable"))
         sDbTable = CStr(HttpContext.Current.Session("Active"))
         sMainTabs = CStr(HttpContext.Current.Session("MainTabs"))
-        sTabs = CStr(HttpContext.Current.Session(sDbTable & ".SubTables"))
+        sTabs = CDb.GetSubTables(CStr(HttpContext.Current.Session("UserIdOrRole")), sDbTable)
         sUserIdOrRole = CStr(HttpContext.Current.Session("UserIdOrRole"))
 
         'Try to find necessary MyGrid for different variants of param frmTableOrMain

@@ -104,7 +104,7 @@ Public Module MRtf
         Dim sSaveFileNameInField As String = GetDicItem(dicSettings, sUserIdOrRole & "." & sDbTable & ".ExportToRtf.SaveFileNameInField", "")
         Dim sInTable As String = CDb.ReadDbSetting(CDb.UserIdentifier() & "." & sDbTable & ".ExportToRtf.InTable", "", Nothing, Nothing, True, False, False)
         Dim bAllRecords As Boolean = GetDicItem(dicSettings, sUserIdOrRole & "." & sDbTable & ".ExportToRtf.AllRecords", "0")
-        Dim sSubTables As String = CType(HttpContext.Current.Session(sDbTable & ".SubTables"), String)
+        Dim sSubTables As String = CDb.GetSubTables(sUserIdOrRole, sDbTable)
         Dim asSubTables() As String = Split(sSubTables, "~")
         Dim sSubTableCaptions As String = "~" & HttpContext.Current.Session(sDbTable & ".TableCaption")
         Dim i As Integer
@@ -177,7 +177,7 @@ Public Module MRtf
 
             sInTable = CDb.GetDbTableByCaption(sVbTable, False, Nothing)
 
-            Dim sSubTables As String = CType(HttpContext.Current.Session(sDbTable & ".SubTables"), String)
+            Dim sSubTables As String = CDb.GetSubTables(sUserIdOrRole, sDbTable)
             Dim sTableFields As String = AfterAndBeforeSubstr(sSubTables, sInTable, "~", True, False, False, True, 1, "")
             Dim asArray() As String = Split(sTableFields, "|")
 
