@@ -125,8 +125,7 @@ Partial Public Class CDb
             oAdapter.Fill(dtParentRecord)
         Else
             ' A passed dataset must hold the parent record under sDbTable. Its first column is the
-            ' key used by FindInDataTable below. Without a dataset there is no parent row, and the
-            ' master field value stays "".
+            ' key used by FindInDataTable below.
             dtParentRecord = dsResult.Tables(sDbTable)
             sKeyFieldParentValue = dtParentRecord.Columns(0).ColumnName
         End If
