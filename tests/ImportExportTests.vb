@@ -12,6 +12,12 @@ Public Class ImportExportTests
 
         Assert.Equal("Импорт успешно завершен. Всего было добавлено записей: 2", CymeVia.CService1.DoImport(sFile, dsImport.Tables("Mapping"), "tblClients", "", False))
         Assert.Equal(1000.0, CDbl(CymeVia.CService1.ExecSqlQuery("SELECT SUM(Amount) FROM tblClients WHERE City = 'Омск'")))
+
+        ' A second file in the same session; with bUpdate a row whose "Клиент" is in the table updates it.
+        IO.File.WriteAllText(sFile, "Клиент;Сумма" & vbCrLf & "ИП Петров;900" & vbCrLf & "ООО ""Новый"";100" & vbCrLf, Text.Encoding.GetEncoding(1251))
+        dsImport = CymeVia.CService1.ReadImportFile("1", sFile, True, ";", "tblClients")
+        Assert.Equal("Импорт успешно завершен. Всего было добавлено записей: 1", CymeVia.CService1.DoImport(sFile, dsImport.Tables("Mapping"), "tblClients", "Клиент", True))
+        Assert.Equal("1|900|Омск", String.Join("|", CymeVia.CService1.GetDataTableBySql("SELECT COUNT(*), SUM(Amount), MAX(City) FROM tblClients WHERE ClientName = 'ИП Петров'", "1").Rows(0).ItemArray))
     End Sub
 
     <Fact>
@@ -44,6 +50,13 @@ Public Class ImportExportTests
         Dim sRtf As String = IO.File.ReadAllText(sFile, Text.Encoding.GetEncoding(1251))
         Assert.Contains("ИП Иванов И.И.", sRtf)
         Assert.Contains("Город: Казань", sRtf)
+
+        ' Each record of order 1's sub table "Позиции заказа" goes into a file of its own.
+        Dim sItems As String = IO.Path.Combine(IO.Path.GetDirectoryName(sTemplate), "items.rtf")
+        IO.File.WriteAllText(sItems, "{\rtf1\ansi [ItemName]: [Qty]\par }", Text.Encoding.GetEncoding(1251))
+        Dim asFiles() As String = Split(CymeVia.CService1.ExportToRtf("1", "tblOrders", "1", sItems, "", True, False, False, "", True, "Позиции заказа", False), ", ")
+        Assert.EndsWith("_ID_2.rtf", asFiles(1))
+        Assert.Contains("Ручки: 5", IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(sFile), asFiles(1)), Text.Encoding.GetEncoding(1251)))
     End Sub
 
     <Fact>
@@ -97,6 +110,13 @@ Public Class ImportExportTests
         dsForm = CymeVia.CService1.GetFormExportByTemplate("tblClients", "Excel", ".xlsx", "3", "1")
         sFile = CymeVia.CService1.ExportToExcelByTemplate("1", "tblClients", "3", IO.Path.GetFileName(dsForm.ExtendedProperties("Template")), dsForm.ExtendedProperties("FileOrFolder"), True, False, False)
         Assert.Equal(ExcelCells(sFile), "Клиент|АО ""Северный ветер""|Город|Санкт-Петербург|Сумма|98000")
+
+        ' A cell with text and two fields keeps its text and gets both values.
+        Dim oBook As Excel.Workbook = New Excel.Application().Workbooks.Add()
+        oBook.Worksheets(1).Cells(1, 1).Value = "Клиент [ClientName] из [City]"
+        oBook.SaveAs(IO.Path.Combine(IO.Path.GetDirectoryName(dsForm.ExtendedProperties("Template")), "text.xlsx"))
+        sFile = CymeVia.CService1.ExportToExcelByTemplate("1", "tblClients", "2", "text.xlsx", "text2.xlsx", True, False, False)
+        Assert.Equal("Клиент ИП Иванов И.И. из Казань", ExcelCells(sFile))
     End Sub
 
     <Fact>

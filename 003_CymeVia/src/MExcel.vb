@@ -227,7 +227,7 @@ L2:
             If sField = "" Then sField = IxbeVex.MDatasets.GetExistingField(dsData, sBookmark)
             If sField = "" AndAlso CDb.GetFieldCaption(sDbTable, sBookmark, False) > "" Then sField = sBookmark
             If sField = "" And Not EndsWith(sBookmark, "Calc", False) Then sField = IxbeVex.MDatasets.GetExistingField(dsData, sBookmark & "Calc")
-            If sField > "" Then bResult = InsertIntoExcelRange(oExcelApp, oExcelSheet, oRange, dsData, sField, Nothing, False, "", bSpellNumber)
+            If sField > "" Then bResult = InsertIntoExcelRange(oExcelApp, oExcelSheet, oRange, dsData, sField, Nothing, bManyBookmarksInCell, sBookmark, bSpellNumber)
             If sField = "" Then
                 sConstant = CDb.GetGlobalConstant(sBookmark, "", False, "", "", Nothing, Nothing)
                 If sConstant > "" Then
@@ -445,9 +445,9 @@ L2:
         sFile = sTableCaption & ".csv"
         sFolder = GetDocumentsFolder()
         sTargetFile = BuildPath(sFolder, sFile)
-        bAddFieldsHeaders = CBool(CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsFooters", "1", Nothing, Nothing, False, False, False))
+        bAddFieldsHeaders = CBool(CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsHeaders", "1", Nothing, Nothing, False, False, False))
         bAddFieldsFooters = CBool(CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsFooters", "0", Nothing, Nothing, False, False, False))
-        sDelimiter = CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.FieldsFooters", ";", Nothing, Nothing, False, False, False)
+        sDelimiter = CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToCsv.Delimiter", ";", Nothing, Nothing, False, False, False)
 
         dsA.ExtendedProperties.Add("TableCaption", sTableCaption)
         dsA.ExtendedProperties.Add("TargetFile", sTargetFile)
