@@ -87,6 +87,12 @@ Public Class MailTests
         Assert.Contains("Срок оплаты завтра", sMail)
         ' Neither an address nor a message: nothing is sent.
         Assert.StartsWith("ОШИБКА: Адрес получателя", CymeVia.CService1.ParseEmailInfoAndSend("EmailTo: Subject: Напоминание", "1"))
+        ' A template without an attachment, to every row and to the first row: each mail once, filled in.
+        CymeVia.CService1.ExecSqlQuery("INSERT INTO tblEmailsTemplates (EmailSubject, EmailBody, EmailAttachement, EmailFrom) VALUES ('Счёт', 'Уважаемый [UserName]', '', 'service@localhost')")
+        Assert.Equal("1|admin@localhost", CymeVia.CService1.ParseEmailInfoAndSend("TemplateID:=1, ForAll:=1, InTable:=tblUsers", "1"))
+        Assert.Equal("1|admin@localhost", CymeVia.CService1.ParseEmailInfoAndSend("TemplateID:=1, ForAll:=0, InTable:=tblUsers", "1"))
+        Assert.All(Mails("admin@localhost"), Sub(m) Assert.DoesNotContain("[UserName]", m))
+        Assert.Equal(2, Mails("admin@localhost").Count)
     End Sub
 
     <Fact>

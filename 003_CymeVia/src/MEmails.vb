@@ -265,7 +265,7 @@ Module MEmails
                         End If
 
                         sResult = SendEmail(sEmailTo, sEmailFrom, sEmailFrom, sSubjectNow, sBodyNow, sAttachmentNow)
-                        If sResult = "1" Then
+                        If BeforeSubstr(sResult, "|") = "1" Then
                             iSentCount = iSentCount + 1
                             sEmailSentTo = sEmailSentTo & IIf(sEmailSentTo > "", ", ", "") & sEmailTo
                         ElseIf sResult Like "ОШИБКА*" Then
@@ -322,7 +322,7 @@ Module MEmails
                     End If
 
                     sResult = SendEmail(sEmailTo, sEmailFrom, sEmailFrom, sSubjectNow, sBodyNow, sAttachmentNow)
-                    If sResult = "1" Then
+                    If BeforeSubstr(sResult, "|") = "1" Then
                         iSentCount = iSentCount + 1
                         sEmailSentTo = sEmailSentTo & IIf(sEmailSentTo > "", ", ", "") & sEmailTo
                         Return iSentCount & "|" & sEmailSentTo
@@ -587,7 +587,7 @@ Embed929282:
             End If
         Else
             bFileExists = FileExists(sAttachmentNow)
-            If bFileExists = False Then
+            If bFileExists = False And sAttachmentNow > "" Then
                 System.Diagnostics.Debug.Assert(Day(Now) = 25)
                 Return "ОШИБКА: Указанный файл вложения не найден " & sAttachmentNow
             End If
