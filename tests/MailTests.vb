@@ -157,8 +157,10 @@ Public Class MailTests
     Public Sub S16_SendSms_SendsByGetAndBySms16Post()
         Using oGateway As New SmsGateway("http://127.0.0.1:2526/")
             ServiceHost.StartNew()
-            CymeVia.CService1.SendSms("8 (999) 000-00-02", "ProstorSMS", "Привет", "", "", "", "", "", "", "", "", "", "1")
+            Assert.Equal("1001=accepted", CymeVia.CService1.SendSms("8 (999) 000-00-02", "ProstorSMS", "Привет", "", "", "", "", "", "", "", "", "", "1"))
             Assert.Equal("79990000002", oGateway.Received.Single().Phone)
+            ' The gateway's refusal is the answer too.
+            Assert.Equal("error: no text", CymeVia.CService1.SendSms("79990000004", "ProstorSMS", "", "", "", "", "", "", "", "", "", "", "1"))
             CymeVia.CService1.SendSms("79990000003", "Shop", "Пакет", "sms16.ru", "HTTP POST", "", "", "", "", "", "", "", "1")
             Assert.Equal(2, oGateway.Received.Count)
             Assert.Equal("79990000003", oGateway.Received(1).Phone)

@@ -123,6 +123,7 @@ Module MSms
                     End If
                 End If
 
+                SendSms = sResult
                 If sUpdateAfterSendFullString > "" And Not sResult Like "ОШИБКА*" Then
                     Dim s1, s2, sParamToUpdate As String
                     s1 = BeforeSubstr(sUpdateAfterSendFullString, "|", False, 1, True, True, False, 0)
