@@ -172,6 +172,8 @@ Public Class DataJobsBTests
         Assert.Equal(500.0, Scalar("SELECT Amount FROM tblOrders WHERE ID = 2"))
         Assert.Equal("Не задана команда SQL для выполнения функции ExecuteSQL.", CymeVia.CService1.ExecSqlQuery(""))
         CymeVia.CService1.ExecuteProcedure("ArchiveSmallOrders")
+        CymeVia.CService1.ExecSqlQuery("INSERT INTO tblProcedures (ProcedureName, ProcedureType, ProcedureCode) VALUES ('CountOrders', 'SQL', 'SELECT COUNT(*) FROM tblOrders')")
+        Assert.Equal("3", CStr(CymeVia.CService1.ExecuteProcedure("CountOrders")))
         Assert.Equal("Иванов;Петров;Архив", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
         Assert.Null(CymeVia.CService1.ExecuteProcedure("NoSuchProcedure"))
 

@@ -909,7 +909,7 @@ L0:
             sParameter = Trim(AfterSubstr(sParameter, ":=", False, 1, False, False, 1))
         End If
 
-        CVBScript.ExecuteProcedure(sParameter, "")
+        Return CVBScript.ExecuteProcedure(sParameter, "")
     End Function
 
     Public Shared Function DocumentByTemplate(Optional ByVal sParams As String = "",
