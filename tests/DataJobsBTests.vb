@@ -160,6 +160,11 @@ Public Class DataJobsBTests
         Assert.Equal(2, CymeVia.CService1.GetTriggers("1", "tblOrders").Tables("Triggers").Rows.Count)
         CymeVia.CService1.ProcessTriggers("1", "tblOrders", "refresh")
         Assert.Equal("Проверен;Проверен;Иванов", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
+        ' Triggers changed again in the same session are the ones processed.
+        dt.Rows(0)("Sql") = "UPDATE tblOrders SET Customer = 'Снова' WHERE Amount > 90"
+        CymeVia.CService1.UpdateTriggers("1", "tblOrders", dt)
+        CymeVia.CService1.ProcessTriggers("1", "tblOrders", "refresh")
+        Assert.Equal("Снова;Снова;Иванов", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
         Assert.Equal("", CymeVia.CService1.ProcessTriggers("1", "tblNone", "refresh"))
     End Sub
 

@@ -36,6 +36,7 @@ Module MTriggers
 
         Dim sFullString As String = GetFullStringByDataTable(dtTriggers, "~", "|", "TurnOn When Field CommandType Condition Message Sql", True)
         CDb.WriteDbSetting(sDbTable & ".Triggers", sFullString)
+        HttpContext.Current.Session(sDbTable & ".Triggers") = sFullString
 
         UpdateTriggers = "Изменения сохранены"
         Exit Function
