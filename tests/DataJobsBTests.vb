@@ -53,6 +53,7 @@ Public Class DataJobsBTests
         dtProps.Rows(0)("ShowHiddenFields") = True
         Assert.Equal("1", CymeVia.CService1.UpdateTableProperties("1", dtProps))
         Assert.Equal("Товары склада", CymeVia.CService1.GetFormTableProp("1", "tblGoods").Tables(0).Rows(0)("TableCaption"))
+        Assert.Contains("|Товары склада|OpenTable|tblGoods", CymeVia.CService1.GetMenuString("1"))
         Assert.Equal("ShowHiddenFields=1;ShowCalcFields=0", CymeVia.CService1.ReadDbSetting("tblGoods.EditProperties", ""))
         Assert.Equal("ОШИБКА: Таблица tblNone не существует.", CymeVia.CService1.GetFormTableProp("1", "tblNone").ExtendedProperties("Message"))
 

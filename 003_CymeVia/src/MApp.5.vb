@@ -174,6 +174,7 @@ ErrHandler:
         CDb.UpdateTableCaption(sDbTable, oRow("TableCaption"), True)
         CDb.WriteDbSetting(sDbTable & ".EditProperties", "ShowHiddenFields=" & MyAbs(CBoolPS(oRow("ShowHiddenFields") & "")) & ";ShowCalcFields=" & MyAbs(CBoolPS(oRow("ShowCalcFields") & "")), "ShowHiddenFields=0;ShowCalcFields=0")
         CDb.ClearStructureVariables()
+        CMenu.RefreshTablesMenu(sUserIdOrRole)
         Return "1"
 ErrHandler:
         Return "ОШИБКА: " & Err.Description
