@@ -12,6 +12,8 @@ Public Class VBScriptLineTests
         Assert.Equal(#2/1/2024#, CymeVia.CService1.ParseCodeLineAndCall("DateAdd('d', 1, '2024-01-31')", False, dicVars, Nothing, oCollection))
         Assert.Equal(#3/31/2024#, CymeVia.CService1.ParseCodeLineAndCall("DateAdd('m', n, #2024-01-31#)", False, dicVars, Nothing, oCollection))
         Assert.Equal(3, CymeVia.CService1.ParseCodeLineAndCall("LEN(s)", False, dicVars, Nothing, oCollection))
+        Assert.Equal(True, CymeVia.CService1.ParseCodeLineAndCall("TRUE", False, dicVars, Nothing, oCollection))
+        Assert.Equal(False, CymeVia.CService1.ParseCodeLineAndCall("False", False, dicVars, Nothing, oCollection))
         Assert.Equal("NoSuchThing(1)", CymeVia.CService1.ParseCodeLineAndCall("NoSuchThing(1)", False, dicVars, Nothing, oCollection))
 
         ' A stored procedure of tblProcedures called by its name.

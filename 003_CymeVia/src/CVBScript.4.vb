@@ -77,12 +77,12 @@ Partial Public Class CVBScript
             Return Nothing
         End If
 
-        ' Only the UBOUND, LBOUND and LEN branches return here, and only when the named variables
-        ' exist. Every other case continues to the checks below.
+        ' FALSE and TRUE return their Boolean; the UBOUND, LBOUND and LEN branches return here only
+        ' when the named variables exist. Every other case continues to the checks below.
         If UCase(sCodeLine) = "FALSE" Then
-            ParseCodeLineAndCall = False
+            Return False
         ElseIf UCase(sCodeLine) = "TRUE" Then
-            ParseCodeLineAndCall = True
+            Return True
             'IF THIS IS UBOUND function!!!
         ElseIf UCase(sCodeLine) Like "UBOUND(*)" Then 'THIS IS CASE OF UBOUND!!! ARRAY MUST EXIST IN CACHE!!!
             sA = GetContentInParenthesis(sCodeLine)
