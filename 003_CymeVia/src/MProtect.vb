@@ -4,10 +4,10 @@
 ''' </summary>
 Public Module MProtect
 
-    ''' <summary>True when sRegCode has the code's mask, passes GoodCode and names a licence type.</summary>
+    ''' <summary>True when sRegCode has the code's mask, passes GoodCode, names a licence type and GetSumOfRegCode gives SUM_OF_NUMBERS.</summary>
     Public Function CheckCode(ByVal sRegCode As String) As Boolean
         Return IxbeVex.MProtect.CorrectMask(sRegCode) AndAlso IxbeVex.MProtect.GoodCode(sRegCode) _
-            AndAlso IxbeVex.MProtect.GetLicenseType(sRegCode) > ""
+            AndAlso IxbeVex.MProtect.GetLicenseType(sRegCode) > "" AndAlso IxbeVex.MProtect.GetSumOfRegCode(sRegCode) = SUM_OF_NUMBERS
     End Function
 
     ''' <summary>Registration codes are not made by this service: no code is returned.</summary>
