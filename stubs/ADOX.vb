@@ -20,6 +20,16 @@ Namespace ADOX
             End Set
         End Property
 
+        ' Makes the empty database file that the connection string names (as Jet, not over an
+        ' existing one) and connects to it.
+        Public Sub Create(ByVal sConnection As String)
+            Dim oBuilder As New System.Data.Common.DbConnectionStringBuilder With {.ConnectionString = sConnection}
+            Dim sFile As String = CStr(oBuilder("Data Source")).Replace("\"c, System.IO.Path.DirectorySeparatorChar)
+            If System.IO.File.Exists(sFile) Then Throw New System.IO.IOException("Database already exists.")
+            System.IO.File.WriteAllBytes(sFile, New Byte() {})
+            ActiveConnection = sConnection
+        End Sub
+
         Public ReadOnly Property Tables As Tables
             Get
                 If m_oTables Is Nothing Then m_oTables = New Tables(Me)
@@ -299,6 +309,14 @@ Namespace ADOX
         Protected Overrides Function ItemName(ByVal oItem As View) As String
             Return oItem.Name
         End Function
+
+        ' Makes the view in the catalog's database from the command's Jet text.
+        Public Sub Append(ByVal sName As String, ByVal oCommand As ADODB.Command)
+            Using oCmd As New Mono.Data.Sqlite.SqliteCommand("CREATE VIEW [" & sName & "] AS " & JetSql.Translate(oCommand.CommandText, 0), m_oCat.Con)
+                oCmd.ExecuteNonQuery()
+            End Using
+            Refresh()
+        End Sub
     End Class
 
     Public Class Procedures

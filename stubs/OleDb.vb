@@ -174,7 +174,7 @@ Public Class OleDbCommand
             Throw New InvalidOperationException("ExecuteReader requires an open and available Connection. The connection's current state is closed.")
         End If
         Dim iCount As Integer
-        Dim oCmd As New Mono.Data.Sqlite.SqliteCommand(JetSql.Translate(CommandText, iCount), Connection.Inner)
+        Dim oCmd As New Mono.Data.Sqlite.SqliteCommand(JetMakeTable.Translate(JetSql.Translate(CommandText, iCount), Connection.Inner), Connection.Inner)
         If Transaction IsNot Nothing Then oCmd.Transaction = Transaction.Inner
         For i As Integer = 1 To Math.Min(iCount, Parameters.Count)
             oCmd.Parameters.AddWithValue("@p" & i, Parameters(i - 1).Value)
@@ -535,6 +535,26 @@ Friend Module SqliteSchema
     Function BeforeParen(ByVal s As String) As String
         If InStr(s, "(") > 0 Then s = Left(s, InStr(s, "(") - 1)
         Return Trim(s)
+    End Function
+
+End Module
+
+' Jet's make-table into another database file, SELECT * INTO [t] IN 'file' FROM [s]: the file is
+' attached and t made there as Jet makes it, with the columns of s and their types (an AutoNumber
+' stays one; SQLite has it only as the INTEGER PRIMARY KEY) and no other key, index, default or NOT
+' NULL, then filled with the rows of s. Any other text is left as it is.
+Friend Module JetMakeTable
+
+    Function Translate(ByVal sSql As String, ByVal oCon As Mono.Data.Sqlite.SqliteConnection) As String
+        Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(sSql, "^\s*SELECT\s+\*\s+INTO\s+(\[[^\]]+\]|\S+)\s+IN\s+'([^']*)'\s+FROM\s+(\[[^\]]+\]|[^\s;]+)\s*;?\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        If Not m.Success Then Return sSql
+        Dim sTable As String = m.Groups(1).Value.Trim("["c, "]"c), sSource As String = m.Groups(3).Value.Trim("["c, "]"c), sDefs As String = ""
+        Dim bAutoNumber As Boolean = UCase(SqliteSchema.Query(oCon, "SELECT sql FROM sqlite_master WHERE name = '" & Replace(sSource, "'", "''") & "'").Rows(0)(0)) Like "*AUTOINCREMENT*"
+        For Each r As DataRow In SqliteSchema.Columns(oCon, sSource).Rows
+            sDefs &= IIf(sDefs > "", ", ", "") & "[" & r("name") & "] " & r("type") & IIf(bAutoNumber And CInt(r("pk")) = 1, " PRIMARY KEY AUTOINCREMENT", "")
+        Next
+        Return "ATTACH DATABASE '" & Replace(m.Groups(2).Value.Replace("\"c, System.IO.Path.DirectorySeparatorChar), "'", "''") & "' AS jet_into; " &
+            "CREATE TABLE jet_into.[" & sTable & "] (" & sDefs & "); INSERT INTO jet_into.[" & sTable & "] SELECT * FROM [" & sSource & "]; DETACH DATABASE jet_into"
     End Function
 
 End Module

@@ -65,6 +65,13 @@ Public Class DataJobsATests
         Assert.Equal(0, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM tblClients", , , , sError, sNewDb)))
         Assert.Equal(1, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM tblUsers", , , , sError, sNewDb)))
         Assert.Equal("NewDb2.mdb", CymeVia.CService1.GetFormNewDb("1", sApp).ExtendedProperties("NewDbFile"))
+        ' Made anew: each table with its rows (the chosen ones emptied), then each view.
+        CymeVia.CService1.ExecSqlQuery("CREATE VIEW qdfBigOrders AS SELECT ID, OrderName FROM tblOrders WHERE Amount > 90")
+        Assert.Equal("Новая база данных ""NewDb2.mdb"" успешно создана.", CymeVia.CService1.CreateAccessDb("1", "NewDb2.mdb", "tblOrderItems", True))
+        sNewDb = sNewDb.Replace("NewDb1", "NewDb2")
+        Assert.Equal(0, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM tblOrderItems", , , , sError, sNewDb)))
+        Assert.Equal(7, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM tblClients", , , , sError, sNewDb)))
+        Assert.Equal(2, CInt(MDb.DbExecSqlQuery("SELECT COUNT(*) FROM qdfBigOrders", , , , sError, sNewDb)))
 
         Assert.Equal("Имя файла для целевой БД не задан.", CymeVia.CService1.CreateAccessDb("1", "", "", False))
     End Sub

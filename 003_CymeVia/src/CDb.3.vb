@@ -48,6 +48,24 @@ Partial Public Class CDb
             DeleteFile(sTempFilePath)
         End If
         If bRecreateDbStructure Then
+            ' новая БД создается пустой: в нее - каждая таблица текущей БД с ее записями, затем каждое представление с его SQL
+            Dim oNewCat As Object = CreateObject("ADOX.Catalog")
+            oNewCat.Create(Replace(g_oConfig.ConnectionString, g_oConfig.AccessDb, sTempFilePath, 1, -1, CompareMethod.Text))
+            Cat.Tables.Refresh()
+            For Each oTable As Object In Cat.Tables
+                If oTable.Type = "TABLE" Then ExecSqlQuery("SELECT * INTO " & Brackets(oTable.Name) & " IN '" & sTempFilePath & "' FROM " & Brackets(oTable.Name))
+            Next
+            On Error Resume Next
+            For Each oViews As Object In {Cat.Views, Cat.Procedures}
+                oViews.Refresh()
+                For Each oView As Object In oViews
+                    Err.Clear()
+                    oNewCat.Views.Append(oView.Name, oView.Command)
+                    If Err.Number <> 0 Then sNotCopiedViews = sNotCopiedViews & IIf(sNotCopiedViews > "", ", ", "") & oView.Name
+                Next
+            Next
+            On Error GoTo ErrHandler
+            oNewCat = Nothing
         Else
             'имеется шаблон бд, откопируем его в наше новое место
             CopyFile(m_sDbName, sTempFilePath)
