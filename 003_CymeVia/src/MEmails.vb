@@ -15,7 +15,7 @@ Module MEmails
     ''' <param name="sSmtpServer">SMTP server</param>
     ''' <param name="sSmtpServerLogin">SMTP user login</param>
     ''' <param name="sSmtpServerPassword">SMTP user password</param>
-    ''' <returns>"1" in case of success</returns>
+    ''' <returns>"1|Email sent to: ..." in case of success ("1" for a list of addresses)</returns>
     Public Function SendEmail(ByVal sTo As String, ByVal sFrom As String, ByVal sSender As String, ByVal sSubject As String, _
                         ByVal sBody As String, Optional ByVal sAttachment As String = "", Optional ByVal sSmtpServer As String = "", _
                         Optional ByVal sSmtpServerLogin As String = "", Optional ByVal sSmtpServerPassword As String = "", _
