@@ -53,6 +53,7 @@ Public Class DataJobsBTests
         dtProps.Rows(0)("ShowHiddenFields") = True
         Assert.Equal("1", CymeVia.CService1.UpdateTableProperties("1", dtProps))
         Assert.Equal("Товары склада", CymeVia.CService1.GetFormTableProp("1", "tblGoods").Tables(0).Rows(0)("TableCaption"))
+        Assert.Contains("|Товары склада|OpenTable|tblGoods", CymeVia.CService1.GetMenuString("1"))
         Assert.Equal("ShowHiddenFields=1;ShowCalcFields=0", CymeVia.CService1.ReadDbSetting("tblGoods.EditProperties", ""))
         Assert.Equal("ОШИБКА: Таблица tblNone не существует.", CymeVia.CService1.GetFormTableProp("1", "tblNone").ExtendedProperties("Message"))
 
@@ -163,6 +164,11 @@ Public Class DataJobsBTests
         Assert.Equal(2, CymeVia.CService1.GetTriggers("1", "tblOrders").Tables("Triggers").Rows.Count)
         CymeVia.CService1.ProcessTriggers("1", "tblOrders", "refresh")
         Assert.Equal("Проверен;Проверен;Иванов", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
+        ' Triggers changed again in the same session are the ones processed.
+        dt.Rows(0)("Sql") = "UPDATE tblOrders SET Customer = 'Снова' WHERE Amount > 90"
+        CymeVia.CService1.UpdateTriggers("1", "tblOrders", dt)
+        CymeVia.CService1.ProcessTriggers("1", "tblOrders", "refresh")
+        Assert.Equal("Снова;Снова;Иванов", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
         Assert.Equal("", CymeVia.CService1.ProcessTriggers("1", "tblNone", "refresh"))
     End Sub
 
@@ -175,6 +181,8 @@ Public Class DataJobsBTests
         Assert.Equal(500.0, Scalar("SELECT Amount FROM tblOrders WHERE ID = 2"))
         Assert.Equal("Не задана команда SQL для выполнения функции ExecuteSQL.", CymeVia.CService1.ExecSqlQuery(""))
         CymeVia.CService1.ExecuteProcedure("ArchiveSmallOrders")
+        CymeVia.CService1.ExecSqlQuery("INSERT INTO tblProcedures (ProcedureName, ProcedureType, ProcedureCode) VALUES ('CountOrders', 'SQL', 'SELECT COUNT(*) FROM tblOrders')")
+        Assert.Equal("3", CStr(CymeVia.CService1.ExecuteProcedure("CountOrders")))
         Assert.Equal("Иванов;Петров;Архив", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
         Assert.Null(CymeVia.CService1.ExecuteProcedure("NoSuchProcedure"))
 

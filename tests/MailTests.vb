@@ -87,6 +87,12 @@ Public Class MailTests
         Assert.Contains("Срок оплаты завтра", sMail)
         ' Neither an address nor a message: nothing is sent.
         Assert.StartsWith("ОШИБКА: Адрес получателя", CymeVia.CService1.ParseEmailInfoAndSend("EmailTo: Subject: Напоминание", "1"))
+        ' A template without an attachment, to every row and to the first row: each mail once, filled in.
+        CymeVia.CService1.ExecSqlQuery("INSERT INTO tblEmailsTemplates (EmailSubject, EmailBody, EmailAttachement, EmailFrom) VALUES ('Счёт', 'Уважаемый [UserName]', '', 'service@localhost')")
+        Assert.Equal("1|admin@localhost", CymeVia.CService1.ParseEmailInfoAndSend("TemplateID:=1, ForAll:=1, InTable:=tblUsers", "1"))
+        Assert.Equal("1|admin@localhost", CymeVia.CService1.ParseEmailInfoAndSend("TemplateID:=1, ForAll:=0, InTable:=tblUsers", "1"))
+        Assert.All(Mails("admin@localhost"), Sub(m) Assert.DoesNotContain("[UserName]", m))
+        Assert.Equal(2, Mails("admin@localhost").Count)
     End Sub
 
     <Fact>
@@ -151,8 +157,10 @@ Public Class MailTests
     Public Sub S16_SendSms_SendsByGetAndBySms16Post()
         Using oGateway As New SmsGateway("http://127.0.0.1:2526/")
             ServiceHost.StartNew()
-            CymeVia.CService1.SendSms("8 (999) 000-00-02", "ProstorSMS", "Привет", "", "", "", "", "", "", "", "", "", "1")
+            Assert.Equal("1001=accepted", CymeVia.CService1.SendSms("8 (999) 000-00-02", "ProstorSMS", "Привет", "", "", "", "", "", "", "", "", "", "1"))
             Assert.Equal("79990000002", oGateway.Received.Single().Phone)
+            ' The gateway's refusal is the answer too.
+            Assert.Equal("error: no text", CymeVia.CService1.SendSms("79990000004", "ProstorSMS", "", "", "", "", "", "", "", "", "", "", "1"))
             CymeVia.CService1.SendSms("79990000003", "Shop", "Пакет", "sms16.ru", "HTTP POST", "", "", "", "", "", "", "", "1")
             Assert.Equal(2, oGateway.Received.Count)
             Assert.Equal("79990000003", oGateway.Received(1).Phone)

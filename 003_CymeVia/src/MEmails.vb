@@ -15,7 +15,7 @@ Module MEmails
     ''' <param name="sSmtpServer">SMTP server</param>
     ''' <param name="sSmtpServerLogin">SMTP user login</param>
     ''' <param name="sSmtpServerPassword">SMTP user password</param>
-    ''' <returns>"1" in case of success</returns>
+    ''' <returns>"1|Email sent to: ..." in case of success ("1" for a list of addresses)</returns>
     Public Function SendEmail(ByVal sTo As String, ByVal sFrom As String, ByVal sSender As String, ByVal sSubject As String, _
                         ByVal sBody As String, Optional ByVal sAttachment As String = "", Optional ByVal sSmtpServer As String = "", _
                         Optional ByVal sSmtpServerLogin As String = "", Optional ByVal sSmtpServerPassword As String = "", _
@@ -265,7 +265,7 @@ Module MEmails
                         End If
 
                         sResult = SendEmail(sEmailTo, sEmailFrom, sEmailFrom, sSubjectNow, sBodyNow, sAttachmentNow)
-                        If sResult = "1" Then
+                        If BeforeSubstr(sResult, "|") = "1" Then
                             iSentCount = iSentCount + 1
                             sEmailSentTo = sEmailSentTo & IIf(sEmailSentTo > "", ", ", "") & sEmailTo
                         ElseIf sResult Like "ОШИБКА*" Then
@@ -322,7 +322,7 @@ Module MEmails
                     End If
 
                     sResult = SendEmail(sEmailTo, sEmailFrom, sEmailFrom, sSubjectNow, sBodyNow, sAttachmentNow)
-                    If sResult = "1" Then
+                    If BeforeSubstr(sResult, "|") = "1" Then
                         iSentCount = iSentCount + 1
                         sEmailSentTo = sEmailSentTo & IIf(sEmailSentTo > "", ", ", "") & sEmailTo
                         Return iSentCount & "|" & sEmailSentTo
@@ -587,7 +587,7 @@ Embed929282:
             End If
         Else
             bFileExists = FileExists(sAttachmentNow)
-            If bFileExists = False Then
+            If bFileExists = False And sAttachmentNow > "" Then
                 System.Diagnostics.Debug.Assert(Day(Now) = 25)
                 Return "ОШИБКА: Указанный файл вложения не найден " & sAttachmentNow
             End If
