@@ -183,7 +183,7 @@ Public Module MMisc
 
     Public Function GetWorkgroupName() As String
         On Error Resume Next
-        GetWorkgroupName = CreateObject("WScript.Network").UserDomain
+        GetWorkgroupName = ""
     End Function
 
     Public Function IsPairTables(ByVal sTableOrQdf1 As String, ByVal sTableOrQdf2 As String) As Boolean
