@@ -16,7 +16,7 @@ Public Class OleDbConnection
     Private m_sDataSource As String = ""
 
     Shared Sub New()
-        For Each oType As Type In {GetType(JetLike), GetType(JetNow), GetType(JetIIf), GetType(JetVal), GetType(JetMid), GetType(JetRight), GetType(JetInStr)}
+        For Each oType As Type In {GetType(JetLike), GetType(JetNow), GetType(JetIIf), GetType(JetVal), GetType(JetMid), GetType(JetRight), GetType(JetInStr), GetType(JetLen)}
             Mono.Data.Sqlite.SqliteFunction.RegisterFunction(oType)
         Next
     End Sub
@@ -344,10 +344,10 @@ Friend Module JetSql
         Dim sResult As String = sb.ToString
         sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\s+WITH\s+IGNORE\s+NULL\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         ' Jet's DDL: an AutoIncrement key column is SQLite's INTEGER PRIMARY KEY AUTOINCREMENT; WITH COMP (Unicode compression) goes.
-        sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "(\]\s+)(AutoIncrement|COUNTER)(\s+CONSTRAINT\s+\w+)?\s+PRIMARY\s+KEY\b", "$1INTEGER PRIMARY KEY AUTOINCREMENT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "([\]\w]\s+)(AutoIncrement|COUNTER)(\s+CONSTRAINT\s+\w+)?\s+PRIMARY\s+KEY\b", "$1INTEGER PRIMARY KEY AUTOINCREMENT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\s+WITH\s+COMP(RESSION)?\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         ' MEMO would give the column SQLite's numeric affinity ("0.00" kept as 0): LONGTEXT keeps text.
-        If sResult Like "[Cc][Rr][Ee][Aa][Tt][Ee] *" Or sResult Like "[Aa][Ll][Tt][Ee][Rr] *" Then sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\bMEMO\b", "LONGTEXT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        If sResult Like "[Cc][Rr][Ee][Aa][Tt][Ee] *" Or sResult Like "[Aa][Ll][Tt][Ee][Rr] *" Then sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\bMEMO\b(?![^\[]*\])", "LONGTEXT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         If sLimit > "" Then sResult = sResult.TrimEnd(" "c, ";"c, vbCr, vbLf) & " LIMIT " & sLimit
         Return sResult
     End Function
@@ -441,6 +441,17 @@ Friend Class JetRight
     Public Overrides Function Invoke(ByVal args() As Object) As Object
         If IsDBNull(args(0)) Then Return DBNull.Value
         Return Right(CStr(args(0)), CInt(args(1)))
+    End Function
+End Class
+
+' Jet's Len(text), Null for Null.
+<Mono.Data.Sqlite.SqliteFunction(Name:="Len", Arguments:=1, FuncType:=Mono.Data.Sqlite.FunctionType.Scalar)>
+Friend Class JetLen
+    Inherits Mono.Data.Sqlite.SqliteFunction
+
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If IsDBNull(args(0)) Then Return DBNull.Value
+        Return Len(CStr(args(0)))
     End Function
 End Class
 

@@ -17,15 +17,15 @@ Public Class DbTests
     Public Sub L10_WritesAndReadsRowsThroughMDb()
         Dim sDb As String = NewDbFile("L10_"), sError As String = "", vAddedId As Object = 0
         SetSessionDb(sDb)
-        MDb.DbExecSqlQuery("CREATE TABLE tblSettings (ID INTEGER PRIMARY KEY, SettingName TEXT(50), SettingValue MEMO, Changed DATETIME)", , , , sError, sDb)
+        MDb.DbExecSqlQuery("CREATE TABLE tblSettings (ID COUNTER PRIMARY KEY, SettingName TEXT(50), SettingValue MEMO, [Memo] MEMO, Changed DATETIME)", , , , sError, sDb)
         Assert.Equal("", sError)
         Assert.Equal(1, MDb.DbExecSqlQuery("INSERT INTO tblSettings (SettingName, SettingValue, Changed) VALUES ('Title', ""Клиенты"", #03/15/2024#)", , , , sError, sDb, vAddedId))
         Assert.Equal(1L, vAddedId)
-        MDb.DbExecSqlQuery("INSERT INTO tblSettings (SettingName, SettingValue, Changed) VALUES ('Theme', 'Blue', Now())", , , , sError, sDb)
+        MDb.DbExecSqlQuery("INSERT INTO tblSettings (SettingName, SettingValue, [Memo], Changed) VALUES ('Theme', 'Blue', '0.50', Now())", , , , sError, sDb)
 
         Assert.Equal("Клиенты", MDb.DbGetDbSetting("Title", sDb))
         Assert.Equal("2", MDb.GetIdentity("tblSettings"))
-        Assert.Equal("Theme=Blue", MDb.DbGetFullStringBySql("SELECT TOP 1 SettingName & '=' & SettingValue FROM tblSettings WHERE SettingName LIKE 'T[h]*' ORDER BY ID", , , sDb))
+        Assert.Equal("2 Theme=Blue 0.50", MDb.DbGetFullStringBySql("SELECT TOP 1 ID & ' ' & SettingName & '=' & SettingValue & ' ' & [Memo] FROM tblSettings WHERE SettingName LIKE 'T[h]*' AND Len(SettingValue) = 4 ORDER BY ID", , , sDb))
         Dim dt As DataTable = MDb.DbGetDataTableBySql("SELECT * FROM tblSettings WHERE Changed <= Now() ORDER BY ID", sDb)
         Assert.Equal(2, dt.Rows.Count)
         Assert.Equal(New Date(2024, 3, 15), dt.Rows(0)("Changed"))
