@@ -254,16 +254,34 @@ Public Class OleDbDataAdapter
     Public Property SelectCommand As OleDbCommand
 
     Public Function Fill(ByVal ds As DataSet) As Integer
-        Using oAdapter As New Mono.Data.Sqlite.SqliteDataAdapter(SelectCommand.MakeInner())
-            Return oAdapter.Fill(ds)
+        Dim dt As DataTable = IIf(ds.Tables.Contains("Table"), ds.Tables("Table"), New DataTable("Table"))
+        Fill = Fill(dt)
+        If dt.DataSet Is Nothing And dt.Columns.Count > 0 Then ds.Tables.Add(dt)
+    End Function
+
+    ' SQLite types a column without a declared type (a calculated one) by its first row: when that
+    ' value is whole the column is made Double, so that later values keep their decimals.
+    Public Function Fill(ByVal dt As DataTable) As Integer
+        Using oReader As Mono.Data.Sqlite.SqliteDataReader = SelectCommand.MakeInner().ExecuteReader()
+            Dim oRetype As ComponentModel.CollectionChangeEventHandler =
+                Sub(oSender, e)
+                    Dim oCol As DataColumn = e.Element
+                    If e.Action = ComponentModel.CollectionChangeAction.Add AndAlso oCol.DataType Is GetType(Long) AndAlso oCol.Ordinal < oReader.FieldCount AndAlso oReader.GetName(oCol.Ordinal) = oCol.ColumnName AndAlso oReader.GetDataTypeName(oCol.Ordinal) = "" Then oCol.DataType = GetType(Double)
+                End Sub
+            AddHandler dt.Columns.CollectionChanged, oRetype
+            Fill = New ReaderAdapter().FillFrom(dt, oReader)
+            RemoveHandler dt.Columns.CollectionChanged, oRetype
         End Using
     End Function
 
-    Public Function Fill(ByVal dt As DataTable) As Integer
-        Using oAdapter As New Mono.Data.Sqlite.SqliteDataAdapter(SelectCommand.MakeInner())
-            Return oAdapter.Fill(dt)
-        End Using
-    End Function
+    ' A data adapter that fills from a reader already open.
+    Private Class ReaderAdapter
+        Inherits System.Data.Common.DbDataAdapter
+
+        Function FillFrom(ByVal dt As DataTable, ByVal oReader As IDataReader) As Integer
+            Return Fill({dt}, oReader, 0, 0)
+        End Function
+    End Class
 
 End Class
 

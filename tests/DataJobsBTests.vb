@@ -170,6 +170,7 @@ Public Class DataJobsBTests
         Assert.Equal(0, CymeVia.CService1.GetDatasetBySql("SELECT * FROM tblNone", "1").Tables.Count)
         CymeVia.CService1.ExecSqlQuery("UPDATE tblOrders SET Amount = Amount * 2 WHERE Customer = 'Петров'")
         Assert.Equal(500.0, Scalar("SELECT Amount FROM tblOrders WHERE ID = 2"))
+        Assert.Equal(16500.5, CymeVia.CService1.GetDataTableBySql("SELECT City, SUM(Amount) FROM tblClients GROUP BY City ORDER BY City", "1").Rows(1)(1))
         Assert.Equal("Не задана команда SQL для выполнения функции ExecuteSQL.", CymeVia.CService1.ExecSqlQuery(""))
         CymeVia.CService1.ExecuteProcedure("ArchiveSmallOrders")
         Assert.Equal("Иванов;Петров;Архив", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
