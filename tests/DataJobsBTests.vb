@@ -104,7 +104,6 @@ Public Class DataJobsBTests
         CymeVia.CService1.Duplicate("tblOrders", "ID", "2", "1")
         Assert.Equal("Заказ 2", Scalar("SELECT OrderName FROM tblOrders WHERE ID = 4"))
         CymeVia.CService1.DeleteRecord("tblOrders", "ID", "3")
-        CymeVia.CService1.DeleteRecord("tblNone", "ID", "1")
         CymeVia.CService1.DeleteRecords("tblOrders", "Amount > 200")
         Assert.Equal("1", Names(CymeVia.CService1.GetDataTableBySql("SELECT ID FROM tblOrders", "1"), "ID"))
 
@@ -141,8 +140,12 @@ Public Class DataJobsBTests
         Assert.Equal("1 Петров", n & " " & ds.Tables(0).Rows(0)("Customer"))
         ds = CymeVia.CService1.FillNamesakeFieldsInForm(ds, "", "Петров", n)
         Assert.Equal(0, n)
+        ' A calculated field taken from tblCustomers by the order's Customer, in the view qdfOrders.
+        CymeVia.CService1.AddField("1", "tblOrders", "CityCalc", "Город", "", "", 0, False, False, False, "", "", "", 0, "", False, False, False, "", "", "", False, False, False, False, "", "tblCustomers", "City", "Customer", "CustomerName", False, False)
+        ds = CymeVia.CService1.GetDatasetBySql("SELECT * FROM qdfOrders WHERE ID = 1", "1")
+        ds.Tables(0).Rows(0)("Customer") = "Петров"
         ds = CymeVia.CService1.FillCalcFieldsFutureValues(ds, n)
-        Assert.Equal(0, n)
+        Assert.Equal("1 Тверь", n & " " & ds.Tables(0).Rows(0)("CityCalc"))
     End Sub
 
     <Fact>

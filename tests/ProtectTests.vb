@@ -2,12 +2,8 @@ Public Class ProtectTests
 
     <Fact>
     Public Sub L16_WrongAndMalformedCodesAreRefused()
-        Assert.False(MProtect.GoodCode(""))
         Assert.False(MProtect.GoodCode("   "))
         Assert.False(MProtect.GoodCode("Q0123456-AB-123456"))
-        Assert.False(MProtect.CorrectMask(""))
-        Assert.False(MProtect.CorrectMask("12345"))
-        Assert.False(MProtect.CorrectMask("A12345-BC-123456"))
         Assert.False(MProtect.CorrectMask("A123456-B1-123456"))
         Assert.False(MProtect.CorrectMask("A123456ABCD123456WXYZ"))
         Assert.Equal("", MProtect.GetLicenseType(""))

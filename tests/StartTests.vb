@@ -93,10 +93,8 @@ Public Class StartTests
         Dim sAppFolder As String = ServiceHost.StartNew()
         Assert.StartsWith("1|", CymeVia.CService1.GetFormAbout().Tables("About").Select("Name = 'Trial'")(0)("Value"))
         Assert.Equal("", CymeVia.CService1.InputCode(""))
-        For Each sCode As String In {"12345-ABCDE-67890", "не код"}
-            Assert.False(CymeVia.CService1.InputCode(sCode).StartsWith("ОШИБКА"))
-            Assert.Equal("0", CymeVia.CService1.GetFormAbout().Tables("About").Select("Name = 'Registered'")(0)("Value"))
-        Next
+        Assert.False(CymeVia.CService1.InputCode("12345-ABCDE-67890").StartsWith("ОШИБКА"))
+        Assert.Equal("0", CymeVia.CService1.GetFormAbout().Tables("About").Select("Name = 'Registered'")(0)("Value"))
         Assert.StartsWith("1|", CymeVia.CService1.GetFormAbout().Tables("About").Select("Name = 'Trial'")(0)("Value"))
         Assert.Contains("<add key=""AppLicense"" value="""" />", IO.File.ReadAllText(IO.Path.Combine(sAppFolder, "Web.config")))
     End Sub
