@@ -16,7 +16,7 @@ Public Class OleDbConnection
     Private m_sDataSource As String = ""
 
     Shared Sub New()
-        For Each oType As Type In {GetType(JetLike), GetType(JetNow), GetType(JetIIf), GetType(JetVal), GetType(JetMid), GetType(JetRight), GetType(JetInStr)}
+        For Each oType As Type In {GetType(JetLike), GetType(JetNow), GetType(JetIIf), GetType(JetVal), GetType(JetMid), GetType(JetRight), GetType(JetInStr), GetType(JetLen)}
             Mono.Data.Sqlite.SqliteFunction.RegisterFunction(oType)
         Next
     End Sub
@@ -254,16 +254,34 @@ Public Class OleDbDataAdapter
     Public Property SelectCommand As OleDbCommand
 
     Public Function Fill(ByVal ds As DataSet) As Integer
-        Using oAdapter As New Mono.Data.Sqlite.SqliteDataAdapter(SelectCommand.MakeInner())
-            Return oAdapter.Fill(ds)
+        Dim dt As DataTable = IIf(ds.Tables.Contains("Table"), ds.Tables("Table"), New DataTable("Table"))
+        Fill = Fill(dt)
+        If dt.DataSet Is Nothing And dt.Columns.Count > 0 Then ds.Tables.Add(dt)
+    End Function
+
+    ' SQLite types a column without a declared type (a calculated one) by its first row: when that
+    ' value is whole the column is made Double, so that later values keep their decimals.
+    Public Function Fill(ByVal dt As DataTable) As Integer
+        Using oReader As Mono.Data.Sqlite.SqliteDataReader = SelectCommand.MakeInner().ExecuteReader()
+            Dim oRetype As ComponentModel.CollectionChangeEventHandler =
+                Sub(oSender, e)
+                    Dim oCol As DataColumn = e.Element
+                    If e.Action = ComponentModel.CollectionChangeAction.Add AndAlso oCol.DataType Is GetType(Long) AndAlso oCol.Ordinal < oReader.FieldCount AndAlso oReader.GetName(oCol.Ordinal) = oCol.ColumnName AndAlso oReader.GetDataTypeName(oCol.Ordinal) = "" Then oCol.DataType = GetType(Double)
+                End Sub
+            AddHandler dt.Columns.CollectionChanged, oRetype
+            Fill = New ReaderAdapter().FillFrom(dt, oReader)
+            RemoveHandler dt.Columns.CollectionChanged, oRetype
         End Using
     End Function
 
-    Public Function Fill(ByVal dt As DataTable) As Integer
-        Using oAdapter As New Mono.Data.Sqlite.SqliteDataAdapter(SelectCommand.MakeInner())
-            Return oAdapter.Fill(dt)
-        End Using
-    End Function
+    ' A data adapter that fills from a reader already open.
+    Private Class ReaderAdapter
+        Inherits System.Data.Common.DbDataAdapter
+
+        Function FillFrom(ByVal dt As DataTable, ByVal oReader As IDataReader) As Integer
+            Return Fill({dt}, oReader, 0, 0)
+        End Function
+    End Class
 
 End Class
 
@@ -344,10 +362,10 @@ Friend Module JetSql
         Dim sResult As String = sb.ToString
         sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\s+WITH\s+IGNORE\s+NULL\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         ' Jet's DDL: an AutoIncrement key column is SQLite's INTEGER PRIMARY KEY AUTOINCREMENT; WITH COMP (Unicode compression) goes.
-        sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "(\]\s+)(AutoIncrement|COUNTER)(\s+CONSTRAINT\s+\w+)?\s+PRIMARY\s+KEY\b", "$1INTEGER PRIMARY KEY AUTOINCREMENT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "([\]\w]\s+)(AutoIncrement|COUNTER)(\s+CONSTRAINT\s+\w+)?\s+PRIMARY\s+KEY\b", "$1INTEGER PRIMARY KEY AUTOINCREMENT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\s+WITH\s+COMP(RESSION)?\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         ' MEMO would give the column SQLite's numeric affinity ("0.00" kept as 0): LONGTEXT keeps text.
-        If sResult Like "[Cc][Rr][Ee][Aa][Tt][Ee] *" Or sResult Like "[Aa][Ll][Tt][Ee][Rr] *" Then sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\bMEMO\b", "LONGTEXT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        If sResult Like "[Cc][Rr][Ee][Aa][Tt][Ee] *" Or sResult Like "[Aa][Ll][Tt][Ee][Rr] *" Then sResult = System.Text.RegularExpressions.Regex.Replace(sResult, "\bMEMO\b(?![^\[]*\])", "LONGTEXT", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         If sLimit > "" Then sResult = sResult.TrimEnd(" "c, ";"c, vbCr, vbLf) & " LIMIT " & sLimit
         Return sResult
     End Function
@@ -441,6 +459,17 @@ Friend Class JetRight
     Public Overrides Function Invoke(ByVal args() As Object) As Object
         If IsDBNull(args(0)) Then Return DBNull.Value
         Return Right(CStr(args(0)), CInt(args(1)))
+    End Function
+End Class
+
+' Jet's Len(text), Null for Null.
+<Mono.Data.Sqlite.SqliteFunction(Name:="Len", Arguments:=1, FuncType:=Mono.Data.Sqlite.FunctionType.Scalar)>
+Friend Class JetLen
+    Inherits Mono.Data.Sqlite.SqliteFunction
+
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        If IsDBNull(args(0)) Then Return DBNull.Value
+        Return Len(CStr(args(0)))
     End Function
 End Class
 

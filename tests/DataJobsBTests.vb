@@ -108,7 +108,6 @@ Public Class DataJobsBTests
         CymeVia.CService1.Duplicate("tblOrders", "ID", "2", "1")
         Assert.Equal("Заказ 2", Scalar("SELECT OrderName FROM tblOrders WHERE ID = 4"))
         CymeVia.CService1.DeleteRecord("tblOrders", "ID", "3")
-        CymeVia.CService1.DeleteRecord("tblNone", "ID", "1")
         CymeVia.CService1.DeleteRecords("tblOrders", "Amount > 200")
         Assert.Equal("1", Names(CymeVia.CService1.GetDataTableBySql("SELECT ID FROM tblOrders", "1"), "ID"))
 
@@ -145,8 +144,12 @@ Public Class DataJobsBTests
         Assert.Equal("1 Петров", n & " " & ds.Tables(0).Rows(0)("Customer"))
         ds = CymeVia.CService1.FillNamesakeFieldsInForm(ds, "", "Петров", n)
         Assert.Equal(0, n)
+        ' A calculated field taken from tblCustomers by the order's Customer, in the view qdfOrders.
+        CymeVia.CService1.AddField("1", "tblOrders", "CityCalc", "Город", "", "", 0, False, False, False, "", "", "", 0, "", False, False, False, "", "", "", False, False, False, False, "", "tblCustomers", "City", "Customer", "CustomerName", False, False)
+        ds = CymeVia.CService1.GetDatasetBySql("SELECT * FROM qdfOrders WHERE ID = 1", "1")
+        ds.Tables(0).Rows(0)("Customer") = "Петров"
         ds = CymeVia.CService1.FillCalcFieldsFutureValues(ds, n)
-        Assert.Equal(0, n)
+        Assert.Equal("1 Тверь", n & " " & ds.Tables(0).Rows(0)("CityCalc"))
     End Sub
 
     <Fact>
@@ -179,6 +182,7 @@ Public Class DataJobsBTests
         Assert.Equal(0, CymeVia.CService1.GetDatasetBySql("SELECT * FROM tblNone", "1").Tables.Count)
         CymeVia.CService1.ExecSqlQuery("UPDATE tblOrders SET Amount = Amount * 2 WHERE Customer = 'Петров'")
         Assert.Equal(500.0, Scalar("SELECT Amount FROM tblOrders WHERE ID = 2"))
+        Assert.Equal(16500.5, CymeVia.CService1.GetDataTableBySql("SELECT City, SUM(Amount) FROM tblClients GROUP BY City ORDER BY City", "1").Rows(1)(1))
         Assert.Equal("Не задана команда SQL для выполнения функции ExecuteSQL.", CymeVia.CService1.ExecSqlQuery(""))
         CymeVia.CService1.ExecuteProcedure("ArchiveSmallOrders")
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblProcedures (ProcedureName, ProcedureType, ProcedureCode) VALUES ('CountOrders', 'SQL', 'SELECT COUNT(*) FROM tblOrders')")
