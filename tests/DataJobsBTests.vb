@@ -28,6 +28,11 @@ Public Class DataJobsBTests
     <Fact>
     Public Sub S21_TablesAndViews()
         StartAsAdmin()
+        ' A new caption on the first menu change: each table stays once in the menu.
+        Dim dtClients As DataTable = CymeVia.CService1.GetFormTableProp("1", "tblClients").Tables("TableProps")
+        dtClients.Rows(0)("TableCaption") = "Наши клиенты"
+        Assert.Equal("1", CymeVia.CService1.UpdateTableProperties("1", dtClients))
+        Assert.Equal(2, Split(CymeVia.CService1.GetMenuString("1"), "|OpenTable|tblEmailAccounts").Length)
         Assert.Equal("tblNewTable1", CymeVia.CService1.GetFormAddTable("1").ExtendedProperties("NewDbTable"))
         Assert.Equal("Таблица успешно создана и добавлена в меню 'Таблицы'", CymeVia.CService1.CreateTableOrView("1", "tblGoods", "Товары", "ID|ID|Числовой~GoodName|Товар|Текстовый~Price|Цена|Числовой дробный", ""))
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblGoods (GoodName, Price) VALUES ('Стол', 10.5)")

@@ -2,6 +2,7 @@ Public Class ImportExportTests
 
     <Fact>
     Public Sub S7_ImportFromCsvFileAddsMappedRows()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU") ' as on the web service's server
         Dim sFile As String = IO.Path.Combine(ServiceHost.StartNew(), "import.csv")
         IO.File.WriteAllText(sFile, "Клиент;Город;Сумма" & vbCrLf & "ООО ""Импорт"";Омск;700" & vbCrLf & "ИП Петров;Омск;300" & vbCrLf, Text.Encoding.GetEncoding(1251))
         Assert.Contains("tblClients", CymeVia.CService1.GetFormImport().Tables("DbTables").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).First(Function(s) s.Contains("tblClients")))
@@ -14,10 +15,11 @@ Public Class ImportExportTests
         Assert.Equal(1000.0, CDbl(CymeVia.CService1.ExecSqlQuery("SELECT SUM(Amount) FROM tblClients WHERE City = 'Омск'")))
 
         ' A second file in the same session; with bUpdate a row whose "Клиент" is in the table updates it.
-        IO.File.WriteAllText(sFile, "Клиент;Сумма" & vbCrLf & "ИП Петров;900" & vbCrLf & "ООО ""Новый"";100" & vbCrLf, Text.Encoding.GetEncoding(1251))
+        IO.File.WriteAllText(sFile, "Клиент;Сумма" & vbCrLf & "ИП Петров;900,5" & vbCrLf & "ООО ""Новый"";100.25" & vbCrLf, Text.Encoding.GetEncoding(1251))
         dsImport = CymeVia.CService1.ReadImportFile("1", sFile, True, ";", "tblClients")
         Assert.Equal("Импорт успешно завершен. Всего было добавлено записей: 1", CymeVia.CService1.DoImport(sFile, dsImport.Tables("Mapping"), "tblClients", "Клиент", True))
-        Assert.Equal("1|900|Омск", String.Join("|", CymeVia.CService1.GetDataTableBySql("SELECT COUNT(*), SUM(Amount), MAX(City) FROM tblClients WHERE ClientName = 'ИП Петров'", "1").Rows(0).ItemArray))
+        Assert.Equal("1|900,5|Омск", String.Join("|", CymeVia.CService1.GetDataTableBySql("SELECT COUNT(*), SUM(Amount), MAX(City) FROM tblClients WHERE ClientName = 'ИП Петров'", "1").Rows(0).ItemArray))
+        Assert.Equal(100.25, CDbl(CymeVia.CService1.ExecSqlQuery("SELECT Amount FROM tblClients WHERE ClientName = 'ООО ""Новый""'")))
     End Sub
 
     <Fact>
@@ -50,6 +52,7 @@ Public Class ImportExportTests
         Dim sRtf As String = IO.File.ReadAllText(sFile, Text.Encoding.GetEncoding(1251))
         Assert.Contains("ИП Иванов И.И.", sRtf)
         Assert.Contains("Город: Казань", sRtf)
+        Assert.Equal("~Заказы~Позиции заказа", CymeVia.CService1.GetFormExportToRtf("tblOrders", "1", "1").ExtendedProperties("SubtableCaptions"))
 
         ' Each record of order 1's sub table "Позиции заказа" goes into a file of its own.
         Dim sItems As String = IO.Path.Combine(IO.Path.GetDirectoryName(sTemplate), "items.rtf")
@@ -105,6 +108,11 @@ Public Class ImportExportTests
         Assert.EndsWith("2.docx", sFile)
         Using oDoc = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(sFile, False)
             Assert.Equal("Карточка клиентаКлиент: ИП Иванов И.И.Город: КазаньСумма: 4200", oDoc.MainDocumentPart.Document.Body.InnerText)
+        End Using
+        ' An empty field is typed as empty text.
+        CymeVia.CService1.ExecSqlQuery("UPDATE tblClients SET City = NULL WHERE ID = 4")
+        Using oDoc = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(CymeVia.CService1.ExportToWordByTemplate("1", "tblClients", "4", dsForm.ExtendedProperties("Template"), "4.docx", True, False, False), False)
+            Assert.Equal("Карточка клиентаКлиент: ООО ""Вектор""Город: Сумма: 1200", oDoc.MainDocumentPart.Document.Body.InnerText)
         End Using
 
         dsForm = CymeVia.CService1.GetFormExportByTemplate("tblClients", "Excel", ".xlsx", "3", "1")

@@ -91,7 +91,7 @@ Public Class MailTests
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblEmailsTemplates (EmailSubject, EmailBody, EmailAttachement, EmailFrom) VALUES ('Счёт', 'Уважаемый [UserName]', '', 'service@localhost')")
         Assert.Equal("1|admin@localhost", CymeVia.CService1.ParseEmailInfoAndSend("TemplateID:=1, ForAll:=1, InTable:=tblUsers", "1"))
         Assert.Equal("1|admin@localhost", CymeVia.CService1.ParseEmailInfoAndSend("TemplateID:=1, ForAll:=0, InTable:=tblUsers", "1"))
-        Assert.All(Mails("admin@localhost"), Sub(m) Assert.DoesNotContain("[UserName]", m))
+        Assert.All(Mails("admin@localhost"), Sub(m) Assert.Contains("Уважаемый admin", m))
         Assert.Equal(2, Mails("admin@localhost").Count)
     End Sub
 
@@ -169,6 +169,10 @@ Public Class MailTests
             ' An empty number sends nothing.
             Assert.Equal("0", CymeVia.CService1.SendSms("", "ProstorSMS", "Привет", "", "", "", "", "", "", "", "", "", "1"))
             Assert.Equal(2, oGateway.Received.Count)
+            ' To a list, each number gets the text filled from its own row.
+            CymeVia.CService1.SendSms("+7 495 1234567;+7 843 7654321", "Shop", "Здравствуйте, <ClientName>!", "", "", "", "", "", "", "tblClients", "Phone", "", "1")
+            Assert.Contains("Ромашка", oGateway.Received(2).Text)
+            Assert.Contains("ИП Иванов И.И.", oGateway.Received(3).Text)
         End Using
     End Sub
 

@@ -22,7 +22,7 @@ Partial Public Module MStrings
         Dim asParts() As String
         Dim i As Integer
 
-        asParts = Split(sStringWithCommas, "'", , vbBinaryCompare)
+        asParts = Split(sStringWithCommas, ",", , vbBinaryCompare)
         For i = 0 To UBound(asParts)
             asParts(i) = Quotes(Trim(asParts(i)), "'", False, True, "", False)
         Next i

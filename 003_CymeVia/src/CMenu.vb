@@ -680,10 +680,11 @@ L0:
             dtTables.DefaultView.Sort = "Ordinal ASC"
             ReNumberDataTable(dtTables, "Ordinal")
             For iRow = 0 To dtTables.DefaultView.Count - 1
-                sMenuTables = sMenuTables & "mnuTablesItems" & iRow & "|" & _
+                sMenuTables = sMenuTables & "mnuTablesItems" & iRow + 1 & "|" & _
                                             MyAbs(dtTables.DefaultView(iRow).Item("Visible")) & _
                                             "|1|" & dtTables.DefaultView(iRow).Item("Caption") & "|OpenTable|" & dtTables.DefaultView(iRow).Item("DbTable") & ROWD
             Next
+            iRow = iRow + 1
 
             bIsAdmin = CDb.GetUserRoleByID(iUserID) = "Администратор"
             sMenuTables = sMenuTables & "mnuTablesItems" & iRow & "|1|1|-||" & ROWD

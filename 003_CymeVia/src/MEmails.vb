@@ -249,11 +249,11 @@ Module MEmails
                         ' Вставляем вместо названий ПОЛЕЙ их ЗНачения из текущей строки
                         sSubjectNow = sSubject
                         If ContainsBookmarksInBrackets(sSubjectNow) Then
-                            sSubjectNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sSubjectNow), dtRecepients, i)
+                            sSubjectNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sSubjectNow), dtRecepients, i, "ReplaceInMessage")
                         End If
                         sBodyNow = sMessage
                         If ContainsBookmarksInBrackets(sBodyNow) Then
-                            sBodyNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sBodyNow), dtRecepients, i)
+                            sBodyNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sBodyNow), dtRecepients, i, "ReplaceInMessage")
                         End If
 
                         sAttachmentNow = ProcesssAttachment(sAttachement, dtRecepients, i)
@@ -302,11 +302,11 @@ Module MEmails
                     ' Вставляем вместо названий ПОЛЕЙ их ЗНачения из датасета
                     sSubjectNow = sSubject
                     If ContainsBookmarksInBrackets(sSubjectNow) Then
-                        sSubjectNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sSubjectNow), dtRecepients, i)
+                        sSubjectNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sSubjectNow), dtRecepients, i, "ReplaceInMessage")
                     End If
                     sBodyNow = sMessage
                     If ContainsBookmarksInBrackets(sBodyNow) Then
-                        sBodyNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sBodyNow), dtRecepients, i)
+                        sBodyNow = ReplaceSomethingInAngles(ReplaceBracketsForAngles(sBodyNow), dtRecepients, i, "ReplaceInMessage")
                     End If
 
                     sAttachmentNow = ProcesssAttachment(sAttachement, dtRecepients, i)

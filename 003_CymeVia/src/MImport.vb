@@ -229,7 +229,7 @@ Public Module MImport
 
                                 If NumericFieldType(sValueType) Then
 
-                                    If IsNumeric(oValue) Then
+                                    If MyIsNumeric(oValue & "", False) Then
 
                                         sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & oValue
 
@@ -239,7 +239,7 @@ Public Module MImport
                                         sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & oValue
 
                                     End If
-                                    oCmd.Parameters.AddWithValue(sImportField, IIf(IsNumeric(oValue), oValue, DBNull.Value))
+                                    oCmd.Parameters.AddWithValue(sImportField, IIf(MyIsNumeric(oValue & "", False), oValue, DBNull.Value))
 
                                 ElseIf sValueType = "Boolean" Then
 

@@ -104,7 +104,7 @@ Public Module MReplace
                             sReplaceWith = GetReplaceWith(dtA, iRow, sReplaceTableField, bConsiderOnlyCurrentTab, False, sOperation, "<", ">", bHadQuotes, , , , sFieldType, True)
                         End If
 
-                        sReplaceWith = DoSurroundOrNot(sReplaceTableField, sReplaceWith, sExp, sLeft, sRight, sTable, sField, sFieldType, sSurround)
+                        sReplaceWith = DoSurroundOrNot(sReplaceTableField, sReplaceWith, sExp, sLeft, sRight, sTable, sField, sFieldType, sSurround, , , sOperation)
                     End If
 
                     Debug.Assert(sReplaceWith > "")
@@ -160,7 +160,7 @@ Public Module MReplace
                                     sFieldType = CDb.GetFieldType(sTable, sFieldNewNew)
                                 End If
 
-                                sReplaceWith = DoSurroundOrNot(sReplaceTableField, sReplaceWith, sExp, sLeft, sRight, sTable, sField, sFieldType, sSurround)
+                                sReplaceWith = DoSurroundOrNot(sReplaceTableField, sReplaceWith, sExp, sLeft, sRight, sTable, sField, sFieldType, sSurround, , , sOperation)
                             Else
                                 Debug.Assert(True)
                             End If
@@ -181,7 +181,7 @@ Public Module MReplace
                                         End If
                                     End If
                                 Else
-                                    sReplaceWith = DoSurroundOrNot(sReplaceTableField, sReplaceWith, sExp, sLeft, sRight, sTable, sField, sFieldType, sSurround)
+                                    sReplaceWith = DoSurroundOrNot(sReplaceTableField, sReplaceWith, sExp, sLeft, sRight, sTable, sField, sFieldType, sSurround, , , sOperation)
                                 End If
                             Else
                                 Debug.Assert(True)
@@ -372,6 +372,8 @@ Cont:
 
         If drRow Is Nothing Then
             drRow = IxbeVex.MDatasets.GetDataRow(dtA, iRowIndex)
+        ElseIf dtA Is Nothing Then
+            dtA = drRow.Table
         End If
         drWe = IxbeVex.MDatasets.GetDataRow(dtB, iRowIndex)
 

@@ -106,7 +106,7 @@ Public Module MRtf
         Dim bAllRecords As Boolean = GetDicItem(dicSettings, sUserIdOrRole & "." & sDbTable & ".ExportToRtf.AllRecords", "0")
         Dim sSubTables As String = CDb.GetSubTables(sUserIdOrRole, sDbTable)
         Dim asSubTables() As String = Split(sSubTables, "~")
-        Dim sSubTableCaptions As String = "~" & HttpContext.Current.Session(sDbTable & ".TableCaption")
+        Dim sSubTableCaptions As String = "~" & CDb.GetTableCaption(sDbTable)
         Dim i As Integer
         Dim sTableName As String = ""
         Dim sTableCaption As String = ""
@@ -114,7 +114,7 @@ Public Module MRtf
             sTableName = ""
             sTableCaption = ""
             sTableName = BeforeSubstr(asSubTables(i), "|", False, 1, True, True, False, 0)
-            sTableCaption = CType(HttpContext.Current.Session(sTableName & ".TableCaption"), String)
+            sTableCaption = CDb.GetTableCaption(sTableName)
             If sTableCaption > "" Then
                 sSubTableCaptions = IIf(sSubTableCaptions > "", sSubTableCaptions & "~", "") & sTableCaption
             End If

@@ -198,6 +198,7 @@ PROC_ERR:
                     oValue = tb.Rows(0)(sField)
                 End If
             End If
+            If IsDBNull(oValue) Then oValue = ""
 
             If bSpellNumber Then
                 oValue = SpellNumber(CStr(oValue), True, True, "рубль,рубля,рублей", "копейка,копейки,копеек", False)
