@@ -60,6 +60,7 @@ Public Module MControlsAndObjects
             Dim sCombinedValue As String
             Dim sCleanValue As String
             Dim sType As String
+            Dim iPos As Integer
 
             sType = TypeName(oControlWithTag)
 
@@ -79,7 +80,8 @@ Public Module MControlsAndObjects
             ' found the same way as later keys.
             If (sRowDelim & sCleanValue) Like ("*" + sRowDelim + sKey + sColDelim + "*") Then
 
-                sSolitaryValue = AfterSubstr(sCleanValue, sKey & sColDelim, True, 1, False, True, 1, 0)
+                iPos = InStr(sRowDelim & sCleanValue, sRowDelim & sKey & sColDelim)
+                sSolitaryValue = AfterSubstr(Mid(sCleanValue, iPos), sKey & sColDelim, True, 1, False, True, 1, 0)
                 sSolitaryValue = BeforeSubstr(sSolitaryValue, sRowDelim, True, 1, True, False, True, 0)
                 If Right(sSolitaryValue, 1) = "~" Then
                     'assume it goes at the end.
@@ -87,7 +89,7 @@ Public Module MControlsAndObjects
                 Else
                     sCombinedValue = sKey & sColDelim & sValue
                 End If
-                sCleanValue = Replace(sCleanValue, sSolitaryValue, sCombinedValue)
+                sCleanValue = Left(sCleanValue, iPos - 1) & Replace(Mid(sCleanValue, iPos), sSolitaryValue, sCombinedValue, 1, 1)
 
             Else
 
@@ -251,10 +253,10 @@ Public Module MControlsAndObjects
 
         If bDoConvertTwipsToPixels Then
 
-            iLeft = ConvertTwipsToPixels(iLeft)
-            iTop = ConvertTwipsToPixels(iTop)
-            iWidth = ConvertTwipsToPixels(iWidth)
-            iHeight = ConvertTwipsToPixels(iHeight)
+            If iLeft <> -1 Then iLeft = ConvertTwipsToPixels(iLeft)
+            If iTop <> -1 Then iTop = ConvertTwipsToPixels(iTop)
+            If iWidth <> -1 Then iWidth = ConvertTwipsToPixels(iWidth)
+            If iHeight <> -1 Then iHeight = ConvertTwipsToPixels(iHeight)
 
         End If
 
@@ -275,16 +277,16 @@ Public Module MControlsAndObjects
         End If
 
 
-        ' When both left and top were -1, the default coordinates are written even if they are
+        ' When both left and top were -1, the default coordinates are written unless they are
         ' themselves -1.
         If bWasDefault Then
 
             If bUseControlProperty Then
-                oControl.ControlLeft = iDefaultLeft
-                oControl.ControlTop = iDefaultTop
+                If iDefaultLeft <> -1 Then oControl.ControlLeft = iDefaultLeft
+                If iDefaultTop <> -1 Then oControl.ControlTop = iDefaultTop
             Else
-                oControl.Left = iDefaultLeft
-                oControl.Top = iDefaultTop
+                If iDefaultLeft <> -1 Then oControl.Left = iDefaultLeft
+                If iDefaultTop <> -1 Then oControl.Top = iDefaultTop
             End If
 
 
@@ -314,7 +316,7 @@ Public Module MControlsAndObjects
             Case "TextBox", "ComboBox", "TDBGrid", "Column", "DropDownList"
                 vOut = oControl.text
             Case "CheckBox"
-                vOut = oControl.Value
+                vOut = CStr(oControl.Checked)
 
             Case "DTPicker"
                 'this control can be storing a boolean: empty or not
@@ -329,9 +331,13 @@ Public Module MControlsAndObjects
                 ' falls back to ", ".
                 sDelim = ReadTag(oControl, "MultipleCheckDelim", "", ":", "~", "", False)
                 Debug.Assert(sDelim > "")
-                Dim mls As System.Web.UI.WebControls.CheckBoxList = oControl
-                vOut = MList.GetChecked(mls, IIf(sDelim > "", sDelim, ", "), "")
-                oControl = mls
+                If TypeOf oControl Is System.Web.UI.WebControls.CheckBoxList Then
+                    Dim mls As System.Web.UI.WebControls.CheckBoxList = oControl
+                    vOut = MList.GetChecked(mls, IIf(sDelim > "", sDelim, ", "), "")
+                    oControl = mls
+                Else
+                    vOut = oControl.SelectedValue
+                End If
             Case "MyBox"   'this demands the ones with the value property are put here
                 vOut = oControl.Value
             Case "MyGrid"
