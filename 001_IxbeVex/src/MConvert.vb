@@ -50,7 +50,7 @@ Public Module MConvert
             ConvertColorToHtml = Nothing
         ElseIf IsNumeric(sColor) Then
             ConvertColorToHtml = ColorTranslator.FromWin32(CInt(sColor))
-        ElseIf LCase(sColor) Like "rgb(*, *, *)" Then
+        ElseIf LCase(sColor) Like "rgb(*,*,*)" Then
             Dim sVal As String = AfterAndBeforeSubstr(sColor, "(", ")", True, False, False, True, 1, "")
             Dim aColor() As String = Split(sVal, ",")
 
@@ -81,7 +81,9 @@ Public Module MConvert
             G = Val(Trim(aColor(1)))
             B = Val(Trim(aColor(2)))
             cOleColor = RGB(R, G, B)
-        ElseIf IsNumeric(sColor) Or StartsWith(sColor, "#", False) Then
+        ElseIf IsNumeric(sColor) Then
+            cOleColor = CInt(sColor)
+        ElseIf StartsWith(sColor, "#", False) Then
             cOleColor = ColorTranslator.ToWin32(ColorTranslator.FromHtml(sColor))
         Else
             cOleColor = ColorTranslator.ToWin32(ColorTranslator.FromHtml(sColor))
