@@ -76,8 +76,8 @@ Public Module MDatasets
     Public Function GetColumnDataField(ByRef dtA As DataTable, ByVal sFieldOrCaption As String) As String
         On Error Resume Next
 
-        If dtA Is Nothing Then Return False
-        If sFieldOrCaption = "" Then Return False
+        If dtA Is Nothing Then Return ""
+        If sFieldOrCaption = "" Then Return ""
         Dim iCol As Integer
         GetColumnDataField = ""
         ' Same lookup as ColumnExistsEx, but returns the ColumnName. It returns "" when nothing
@@ -214,7 +214,7 @@ Public Module MDatasets
                     oValue = ""
                     sItem = arrFields(j)
                     oValue = GetFieldValue(dtA, sItem, iRow:=i)
-                    sL = IIf(sL > "", sL & sColDelim, "") & oValue
+                    sL = IIf(j > 0, sL & sColDelim, "") & oValue
                 Next
             End If
             ' A line that is empty once its delimiters are removed, such as "||" from three empty
@@ -447,7 +447,7 @@ ERM:
             End If
         ElseIf DateTimeFieldType(sFieldType) Then
             If IsDBNull(oValue) Then
-                dtA.Rows(iRow)(sField) = False
+                dtA.Rows(iRow)(sField) = oValue
                 Exit Sub
             End If
             If CStr(oValue) > "" Then
@@ -572,7 +572,7 @@ ERM:
             End If
             ' Pic and file fields are included only when bIncludeBinary is True. Their detection
             ' depends on the type name, as IsPicField describes.
-            If IsPicField(sField, sFieldType) Or IsFileField(sField, sFieldType) Then
+            If IsPicField(sField, IIf(sFieldType = "Byte[]", "LongVarBinary", sFieldType)) Or IsFileField(sField, IIf(sFieldType = "Byte[]", "LongVarBinary", sFieldType)) Then
                 bAdd = bIncludeBinary
             Else
                 bAdd = True
@@ -635,7 +635,7 @@ ERM:
             If sFormat > "" Then
                 sValue = Format(dtA.Rows(i)(sField), sFormat)
             Else
-                sValue = dtA.Rows(i)(sField)
+                sValue = dtA.Rows(i)(sField) & ""
             End If
             EnumDataTableRecords = IIf(EnumDataTableRecords > "", EnumDataTableRecords & sDelim, "") & sValue
         Next
@@ -666,15 +666,15 @@ ERM:
         If sRecordsetFilter > "" Then
             dv.RowFilter = sRecordsetFilter
         End If
-        For i = 0 To dtA.Rows.Count - 1
+        For i = 0 To dv.Count - 1
             If bSurround Then
                 sFieldType = dtA.Columns(sField).DataType.Name
-                EnumFieldValues = IIf(EnumFieldValues > "", EnumFieldValues & sDelim, "") & Surround(dv.Table.Rows(i)(sField), sFieldType)
+                EnumFieldValues = IIf(EnumFieldValues > "", EnumFieldValues & sDelim, "") & Surround(dv(i)(sField) & "", sFieldType)
             Else
-                EnumFieldValues = IIf(EnumFieldValues > "", EnumFieldValues & sDelim, "") & dv.Table.Rows(i)(sField)
+                EnumFieldValues = IIf(EnumFieldValues > "", EnumFieldValues & sDelim, "") & dv(i)(sField)
             End If
             If lLimit > -1 Then
-                If i > lLimit Then
+                If i >= lLimit - 1 Then
                     Exit For
                 End If
             End If
@@ -805,12 +805,13 @@ ERM:
         Dim sValue As String
         If dtA Is Nothing Then Return Nothing
         dr = Nothing
-        ' The search returns the first row whose upper-cased text matches the Like pattern.
+        ' The search returns the first row whose text matches the Like pattern; without case
+        ' matching both sides are upper-cased.
         If Not bMatchCase Then
             oSoughtPattern = UCase(CStr(oSoughtPattern))
         End If
         For i = 0 To dtA.Rows.Count - 1
-            sValue = UCase(dtA.Rows(i)(sField).ToString)
+            sValue = IIf(bMatchCase, dtA.Rows(i)(sField).ToString, UCase(dtA.Rows(i)(sField).ToString))
             If sValue Like oSoughtPattern Then
                 dr = dtA.Rows(i)
                 ' отыскана, дальше искать без толку
@@ -850,7 +851,7 @@ ERM:
         End If
         For i = 0 To dtA.Rows.Count - 1
             v = dtA.Rows(i)(sSoughtField)
-            If v = oSoughtValue Then
+            If Not IsDBNull(v) AndAlso v = oSoughtValue Then
                 drRow_out = dtA.Rows(i)
                 bFound_out = True
                 Exit For
@@ -966,10 +967,10 @@ ERM:
     Public Function GetDataTableByFullString(ByVal sFullString As String, Optional ByVal sRowDelim As String = vbCr, Optional ByVal sColDelim As String = "|", _
                         Optional ByVal sFields As String = "", Optional ByVal sTableName As String = "", _
                         Optional ByRef dtResult As DataTable = Nothing) As DataTable
-        ' Parses sFullString into rows. Columns come from sFields, split on spaces, with types
-        ' guessed from the names; without sFields they are "Field0", "Field1"... of type String.
-        ' The columns are created from the first record only. An empty sFullString gives a table
-        ' with columns but no rows.
+        ' Parses sFullString into rows. Columns come from sFields, split at the delimiter
+        ' GetColDelim finds (a space by default), with types guessed from the names; without
+        ' sFields they are "Field0", "Field1"... of type String. The columns are created from the
+        ' first record only. An empty sFullString gives a table with columns but no rows.
         Dim arrFields, arrRecords, arrColumns As String()
         ReDim arrFields(-1)
         Dim drRow As DataRow
@@ -998,7 +999,7 @@ ERM:
             End If
             arrColumns = Split(sL, sColDelim)
             If sFields > "" Then
-                arrFields = Split(sFields, " ")
+                arrFields = Split(sFields, GetColDelim(sFields, " "))
             End If
             If iColumnsCount = 0 Then
                 ' При режиме sFields = ""
@@ -1015,7 +1016,9 @@ ERM:
                         sField = "Field" & j
                         sFieldType = "String"
                     End If
-                    dtResult.Columns.Add(sField, GetTypeByName(sFieldType))
+                    If Not dtResult.Columns.Contains(sField) Then
+                        dtResult.Columns.Add(sField, GetTypeByName(sFieldType))
+                    End If
                 Next
             End If
             ' Empty cells stay DBNull. Dates go through CDate and booleans through CBool, both of
@@ -1075,7 +1078,8 @@ ERM:
     End Function
 
     ''' <summary>
-    ''' Unknown names map to String. The SQL-style integer names map to Integer.
+    ''' Unknown names map to String. The SQL-style integer names map to Integer, and the 64-bit
+    ''' names map to Long.
     ''' </summary>
     Public Function GetTypeByName(ByVal sTypeName As String) As Type
         Select Case sTypeName
@@ -1085,9 +1089,9 @@ ERM:
                 GetTypeByName = GetType(Date)
             Case "Boolean"
                 GetTypeByName = GetType(Boolean)
-            Case "Int16", "Int32", "Int64", "Integer", "Long", "BigInt", "SmallInt", "TinyInt"
+            Case "Int16", "Int32", "Integer", "SmallInt", "TinyInt"
                 GetTypeByName = GetType(Integer)
-            Case "Long"
+            Case "Int64", "Long", "BigInt"
                 GetTypeByName = GetType(Long)
             Case "Single"
                 GetTypeByName = GetType(Single)
@@ -1393,19 +1397,19 @@ ERM:
         Dim sValue, sPrevValue As String
         Dim sKeyFieldValue, sKeyFieldName, sL As String
         sPrevValue = "" : GetAllRecordsString = ""
-        sKeyFieldName = dtA.Columns(0).ColumnName
         If DataTableIsOpen(dtA) Then
+            sKeyFieldName = dtA.Columns(0).ColumnName
             If IsNumeric(sField) Then
                 sField = dtA.Columns(CInt(sField)).ColumnName
             End If
             For i = 0 To dtA.Rows.Count - 1
                 sValue = "" : sKeyFieldValue = "" : sL = ""
                 If iRecordsCount > iRecordsLimit Then Exit For
-                sValue = Left(dtA.Rows(i)(sField), 255)
+                sValue = Left(dtA.Rows(i)(sField).ToString, 255)
                 If sValue > "" Then
                     If sValue <> sPrevValue Or Not bOnlyUnique Then
                         ' The key shown with bAddKeyField always comes from the first column.
-                        sKeyFieldValue = dtA.Rows(i)(sKeyFieldName)
+                        sKeyFieldValue = dtA.Rows(i)(sKeyFieldName).ToString
                         sL = sValue & IIf(bAddKeyField, " (" & sKeyFieldName & "=" & sKeyFieldValue & ")", "")
                         GetAllRecordsString = GetAllRecordsString & _
                                 IIf(GetAllRecordsString > "", vbCr, "") & sL
@@ -1466,6 +1470,8 @@ ERM:
                                             ' the value, not only the first one.
                                             oValue = Replace(oValue, sOldNumber, sNewNumber)
                                         End If
+                                    Else
+                                        sNewNumber = ""
                                     End If
                                 End If
                             End If
@@ -1535,6 +1541,8 @@ ERM:
                                         If sNewNumber <> "0" Then
                                             oValue = Replace(oValue, sOldNumber, sNewNumber)
                                         End If
+                                    Else
+                                        sNewNumber = ""
                                     End If
                                 End If
                             End If
@@ -2044,9 +2052,9 @@ ERM:
             sField = ""
             sCap = arrFields(i)
             ' Each entry is matched by name or caption through ColumnExistsEx, and the matched
-            ' column's Caption is what gets appended.
+            ' column's ColumnName is what gets appended.
             If ColumnExistsEx(dtA, sCap, colA) Then
-                sField = colA.Caption
+                sField = colA.ColumnName
                 GetFieldNamesByCaptions = GetFieldNamesByCaptions & IIf(GetFieldNamesByCaptions > "", sDelim, "") & sField
             End If
         Next
@@ -2111,6 +2119,7 @@ ERM:
                 sField = dtA.Columns(j).ColumnName
                 If LikesAny(sField, bMatchCase, a_sPatterns(i)) Then
                     sRes = sField
+                    Return sRes
                 End If
             Next
         Next
@@ -2180,6 +2189,7 @@ ERM:
                 If bNotEmpty And oValue = "" Then bUse = False
                 If bUse Then
                     If bFieldCaptions Then
+                        sText = dA.Columns(i).Caption
                     Else
                         ' Импорт в БД
                         sText = sField
@@ -2409,9 +2419,9 @@ ERM:
             End If
 
             If Likes(sItem, "CHARINDEX(*) > 0", False) Then
-                sFieldLeft = GetStartingFieldInExp(AfterSubstr(sExpression, "(", False, 1, False, False, 1, 0), False)
+                sFieldLeft = GetStartingFieldInExp(AfterSubstr(sItem, "(", False, 1, False, False, 1, 0), False)
                 sOperator = "Contains"
-                sValueRight = GetContentInQuotes(sExpression, "'", False)
+                sValueRight = GetContentInQuotes(sItem, "'", False)
             ElseIf ContainsAny(sItem, False, " NOT IN ") Then
                 Debug.Assert(Day(Now) = 14)
                 sOperator = "NOT IN"
@@ -2428,6 +2438,7 @@ ERM:
                 If UBound(arrWhere) > i Then
                     sAndIn = arrWhere(i + 1)
                     sValueInClause = GetContentInQuotes(sAndIn, "'", False)
+                    i = i + 1
                 End If
                 sOperator = IIf(True, "Между", "BETWEEN")
                 sValueRight = ""
