@@ -28,20 +28,20 @@ Public Module MDb
                 If j >= i Then
                     sField = vFields(i)
                 ElseIf sKey Like "[a-z][a-z][a-z][A-Z]*" Then
-                    sField = Mid(sKey, 4)
+                    sField = "[" & Replace(Mid(sKey, 4), "]", "") & "]"
                 Else
-                    sField = sKey
+                    sField = "[" & Replace(sKey, "]", "") & "]"
                 End If
-                sFields &= IIf(i > 0, ", ", "") & sField
-                sValues &= IIf(i > 0, ", ", "") & Quotes(vValue)
+                sFields &= IIf(sFields > "", ", ", "") & sField
+                sValues &= IIf(sValues > "", ", ", "") & Quotes(vValue)
             End If
         Next
         sqlQry = "INSERT INTO " & sDbTable & " (" & sFields & ") VALUES (" & sValues & ")"
-        vResult = DbExecSqlQuery(sqlQry, iAffected, , , sError, sDbOrConn)
-        If iAffected > 0 Then
-            Return iAffected
+        vResult = DbExecSqlQuery(sqlQry, iAffected_out, , , sError_out, sDbOrConn, vAddedId_out)
+        If iAffected_out > 0 Then
+            Return iAffected_out
         Else
-            Return sError
+            Return sError_out
         End If
     End Function
 
@@ -190,6 +190,9 @@ WayOut:
             End If
         End If
         rdDb = Nothing
+        If bDbConnIsLocal AndAlso cnDb.State = ConnectionState.Open Then
+            cnDb.Close()
+        End If
     End Function
 
     Function DbGetFullStringBySql(sSql As String, Optional sRowDelim As String = "<~>", Optional sColDelim As String = "<|>", Optional ByRef sDbOrConn As Object = Nothing, Optional ByRef sError_out As String = "") As String
@@ -321,7 +324,13 @@ WayOut:
         iDebugLineNumber = 10
         cbDb.SelectCommand = cmdDb
         iDebugLineNumber = 11
+        Err.Clear()
         cbDb.Fill(dsTbl)
+        If Err.Number <> 0 Then
+            sError_out = "ERROR in DbGetDataSetBySql line " & iDebugLineNumber & " " & Err.Number & ": " & Err.Description & " Команда: " & sSql
+            Console.WriteLine(sError_out)
+            GoTo WayOut
+        End If
         iDebugLineNumber = 12
         dtTbl = dsTbl.Tables(dsTbl.Tables.Count - 1)
         iDebugLineNumber = 13
@@ -366,7 +375,7 @@ WayOut1:
         sError_out = ""
         If oDbOrConn Is Nothing Then
             dsTbl = DbGetDataSetBySql(sSql, , "SSClients", sError_out)
-        ElseIf oDbOrConn = "" Then
+        ElseIf TypeOf oDbOrConn Is String AndAlso oDbOrConn = "" Then
             dsTbl = DbGetDataSetBySql(sSql, , "SSClients", sError_out)
         Else
             dsTbl = DbGetDataSetBySql(sSql, , oDbOrConn, sError_out)
@@ -379,7 +388,7 @@ WayOut1:
         If iCount > 0 Then
             dtTbl = dsTbl.Tables(dsTbl.Tables.Count - 1)
         Else
-            sError_out = "ERROR: No tables in DataSet"
+            If sError_out = "" Then sError_out = "ERROR: No tables in DataSet"
             Return Nothing
         End If
         Return dtTbl
@@ -533,6 +542,7 @@ WayOut1:
                     sConstantExpression_out = ReplaceSomethingInAngles(sConstantExpression_out, dtForReplace)
                 End If
                 If bIsSelectQuery Then
+                    dtA_out = DbGetDataTableBySql(sConstantExpression_out)
                     If DataTableIsOpen(dtA_out) Then
                         sResult = dtA_out.Rows(0)(0)
                     End If
