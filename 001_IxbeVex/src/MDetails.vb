@@ -311,7 +311,7 @@ Public Module MDetails
                                     End If
                                     dr.Item(sFld) = oCtrl
                                 Else
-                                    Debug.Assert(False) : oCtrl = MyCDate(oCtrl) : oCtrl = Format(oCtrl, "YYYY-MM-DD")
+                                    Debug.Assert(False) : oCtrl = MyCDate(oCtrl) : oCtrl = Format(oCtrl, "yyyy-MM-dd") : dr.Item(sFld) = oCtrl
                                 End If
                             Else
                                 Debug.Assert(True)
@@ -333,7 +333,7 @@ Public Module MDetails
                             End If
 
                         Case Else
-                            Debug.Assert(True) : dr.Item(sFld) = oCtrl
+                            Debug.Assert(True) : If dtA.Columns(sFld).DataType IsNot GetType(Date) OrElse CStr(oCtrl) > "" Then dr.Item(sFld) = oCtrl
                     End Select
                 End If
             End If 'bAdd
@@ -562,7 +562,7 @@ Public Module MDetails
             iBuildingCount_out = 3
         End If
 
-        For iCol = 0 To iCols - 1
+        For iCol = dtA.Columns.Count - iCols To dtA.Columns.Count - 1
 
             sType = dtA.Columns(iCol).DataType.Name
             iCtrlType = Val(ReadExtendedProperty(dtA.Columns(iCol), "LinkButton", False))
