@@ -378,12 +378,15 @@ L0:
     Public Function FromFileToArray(ByVal sFile As String) As Byte()
 
         Dim br As Byte()
-        Dim fs As New FileStream(sFile, FileMode.Open)
+        Dim fs As New FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim bw As BinaryReader
-        bw = New BinaryReader(fs)
-        br = bw.ReadBytes(Convert.ToInt32(fs.Length))
-        fs.Close()
-        bw.Close()
+        Try
+            bw = New BinaryReader(fs)
+            br = bw.ReadBytes(Convert.ToInt32(fs.Length))
+            bw.Close()
+        Finally
+            fs.Close()
+        End Try
         FromFileToArray = br
 
     End Function
@@ -986,7 +989,7 @@ L0:
 
             l = Len(sSuffix)
             If l >= 1 And l < 5 Then
-                For c = 1 To Len(sSuffix) - 1
+                For c = 1 To Len(sSuffix)
                     sC = Mid(sSuffix, c, 1)
                     If sC Like "[A-zА-я0-9_]" Then
                         Debug.Assert(True)
