@@ -94,6 +94,7 @@ Public Module MHtml
             sSortString = ""
             sTotalsLine = ""
             sReadOnly = ""
+            iRowsCount = 0
 
             rsr = aSubTables(i)     ' From SubTables
             a = Split(rsr, "|")
@@ -152,7 +153,7 @@ Public Module MHtml
             sSubTablesHtml = sSubTablesHtml + "<tr>" & vbCr
             sSubTablesHtml = sSubTablesHtml + "<td colspan=""9"" style=""padding-top: 6px;"">" & vbCr
 
-            sNameAndBindVar = sSubTableName + "|" + sTableCaption + "|" + sKeyField + "|" + sBoundField + "|" + bmFieldValue
+            sNameAndBindVar = sSubTableName + "|" + sTableCaption + "|" + sKeyField + "|" + sBoundField + "|" + HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(bmFieldValue))
             sReadOnly = IIf(bFormReadOnly, " disabled=""disabled""", "")
             ' ReadOnly of Form: sub-table can be NOT edited
             sSubTablesHtml = sSubTablesHtml + "<input type=""button"" id=""btnSubTable" & i & "Add"" value=""Добавить"" class=""CSubTableAddButton""" & sReadOnly
@@ -355,7 +356,7 @@ Public Module MHtml
                 End If
 
                 sSessionColorize = HttpContext.Current.Session(sTable & ".Colorize")
-                If (sSessionColorize > "") Then
+                If (sSessionColorize > "") AndAlso (iRecordsCount > 0) Then
                     sStyle = DoColorizeForTD(sSessionColorize, sColorizeFields, dtSource.Rows(i))
                     sStyle = "Style='" & sStyle & "'"
                 End If
