@@ -64,10 +64,10 @@ Public Module MJavaScript
             "function AfterAndBeforeSubstr(sString, sAfter, sBefore) {" & vbCr & _
             "var iIn, sResult = '';" & vbCr & _
             "iIn = sString.indexOf(sAfter);" & vbCr & _
-            "if (iIn > 0) {" & vbCr & _
-            "    sResult = sString.substring(iIn + 1);" & vbCr & _
+            "if (iIn >= 0) {" & vbCr & _
+            "    sResult = sString.substring(iIn + sAfter.length);" & vbCr & _
             "    iIn = sResult.indexOf(sBefore);" & vbCr & _
-            "    if (iIn > 0) {" & vbCr & _
+            "    if (iIn >= 0) {" & vbCr & _
             "        sResult = sResult.substr(0, iIn);" & vbCr & _
             "    }" & vbCr & _
             "}" & vbCr & _
@@ -76,7 +76,7 @@ Public Module MJavaScript
             "function AfterSubstrRev(sString, sAfter) {" & vbCr & _
             "var iIn, res = '';" & vbCr & _
             "iIn = sString.lastIndexOf(sAfter);" & vbCr & _
-            "if (iIn > 0) res = sString.substr(iIn + 1);" & vbCr & _
+            "if (iIn >= 0) res = sString.substr(iIn + 1);" & vbCr & _
             "return res;" & vbCr & _
             "}" & vbCr
         'Функции для работы с тегом hidTag и контейнерами в GridView
@@ -105,14 +105,14 @@ Public Module MJavaScript
             "    sTag = hidTag.value;" & vbCr & _
             "    iIn = InStr(1, '~' + sTag, '~' + sKey + ':');" & vbCr & _
             "    if (iIn > 0) {" & vbCr & _
-            "        sOldValue = AfterSubstr(sTag, sKey + ':');" & vbCr & _
+            "        sOldValue = AfterSubstr('~' + sTag, '~' + sKey + ':');" & vbCr & _
             "        sOldValue = BeforeSubstr(sOldValue, '~');" & vbCr & _
             "        if (Right(sOldValue) == '~') {" & vbCr & _
             "            sNewValue = sKey + ':' + sValue + '~';" & vbCr & _
             "        } else {" & vbCr & _
             "            sNewValue = sKey + ':' + sValue;" & vbCr & _
             "        }" & vbCr & _
-            "        sTag = sTag.replace(sKey + ':' + sOldValue, sNewValue);" & vbCr & _
+            "        sTag = ('~' + sTag).replace('~' + sKey + ':' + sOldValue, '~' + sNewValue).substring(1);" & vbCr & _
             "    } else {" & vbCr & _
             "        if (sTag > '') {" & vbCr & _
             "            sTag = sTag + '~' + sKey + ':' + sValue;" & vbCr & _
@@ -132,7 +132,7 @@ Public Module MJavaScript
             "  if (v.length > 0) {" & vbCr & _
             "    w = Mid(w, 14);" & vbCr & _
             "    e = WildcardToRegexp(w);" & vbCr & _
-            "    var exp = new RegExp(e);" & vbCr & _
+            "    var exp = new RegExp('^' + e + '$');" & vbCr & _
             "    bRes = exp.test(v);" & vbCr & _
             "    if (!bRes) {" & vbCr & _
             "      alert('Введенное значение ' + v + ' не соответствует маске ввода, заданной для этого поля: ' + w);" & vbCr & _
@@ -165,7 +165,7 @@ Public Module MJavaScript
             "    case ')':" & vbCr & _
             "      s = s + '\\)';" & vbCr & _
             "      break;" & vbCr & _
-            "    case '[': case ']': case '$': case '^': case '.': case '{': case '}': case '|':" & vbCr & _
+            "    case '[': case ']': case '$': case '^': case '.': case '{': case '}': case '|': case '+':" & vbCr & _
             "    case '\\':" & vbCr & _
             "      s = s + '\\';" & vbCr & _
             "      s = s + c;" & vbCr & _
@@ -267,7 +267,7 @@ Public Module MJavaScript
         s &= "        oLst.appendChild(oOpt);" & vbCr
         ' The new option becomes the selected one.
         s &= "        oLst.selectedIndex = oLst.options.length - 1;" & vbCr
-        s &= "        oLst.scrollIntoView;" & vbCr
+        s &= "        oLst.scrollIntoView();" & vbCr
         s &= "    }" & vbCr
         s &= "}" & vbCr
         s &= "}" & vbCr
@@ -338,9 +338,9 @@ Public Module MJavaScript
         s &= "if (!oLst) return false;" & vbCr
         s += "if (confirm('" & sPromptMsg & "')) {" & vbCr
         s &= "    while (oLst.options.length) oLst.remove(0);" & vbCr
-        s &= "}" & vbCr
         ' hidCommon is reached as a global through its element id.
-        s &= "hidCommon.value += '|ClearItems';" & vbCr
+        s &= "    hidCommon.value += '|ClearItems';" & vbCr
+        s &= "}" & vbCr
         s &= "}" & vbCr
         Return s
     End Function
@@ -355,6 +355,7 @@ Public Module MJavaScript
         s &= "var oLst, i, sCurValue, sCurText, sPrevValue, sPrevText, oOpt;" & vbCr
         s += "oLst = document.getElementById('" & sListID & "');" & vbCr
         s &= "i = oLst.selectedIndex;" & vbCr
+        s &= "if (i < 0) return;" & vbCr
         s &= "sCurValue = oLst.options[i].value;" & vbCr
         s &= "sCurText = oLst.options[i].innerHTML;" & vbCr
         s &= "if (i > 0) {" & vbCr
@@ -376,6 +377,7 @@ Public Module MJavaScript
         s &= "var oLst, i, sCurValue, sCurText, sNextValue, sNextText, oOpt;" & vbCr
         s += "oLst = document.getElementById('" & sListID & "');" & vbCr
         s &= "i = oLst.selectedIndex;" & vbCr
+        s &= "if (i < 0) return;" & vbCr
         s &= "sCurValue = oLst.options[i].value;" & vbCr
         s &= "sCurText = oLst.options[i].innerHTML;" & vbCr
         ' On the last item nothing happens.
@@ -505,10 +507,11 @@ Public Module MJavaScript
         ' TrClick is defined inside SetTrClick so that it sees that call's tbl. Row 0, the header,
         ' is never given a handler.
         s &= "function TrClick() {" & vbCr
+        s &= "var bSelected = this.className == 'CSelectedRow';" & vbCr
         s &= "for (var i = 1; i < tbl.rows.length; i++) {" & vbCr
-        s &= "    tbl.rows[i].className = '';" & vbCr
+        s &= "    if (tbl.rows[i].className != 'CPager') tbl.rows[i].className = '';" & vbCr
         s &= "}" & vbCr
-        s &= "this.className = this.className == 'CSelectedRow' ? '' : 'CSelectedRow';" & vbCr
+        s &= "this.className = bSelected ? '' : 'CSelectedRow';" & vbCr
         s &= "    var sKeyInfo = 'ID=' + this.cells[0].innerText;" & vbCr
         ' The key is the table id + 'SelectedRow', which matches the key SelectTr writes for the
         ' same grid. WriteTag must also be on the page.
