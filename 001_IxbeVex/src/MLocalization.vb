@@ -31,7 +31,7 @@ Partial Public Module MLocalization
                 sT = "Boolean"
             Case Global.ADODB.DataTypeEnum.adDate, Global.ADODB.DataTypeEnum.adDBDate, Global.ADODB.DataTypeEnum.adDBTime, Global.ADODB.DataTypeEnum.adDBTimeStamp
                 sT = "DateTime"
-            Case Global.ADODB.DataTypeEnum.adBinary, Global.ADODB.DataTypeEnum.adVarBinary
+            Case Global.ADODB.DataTypeEnum.adBinary, Global.ADODB.DataTypeEnum.adVarBinary, Global.ADODB.DataTypeEnum.adLongVarBinary
                 sT = "Binary"
             Case Else
                 Debug.Assert(False, "ЧТО ЗА ТИП ПОЛЯ?" & CStr(iFieldType))
