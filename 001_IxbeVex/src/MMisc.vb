@@ -1,5 +1,5 @@
 Public Module MMisc
-    Public Sub ExchangeValues(ByVal sVariable1 As String, ByVal sVariable2 As String)
+    Public Sub ExchangeValues(ByRef sVariable1 As String, ByRef sVariable2 As String)
         'Exchange the contents of two variables:
         Dim sTemp As String
         sTemp = sVariable1
@@ -154,7 +154,7 @@ Public Module MMisc
                 ' The number of decimals is the count of characters after the dot, so "0.0#"
                 ' counts two: 1.5 gives "1.50".
                 iDecimals = Len(sDecimals)
-                MyFormat = MyCDbl(oValue, "")
+                MyFormat = Format(MyCDbl(oValue, ""), "0." & StrDup(iDecimals, "0"))
                 sDelim = GetNearestSubstr(MyFormat, ",", ".")
                 sPart = BeforeSubstr(MyFormat, sDelim, False, 1, True, True, False, 0)
                 sRest = AfterSubstr(MyFormat, sDelim, False, 1, False, False, 1, 0)
@@ -223,9 +223,9 @@ Public Module MMisc
         sOperator_out = GetCompareOperator(sCopyOfExpr, iIn)
 
         If sOperator_out > "" Then
-            ' Exactly one operator means a single comparison. With more than one, the text is
+            ' Exactly one operator and no And/Or means a single comparison. Otherwise the text is
             ' split on And/Or and every part must be simple on its own.
-            If SubstringCount(sCopyOfExpr, sOperator_out, False, Nothing) = 1 Then
+            If SubstringCount(sCopyOfExpr, sOperator_out, False, Nothing) = 1 And UBound(MySplitExpressionByAndOr(ReplaceContentInQuotesWithChars(sCopyOfExpr), "")) = 0 Then
                 sRes = "1"
 
                 If iIn > 0 Then
@@ -283,8 +283,8 @@ Public Module MMisc
     End Function
 
     ''' <summary>
-    ''' "=" is tested first, so a text containing "&gt;=" or "&lt;=" reports "=" at the position of
-    ''' its "=" sign. "&lt;&gt;" is looked for only when no "=" exists.
+    ''' "&gt;=" and "&lt;=" are tested before "=". "&lt;&gt;" is looked for only when none of
+    ''' these exists.
     ''' </summary>
     Public Function GetCompareOperator(ByVal sExp As String, Optional ByRef lIn_out As Integer = 0) As String
         On Error Resume Next
@@ -297,8 +297,16 @@ Public Module MMisc
         Dim sOper As String, iIn As Integer
         sOper = ""
 
-        iIn = InStr(sExp, "=")
-        If iIn > 0 Then sOper = "="
+        iIn = InStr(sExp, ">=")
+        If iIn > 0 Then sOper = ">="
+        If iIn = 0 Then
+            iIn = InStr(sExp, "<=")
+            If iIn > 0 Then sOper = "<="
+        End If
+        If iIn = 0 Then
+            iIn = InStr(sExp, "=")
+            If iIn > 0 Then sOper = "="
+        End If
 
         If iIn = 0 Then
             iIn = InStr(sExp, "<>")
@@ -312,14 +320,6 @@ Public Module MMisc
         If iIn = 0 Then
             iIn = InStr(sExp, " < ")
             If iIn > 0 Then sOper = "<"
-        End If
-        If iIn = 0 Then
-            iIn = InStr(sExp, ">=")
-            If iIn > 0 Then sOper = ">="
-        End If
-        If iIn = 0 Then
-            iIn = InStr(sExp, "<=")
-            If iIn > 0 Then sOper = "<="
         End If
 
         lIn_out = iIn
