@@ -204,7 +204,7 @@ Partial Public Module MSql
             Else
                 ' Without bSearchForTrimmedOp the operator must be padded with spaces. The +1
                 ' moves the position from the padding space to the operator itself.
-                If Contains(sText, " " & sOperator & " ", True, lOperatorIn_out) Then
+                If Contains(sText, " " & Trim(sOperator) & " ", True, lOperatorIn_out) Then
                     lFoundOpeeratorIndex = True : sOperator_out = Trim(sOperator) : lOperatorIn_out += 1
                     Exit For
                 End If
@@ -244,8 +244,8 @@ Cont:
         End If
         ' Operators must be space-padded here, so "a=1" yields no parts.
         If ContainsOperator(sSearched, False, False, False, sOperator_out, lStartOfOperator, "", "") Then
-            sLeftPart_out = Trim(Left(sExpression, lStartOfOperator - 1))
-            sRightPart_out = Trim(Mid(sExpression, lStartOfOperator + Len(sOperator_out)))
+            sLeftPart_out = Trim(Left(sSearched, lStartOfOperator - 1))
+            sRightPart_out = Trim(Mid(sSearched, lStartOfOperator + Len(sOperator_out)))
         End If
     End Sub
 
@@ -264,12 +264,11 @@ Cont:
 
     Public Function BeforeOperator(sText As String, _
             Optional ByRef sOperator_out As String = "", Optional ByRef lOperatorIn_out As Integer = 0) As String
-        Dim lStartOfOperator As Integer
         On Error Resume Next
         BeforeOperator = ""
         ' Only space-padded operators are found. For "a = 1" the result is "a ".
-        If ContainsOperator(sText, False, False, False, "", lStartOfOperator, "", "") Then
-            BeforeOperator = Left(sText, lStartOfOperator - 1)
+        If ContainsOperator(sText, False, False, False, sOperator_out, lOperatorIn_out, "", "") Then
+            BeforeOperator = Left(sText, lOperatorIn_out - 1)
         End If
     End Function
 
@@ -279,8 +278,8 @@ Cont:
         On Error Resume Next
         sOperator_out = "" : lOperatorIn_out = 0 : AfterOperator = ""
 
-        ' LIKE is always included here. bTrimmed decides whether operators must be space-padded.
-        If ContainsOperator(sText, bTrimmed, True, False, sOperator_out, lOperatorIn_out, "", "") Then
+        ' LIKE is included when bIncludeLIKE is set. bTrimmed decides whether operators must be space-padded.
+        If ContainsOperator(sText, bTrimmed, bIncludeLIKE, False, sOperator_out, lOperatorIn_out, "", "") Then
             AfterOperator = Trim(Mid(sText, lOperatorIn_out))
             AfterOperator = Trim$(RemoveStartingOperator(AfterOperator))
         End If
@@ -439,6 +438,7 @@ Cont:
         Dim lFromIn As Integer, lWhereIn As Integer
         On Error Resume Next
         GetWhereClauseFromSql(sSql, lFromIn, lWhereIn, False)
+        If lWhereIn = 0 Then lWhereIn = Len(sSql) + 1
         BeforeWhereClause = Trim(Left(sSql, lWhereIn - 1))
     End Function
 
@@ -459,7 +459,7 @@ Cont:
     End Function
 
 
-    Public Function ContainsLogicalOperators(sText As String, Optional sOp_out As String = "", Optional lIn_out As Integer = 0) As Boolean
+    Public Function ContainsLogicalOperators(sText As String, Optional ByRef sOp_out As String = "", Optional ByRef lIn_out As Integer = 0) As Boolean
         'aim: case not sensitive
         Dim vArray() As String, iter As Integer, sOperator As String
         On Error Resume Next
