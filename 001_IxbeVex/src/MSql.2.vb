@@ -445,6 +445,7 @@ Partial Public Module MSql
     Dim bAlreadyInWhere As Boolean
     Dim sSqlCleared As String, sFromToGroupByPart As String
     Dim sBeforeFromToOrderBy As String, sSqlClearedNoSubqueries As String
+    Dim lPos As Integer
 
     ' Empty SQL gives an empty result rather than a bare WHERE.
     If sSql = "" Then
@@ -466,6 +467,11 @@ Partial Public Module MSql
     
     sFromToGroupByPart = MStrings.AfterSubstrRev(sSqlClearedNoSubqueries, " FROM ", False, False, True, -1, 0)
     sBeforeFromToOrderBy = MStrings.BeforeSubstrRev(sSqlCleared, sFromToGroupByPart, False, False)
+    lPos = FindOuterSubstr(sSqlCleared, " FROM ", True)
+    If lPos > 0 Then
+      sBeforeFromToOrderBy = Left(sSqlCleared, lPos + Len(" FROM ") - 1)
+      sFromToGroupByPart = Mid(sSqlCleared, lPos + Len(" FROM "))
+    End If
     
     bAlreadyInWhere = MStrings.Contains(sSqlClearedNoSubqueries, " WHERE ", False, 0)
     If bAlreadyInWhere Then
@@ -476,20 +482,23 @@ Partial Public Module MSql
 
         ' The new condition goes first. Example: "... FROM t WHERE a=1" plus "b=2" gives "... FROM
         ' t WHERE b=2 AND a=1".
-        sFromToGroupByPart = Replace(sFromToGroupByPart, " WHERE ", " " & Trim(sWhere) & " AND ")
+        lPos = FindOuterSubstr(sFromToGroupByPart, " WHERE ", False)
+        If lPos > 0 Then sFromToGroupByPart = Left(sFromToGroupByPart, lPos - 1) & " " & Trim(sWhere) & " AND " & Mid(sFromToGroupByPart, lPos + Len(" WHERE "))
       End If
       
     Else
       
       ' A new WHERE must come before GROUP BY, and before ORDER BY when there is no GROUP BY.
       ' Otherwise it is appended at the end.
-      If MStrings.Contains(sFromToGroupByPart, " GROUP BY ", False, 0) Then
+      If FindOuterSubstr(sFromToGroupByPart, " GROUP BY ", False) > 0 Then
       
-        sFromToGroupByPart = Replace(sFromToGroupByPart, " GROUP BY ", " " & Trim(sWhere) & " GROUP BY ")
+        lPos = FindOuterSubstr(sFromToGroupByPart, " GROUP BY ", False)
+        sFromToGroupByPart = Left(sFromToGroupByPart, lPos - 1) & " " & Trim(sWhere) & Mid(sFromToGroupByPart, lPos)
       
-      ElseIf MStrings.Contains(sFromToGroupByPart, " ORDER BY ", False, 0) Then
+      ElseIf FindOuterSubstr(sFromToGroupByPart, " ORDER BY ", False) > 0 Then
       
-        sFromToGroupByPart = Replace(sFromToGroupByPart, " ORDER BY ", " " & Trim(sWhere) & " ORDER BY ")
+        lPos = FindOuterSubstr(sFromToGroupByPart, " ORDER BY ", False)
+        sFromToGroupByPart = Left(sFromToGroupByPart, lPos - 1) & " " & Trim(sWhere) & Mid(sFromToGroupByPart, lPos)
         
       Else
         ' Default: parts are concatenated, sWhere at end
@@ -501,6 +510,28 @@ Partial Public Module MSql
     sSqlCleared = sBeforeFromToOrderBy & sFromToGroupByPart
 
     AddExpToWhere = sSqlCleared
+
+  End Function
+
+  ' Returns the position of sSub in sText outside any parentheses, ignoring case; the last such
+  ' position when bLast is True, else the first; 0 when there is none.
+  Private Function FindOuterSubstr(sText As String, sSub As String, bLast As Boolean) As Integer
+
+    Dim i As Integer, iLevel As Integer, lRes As Integer
+
+    lRes = 0
+    For i = 1 To Len(sText)
+      If Mid(sText, i, 1) = "(" Then
+        iLevel = iLevel + 1
+      ElseIf Mid(sText, i, 1) = ")" Then
+        iLevel = iLevel - 1
+      ElseIf iLevel = 0 And String.Compare(Mid(sText, i, Len(sSub)), sSub, True) = 0 Then
+        lRes = i
+        If Not bLast Then Exit For
+      End If
+    Next
+
+    FindOuterSubstr = lRes
 
   End Function
 
