@@ -202,7 +202,8 @@ Partial Public Module MSql
         sResult = Trim(BeforeSubstr(sResult, " JOIN ", False, 1, True, True, False, 0))
         'Remove all after at least one space before FROM 
         'otherwise there are another sqls and must be saved them all
-        sResult = Trim(BeforeSubstrRev(sResult, " FROM ", False, False))
+        i = FindOuterSubstr(sResult, " FROM ", False)
+        If i > 0 Then sResult = Trim(Left(sResult, i - 1)) Else sResult = Trim(BeforeSubstrRev(sResult, " FROM ", False, False))
 
         GetSelectClause = sResult
 
@@ -214,7 +215,7 @@ Partial Public Module MSql
 
         AddConditionToWhere = sSql
 
-        If Not StartsWith(Trim(sWhere), "WHERE ", False) Then sWhere = " WHERE " & Trim(sWhere)
+        If Not StartsWith(Trim(sWhere), "WHERE ", False) Then sWhere = " WHERE " & Trim(sWhere) Else sWhere = " " & Trim(sWhere)
         If Contains(AddConditionToWhere, " WHERE ", False, 0) Then
             ' Replace changes every " WHERE ", subqueries included. It is case-sensitive by
             ' default, so keywords should be upper case. The new condition goes first: "... WHERE
@@ -473,6 +474,7 @@ Partial Public Module MSql
                 If sNearest = ")" Then
                     iClose = InStr(iPos + 1, sResult, ")")
                     sResult = Left(sResult, iPos - 1) & Mid(sResult, iClose + 1)
+                    iPos = iPos - 1
 
                 ElseIf sNearest = "(" Then
                     iClose = InStr(iPos + 1, sResult, "(")
