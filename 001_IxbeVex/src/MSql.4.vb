@@ -187,7 +187,7 @@ Partial Public Module MSql
             ' must keep the text length. Commas inside parentheses or quotes are then not counted.
             lPos = InStrRev(sRes, ",")
             If lPos > 0 Then
-                sRes = Trim(Mid(sString, lPos + 1))
+                sRes = Trim(Mid(Trim(sString), lPos + 1))
             Else
                 sRes = RemoveAllStartSubstrs(sString, False, "SELECT ", "TOP 1")
             End If
@@ -276,9 +276,8 @@ Partial Public Module MSql
         'Clears first SQL words:
         sRes = RemoveEndSubstrs(sRes2, True, ";")
 
-        ' This tests the raw input, so leading spaces or line breaks send an UPDATE to the later
-        ' branches.
-        If UCase(Left(sSql, 7)) = "UPDATE " Then    '"UPDATE ...
+        ' This tests the trimmed copy with line breaks replaced.
+        If UCase(Left(sRes, 7)) = "UPDATE " Then    '"UPDATE ...
             sRes = Trim(BeforeSubstr(Trim(Mid(sRes, 8)), " ", False, 1, True, True, False, 0))
 
         ElseIf UCase(Left(sSql, 14)) = "SELECT * FROM " Then
@@ -356,7 +355,7 @@ Partial Public Module MSql
             ' "CREATE " has seven characters and "ALTER " six, so Mid from 7 starts either at a
             ' space or at the next word. The Trim covers both cases.
             sRes = Trim(Mid(sSqlCopy, 7))
-            sRes = RemoveStartSubstrs(sRes, False, "TABLE", "VIEW")
+            sRes = Trim(RemoveStartSubstrs(sRes, False, "TABLE", "VIEW"))
             sRes = BeforeNearestSubstr(sRes, True, " ", "]")
             sRes = RemoveStartSubstr(sRes, "[", True, False)
         ElseIf StartsWithAny(sSqlCopy, "SELECT ") Then
@@ -394,9 +393,14 @@ Partial Public Module MSql
 
         sRes = RemoveEndSubstrs(sSql, True, ";")
 
-        ' The last " WHERE " is used, so with subqueries the outer condition is taken. It ends at
-        ' ORDER BY, GROUP BY or HAVING.
-        sRes = Trim(AfterSubstrRev(sRes, " WHERE ", False, False, False, -1, 0))
+        ' The last " WHERE " outside parentheses is used, so with subqueries the outer condition
+        ' is taken. It ends at ORDER BY, GROUP BY or HAVING.
+        lPos = InStrRev(ReplaceContentInParenthesesWithSpaces(sRes, False, " "), " WHERE ", , vbTextCompare)
+        If lPos > 0 Then
+            sRes = Trim(Mid(sRes, lPos + 7))
+        Else
+            sRes = Trim(AfterSubstrRev(sRes, " WHERE ", False, False, False, -1, 0))
+        End If
         sRes = BeforeNearestSubstr(sRes, False, " ORDER BY ", " GROUP BY ", " HAVING ")
 
         GetWhereClauseBySql = sRes
@@ -550,8 +554,9 @@ Partial Public Module MSql
         If sSqlFrom > "" Then
             iPos = InStr(sSqlFrom, " " & sAlias & " ")
             ' The fallback without a trailing space also matches an alias that is only the start
-            ' of a longer word. Both searches are case-sensitive.
+            ' of a longer word, unless the alias ends the clause. Both searches are case-sensitive.
             If iPos = 0 Then iPos = InStr(sSqlFrom, " " & sAlias)
+            If Strings.Right(sSqlFrom, Len(sAlias) + 1) = " " & sAlias And InStr(sSqlFrom, " " & sAlias & " ") = 0 Then iPos = Len(sSqlFrom) - Len(sAlias)
             If iPos > 0 Then
                 ' The text is cut just before the alias, so its last word is the table. For
                 ' example alias "i" in "Orders o JOIN Items i ON ..." gives "Items".
