@@ -44,10 +44,12 @@ Partial Public Module MSql
                 ' itself.
                 sJoined = Trim(Mid(sMemox8, lPos + 1)) 'спочатку AS з ім'ям табл, потім ON з Inner
 
-                If EndsWithAny(sBeforeJoin, New String() {" LEFT", " RIGHT", " FULL"}) Then
+                If EndsWithAny(sBeforeJoin, New String() {" LEFT", " RIGHT", " FULL", " INNER"}) Then
                     ' The join type word moves from the text before JOIN into this clause, so
                     ' dropping the clause also drops its type.
                     sTablx2 = AfterSubstrRev(sBeforeJoin, " ")
+                ElseIf EndsWithAny(sBeforeJoin, New String() {" LEFT OUTER", " RIGHT OUTER", " FULL OUTER"}) Then
+                    sTablx2 = AfterSubstrRev(Left(sBeforeJoin, Len(sBeforeJoin) - 6), " ") & " OUTER"
                 End If
                 sJoinedWhole = sTablx2 & " " & sJoined
 
@@ -516,8 +518,8 @@ Report:
         If bIsExpr = "0" Then
             If ContainsMathOperator(sText, , , False) Then
                 'при в'їзному прогоні шукається математичний оператор, бо можливий пробіл перед/за ньб
-                sText = ArrangeExpression(sText)
-                bIsExpr = IsExpression(bIsExpr)
+                sStr3 = ArrangeExpression(sText)
+                If sStr3 <> sText Then sText = sStr3 : bIsExpr = If(IsExpression(sText), "1", "0")
             End If
         End If
 
