@@ -149,7 +149,7 @@ Partial Public Module MSql
         If EqualsAny(sText, "+", "-", "*", "/", "^", "&") Then IsMathOperator = True
     End Function
 
-    Public Function EndsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByVal sOperator_out As String = "") As Boolean
+    Public Function EndsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByRef sOperator_out As String = "") As Boolean
         On Error Resume Next
 
         Dim sOp As String
@@ -164,7 +164,7 @@ Partial Public Module MSql
         End If
     End Function
 
-    Public Function StartsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByVal sOperator_out As String = "") As Boolean
+    Public Function StartsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByRef sOperator_out As String = "") As Boolean
         On Error Resume Next
 
         Dim sOp As String
@@ -178,7 +178,7 @@ Partial Public Module MSql
         End If
     End Function
 
-    Public Function ContainsMathOperator(ByVal sText As String, Optional ByVal sOperator_out As String = "", Optional ByVal lIn_out As Integer = 0, Optional ByVal bSurrounedWithSpaces_out As Boolean = False) As Boolean
+    Public Function ContainsMathOperator(ByVal sText As String, Optional ByRef sOperator_out As String = "", Optional ByRef lIn_out As Integer = 0, Optional ByRef bSurrounedWithSpaces_out As Boolean = False) As Boolean
         On Error Resume Next
 
         Dim sS As String = "", sE As String, sLeft As String, sRest As String, sAfterOp As String = ""
