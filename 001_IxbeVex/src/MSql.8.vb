@@ -110,7 +110,7 @@ Public Function StartsWithOperator(ByVal sExpression As String, _
         Case StartsWith(sExp, "LIKE ", False)
             StartsWithOperator = True:  sOperator_out = "LIKE"
 
-        Case StartsWith(sExp, " NOT LIKE ", False)
+        Case StartsWith(sExp, "NOT LIKE ", False)
             StartsWithOperator = True:  sOperator_out = "NOT LIKE"
 
         Case StartsWith(sExp, "IS ", False)
@@ -185,11 +185,11 @@ Public Function EndsWithOperator(ByVal sExpression As String, _
     Case bAdvanced
         Select Case True
         ' The leading space keeps LIKE and IS whole words at the end, so "ALIKE" does not match.
-        Case EndsWith(sExp, " LIKE", False)
-            EndsWithOperator = True:  sOperator_out = "LIKE"
-
         Case EndsWith(sExp, " NOT LIKE", False)
             EndsWithOperator = True:  sOperator_out = "NOT LIKE"
+
+        Case EndsWith(sExp, " LIKE", False)
+            EndsWithOperator = True:  sOperator_out = "LIKE"
 
         Case EndsWith(sExp, " IS", False)
             EndsWithOperator = True:  sOperator_out = "IS"
@@ -205,7 +205,7 @@ Public Function EndsWithOperator(ByVal sExpression As String, _
             If iAngleOpningPos = 0 Then '-------------------------------------sExp contains no <
                 EndsWithOperator = True:  sOperator_out = ">"
             Else
-                Dim sInside As String: sInside = Mid(sExp, iAngleOpningPos)
+                Dim sInside As String: sInside = Mid(sExp, iAngleOpningPos + 1, Len(sExp) - iAngleOpningPos - 1)
 
                 If sInside Like "*[!A-zА-я0-9_]*" Then '---- the angles hold a non-word char
                     EndsWithOperator = True:  sOperator_out = ">"
@@ -643,13 +643,13 @@ Public Function GetEndingOperator(ByVal sExpression As String) As String
     If UCase(sOut) Like "* LIKE" Then
         sOut = "LIKE"
 
-    ElseIf sOut Like "*[<>]=" Then
+    ElseIf sOut Like "*[<>]=" Or sOut Like "*<>" Then
         sOut = Right(sOut, 2)
 
     ElseIf sOut Like "*[<>=]" Then
         sOut = Right(sOut, 1)
 
-    ElseIf sOut Like "[A-z]*" Then
+    Else
         sOut = Trim(AfterSubstrRev(sOut, " ", True, False, False, -1, 0))
         If UCase(sOut) = "LIKE" Then
             GetEndingOperator = sOut
