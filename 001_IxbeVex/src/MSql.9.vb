@@ -47,10 +47,10 @@ Partial Public Module MSql
                     sOtherTable_out = _
                         MStrings.AfterSubstr(MStrings.BeforeSubstr(asFields(i), ".", False, 1, True, True, False, 0), "(", False, 1, True, False, 1, 0)
                     
-                    ' A single lowercase letter is taken as a table alias. The real name is the
-                    ' word just before the last " x " in the view SQL, with a trailing " AS"
-                    ' dropped.
-                    If sOtherTable_out Like "[a-z]" Then
+                    ' A single lowercase letter, or a name that follows " AS " in the view SQL, is
+                    ' taken as a table alias. The real name is the word just before the last " x "
+                    ' in the view SQL, with a trailing " AS" dropped.
+                    If sOtherTable_out Like "[a-z]" Or InStr(1, sViewSql, " AS " & sOtherTable_out & " ", vbTextCompare) > 0 Then
                         sViewLlokal = sOtherTable_out
                         sOtherTable_out = Trim(MStrings.BeforeSubstrRev(sViewSql, " " & sOtherTable_out & " ", True, False))
                         'remove in Creation of tbl AS tbl, return last tbl only
@@ -170,6 +170,7 @@ Partial Public Module MSql
             ' Remove 'AS '
             nPos = InStr(1, sTemp, vbCr & "AS", vbTextCompare)
             If nPos = 0 Then nPos = InStr(1, sTemp, vbLf & "AS", vbTextCompare)
+            If nPos = 0 Then nPos = InStr(1, sTemp, " AS ", vbTextCompare)
             If nPos = 0 Then nPos = InStr(1, sTemp, " AS", vbTextCompare)
             If nPos > 0 Then
                 ' The +4 skips the break or space, "AS" and one more character. For example,
@@ -191,6 +192,8 @@ Partial Public Module MSql
         Dim sSqlContainWhere As Boolean
         Dim sFinalPart As String
         Dim sFromPart As String
+        Dim sTailPart As String
+        Dim nTailPos As Integer
         
         ' With no SQL, the condition itself is returned. With no condition, the SQL comes back
         ' unchanged and is not cleaned.
@@ -213,10 +216,14 @@ Partial Public Module MSql
                 MStrings.BeforeSubstrRev(ReplaceWhere, sFinalPart, False, False)
             sSqlContainWhere = MStrings.Contains(sFinalPart, " WHERE ", False, 0)
             If sSqlContainWhere Then
-                ' With an existing WHERE, the new condition takes the place of everything from the
-                ' old " WHERE " on.
+                ' With an existing WHERE, the new condition takes the place of the old condition,
+                ' and any GROUP BY or ORDER BY after it is kept.
+                sTailPart = Mid(sFinalPart, InStr(1, sFinalPart, " WHERE ", vbTextCompare) + 7)
+                nTailPos = InStr(1, sTailPart, " GROUP BY ", vbTextCompare)
+                If nTailPos = 0 Then nTailPos = InStr(1, sTailPart, " ORDER BY ", vbTextCompare)
+                If nTailPos > 0 Then sTailPart = Mid(sTailPart, nTailPos) Else sTailPart = ""
                 sFinalPart = MStrings.BeforeSubstr(sFinalPart, " WHERE ", False, 1, True, True, False, 0)
-                sFinalPart = sFinalPart & " " & IIf(MStrings.StartsWith(sWhere, "WHERE ", False), "", "WHERE ") & sWhere
+                sFinalPart = sFinalPart & " " & IIf(MStrings.StartsWith(sWhere, "WHERE ", False), "", "WHERE ") & sWhere & sTailPart
             Else
                 'does it contain group by
                 If MStrings.Contains(sFinalPart, " GROUP BY ", False, 0) Then
