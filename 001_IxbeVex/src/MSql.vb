@@ -75,6 +75,7 @@ Partial Public Module MSql
                     sValue = AbsDateTimeFormat(RemoveSurround(sValue, """", "'", "#"))
                 End If
 
+                If sValue = "" Then Return ""
                 If ContainsAll(sValue, "'", """") Then bCorrect = False
 
                 If bCorrect Then
@@ -83,6 +84,7 @@ Partial Public Module MSql
             Next
         End With
 
+        If sWhere = "" Then Return ""
         sSelect = "SELECT * FROM " & Brackets(sDbTable, "[", "]") & " WHERE " & sWhere
         Debug.Assert(sWhere > "")
         BuildSelectByDictionary = sSelect
@@ -242,7 +244,7 @@ Partial Public Module MSql
         Dim sDay As String
 
         If LikesAny(sValue, True, "##/##/####*", "#*/#*/####*") Then
-            sYear = Right(sValue, 4)
+            sYear = Mid(sValue, InStrRev(sValue, "/") + 1, 4)
             sMonth = Trim(BeforeSubstr(sValue, "/", False, 1, True, True, False, 0))
             sDay = Trim(AfterAndBeforeSubstr(sValue, "/", "/", True, False, False, True, 1, ""))
             If Val(sMonth) > 12 Then
@@ -261,7 +263,7 @@ Partial Public Module MSql
             sYear = Right(sValue, 2)
             If StartsWith(sYear, "0", False) Then
                 sYear = "20" & sYear
-            ElseIf StartsWith(sYear, "1", False) Then
+            ElseIf Val(sYear) <= Year(Now) Mod 100 Then
                 sYear = "20" & sYear
             Else
                 sYear = "19" & sYear
@@ -377,7 +379,8 @@ Partial Public Module MSql
         Dim sRetValue As String = sConj
         sRetValue = Replace(sRetValue, "ИЛИ", "OR", 1, -1, CompareMethod.Text)
         sRetValue = Replace(sRetValue, "И НЕ", "AND NOT", 1, -1, CompareMethod.Text)
-        sRetValue = Replace(sRetValue, "И", "AND", 1, -1, CompareMethod.Text)
+        sRetValue = Mid(Replace(" " & sRetValue & " ", " И ", " AND ", 1, -1, CompareMethod.Text), 2)
+        sRetValue = Left(sRetValue, Len(sRetValue) - 1)
         Return sRetValue
     End Function
 
