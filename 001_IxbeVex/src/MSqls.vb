@@ -343,10 +343,10 @@ Partial Public Module MSql
 
             IsDeleteQuery = True
 
-            ' Mid 13 skips the 12 characters of "DELETE FROM " when sString starts with them
-            ' directly.
+            ' Mid 13 skips the 12 characters of "DELETE FROM " once the leading prefix is
+            ' stripped.
             sDbTable_out = GetStartingDbTableInExp( _
-                Trim(Mid(sString, 13)))
+                Trim(Mid(Trim(RemoveStartSubstrs(sString, True, "FORMULA:", "(")), 13)))
         End If
 
     End Function
@@ -554,7 +554,7 @@ Partial Public Module MSql
             lEndPos = InStr(lEndPos + 1, sTmp, ",")
 
             ' Each comma closes one field. After the last comma, the remainder becomes the final
-            ' field. Input with no top-level comma leaves arrFields unassigned.
+            ' field. Input with no top-level comma becomes a single field.
             If lEndPos > 0 Then
                 sFieldExp = MyMid(sSelectExpOrOther, lStartPos + 1, lEndPos - 1)
                 i = i + 1
@@ -573,6 +573,8 @@ Partial Public Module MSql
                 Exit Do
 
             Else
+                ReDim arrFields(0)
+                arrFields(0) = Trim(sSelectExpOrOther)
                 Exit Do
             End If
         Loop
