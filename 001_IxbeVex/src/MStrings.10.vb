@@ -67,8 +67,8 @@ Partial Public Module MStrings
         End If
     End Function
 
-    Function OpenCloseParenthesisEqual(sExpression As String, Optional ByVal iLeftParCount_out As Integer = 0, _
-                                            Optional ByVal iRightParCount_out As Integer = 0, _
+    Function OpenCloseParenthesisEqual(sExpression As String, Optional ByRef iLeftParCount_out As Integer = 0, _
+                                            Optional ByRef iRightParCount_out As Integer = 0, _
                                             Optional ByVal bShowMessage As Boolean = False, _
                                             Optional ByVal sMessageTitle As String = "", _
                                             Optional ByVal bDoReplaceContentInQuotes As Boolean = True) As Boolean
@@ -425,7 +425,7 @@ GoNextU:
 
         Dim sOK As String, lSp As Integer
         sOK = sString
-        lSp = MyInStr(1, sOK, " ", False, iTime)
+        lSp = MyInStr(1, sOK, "_", False, iTime)
         If lSp > 0 Then
             sOK = Left(sOK, lSp - 1)
         End If
