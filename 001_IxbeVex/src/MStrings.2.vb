@@ -317,7 +317,7 @@ Partial Public Module MStrings
     '............................................... BeforeParenthesis
     Public Function BeforeParenthesis(ByVal sString As String, _
                                       Optional ByVal sParenthesisChar As String = "(", _
-                                      Optional ByVal sInsideParenthesis_out As String = "" _
+                                      Optional ByRef sInsideParenthesis_out As String = "" _
                                       ) As String
         Dim sRet As String
         Dim lFoundAtIndex As Integer
@@ -664,7 +664,7 @@ Partial Public Module MStrings
         ' Scanning starts at Len - 1 and moves left, so the first hit is the rightmost start
         ' position. A match that starts on the final character is never tested, and a hit at
         ' position 1 gives "". Example: "a-b-c" with "-" stops at 4 and returns "a-b".
-        For i = Len(sRet) - 1 To 1 Step -1
+        For i = Len(sRet) To 1 Step -1
             sAtRight = Mid(sRet, i)
             For j = 0 To UBound(a_sPatterns)
                 If LikesAny(sAtRight, bMatchCase, a_sPatterns(j) & "*") Then
@@ -690,7 +690,7 @@ Partial Public Module MStrings
         sRet = Trim(sString)
         ' This is the same scan as BeforeFarthestPattern, so each entry of a_sSubstrs goes through
         ' Like. Characters such as *, ?, # and [ act as wildcards, not literal text.
-        For i = Len(sRet) - 1 To 1 Step -1
+        For i = Len(sRet) To 1 Step -1
             sAtRight = Mid(sRet, i)
             For j = 0 To UBound(a_sSubstrs)
                 If LikesAny(sAtRight, bMatchCase, a_sSubstrs(j) & "*") Then
