@@ -167,9 +167,9 @@ Partial Public Module MStrings
         RemoveAllEndSubstr = sString
         Do Until RemoveAllEndSubstr = ""
             ' sSubstr is used as a Like pattern, so ?, #, * and [ in it act as wildcards. Each
-            ' pass drops one character.
+            ' pass drops Len(sSubstr) characters.
             If Not RemoveAllEndSubstr Like "*" & sSubstr Then Exit Do
-            RemoveAllEndSubstr = Left(RemoveAllEndSubstr, Len(RemoveAllEndSubstr) - 1)
+            RemoveAllEndSubstr = Left(RemoveAllEndSubstr, Len(RemoveAllEndSubstr) - Len(sSubstr))
         Loop
     End Function
 
@@ -463,11 +463,10 @@ Partial Public Module MStrings
                         Exit For
                     Else
                         ' не подходит - начальная позиция будет ДАЛЬШЕ
-                        iBeg = i
+                        ' Only with bMatchCase are the boundary classes cut from sPtrn; without it
+                        ' they stay in sPtrn, so this tail already starts at the boundary.
+                        If Not bMatchCase Then iBeg = i : Exit For
                     End If
-                    ' Only the first position whose tail matches is judged. If its neighbours
-                    ' fail the boundary test, that position itself is returned.
-                    Exit For
                 End If
             Next
         Else
@@ -639,7 +638,7 @@ Partial Public Module MStrings
         If Not sStr Like "*" & sPtrn & "*" Then Exit Function
         ' пробегаемся по строке
         Dim sCurStr As String = sStr
-        For i = Len(sStr) - 1 To 1 Step -1
+        For i = Len(sStr) To 1 Step -1
             ' находим строку, начинающуюся с поисковой подстроки
             sCurStr = Mid(sStr, i)
             ' Scanning backwards, the first tail that starts with the pattern gives the
@@ -692,16 +691,17 @@ Partial Public Module MStrings
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReplacePatterns(sString As String, sReplaceWith As String, bMatchCase As Boolean, ParamArray a_sPatterns() As String) As String
-        Dim i As Integer, lPos As Integer
+        Dim i As Integer, lPos As Integer, lStart As Integer
         ReplacePatterns = sString
         For i = 0 To UBound(a_sPatterns, 1)
+            lStart = 1
             While True
-                lPos = GetPatternIn(ReplacePatterns, a_sPatterns(i), bMatchCase)
+                lPos = GetPatternIn(ReplacePatterns, a_sPatterns(i), bMatchCase, lStart)
                 If lPos = 0 Then Exit While
                 ' Exactly Len(pattern) characters are replaced, so the matched text must be as
-                ' long as the pattern text. Each pass searches from position 1 again, so
-                ' sReplaceWith must not itself match the pattern.
+                ' long as the pattern text. Each pass searches on after the inserted sReplaceWith.
                 ReplacePatterns = Left(ReplacePatterns, lPos - 1) + sReplaceWith + Mid(ReplacePatterns, lPos + Len(a_sPatterns(i)))
+                lStart = lPos + Len(sReplaceWith)
             End While
         Next
     End Function
@@ -720,7 +720,7 @@ Partial Public Module MStrings
             For i = 1 To Len(sString)
                 ' Finds the shortest prefix that matches. For example, "12ab" with "#*"
                 ' matches "1" and yields "2ab".
-                If Left(sString, i) Like sPattern Then Exit For
+                If LikesAny(Left(sString, i), bMatchCase, sPattern) Then Exit For
             Next
             RemoveStartPattern = Mid(sString, i + 1)
         Else
@@ -761,9 +761,8 @@ Partial Public Module MStrings
         ' The cap of Short.MaxValue passes bounds the loop. Each pass removes at least one
         ' leading character.
         For i = 0 To Short.MaxValue - 1
-            ' The whole current string is tested against sPattern, so the pattern needs a
-            ' trailing "*" to act as a prefix test.
-            If LikesAny(RemoveAllStartPatterns, bMatchCase, sPattern) Then
+            ' The current string is tested for a prefix matching sPattern.
+            If LikesAny(RemoveAllStartPatterns, bMatchCase, sPattern & "*") Then
                 RemoveAllStartPatterns = RemoveStartPattern(RemoveAllStartPatterns, bMatchCase, sPattern)
             Else
                 Exit For
@@ -797,9 +796,10 @@ Partial Public Module MStrings
             ' Keeps lLeftIndent characters of the match, inserts sInsertString, then drops the
             ' next lRightIndent characters. For example, "a,b" with pattern ",", left 1,
             ' insert " " and right 0 gives "a," + " " + "b" = "a, b". The next search starts
-            ' at 3 and finds nothing. With left 0, the comma moves to position 3 and is found
-            ' again, so the insertion must land at or after the match.
+            ' at 3 and finds nothing. With left 0 or less, the search goes on past the inserted
+            ' text, so the moved match is not found again.
             InsertIntoPattern = Left(InsertIntoPattern, lPos - 1 + lLeftIndent) + sInsertString + Mid(InsertIntoPattern, lPos + lLeftIndent + lRightIndent)
+            If lLeftIndent <= 0 Then lPos = lPos + Len(sInsertString)
         Loop
     End Function
 #End Region
