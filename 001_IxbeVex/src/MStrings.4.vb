@@ -19,7 +19,7 @@ Partial Public Module MStrings
                 ' Keeps the shortest prefix of the tail that matches sPattern. If none matches,
                 ' the whole tail is stored.
                 For i = 1 To Len(sTempString)
-                    If Mid(sTempString, 1, i) Like sPattern Then
+                    If LikesAny(Mid(sTempString, 1, i), False, sPattern) Then
                         sTempString = Mid(sTempString, 1, i)
                         Exit For
                     End If
@@ -519,7 +519,7 @@ Partial Public Module MStrings
         For i = Len(sString) To 1 Step -1
             sChar = Mid(sString, i, 1)
             If IsNumeric(sChar) _
-            Or (sChar = "." Or sChar = "," _
+            Or ((sChar = "." Or sChar = ",") _
             And sNumber > "") Then
                 sNumber = sChar & sNumber
             ElseIf sNumber > "" Then
