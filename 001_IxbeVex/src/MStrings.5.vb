@@ -330,6 +330,7 @@ Partial Public Module MStrings
         ElseIf sTemp Like "*.info" Then
             IsStartPage = True
         ElseIf sTemp Like "*.????" And Not LikesAny(sTemp, False, "*.html", "*.aspx") Then
+            IsStartPage = True
         End If
     End Function
 
@@ -352,8 +353,12 @@ Partial Public Module MStrings
         GetRandomString = ""
         ' The length is uniform from iMinLength to iMaxLength inclusive. For 6 and 8, Int(3 * Rnd
         ' + 6) gives 6, 7 or 8.
+        Static bSeeded As Boolean
+        If Not bSeeded Then
+            Randomize()
+            bSeeded = True
+        End If
         iRandomLength = CInt(Int((iMaxLength - iMinLength + 1) * Rnd() + iMinLength))
-        Randomize()
 
         Do While Len(GetRandomString) < iRandomLength
             If bLetters And Not bNumbers Then
@@ -527,7 +532,7 @@ Partial Public Module MStrings
 
     Public Function ReplaceAllNumbersAndLetters(ByVal sString As String, ByVal sReplaceWithChar As String) As String
         On Error Resume Next
-        ReplaceAllNumbersAndLetters = ReplaceAllLetters(sString, sReplaceWithChar)
+        ReplaceAllNumbersAndLetters = ReplaceAllNumers(ReplaceAllLetters(sString, sReplaceWithChar), sReplaceWithChar)
     End Function
 
     Public Function AllSubstrsToLCase(ByVal sString As String, ParamArray a_sSubstrs() As String) As String
@@ -553,7 +558,7 @@ Partial Public Module MStrings
         Dim sResult As String
 
         sResult = ""
-        For i = 0 To lNumber
+        For i = 1 To lNumber
             sResult = sResult & sChar
         Next
         GetChars = sResult
@@ -642,7 +647,7 @@ Partial Public Module MStrings
                 IsInQuotes = True
             End If
             If bNoInnerQuotes Then
-                IsInQuotes = (SubstringCount(sString, """", False, Nothing) = 2)
+                IsInQuotes = IsInQuotes And (SubstringCount(sString, """", False, Nothing) = 2)
                 Debug.Assert(SubstringCount(sString, "'", False, Nothing) = 0)
             End If
         End If
