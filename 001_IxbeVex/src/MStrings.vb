@@ -270,7 +270,7 @@ Partial Public Module MStrings
 
   Function IsCharacter(ByVal sChar As String) As Boolean
     If sChar = "" Then IsCharacter = False : Exit Function
-    IsCharacter = sChar Like "[A-zА-я0-9_]"
+    IsCharacter = sChar Like "[A-Za-zА-я0-9_]"
   End Function
 
   Function PatternCharPresent(ByVal sString As String) As Boolean
@@ -394,7 +394,7 @@ Partial Public Module MStrings
     Dim sChar As String
 
     ' If no character matches, the loop runs out with i = 0, so 0 means not found.
-    For i = Len(sString) - 1 To 1 Step -1
+    For i = Len(sString) To 1 Step -1
       sChar = Mid(sString, i, 1)
       If sChar Like sPattern Then Exit For
       ' The case-insensitive pass uppercases both the character and the pattern, so pattern ranges
