@@ -368,6 +368,8 @@ Partial Public Module MVBScript
 
                     sConcatenatedLine = sLeftOfSubstr & sVariableValueOfOther & sRightOfSubstr
 
+                    s = ReplaceContentInDblQuotesWithChars(sConcatenatedLine)
+
                 ElseIf sLeftOfSubstr Like "*[!A-zА-я0-9_""']" Or sLeftOfSubstr = "" Then
 
                     'Substr with left side of a special character, a whitespace or nothing.
@@ -433,7 +435,7 @@ Partial Public Module MVBScript
 
                             ElseIf EndsWith(sLeftOfSubstr, """ & ") Then
 
-                                sConcatenatedLine = RemoveEndSubstrs(sLeftOfSubstr, True, " & ")
+                                sConcatenatedLine = RemoveEndSubstrs(sLeftOfSubstr, True, " & ") & sRightOfSubstr
 
                                 s = Left(s, Len(sConcatenatedLine))
 
@@ -444,16 +446,17 @@ Partial Public Module MVBScript
                             ElseIf StartsWith(sRightOfSubstr, " & """) Then
 
                                 ' This drops " & " (3 characters) in front of the following
-                                ' literal. s is shortened by the same amount to stay aligned.
-                                sConcatenatedLine = Mid(sRightOfSubstr, 4)
+                                ' literal. s is rebuilt to stay aligned.
+                                sConcatenatedLine = sLeftOfSubstr & Mid(sRightOfSubstr, 4)
 
-                                s = Mid(s, 4)
+                                s = ReplaceContentInDblQuotesWithChars(sConcatenatedLine)
 
                                 bIsCompletelySurrounded = False
 
                             ElseIf EndsWithMathOperator(Trim(sLeftOfSubstr), "+|-|*|/|^|&") Or StartsWithMathOperator(Trim(sRightOfSubstr), "+|-|*|/|^|&") Then
                                 Debug.Assert(Day(Now()) = 3)
                                 sVariableValue = "0"
+                                bIsCompletelySurrounded = True
 
                             ElseIf UCase(sVariableValue) = "NULL" Then
 
