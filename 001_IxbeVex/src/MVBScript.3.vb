@@ -64,7 +64,7 @@ Partial Public Module MVBScript
                 Dim nSecondComa As Integer, nFirstComa As Integer
                 nSecondComa = InStrRev(sTempParams, ",", , vbBinaryCompare)
                 Dim sTempParams_2 As String
-                sTempParams_2 = Left(sParams, nSecondComa - 1)
+                sTempParams_2 = Left(sTempParams, nSecondComa - 1)
 
                 nFirstComa = InStr(sTempParams_2, ",", vbBinaryCompare)
                 sCompareExp_out = Trim(Left(sParams, nFirstComa - 1))
@@ -142,7 +142,7 @@ Exit_Function:
         ' Splits on every comma, with no masking of quotes or parentheses.
         arrParams = Split(sParams, ",")
         ' Four parts give 2 pairs.
-        lPairsCount_out = (UBound(arrParams) + 1) / 2
+        lPairsCount_out = (UBound(arrParams) + 1) \ 2
         For nIdx As Integer = 0 To UBound(arrParams)
             Dim sCurPart As String
             sCurPart = arrParams(nIdx)
@@ -199,6 +199,7 @@ Exit_Function:
             Else
                 sParams = sFalsePart_out
             End If
+            sReturnValue = sParams
 
         ElseIf MStrings.StartsWith(sParams, "SWITCH(") And nParamsCount >= 1 Then
             If MSql.ContainsBookmarksInAngles(sParams) Then sParams = ReplaceSomethingInAngles(sParams, dtA, "NULL")
