@@ -94,9 +94,7 @@ Partial Public Module MVBScript
                         If Not IsDate(vParam1) Then vParam1 = MyCDate(vParam1)
                     End If
                 End If
-                If IsNothing(vParam4) AndAlso IsNothing(vParam3) Then
-                    Stop
-                End If
+                MyCallByNameStandardVbaFunction = Format(vParam1, vParam2)
 
             Case "FORMATNUMBER"
                 If Not IsNothing(vParam5) Then
