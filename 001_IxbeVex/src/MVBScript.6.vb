@@ -19,8 +19,8 @@ Partial Public Module MVBScript
     '-----------------------------------------------------------------------------------
     '
     Public Function ReadRecordsetProperty(ByVal sRecordsetExp As String, Optional ByVal dicVarsTable As Object = Nothing _
-                                        , Optional ByVal sRecordsetProperty_out As String = "", Optional ByVal lRecordsetFieldType_out As Integer = 0 _
-                                        , Optional ByVal bFractional_out As Boolean = False _
+                                        , Optional ByRef sRecordsetProperty_out As String = "", Optional ByRef lRecordsetFieldType_out As Integer = 0 _
+                                        , Optional ByRef bFractional_out As Boolean = False _
                                         , Optional ByVal bFractionalCommaToDot As Boolean = True) As Object
         On Error Resume Next
         Dim sHeader As String
@@ -156,7 +156,7 @@ Partial Public Module MVBScript
 
                     sErrorDescription = Err.Description
 
-                ElseIf sType = "Empty" Then
+                ElseIf sType = "Empty" Or sType = "Nothing" Then
                     Debug.Assert(Day(Now) = 20)
                     'check that Fields(varField) exists in dicRecordssets
                     If Not FieldExistsInRecordset(dicVarsTable(sRecordsetName), varField) Then
@@ -260,7 +260,7 @@ Partial Public Module MVBScript
     End Function
 
 
-    Public Function FieldExistsInRecordset(ByVal rstA As Object, ByVal sField As String, Optional ByVal lFieldType_out As Integer = 0 _
+    Public Function FieldExistsInRecordset(ByVal rstA As Object, ByVal sField As String, Optional ByRef lFieldType_out As Integer = 0 _
                                             , Optional ByRef sFieldsLine_out As String = "", Optional ByVal bFieldCanBeIndex As Boolean = True) As Boolean
         'It is called from DimAndUpdateDicRecordsets, DicRecordsetGetRSMeta, ReadRecordsetProperty of modMVBScriptEmulator
         Dim lLastField As Integer
