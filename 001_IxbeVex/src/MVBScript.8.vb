@@ -113,7 +113,7 @@ Partial Public Module MVBScript
                         arrExpressionOperands(i) = RemoveQuotes(sOperand, False, False)
                     End If
 
-                ElseIf sOperand Like "vb[A-Z][a-z]*" And Not Contains(sOperand, " ", False, 0) Then
+                ElseIf sOperand Like "vb[A-Z][A-Za-z]*" And Not Contains(sOperand, " ", False, 0) Then
                     ' IS VB CONSTANT
                     ' I replace it with the constant value
                     arrExpressionOperands(i) = EvalVbConstant(sOperand)
@@ -300,7 +300,7 @@ Partial Public Module MVBScript
     '''    15/3/2014 : Check
     '''    </history>
     Public Function ReadObjectPropertyOrDoMethod(sObjectName As String, sPropertyOrMethod As String _
-            , dicVarsTable As Object, Optional oObject As Object = Nothing, Optional sSuccess_out As String = "" _
+            , dicVarsTable As Object, Optional oObject As Object = Nothing, Optional ByRef sSuccess_out As String = "" _
            ) As Object
 
         On Error Resume Next
@@ -349,12 +349,10 @@ Partial Public Module MVBScript
                     Dim oParams As Object = RecognizeParameters(sPropertyOrMethod, dicVarsTable, sPropertyOrMethod, sMethodName, nParamsCount)
 
                     If sMethodName = "" Then
-                        ' The call's return value is not kept, so valueObject stays Nothing and
-                        ' only sSuccess_out reports the outcome.
-                        CallByName(dicVarsTable(sObjectName), sPropertyOrMethod, CallType.Method)
+                        valueObject = CallByName(oObject, sPropertyOrMethod, CallType.Method)
                         Debug.Assert(Err.Number = 0)
                     Else
-                        MyCallByNameByObject(dicVarsTable(sObjectName), sPropertyOrMethod, 1, oParams)
+                        valueObject = MyCallByNameByObject(oObject, sPropertyOrMethod, 1, oParams)
                         Debug.Assert(UBound(oParams) >= 0)
                     End If
 
