@@ -38,7 +38,7 @@ Partial Public Module MVBScript
         End If
       End If
 
-      If vArg0 Like "vb[A-Z][a-z]*" Then
+      If vArg0 Like "vb[A-Z][A-Za-z]*" Then
         vArg0 = EvalVbConstant(vArg0)
       End If
     End If
@@ -56,7 +56,7 @@ Partial Public Module MVBScript
         End If
       End If
 
-      If vArg1 Like "vb[A-Z][a-z]*" Then
+      If vArg1 Like "vb[A-Z][A-Za-z]*" Then
         vArg1 = EvalVbConstant(vArg1)
       End If
     End If
@@ -76,7 +76,7 @@ Partial Public Module MVBScript
 
       ' Only the third argument is also resolved as a reserved word, by calling it as a standard
       ' function with no arguments.
-      If vArg2 Like "vb[A-Z][a-z]*" Then
+      If vArg2 Like "vb[A-Z][A-Za-z]*" Then
         vArg2 = EvalVbConstant(vArg2)
       ElseIf IsReservedWord(vArg2, False) Then
         vArg2 = MyCallByNameStandardVbaFunction(vArg2, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -96,7 +96,7 @@ Partial Public Module MVBScript
         End If
       End If
 
-      If vArg3 Like "vb[A-Z][a-z]*" Then
+      If vArg3 Like "vb[A-Z][A-Za-z]*" Then
         vArg3 = EvalVbConstant(vArg3)
       End If
     End If
@@ -114,7 +114,7 @@ Partial Public Module MVBScript
         End If
       End If
 
-      If vArg4 Like "vb[A-Z][a-z]*" Then
+      If vArg4 Like "vb[A-Z][A-Za-z]*" Then
         vArg4 = EvalVbConstant(vArg4)
       End If
     End If
@@ -132,7 +132,7 @@ Partial Public Module MVBScript
         End If
       End If
 
-      If vArg5 Like "vb[A-Z][a-z]*" Then
+      If vArg5 Like "vb[A-Z][A-Za-z]*" Then
         vArg5 = EvalVbConstant(vArg5)
       End If
     End If
@@ -181,6 +181,7 @@ Partial Public Module MVBScript
     Else
 
       ' Up to six arguments are passed through; with more, only the first one is passed.
+      Err.Clear()
       If lArgsUBound = -1 Then
         vResult = CallByName(oObject, sProcedure, CallType.Method)
       ElseIf lArgsUBound = 0 Then
@@ -200,8 +201,8 @@ Partial Public Module MVBScript
         vResult = CallByName(oObject, sProcedure, CallType.Method, vArg0)
       End If
 
-      ' Err is not cleared after the arguments are prepared, so an error raised there also leads
-      ' to the fallback below.
+      ' Err is cleared just before the call, so only an error from the call leads to the fallback
+      ' below.
       sErrDescription = Err.Description
 
       ' If the method call failed, the same name is tried as a standard VBA function. The original
@@ -253,7 +254,7 @@ Partial Public Module MVBScript
       sNewCodeLine = ReadRecordsetProperty(sCodeLine, dicVarsTable, "", 0, False, True)
       ReplaceAllMentionsOfRecordsetVariableInCodeLine = sNewCodeLine
       Exit Function
-    ElseIf sCodeLine Like "rst*.Fields(""[A-Z][A-z]"")" And Not ContainsSpaces(sCodeLine) Then
+    ElseIf sCodeLine Like "rst*.Fields(""[A-Z][A-z]*"")" And Not ContainsSpaces(sCodeLine) Then
       If sVariableName = "" Then sVariableName = GetStartingWord(sCodeLine, "", "", False)
 
       sNewCodeLine = ReadRecordsetProperty(sCodeLine, dicVarsTable, "", 0, False, True)
@@ -269,12 +270,12 @@ Partial Public Module MVBScript
         bDoReplace = False
         sBefore = Left(sNewCodeLine, lPos - 1)
         sAfter = Mid(sNewCodeLine, lPos)
-        ' The variable name becomes the text before Value, so later searches look for that longer
-        ' text.
+        ' The text before Value is kept in sWord, so later searches still look for the variable
+        ' name.
         If StartsWith(sAfter, sVariableName, False) And sAfter Like sVariableName & "(*).Value*" Then
-          sVariableName = BeforeSubstr(sAfter, "Value", False, 1, True, True, True, 0)
-          sAfter = RemoveStartSubstr(sAfter, sVariableName, False, False)
-          vNewValue = ReadRecordsetProperty(sVariableName, dicVarsTable, "", lIndex, False, True)
+          sWord = BeforeSubstr(sAfter, "Value", False, 1, True, True, True, 0)
+          sAfter = RemoveStartSubstr(sAfter, sWord, False, False)
+          vNewValue = ReadRecordsetProperty(sWord, dicVarsTable, "", lIndex, False, True)
 
           If IsDBNull(vNewValue) Then
             sPropertyName = ""
@@ -285,11 +286,12 @@ Partial Public Module MVBScript
           ' A single apostrophe would leave an unbalanced SQL literal, so it is replaced. Two or
           ' more are left as they are.
           If SubstringCount(sPropertyName, "'", False, Nothing) = 1 Then
+            sError = "Single apostrophe in value: " & sPropertyName
             MsgBox(sError, MsgBoxStyle.Exclamation, "ERROR")
             sPropertyName = Replace(sPropertyName, "'", "‘") ' try change it
           End If
 
-          sPropertyName = DoSurroundOrNot(sVariableName, sPropertyName, sNewCodeLine, sBefore, sAfter, "", "", lIndex, "?", "VBScript")
+          sPropertyName = DoSurroundOrNot(sWord, sPropertyName, sNewCodeLine, sBefore, sAfter, "", "", lIndex, "?", "VBScript")
           bDoReplace = True
 
         ElseIf sBefore Like "*[!A-zА-я0-9_""']" Or
