@@ -33,7 +33,7 @@ Partial Public Module MVBScript
         sFuncs = sFuncs + "~InputBox~InStr~InStrB~InStrRev~Int~IPmt~IRR"
         sFuncs = sFuncs + "~IsArray~IsDate~IsEmpty~IsError~IsMissing~IsNull~IsNumeric~IsObject~Kill"
         sFuncs = sFuncs + "~LCase~Left~LeftB~Len~LenB~Loc~LOF~Log"
-        sFuncs = sFuncs + "~LTrim~Mid~MidB~Minute~Mirr~MkDirr"
+        sFuncs = sFuncs + "~LTrim~Mid~MidB~Minute~Mirr~MkDir"
         sFuncs = sFuncs + "~Month~MonthName~MsgBox~Now~NPer~NPV~Oct~Partition~Pmt~PPmt~PV~QBColor"
         sFuncs = sFuncs + "~Randomize~Rate~Replace~Reset~RGB~Right~RightB~RmDir~Rnd~Round~RTrim~SaveSetting~Second~Seek~SendKeys~SetAttr~SGN~Shell~Sin~SLN~Space"
         sFuncs = sFuncs + "~Split~Sqr~Str~StrComp~StrConv~String~StrReverse~Switch~SYD~Tan"
@@ -142,11 +142,11 @@ Partial Public Module MVBScript
             Dim sWithoutContentsInParenthesis As String
             '------- If "12, Pass(1,3), sPass(4,5)"
             sWithoutContentsInParenthesis = ReplaceContentInQuotesWithChars(sParams, True, "'", " ", False)
-            sWithoutContentsInParenthesis = ReplaceContentInQuotesWithChars(sParams, True, """", " ", False)
+            sWithoutContentsInParenthesis = ReplaceContentInQuotesWithChars(sWithoutContentsInParenthesis, True, """", " ", False)
             ' The masked copy must keep the length of sParams, because the comma positions found
             ' in it are applied to sParams below. Masking parenthesized text with "X" stops the
             ' commas in "Pass(1,3)" from splitting it.
-            sWithoutContentsInParenthesis = ReplaceContentInParenthesesWithChars(sParams, True, "X")
+            sWithoutContentsInParenthesis = ReplaceContentInParenthesesWithChars(sWithoutContentsInParenthesis, True, "X")
             '------- Detect number of parameters
             Dim nCommasInParams As Integer, nParams As Integer
             Dim sSemicolonsInParams As String = ""
@@ -509,7 +509,7 @@ Partial Public Module MVBScript
         sCommands = sCommands + "~DoImport;SourceFile,[TargetTable],[MappingFileOrLine],[FieldHeaders],[Sheet]"
         sCommands = sCommands + "~GenerateBarcode"
         sCommands = sCommands + "~GenerateBarcodeEan13"
-        sCommands = sCommands + "~GetQRCodeString;[Name],[PersonalAcc],[BankName],[BIC],[CorrespAcc],[PayeeINN],[InvoiceDate],[InvoiceNumber],[LastName],[PayerAddress],[Sum]) As String"
+        sCommands = sCommands + "~GetQRCodeString;[Name],[PersonalAcc],[BankName],[BIC],[CorrespAcc],[PayeeINN],[InvoiceDate],[InvoiceNumber],[LastName],[PayerAddress],[Sum]"
         sCommands = sCommands + "~GetClientIdByFio;Fio,[ClientsTable],[ClientField]"
         sCommands = sCommands + "~GetInvoiceIdByPaymentText;PaymentText"
         sCommands = sCommands + "~CreateView;ViewName,ViewCaption,ViewSql"
