@@ -21,8 +21,8 @@ Partial Public Module MVBScript
         If sValiableName Like "?*(#*)" Then
             sKeyName = BeforeParenthesis(sValiableName, "(", "")
             iItemIndex = GetContentInParenthesis(sValiableName, "(", ")", False)
-            ' This indexes the stored collection itself. AssignValue keeps numeric-indexed names
-            ' under the full literal key, so the next lines fall back to that key.
+            ' This indexes the stored collection itself. Without a stored array, AssignValue keeps
+            ' numeric-indexed names under the full literal key, so the next lines fall back to that key.
             vCollection = dicVarsTable(sKeyName)(iItemIndex)
 
             If vCollection Is Nothing Then
@@ -109,12 +109,17 @@ Partial Public Module MVBScript
                 Dim s2 As String = BeforeParenthesis(sValiableName, "(", "")
                 Dim i2 As String = GetContentInParenthesis(sValiableName, "(", ")", False)
 
-                ' A numeric index does not write into an array. The value is stored under the
-                ' whole name, e.g. key "arr(3)", which ReadValue falls back to.
+                ' A numeric index writes into an array stored under the base name. Otherwise the
+                ' value is stored under the whole name, e.g. key "arr(3)", which ReadValue falls back to.
                 If IsNumeric(i2) Then
                     ' Example: Me.ExcelRange(RowIndexExcel, ActiveBase.GetColumnIndexByName(sColName))
                     Dim iList As Integer = Val(i2)
-                    dicVarsTable(sValiableName) = vVariableValue
+                    If dicVarsTable.ContainsKey(s2) AndAlso IsArray(dicVarsTable(s2)) Then
+                        Dim aList As Object = dicVarsTable(s2)
+                        aList(iList) = vVariableValue
+                    Else
+                        dicVarsTable(sValiableName) = vVariableValue
+                    End If
                     Exit Sub
                 Else
                     ' The index is a variable name. It is replaced by that variable's value, e.g.
@@ -123,7 +128,7 @@ Partial Public Module MVBScript
 
                         Dim iList As Integer
                         iList = dicVarsTable(i2)
-                        dicVarsTable(Replace(sValiableName, i2, iList)) = vVariableValue
+                        dicVarsTable(s2 & "(" & CStr(iList) & ")") = vVariableValue
                         Exit Sub
 
                     End If
@@ -281,7 +286,7 @@ lblExit:
     End Function
 
     Public Function RecognizeParameters(sLine As String, Optional ByRef dicVarsTable As Object = Nothing, _
-                                        Optional ByRef sPropertyOrMethod_out As String = "", Optional sParams_out As String = "", Optional iParamsCount_out As Integer = 0) As Object
+                                        Optional ByRef sPropertyOrMethod_out As String = "", Optional ByRef sParams_out As String = "", Optional ByRef iParamsCount_out As Integer = 0) As Object
         On Error Resume Next
 
         Dim sFirstSpaceSign As String
@@ -301,6 +306,7 @@ lblExit:
         If iPosOfFirstSpace > 0 Then
             sFirstSpaceSign = Mid(sLine, iPosOfFirstSpace, 1)
             sParams_out = Trim(Mid(sLine, iPosOfFirstSpace + 1))
+            If sFirstSpaceSign = "(" And EndsWith(sParams_out, ")", False) Then sParams_out = Left(sParams_out, Len(sParams_out) - 1)
             sPropertyOrMethod_out = Left(sLine, iPosOfFirstSpace - 1)
         Else
             sParams_out = ""
@@ -352,7 +358,7 @@ lblExit:
 
         lConstantValue = Nothing
 
-        If sVbConstantName Like "vb[A-Z][a-z]*" Then
+        If sVbConstantName Like "vb[A-Z][A-Za-z]*" Then
 
             ' convert '&' to '+'
             If Contains(sVbConstantName, "&", False, 0) Then
