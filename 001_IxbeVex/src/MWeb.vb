@@ -139,6 +139,7 @@ Public Module MWeb
     Dim a_sFile As String
     Dim sServerPathFile As String
     Dim p_sRtnVal As String
+    Dim a_sSavedFiles As New System.Collections.Generic.List(Of String)
     p_sRtnVal = ""
     For Each oFupFiles In a_fupFile
       afFile = oFupFiles.PostedFile
@@ -147,6 +148,7 @@ Public Module MWeb
         If a_sFile > "" Then
           sServerPathFile = BuildPath(sServerFolder, a_sFile)
           afFile.SaveAs(sServerPathFile)
+          a_sSavedFiles.Add(sServerPathFile)
           afFile = Nothing
           p_sRtnVal = sServerPathFile
         End If
@@ -157,6 +159,11 @@ Public Module MWeb
     Exit Function
 ErrorHandler:
     SaveUploadedFiles = ""
+    Dim oSaveErr As Exception = Err.GetException()
+    For Each sServerPathFile In a_sSavedFiles
+      System.IO.File.Delete(sServerPathFile)
+    Next
+    Throw oSaveErr
   End Function
   Public Function IsEmptyString(ByVal sValue As String) As Boolean
     IsEmptyString = (sValue = "") Or (sValue = "&nbsp;")
