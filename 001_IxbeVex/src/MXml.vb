@@ -25,9 +25,9 @@ Public Module MXml
                 Case "TextBox"
                     ' Text boxes matching "txtTip" are left out here, in GetControlsByTabIndex and
                     ' in FillFormByXml. Keep the three rules in step.
-                    If Not MStrings.LikesAny(sTagName, True, "txtTip") Then sTagValue = "<" & sTagName & ">" & oControl.Text & "</" & sTagName & ">" & vbCrLf
+                    If Not MStrings.LikesAny(sTagName, True, "txtTip") Then sTagValue = "<" & sTagName & ">" & HttpUtility.HtmlEncode(oControl.Text) & "</" & sTagName & ">" & vbCrLf
                 Case "DropDownList"
-                    sTagValue = "<" & sTagName & ">" & oControl.Text & "</" & sTagName & ">" & vbCrLf
+                    sTagValue = "<" & sTagName & ">" & HttpUtility.HtmlEncode(oControl.Text) & "</" & sTagName & ">" & vbCrLf
                 Case "CheckBox"
                     ' CInt(True) is -1 in VB, so Math.Abs gives 1 when checked and 0 when not.
                     sTagValue = "<" & sTagName & ">" & Math.Abs(CInt(oControl.Checked)) & "</" & sTagName & ">" & vbCrLf
@@ -113,10 +113,11 @@ Next_oControl:
                     Case "Label", "Frame", "CommandButton", "Image", "Shape", "Toolbar", "ProgressBar", "ImageList", "PictureBox", "StatusBar", "Timer", "MSComm"
                         Debug.Assert(True) : GoTo Next_oControl
                     Case "TextBox"
-                        If Not MStrings.LikesAny(sTagName, True, "txtTip") Then oControl.Text = sTagValue
+                        If Not MStrings.LikesAny(sTagName, True, "txtTip") Then oControl.Text = HttpUtility.HtmlDecode(sTagValue)
                     Case "DropDownList"
                         ' The item is chosen by its text. If no item has that text, the value is
                         ' assigned to Text instead.
+                        sTagValue = HttpUtility.HtmlDecode(sTagValue)
                         nn = MList.GetListIndexByText(oControl, sTagValue)
                         If nn >= 0 Then
                             CType(oControl, DropDownList).SelectedIndex = nn
@@ -187,7 +188,7 @@ Next_oControl:
                 Select Case sTypeName
                     Case "TextBox"
                         If Not MStrings.LikesAny(oControl.ID, True, "txtTip") Then sControlName = oControl.ID
-                    Case "DropDownList", "CheckBox", "CheckBoxList", "RadioButton"
+                    Case "DropDownList", "CheckBox", "CheckBoxList", "RadioButton", "ListBox"
                         sControlName = oControl.ID
                     Case "DataGrid"
                         sControlName = oControl.ID
@@ -264,16 +265,16 @@ Next_oControl:
     End Function
     Public Function IsVbConstant(Optional ByVal sData As String = "vbYes") As Boolean
         On Error Resume Next
-        ' The value must start with "vb" and then an uppercase letter followed by a lowercase
-        ' letter, as in "vbYes". The next test rejects any other character, such as in "vbYes+1".
-        If sData Like "vb[A-Z][a-z]*" Then
+        ' The value must start with "vb" and then an uppercase letter followed by letters, as in
+        ' "vbYes" or "vbOKCancel". The next test rejects any other character, such as in "vbYes+1".
+        If sData Like "vb[A-Z][A-Za-z]*" Then
             If Not sData Like "*[!A-z0-9]*" Then
                 IsVbConstant = True
             End If
         End If
     End Function
 
-    Public Function EvalVbConstantByVbScript(Optional ByVal sData As String = "vbYes", Optional ByVal bFound_out As Boolean = False)
+    Public Function EvalVbConstantByVbScript(Optional ByVal sData As String = "vbYes", Optional ByRef bFound_out As Boolean = False)
         On Error Resume Next
         bFound_out = False
         Dim evaluator = CreateObject("ScriptControl", "")
