@@ -92,11 +92,11 @@ Public Module MDictionary
         vaRows = Split(sFullString, sRowDelim)
         For I = 0 To UBound(vaRows)
             sAccount = vaRows(I)
-            ' Each row is cut at "|": the part before it becomes the key and the part after it the
+            ' Each row is cut at sColumnDelim: the part before it becomes the key and the part after it the
             ' value. SetDicItem keeps the last value when a key repeats.
-            sAccount = MStrings.BeforeSubstr(sAccount, "|", True, 1, True, True, False, 0)
+            sAccount = MStrings.BeforeSubstr(sAccount, sColumnDelim, True, 1, True, True, False, 0)
             sPassword = vaRows(I)
-            sPassword = MStrings.AfterSubstr(sPassword, "|", True, 1, False, False, 1, 0)
+            sPassword = MStrings.AfterSubstr(sPassword, sColumnDelim, True, 1, False, False, 1, 0)
             Call SetDicItem(GetDictionaryByFullString, sAccount, sPassword)
         Next
     End Function
@@ -147,7 +147,7 @@ Public Module MDictionary
     ''' Nothing rather than an empty dictionary.
     ''' </summary>
     Public Function GetFieldsAndValuesDictionaryBySql(ByVal sInsertIntoSql As String, _
-        Optional ByVal sInsertTable_out As String = "") As Dictionary(Of String, String)
+        Optional ByRef sInsertTable_out As String = "") As Dictionary(Of String, String)
         On Error Resume Next
         Dim vaFields() As String
         Dim vaValues() As String
@@ -212,7 +212,7 @@ Public Module MDictionary
         GetDicItemKeyByValue = ""
         If dicDictionary Is Nothing Then Exit Function
         Dim vaKeys As Object
-        vaKeys = dicDictionary.Keys
+        vaKeys = New List(Of String)(dicDictionary.Keys)
         For I = 0 To dicDictionary.Count - 1
             sKeyTest = vaKeys(I)
             sValueAtKey = dicDictionary(sKeyTest)
@@ -271,7 +271,7 @@ Public Module MDictionary
     ''' with "'" as the quote character.
     ''' </summary>
     Public Function ParseInsertIntoAndGetDictionary(ByVal sInsertIntoSql As String, _
-        Optional ByVal sDbTable_out As String = "") As Object
+        Optional ByRef sDbTable_out As String = "") As Object
         On Error Resume Next
         Dim vaFields() As String
         Dim vaValues() As String
