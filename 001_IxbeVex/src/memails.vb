@@ -71,7 +71,7 @@ Public Module MEmails
         objMailMessage.Body = sBody
         objSmtpClient = New SmtpClient
         objSmtpClient.Host = sSmtpServer
-        objSmtpClient.Port = iSmtpPort
+        If iSmtpPort > 0 Then objSmtpClient.Port = iSmtpPort
         ' The admin copy is skipped for subjects that start with "Error".
         If (bBccToAdmin And Not (sSubject Like "Error*")) Then
             objMailMessage.Bcc.Add("admin@mail.example")
@@ -120,6 +120,9 @@ Public Module MEmails
         Exit Function
 ErrHand:
         SendMail = sError & Err.Number & ": " & Err.Description & " " & sTest
+        If Not (objMailAttach Is Nothing) Then objMailAttach.Dispose()
+        If Not (objMailMessage Is Nothing) Then objMailMessage.Dispose()
+        If Not (objSmtpClient Is Nothing) Then objSmtpClient.Dispose()
     End Function
 
     ''' <summary>
