@@ -21,7 +21,9 @@ Public Module MArraysAndCollections
         ' after every item has been checked.
         ItemExists = True
         For Each oItemLocal In oCollection
-            If CStr(CallByName(oItemLocal, sPropName, VbGet)) = sPropValue Then
+            Dim bMatch As Boolean = False
+            bMatch = (CStr(CallByName(oItemLocal, sPropName, VbGet)) = sPropValue)
+            If bMatch Then
                 Exit Function
             End If 
         Next 
@@ -63,7 +65,9 @@ Public Module MArraysAndCollections
         On Error Resume Next
         Dim oItemLocal As Object
         For Each oItemLocal In oCollection
-            If CallByName(oItemLocal, sPropName, VbGet) = sPropValue Then
+            Dim bMatch As Boolean = False
+            bMatch = (CallByName(oItemLocal, sPropName, VbGet) = sPropValue)
+            If bMatch Then
                 GetItem = oItemLocal
                 Exit Function
             End If 
@@ -448,7 +452,7 @@ Public Module MArraysAndCollections
         
     End Function
 
-    Public Function GetArrayElementByPattern(ByVal a_sArray() As String, ByVal sPattern As String, Optional ByVal bMatchCase As Boolean = False, Optional ByVal iElementIndex_out As Integer = -1) As String
+    Public Function GetArrayElementByPattern(ByVal a_sArray() As String, ByVal sPattern As String, Optional ByVal bMatchCase As Boolean = False, Optional ByRef iElementIndex_out As Integer = -1) As String
         On Error Resume Next
         Dim i As Integer
         iElementIndex_out = -1
@@ -519,7 +523,7 @@ Public Module MArraysAndCollections
         
     End Function
 
-    Public Function SplitExpressionByAndOr(ByVal sExpression As String, Optional ByVal sDividersLine_out As String = "") As String()
+    Public Function SplitExpressionByAndOr(ByVal sExpression As String, Optional ByRef sDividersLine_out As String = "") As String()
         On Error Resume Next
         sDividersLine_out = ""
         Dim x, lStart, iCheckLen As Integer
