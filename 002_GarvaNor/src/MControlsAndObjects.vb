@@ -63,8 +63,8 @@ Public Module MControlsAndObjects
             ' The same row-delimiter prefix as in ReadTag, so the first entry is found and a
             ' key never matches the tail of a longer key.
             If sRowDelim & sTag Like "*" & sRowDelim & sKey & sColDelim & "*" Then
-                sOldValue = AfterSubstr(sTag, sKey & sColDelim, True, 1, False, True, 1, 0)
-                sOldValue = BeforeSubstr(sOldValue, sRowDelim, True, 1, True, False, True, 0)
+                sOldValue = AfterSubstr(sRowDelim & sTag, sRowDelim & sKey & sColDelim, True, 1, False, False, 1, 0)
+                sOldValue = sKey & sColDelim & BeforeSubstr(sOldValue, sRowDelim, True, 1, True, False, True, 0)
                 ' If the extracted old entry still carries the trailing "~", the new entry
                 ' keeps it so the following entry stays separated.
                 If Right(sOldValue, 1) = "~" Then
@@ -74,7 +74,7 @@ Public Module MControlsAndObjects
                 End If
                 ' Replace swaps every occurrence of the old entry text in the tag, not only
                 ' the first.
-                sTag = Replace(sTag, sOldValue, sNewValue)
+                sTag = Mid(Replace(sRowDelim & sTag, sRowDelim & sOldValue, sRowDelim & sNewValue), Len(sRowDelim) + 1)
             Else
                 ' No leading delimiter on an empty tag: "" becomes "k:v", while "a:1" becomes
                 ' "a:1~k:v".
@@ -226,10 +226,10 @@ Public Module MControlsAndObjects
         If iLeft = -1 And iTop = -1 Then bSetToDefault = True
 
         If bDoConvertTwipsToPixels Then
-            iLeft = MConvert.ConvertTwipsToPixels(iLeft)
-            iTop = MConvert.ConvertTwipsToPixels(iTop)
-            iWidth = MConvert.ConvertTwipsToPixels(iWidth)
-            iHeight = MConvert.ConvertTwipsToPixels(iHeight)
+            If iLeft <> -1 Then iLeft = MConvert.ConvertTwipsToPixels(iLeft)
+            If iTop <> -1 Then iTop = MConvert.ConvertTwipsToPixels(iTop)
+            If iWidth <> -1 Then iWidth = MConvert.ConvertTwipsToPixels(iWidth)
+            If iHeight <> -1 Then iHeight = MConvert.ConvertTwipsToPixels(iHeight)
         End If
 
         If bUseControlProperty Then
@@ -245,11 +245,11 @@ Public Module MControlsAndObjects
         End If
         If bSetToDefault Then
             If bUseControlProperty Then
-                oControl.ControlLeft = iDefaultLeft
-                oControl.ControlTop = iDefaultTop
+                If iDefaultLeft <> -1 Then oControl.ControlLeft = iDefaultLeft
+                If iDefaultTop <> -1 Then oControl.ControlTop = iDefaultTop
             Else
-                oControl.Left = iDefaultLeft
-                oControl.Top = iDefaultTop
+                If iDefaultLeft <> -1 Then oControl.Left = iDefaultLeft
+                If iDefaultTop <> -1 Then oControl.Top = iDefaultTop
             End If
         End If
     End Sub
@@ -277,7 +277,7 @@ Public Module MControlsAndObjects
             Case "TextBox", "ComboBox", "TDBGrid", "Column", "DropDownList"
                 GetControlValue = oControl.text
             Case "CheckBox"
-                GetControlValue = oControl.Value
+                GetControlValue = CStr(oControl.Checked)
             Case "DTPicker"
                 ' While the white cover is shown, the picker reports no date.
                 If ReadTag(oControl, "WhiteCoverVisible") = "1" Then
@@ -290,7 +290,7 @@ Public Module MControlsAndObjects
                 ' falls back to ", ".
                 sDelim = ReadTag(oControl, "MultipleCheckDelim", , , , , False)
                 Debug.Assert(sDelim > "")
-                sChecked = GetChecked(oControl, IIf(sDelim > "", sDelim, ", "), "")
+                If TypeOf oControl Is System.Web.UI.WebControls.CheckBoxList Then sChecked = GetChecked(oControl, IIf(sDelim > "", sDelim, ", "), "") Else sChecked = oControl.SelectedValue
                 GetControlValue = sChecked
             Case "MyBox"
                 GetControlValue = oControl.Value
