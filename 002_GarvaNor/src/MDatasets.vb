@@ -76,8 +76,8 @@ Public Module MDatasets
 
     Public Function GetColumnDataField(ByRef dtA As Data.DataTable, ByVal sFieldOrCaption As String) As String
         On Error Resume Next
-        If dtA Is Nothing Then Return False
-        If sFieldOrCaption = "" Then Return False
+        If dtA Is Nothing Then Return ""
+        If sFieldOrCaption = "" Then Return ""
 
         Dim i As Integer
         Dim sResult As String = ""
@@ -253,7 +253,7 @@ Public Module MDatasets
                 For j = 0 To UBound(arrFields)
                     sValue = ""
                     sValue = GetFieldValue(dtA, arrFields(j), iRow:=i)
-                    sRow = IIf(sRow > "", sRow & sColDelim, "") & sValue
+                    sRow = IIf(j > 0, sRow & sColDelim, "") & sValue
                 Next
             End If
 
@@ -475,7 +475,7 @@ Error_Handler:
             End If
         ElseIf DateTimeFieldType(sFieldType) Then
             If IsDBNull(oValue) Then
-                dtA.Rows(iRow)(sField) = False
+                dtA.Rows(iRow)(sField) = oValue
             ElseIf CStr(oValue) > "" Then
                 dtA.Rows(iRow)(sField) = MyCDate(oValue)
             End If
@@ -627,7 +627,7 @@ Error_Handler:
             End If
             ' Picture and file fields are listed only when bIncludeBinary is set. Every other
             ' field passes this step.
-            bOkey = IsPicField(sField, sFieldType) Or IsFileField(sField, sFieldType)
+            bOkey = IsPicField(sField, IIf(sFieldType = "Byte[]", "LongVarBinary", sFieldType)) Or IsFileField(sField, IIf(sFieldType = "Byte[]", "LongVarBinary", sFieldType))
             If bOkey Then
                 bOkey = bIncludeBinary
             Else
@@ -688,7 +688,7 @@ Error_Handler:
             If sFormat > "" Then
                 sValue = Format(dtA.Rows(i)(sField), sFormat)
             Else
-                sValue = dtA.Rows(i)(sField)
+                sValue = dtA.Rows(i)(sField) & ""
             End If
             sResult = IIf(sResult > "", sResult & sDelim, "") & sValue
         Next
@@ -718,17 +718,17 @@ Error_Handler:
 
         If sRecordsetFilter > "" Then oCurrentView.RowFilter = sRecordsetFilter
 
-        For i = 0 To dtA.Rows.Count - 1
+        For i = 0 To oCurrentView.Count - 1
 
             If bSurround Then
                 sFieldType = dtA.Columns(sField).DataType.Name
                 sResult = IIf(sResult > "", sResult & sDelim, "") & _
-                        Surround(oCurrentView.Table.Rows(i)(sField), sFieldType)
+                        Surround(oCurrentView(i)(sField) & "", sFieldType)
             Else
-                sResult = IIf(sResult > "", sResult & sDelim, "") & oCurrentView.Table.Rows(i)(sField)
+                sResult = IIf(sResult > "", sResult & sDelim, "") & oCurrentView(i)(sField)
             End If
 
-            If lLimit > -1 Then If i > lLimit Then Exit For
+            If lLimit > -1 Then If i >= lLimit - 1 Then Exit For
         Next
 
         Return sResult
@@ -855,15 +855,14 @@ Error_Handler:
 
         FindByPattern = Nothing
 
-        ' The cell text is always upper-cased, while the pattern is upper-cased only when
-        ' bMatchCase is False. The pattern uses Like syntax (*, ?, #, [list]), and the first
-        ' matching row is returned.
+        ' The cell text and the pattern are upper-cased only when bMatchCase is False. The
+        ' pattern uses Like syntax (*, ?, #, [list]), and the first matching row is returned.
         If Not bMatchCase Then
             oSoughtPattern = UCase(CStr(oSoughtPattern))
         End If
 
         For i = 0 To dtA.Rows.Count - 1
-            If UCase(dtA.Rows(i)(sField).ToString) Like oSoughtPattern Then
+            If IIf(bMatchCase, dtA.Rows(i)(sField).ToString, UCase(dtA.Rows(i)(sField).ToString)) Like oSoughtPattern Then
                 FindByPattern = dtA.Rows(i)
                 Exit For
             End If
@@ -895,7 +894,7 @@ Error_Handler:
 
         For i = 0 To dtA.Rows.Count - 1
             vVal1 = dtA.Rows(i)(sSoughtField)
-            If vVal1 = oSoughtValue Then
+            If Not IsDBNull(vVal1) AndAlso vVal1 = oSoughtValue Then
                 drRow_out = dtA.Rows(i)
                 bFound_out = True
                 Exit For
@@ -909,7 +908,7 @@ Error_Handler:
         ' matched.
         If IsDBNull(vResult) Then
             vResult = oDefault
-        ElseIf vResult = "" Then
+        ElseIf CStr(vResult) = "" Then
             vResult = oDefault
         End If
 
@@ -1063,7 +1062,7 @@ Error_Handler:
             arrValues = Split(sRow, sColDelim)
 
             If sFields > "" Then
-                arrFields = Split(sFields, " ")
+                arrFields = Split(sFields, GetColDelim(sFields, " "))
             End If
 
             ' Without sFields, the column count comes from the first row's values. An empty
@@ -1088,7 +1087,7 @@ Error_Handler:
                         sField = "Field" & i
                         sFieldType = "String"
                     End If
-                    dtResult.Columns.Add(sField, GetTypeByName(sFieldType))
+                    If Not dtResult.Columns.Contains(sField) Then dtResult.Columns.Add(sField, GetTypeByName(sFieldType))
                 Next
             End If
 
@@ -1170,11 +1169,10 @@ Error_Handler:
                 tResult = GetType(DateTime)
             Case "Boolean"
                 tResult = GetType([Boolean])
-            ' Every integer name listed here, Int64 and BigInt included, gives Int32. Values above
-            ' 2147483647 do not fit such a column.
-            Case "Int16", "Int32", "Int64", "Integer", "Long", "BigInt", "SmallInt", "TinyInt"
+            ' The integer names listed here give Int32; the 64-bit names below give Int64.
+            Case "Int16", "Int32", "Integer", "SmallInt", "TinyInt"
                 tResult = GetType(Int32)
-            Case "Long"
+            Case "Int64", "Long", "BigInt"
                 tResult = GetType(Int64)
             Case "Single"
                 tResult = GetType(Single)
@@ -1471,10 +1469,9 @@ Error_Handler:
         Dim sFullValue As String = ""
         Dim iCurrentNumber As Integer
 
-        ' The first column is read before the open check, so dtA must not be Nothing. That column
-        ' supplies the key shown with bAddKeyField.
-        sKeyField = dtA.Columns(0).ColumnName
+        ' The first column supplies the key shown with bAddKeyField.
         If DataTableIsOpen(dtA) Then
+            sKeyField = dtA.Columns(0).ColumnName
             If IsNumeric(sField) Then
                 sField = dtA.Columns(CInt(sField)).ColumnName
             End If
@@ -1490,12 +1487,12 @@ Error_Handler:
                     Exit For
                 End If
                 ' Each value is cut to its first 255 characters.
-                sValue = Left(dtA.Rows(i)(sField), 255)
+                sValue = Left(dtA.Rows(i)(sField).ToString, 255)
                 If sValue > "" Then
                     ' bOnlyUnique compares only with the previous non-empty value, so only runs of
                     ' repeats collapse: "a", "a", "b", "a" gives "a", "b", "a".
                     If sValue <> sPrevValue Or bOnlyUnique = False Then
-                        sKeyValue = dtA.Rows(i)(sKeyField)
+                        sKeyValue = dtA.Rows(i)(sKeyField).ToString
                         sFullValue = sValue & IIf(bAddKeyField, " (" & sKeyField & "=" & sKeyValue & ")", "")
                         sResult = sResult & IIf(sResult > "", vbCr, "") & sFullValue
                     End If
@@ -2186,9 +2183,9 @@ Error_Handler:
 
             sFieldCaption = arrCaptions(i)
             If ColumnExistsEx(dtA, sFieldCaption, dc) Then
-                ' The caption of the matched column is collected. The input may name a column
+                ' The name of the matched column is collected. The input may name a column
                 ' either by name or by caption, and unknown entries are skipped silently.
-                sField = dc.Caption
+                sField = dc.ColumnName
                 sFieldNamesEnum = IIf(sFieldNamesEnum > "", sFieldNamesEnum & sDelim, "") & sField
             End If
         Next
@@ -2264,13 +2261,12 @@ Error_Handler:
 
         Dim sResult As String = ""
 
-        ' The loops never exit early, so the last match wins. Later patterns override earlier
-        ' ones, and within one pattern the last matching column counts.
+        ' The first pattern that matches wins, and within it the first matching column.
         For i = 0 To UBound(a_sPatterns)
             For j = 0 To dtA.Columns.Count - 1
                 sField = dtA.Columns(j).ColumnName
                 If LikesAny(sField, bMatchCase, a_sPatterns(i)) Then
-                    sResult = sField
+                    Return sField
                 End If
             Next
         Next
@@ -2353,6 +2349,7 @@ Error_Handler:
                 If bNotEmpty And vValue = "" Then bAdd = False
                 If bAdd Then
                     If bFieldCaptions Then
+                        sFieldRu = dA.Columns(i).Caption
                     Else
                         sFieldRu = sField
                     End If
@@ -2597,9 +2594,9 @@ Error_Handler:
             End If
             If Likes(sOnlyExp, "CHARINDEX(*) > 0", False) Then
 
-                sField = GetStartingFieldInExp(AfterSubstr(sSecondValue1, "("))
+                sField = GetStartingFieldInExp(AfterSubstr(sOnlyExp, "("))
                 sOperation = "Contains"
-                sValue1 = GetContentInQuotes(sSecondValue1)
+                sValue1 = GetContentInQuotes(sOnlyExp)
 
             ElseIf ContainsAny(sOnlyExp, False, " NOT IN ") Then
                 Debug.Assert(Day(Now) = 14)
@@ -2616,6 +2613,7 @@ Error_Handler:
                 If UBound(arrFilters) > iFilter Then
                     sFilterPrevious = arrFilters(iFilter + 1)
                     sValue2 = GetContentInQuotes(sFilterPrevious)
+                    iFilter = iFilter + 1
                 End If
                 sOperation = IIf(True, "Между", "BETWEEN")
                 sValue1 = ""
