@@ -63,9 +63,9 @@ Public Module MDateTime
             sDateFormats5 = "##[./-]##[./-]#### #:##:##"
             sDateFormats6 = "####[./-]##[./-]## #:##:##"
             sDateFormats7 = "####-##-##"
-            ' This matches four digits beginning "21" or "22", a separator, and two digits
+            ' This matches four digits beginning "20", "21" or "22", a separator, and two digits
             ' beginning 0 or 1.
-            sDateFormats1Month = "2[12]##[./-][01]#"
+            sDateFormats1Month = "2[012]##[./-][01]#"
             sDateFormats2Month = "##[./-]####"
 
             If sText Like sDateFormat1 Then
@@ -361,7 +361,7 @@ Public Module MDateTime
                 sDate = Mid(ChangeDateFormatsInText, iPrevDateStart, 12)
                 sDate = RemoveSharps(sDate)
                 If IsDate(sDate) Then
-                    Dim sRes As String = Format(sDate, sFormat)
+                    Dim sRes As String = Format(CDate(sDate), sFormat)
                     ChangeDateFormatsInText = Left(ChangeDateFormatsInText, iPrevDateStart - 1) & sRes & Mid(ChangeDateFormatsInText, iPrevDateStart + 12)
                 End If
             Else
