@@ -49,14 +49,16 @@ Public Module MDb
             End If
             If sField Is Nothing Then Return "ERROR: Invalid field name " & sKey
 
-            sFieldList &= IIf(i > 0, ", ", "") & sField
-            sValueList &= IIf(i > 0, ", ", "") & Quotes(sValue, "'", False, True, "", False)
+            sFieldList &= IIf(sFieldList > "", ", ", "") & sField
+            sValueList &= IIf(sValueList > "", ", ", "") & Quotes(sValue, "'", False, True, "", False)
         Next
 
         sSql = "INSERT INTO " & sDbTable & " (" & sFieldList & ") " & _
                "VALUES (" & sValueList & ")"
 
-        DbExecSqlQuery(sSql, iAdded, False, False, sResults, sDbOrConn)
+        DbExecSqlQuery(sSql, iAdded, False, False, sResults, sDbOrConn, vAddedId_out)
+        iAffected_out = iAdded
+        sError_out = sResults
         If iAdded > 0 Then
             Return iAdded
         Else
@@ -229,6 +231,8 @@ ErrorHandler:
 
         If Not oDr Is Nothing AndAlso Not oDr.IsClosed Then oDr.Close()
         oDr = Nothing
+
+        If bConnOpened AndAlso oConn.State = ConnectionState.Open Then oConn.Close()
     End Function
 
     Function DbGetFullStringBySql(ByVal sSql As String, _
@@ -408,7 +412,13 @@ ErrorHandler:
         iLine = 10
         oDa.SelectCommand = oCmd
         iLine = 11
+        Err.Clear()
         oDa.Fill(oDs)
+        If Err.Number <> 0 Then
+            sError_out = "ERROR in DbGetDataSetBySql line " & iLine & " " & Err.Number & ": " & Err.Description & " Команда: " & sSql
+            Console.WriteLine(sError_out)
+            GoTo WayOut
+        End If
         iLine = 12
         oDt = oDs.Tables(oDs.Tables.Count - 1)
         iLine = 13
@@ -432,6 +442,7 @@ ErrorHandler:
             oDt.Rows.InsertAt(oRow, 0)
         End If
 
+WayOut:
         If oConn.State = ConnectionState.Open And bConnOpened Then
             oConn.Close()
         End If
@@ -456,7 +467,7 @@ ErrorHandler:
 
         If oDbOrConn Is Nothing Then
             oDs = DbGetDataSetBySql(sSql, , "SSClients", sError_out)
-        ElseIf oDbOrConn = "" Then
+        ElseIf TypeOf oDbOrConn Is String AndAlso oDbOrConn = "" Then
             oDs = DbGetDataSetBySql(sSql, , "SSClients", sError_out)
         Else
             oDs = DbGetDataSetBySql(sSql, , oDbOrConn, sError_out)
@@ -471,7 +482,7 @@ ErrorHandler:
         If i > 0 Then
             oDt = oDs.Tables(oDs.Tables.Count - 1)
         Else
-            sError_out = "ERROR: No tables in DataSet"
+            If sError_out = "" Then sError_out = "ERROR: No tables in DataSet"
             Return Nothing
         End If
 
@@ -697,8 +708,9 @@ ErrorHandler:
 
                 If bExpCheck Then
                     '-- Если sConstantExpression можно применить в dtA
+                    dtA_out = DbGetDataTableBySql(sConstantExpression_out)
                     If DataTableIsOpen(dtA_out, True, False, 0) Then
-                        sConstantExpression = dtA_out(0)(0)
+                        sConstantExpression = dtA_out.Rows(0)(0)
                     End If
 
                     sFieldType_out = dtA_out.Columns(0).DataType.Name
