@@ -375,7 +375,8 @@ Module MDetails
                                     Debug.Assert(False)
                                     sValue = MyCDate(sValue)
                                     ' Bug
-                                    sValue = Format(sValue, "YYYY-MM-DD")
+                                    sValue = Format(sValue, "yyyy-MM-dd")
+                                    r(sFieldName) = sValue
                                 End If
                             Else
                                 Debug.Assert(True)
@@ -402,7 +403,7 @@ Module MDetails
 
                         Case Else
                             Debug.Assert(True)
-                            r(sFieldName) = sValue
+                            If tblA.Columns(sFieldName).DataType IsNot GetType(Date) OrElse CStr(sValue) > "" Then r(sFieldName) = sValue
                     End Select
                     ' if "MyBox"
 
@@ -649,7 +650,7 @@ Module MDetails
 
         iFieldsInBuilding_out = (iSize + 1) / iBuildingCount_out
 
-        For i = 0 To iSize - 1
+        For i = dtA.Columns.Count - iSize To dtA.Columns.Count - 1
             sFieldType = dtA.Columns(i).DataType.Name
             iIsControl = Val(ReadExtendedProperty(dtA.Columns(i), "LinkButton", False))
 
