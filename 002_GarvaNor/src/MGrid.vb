@@ -440,7 +440,7 @@ Public Module MGrid
                     If sColumnName Like "*ID" Or _
                        EqualsAny(sColumnName, "Order") Then
                         sColType = "Integer"
-                    ElseIf CType(grdA.Columns(i), BoundColumn).DataFormatString = "{N}" Then
+                    ElseIf TypeOf grdA.Columns(i) Is BoundColumn AndAlso CType(grdA.Columns(i), BoundColumn).DataFormatString = "{N}" Then
                         sColType = "Double"
                     Else
                         sColType = "Double"
@@ -620,6 +620,8 @@ Public Module MGrid
                     sFieldType = dtSource.Columns(j1).DataType.Name
                     If sFieldType = "Boolean" Then
                         oRow(j1) = CBoolPS(sValuesPartA(j1))
+                    ElseIf sFieldType <> "String" And sValuesPartA(j1) = "" Then
+                        oRow(j1) = System.DBNull.Value
                     Else
                         oRow(j1) = sValuesPartA(j1)
                     End If
@@ -692,7 +694,7 @@ Public Module MGrid
 
         ' This loop walks columns, not rows, despite the variable name. Precedence: sField1Value
         ' for column 0, sField2Value for column 1, 0 for the DataKeyField, the column's
-        ' DefaultValue, then "" (or 0 for Boolean).
+        ' DefaultValue, then "" for String, 0 for Boolean and DBNull for other types.
         For iRowIndex = 0 To dtData.Columns.Count - 1
 
             sFieldName = dtData.Columns(iRowIndex).ColumnName
@@ -733,7 +735,7 @@ Public Module MGrid
 
                 Else
 
-                    sValues(iRowIndex) = ""
+                    sValues(iRowIndex) = System.DBNull.Value
 
                 End If
 
@@ -807,9 +809,11 @@ Public Module MGrid
 
             sFieldType = dtSource.Columns(j).DataType.Name
 
-            ' Boolean columns get False; every other type gets an empty string.
+            ' Boolean columns get False, String columns an empty string and other types DBNull.
             If sFieldType = "Boolean" Then
                 values(j) = False
+            ElseIf sFieldType <> "String" Then
+                values(j) = System.DBNull.Value
             Else
                 values(j) = ""
             End If
