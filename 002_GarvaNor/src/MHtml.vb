@@ -106,6 +106,7 @@ Public Module MHtml
             sSubTabsContentHtml = GetTableHtmlByDataTable(dtSorce, sFieldCaptions, , sMainGridID, sSubTableSort, sSubTotalsLine, "CSubGrid")
             sSubTabsContentHtml = ReplaceStartSubstr(sSubTabsContentHtml, "<table ", "<table tabIndex=""" & i & """ ")
 
+            iRowsCount = 0
             If dtSorce IsNot Nothing Then iRowsCount = dtSorce.Rows.Count
 
             sHTML += "<div id=""Content" & i + 1 & """ class=""CContent""" _
@@ -145,7 +146,7 @@ Public Module MHtml
                         & sSubTableCaption & "|" _
                         & sKeyField & "|" _
                         & sBoundField & "|" _
-                        & sMainField
+                        & HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(sMainField))
 
             sDisabled = IIf(bFormReadOnly, " disabled=""disabled""", "")
 
@@ -362,7 +363,7 @@ Public Module MHtml
                 'КРАСИЛКИ
                 sColorize = HttpContext.Current.Session(sTableName & ".Colorize")
 
-                If sColorize > "" Then
+                If sColorize > "" AndAlso iRowsCount > 0 Then
 
                     sConditionColorize = DoColorizeForTD(sColorize, sHead, dtSource.Rows(iRowIndex))
 
@@ -625,6 +626,8 @@ Public Module MHtml
 
         For i = 0 To iBounded
             sPicFld = ""
+            sPictureHtml = ""
+            bPrepareHtml = False
             sFldName = ""
             sTabTitle = ""
             sImageSRCForDemo = ""
