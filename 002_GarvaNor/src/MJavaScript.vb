@@ -67,12 +67,10 @@ Public Module MJavaScript
             sJs = sJs & "function AfterAndBeforeSubstr(sString, sAfter, sBefore) {" & vbCr
             sJs = sJs & "var iIn, sResult = '';" & vbCr
             sJs = sJs & "iIn = sString.indexOf(sAfter);" & vbCr
-            ' Only one character after the match is skipped, so sAfter is expected to be a single
-            ' character.
-            sJs = sJs & "if (iIn > 0) {" & vbCr
-            sJs = sJs & "    sResult = sString.substring(iIn + 1);" & vbCr
+            sJs = sJs & "if (iIn >= 0) {" & vbCr
+            sJs = sJs & "    sResult = sString.substring(iIn + sAfter.length);" & vbCr
             sJs = sJs & "    iIn = sResult.indexOf(sBefore);" & vbCr
-            sJs = sJs & "    if (iIn > 0) {" & vbCr
+            sJs = sJs & "    if (iIn >= 0) {" & vbCr
             sJs = sJs & "        sResult = sResult.substr(0, iIn);" & vbCr
             sJs = sJs & "    }" & vbCr
             sJs = sJs & "}" & vbCr
@@ -82,7 +80,7 @@ Public Module MJavaScript
             sJs = sJs & "function AfterSubstrRev(sString, sAfter) {" & vbCr
             sJs = sJs & "var iIn, res = '';" & vbCr
             sJs = sJs & "iIn = sString.lastIndexOf(sAfter);" & vbCr
-            sJs = sJs & "if (iIn > 0) res = sString.substr(iIn + 1);" & vbCr
+            sJs = sJs & "if (iIn >= 0) res = sString.substr(iIn + 1);" & vbCr
             sJs = sJs & "return res;" & vbCr
             sJs = sJs & "}" & vbCr
         End If
@@ -120,7 +118,7 @@ Public Module MJavaScript
             ' means the key is absent.
             sJs = sJs & "    iIn = InStr(1, '~' + sTag, '~' + sKey + ':');" & vbCr
             sJs = sJs & "    if (iIn > 0) {" & vbCr
-            sJs = sJs & "        sOldValue = AfterSubstr(sTag, sKey + ':');" & vbCr
+            sJs = sJs & "        sOldValue = AfterSubstr('~' + sTag, '~' + sKey + ':');" & vbCr
             sJs = sJs & "        sOldValue = BeforeSubstr(sOldValue, '~');" & vbCr
             sJs = sJs & "        if (Right(sOldValue) == '~') {" & vbCr
             sJs = sJs & "            sNewValue = sKey + ':' + sValue + '~';" & vbCr
@@ -128,7 +126,7 @@ Public Module MJavaScript
             sJs = sJs & "            sNewValue = sKey + ':' + sValue;" & vbCr
             sJs = sJs & "        }" & vbCr
             ' A string pattern in replace swaps only the first occurrence of key:oldvalue.
-            sJs = sJs & "        sTag = sTag.replace(sKey + ':' + sOldValue, sNewValue);" & vbCr
+            sJs = sJs & "        sTag = ('~' + sTag).replace('~' + sKey + ':' + sOldValue, '~' + sNewValue).substring(1);" & vbCr
             sJs = sJs & "    } else {" & vbCr
             sJs = sJs & "        if (sTag > '') {" & vbCr
             sJs = sJs & "            sTag = sTag + '~' + sKey + ':' + sValue;" & vbCr
@@ -152,7 +150,7 @@ Public Module MJavaScript
             sJs = sJs & "  if (v.length > 0) {" & vbCr
             sJs = sJs & "    w = Mid(w, 14);" & vbCr
             sJs = sJs & "    e = WildcardToRegexp(w);" & vbCr
-            sJs = sJs & "    var exp = new RegExp(e);" & vbCr
+            sJs = sJs & "    var exp = new RegExp('^' + e + '$');" & vbCr
             sJs = sJs & "    bRes = exp.test(v);" & vbCr
             sJs = sJs & "    if (!bRes) {" & vbCr
             sJs = sJs & "      alert('Введенное значение ' + v + ' не соответствует маске ввода, заданной для этого поля: ' + w);" & vbCr
@@ -190,7 +188,7 @@ Public Module MJavaScript
             sJs = sJs & "      break;" & vbCr
             ' These characters are regex metacharacters and are escaped so they match as plain
             ' characters.
-            sJs = sJs & "    case '[': case ']': case '$': case '^': case '.': case '{': case '}': case '|':" & vbCr
+            sJs = sJs & "    case '[': case ']': case '$': case '^': case '.': case '{': case '}': case '|': case '+':" & vbCr
             sJs = sJs & "    case '\\':" & vbCr
             sJs = sJs & "      s = s + '\\';" & vbCr
             sJs = sJs & "      s = s + c;" & vbCr
@@ -297,7 +295,7 @@ Public Module MJavaScript
         sJs = sJs & "        oOpt.setAttribute('value', s, 0);" & vbCr
         sJs = sJs & "        oLst.appendChild(oOpt);" & vbCr
         sJs = sJs & "        oLst.selectedIndex = oLst.options.length - 1;" & vbCr
-        sJs = sJs & "        oLst.scrollIntoView;" & vbCr
+        sJs = sJs & "        oLst.scrollIntoView();" & vbCr
         sJs = sJs & "    }" & vbCr
         sJs = sJs & "}" & vbCr
         sJs = sJs & "}" & vbCr
@@ -373,10 +371,10 @@ Public Module MJavaScript
         sJs = sJs & "if (!oLst) return false;" & vbCr
         sJs = sJs & "if (confirm('" & sPromptMsg & "')) {" & vbCr
         sJs = sJs & "    while (oLst.options.length) oLst.remove(0);" & vbCr
-        sJs = sJs & "}" & vbCr
-        ' The marker is appended whether or not the user confirmed. The page must have an element
+        ' The marker is appended only when the user confirmed. The page must have an element
         ' with id hidCommon.
-        sJs = sJs & "hidCommon.value += '|ClearItems';" & vbCr
+        sJs = sJs & "    hidCommon.value += '|ClearItems';" & vbCr
+        sJs = sJs & "}" & vbCr
         sJs = sJs & "}" & vbCr
 
         Return sJs
@@ -387,11 +385,12 @@ Public Module MJavaScript
         sJs = ""
 
         ' Moves the selection by swapping the text and value of two adjacent options rather than
-        ' moving nodes. The caller must ensure an option is selected.
+        ' moving nodes. Without a selected option nothing happens.
         sJs = sJs & "function MoveUpItem() {" & vbCr
         sJs = sJs & "var oLst, i, sCurValue, sCurText, sPrevValue, sPrevText, oOpt;" & vbCr
         sJs = sJs & "oLst = document.getElementById('" & sListID & "');" & vbCr
         sJs = sJs & "i = oLst.selectedIndex;" & vbCr
+        sJs = sJs & "if (i < 0) return;" & vbCr
         sJs = sJs & "sCurValue = oLst.options[i].value;" & vbCr
         sJs = sJs & "sCurText = oLst.options[i].innerHTML;" & vbCr
         sJs = sJs & "if (i > 0) {" & vbCr
@@ -416,6 +415,7 @@ Public Module MJavaScript
         sJs = sJs & "var oLst, i, sCurValue, sCurText, sNextValue, sNextText, oOpt;" & vbCr
         sJs = sJs & "oLst = document.getElementById('" & sListID & "');" & vbCr
         sJs = sJs & "i = oLst.selectedIndex;" & vbCr
+        sJs = sJs & "if (i < 0) return;" & vbCr
         sJs = sJs & "sCurValue = oLst.options[i].value;" & vbCr
         sJs = sJs & "sCurText = oLst.options[i].innerHTML;" & vbCr
         sJs = sJs & "if (i < oLst.options.length - 1) {" & vbCr
@@ -556,7 +556,7 @@ Public Module MJavaScript
         sJs = sJs & "}" & vbCr
         sJs = sJs & "function TrClick() {" & vbCr
         sJs = sJs & "for (var i = 1; i < tbl.rows.length; i++) {" & vbCr
-        sJs = sJs & "    tbl.rows[i].className = '';" & vbCr
+        sJs = sJs & "    if (tbl.rows[i] != this && tbl.rows[i].className != 'CPager') tbl.rows[i].className = '';" & vbCr
         sJs = sJs & "}" & vbCr
         sJs = sJs & "this.className = this.className == 'CSelectedRow' ? '' : 'CSelectedRow';" & vbCr
         sJs = sJs & "    var sKeyInfo = 'ID=' + this.cells[0].innerText;" & vbCr
