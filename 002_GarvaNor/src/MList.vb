@@ -58,7 +58,7 @@ Public Module MList
             ddlA.Text = sSelectedText
         ElseIf sSelectedValue > "" Then
             ' An unmatched value gives -1, which clears the selection.
-            iSelIndex = GetListIndexByValue(ddlA, sSelectedValue)
+            iSelIndex = ddlA.Items.IndexOf(ddlA.Items.FindByValue(sSelectedValue))
             ddlA.SelectedIndex = iSelIndex
         ElseIf bKeepCurrentText And (sTextCurrent > "") Then
             ddlA.Text = sTextCurrent
@@ -123,7 +123,7 @@ Public Module MList
             Next
         ElseIf sTypeName = "DataRowCollection" Then
             For Each oItem In oItemsCollection
-                sTxt = oItem(sDataTextField)
+                sTxt = oItem(sDataTextField).ToString
                 ddlA.Items.Add(sTxt)
             Next
         Else
@@ -237,12 +237,12 @@ Public Module MList
         For Each sColor In saNames
             oKnownColor = System.Enum.Parse(GetType(System.Drawing.KnownColor), sColor)
             Dim bUsual As Boolean
-            ' The split follows enum order. Values up to and including KnownColor.Transparent are
-            ' added for 1 or 2, and later values for 0 or 2. So 0 gives only the names after
-            ' Transparent, 1 only those up to it, and 2 gives all names.
-            bUsual = ((oKnownColor <= System.Drawing.KnownColor.Transparent))
+            ' The split follows Color.IsSystemColor. Usual colors are added for 0 or 1, and
+            ' system colors for 0 or 2. So 0 gives all names, 1 only the usual ones, and 2 only
+            ' the system ones.
+            bUsual = Not System.Drawing.Color.FromKnownColor(oKnownColor).IsSystemColor
             If bUsual Then
-                bAdd = (iUsualSystemOrBoth > 0)
+                bAdd = (iUsualSystemOrBoth = 0 Or iUsualSystemOrBoth = 1)
             Else
                 bAdd = (iUsualSystemOrBoth = 0 Or iUsualSystemOrBoth = 2)
             End If
@@ -391,6 +391,7 @@ Public Module MList
             oLI = lstA.Items.FindByValue(sSoughtValue)
         End If
         If Not (oLI Is Nothing) Then
+            lstA.ClearSelection()
             oLI.Selected = True
             SetDropDownCurrentItem = True
         Else
@@ -491,7 +492,7 @@ Public Module MList
         Next
         ' When no text matches, the same input is tried against item values.
         If iListIndex = -1 Then
-            iTempIndex = GetListIndexByValue(oComboOrListBox, oText)
+            iTempIndex = oComboOrListBox.Items.IndexOf(oComboOrListBox.Items.FindByValue(sTextConvert))
             If iTempIndex > -1 Then iListIndex = iTempIndex
         End If
         Return iListIndex
