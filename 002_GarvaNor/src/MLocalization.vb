@@ -30,7 +30,7 @@ Module MLocalization
                 sTypeName = "Boolean"
             Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime, ADODB.DataTypeEnum.adDBTimeStamp
                 sTypeName = "DateTime"
-            Case ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adVarBinary
+            Case ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adLongVarBinary
                 sTypeName = "Binary"
             ' An unknown type stops debug builds. In release builds it is treated as text.
             Case Else
