@@ -56,7 +56,7 @@ Public Module MNumbers
         ' The values are matched by their string forms, so Coalesce(0, 0) returns "".
         If oValue Is Nothing And oEvalValue Is Nothing Then
             Coalesce = oRetValue
-        ElseIf oValue.ToString = oEvalValue.ToString Then
+        ElseIf oValue IsNot Nothing AndAlso oEvalValue IsNot Nothing AndAlso oValue.ToString = oEvalValue.ToString Then
             Coalesce = oRetValue
         Else
             Coalesce = oValue
@@ -388,9 +388,9 @@ Public Module MNumbers
     End Function
 
     Function GetDecimalSep() As String
-        ' This reads the UI culture's currency separator, while CDbl and IsNumeric parse with
-        ' CurrentCulture; the two cultures are set independently.
-        Return CultureInfo.CurrentUICulture.NumberFormat.CurrencyDecimalSeparator 'разделитель дробной части
+        ' This reads the currency separator of CurrentCulture, the culture that CDbl and IsNumeric
+        ' parse with.
+        Return CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator 'разделитель дробной части
     End Function
 
     Function GetCultureName() As String
@@ -569,7 +569,7 @@ Public Module MNumbers
             CompareTwoValues = DoCompare(vValue1, vValue2, sOp)
             Exit Function
         ElseIf UCase(RemoveEndParenthesis(CStr(vValue1))) = "DATE" Then
-            vValue1 = CDate(DateString)
+            vValue1 = Today
             If sFieldType = "" Then sFieldType = "DateTime"
             If Not IsDate(vValue2) Then vValue2 = CDate(ParseDate(CStr(vValue2)))
             CompareTwoValues = DoCompare(vValue1, vValue2, sOp)
@@ -581,7 +581,7 @@ Public Module MNumbers
             CompareTwoValues = DoCompare(vValue1, vValue2, sOp)
             Exit Function
         ElseIf UCase(RemoveEndParenthesis(CStr(vValue2))) = "DATE" Then
-            vValue2 = CDate(DateString)
+            vValue2 = Today
             If sFieldType = "" Then sFieldType = "DateTime"
             If Not IsDate(vValue1) Then vValue1 = MyCDate(ParseDate(CStr(vValue1)))
             CompareTwoValues = DoCompare(vValue1, vValue2, sOp)
@@ -633,11 +633,11 @@ Public Module MNumbers
                 Debug.Assert(TypeName(vValue1) = "Date" Or vValue1 = 0)
                 Select Case Trim(sOp)
                     Case "="
-                        ' Both bounds are strict, so only values after the Monday date and before
-                        ' the next Monday date match.
-                        CompareTwoValues = vValue1 > CDate(sStartDOW) And vValue1 < CDate(sEndDOW)
+                        ' The lower bound is inclusive and the upper strict, so values from the
+                        ' Monday date up to before the next Monday date match.
+                        CompareTwoValues = vValue1 >= CDate(sStartDOW) And vValue1 < CDate(sEndDOW)
                     Case "<>"
-                        CompareTwoValues = Not (vValue1 > CDate(sStartDOW) And vValue1 < CDate(sEndDOW))
+                        CompareTwoValues = Not (vValue1 >= CDate(sStartDOW) And vValue1 < CDate(sEndDOW))
                     Case ">"
                         ' For ">" and "<=" the bound is the Sunday of the week (7 - oDW days
                         ' ahead), not the next Monday.
@@ -700,21 +700,21 @@ Public Module MNumbers
                 vValue2 = Format(DateAdd("yyyy", 1, Now), "yyyy")
                 vValue1 = Format(vValue1, "yyyy")
             ElseIf vValue2 = "Текущее время любой даты" Then
-                vValue2 = Format(Now, "hh:mm")
-                vValue1 = Format(vValue1, "hh:mm")
+                vValue2 = Format(Now, "HH:mm")
+                vValue1 = Format(vValue1, "HH:mm")
 
             ElseIf vValue2 = "Текущий квартал" Then
-                vValue2 = Format(Now, "yyyy-q")
-                vValue1 = Format(vValue1, "yyyy-q")
+                vValue2 = FormatYearQuarter(Now)
+                vValue1 = FormatYearQuarter(vValue1)
             ElseIf vValue2 = "Прошлый квартал" Then
-                vValue2 = Format(DateAdd("q", -1, Now), "yyyy-q")
-                vValue1 = Format(vValue1, "yyyy-q")
+                vValue2 = FormatYearQuarter(DateAdd("q", -1, Now))
+                vValue1 = FormatYearQuarter(vValue1)
             ElseIf vValue2 = "Позапрошлый квартал" Then
-                vValue2 = Format(DateAdd("q", -2, Now), "yyyy-q")
-                vValue1 = Format(vValue1, "yyyy-q")
+                vValue2 = FormatYearQuarter(DateAdd("q", -2, Now))
+                vValue1 = FormatYearQuarter(vValue1)
             ElseIf vValue2 = "Следующий квартал" Then
-                vValue2 = Format(DateAdd("q", 1, Now), "yyyy-q")
-                vValue1 = Format(vValue1, "yyyy-q")
+                vValue2 = FormatYearQuarter(DateAdd("q", 1, Now))
+                vValue1 = FormatYearQuarter(vValue1)
             ElseIf LikesAnySubstring(CStr(vValue2), False, "Понедельник,Вторник,Среда,Четверг,Пятница,Суббота,Воскресенье", ",") Then
                 vValue2 = GetWeekDayNumberByName(CStr(vValue2))
                 vValue1 = Weekday(vValue1, FirstDayOfWeek.Monday)
@@ -727,7 +727,7 @@ Public Module MNumbers
                 vValue2 = BeforeSubstr(CStr(vValue2), " ")
                 vValue2 = GetMonthNumberByName(vValue2)
                 vValue2 = Right("0" & vValue2, 2) & "." & lYear
-                vValue1 = Format(vValue1, "MM.YYYY")
+                vValue1 = Format(vValue1, "MM.yyyy")
             Else
                 Debug.Assert(True)
             End If
@@ -958,6 +958,10 @@ Public Module MNumbers
     End Function
 
 
+    Private Function FormatYearQuarter(ByVal oDate As Object) As String
+        Return Format(oDate, "yyyy") & "-" & DatePart("q", oDate)
+    End Function
+
     Function FineNumber(ByVal lNumber As Integer) As Boolean
         Select Case lNumber
             Case 1, 10, 15, 20, 25, 30, 35, 40, 45, 50, 100
@@ -1104,7 +1108,7 @@ Public Module MNumbers
                 MyIsEmpty = True
             End If
         ElseIf DateTimeFieldType(sFieldType) Then
-            MyIsEmpty = sValue = "" Or MyCDate(oValue) = #1/1/1899#
+            MyIsEmpty = sValue = "" Or MyCDate(oValue) = #1/1/1899# Or MyCDate(oValue) = Date.MinValue
         ElseIf sFieldType = "Boolean" Then
             ' For Boolean fields, "", "0", "False" and "0,00" or "0.00" are empty.
             MyIsEmpty = sValue = "" Or oValue = "0" Or oValue = "False" Or oValue Like "0[,.]00"
@@ -1283,7 +1287,7 @@ Public Module MNumbers
             End If
 
             If MyIsNumeric And bDontContainSpace Then
-                If Contains(sNumber, " ") Then MyIsNumeric = False
+                If Contains(sText, " ") Then MyIsNumeric = False
             End If
         End If
     End Function
