@@ -21,7 +21,7 @@ Public Module MRegistry
     End Function
 
     Public Function MySaveSetting(ByVal sKey As String, ByVal sValue As String, Optional ByVal sSection As String = "Settings", Optional ByVal sAppName As String = "") As String
-        On Error Resume Next
+        On Error GoTo errHandler
         '08.05.05: проверка на правильности именования разделов и ключа (не пустые данные)
         If sKey = "" Then
             MySaveSetting = ""
