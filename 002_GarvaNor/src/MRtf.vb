@@ -73,6 +73,8 @@ Public Module MRtf
         '---------------------------------------------------------------------------------------
 PROC_ERR:
         sInfo = Err.Number & " " & Err.Description
+        If oWsr IsNot Nothing Then oWsr.Close()
+        If oWsw IsNot Nothing Then oWsw.Close()
         Return "ОШИБКА: " + sInfo
 
     End Function
@@ -176,7 +178,7 @@ PROC_ERR:
                         ElseIf sBm = sTable2Name Then
                             'Mark:RepeatRec
                             sRtfGridColWidth = ""
-                            sRecord = DataTableToRtfTable(dsData.Tables(sTable1), bTableFieldHeaders, bTableFieldFooters, "", sRtfGridColWidth)
+                            sRecord = DataTableToRtfTable(dtC, bTableFieldHeaders, bTableFieldFooters, "", sRtfGridColWidth)
                             InsertIntoRtfBookmarksAndWithRepeat = sAftThen + ProcessEndings(sRecord, sType) + sB4
                             bHasBeenChanged = True
 
@@ -203,7 +205,7 @@ PROC_ERR:
                                 bHasBeenChanged = True
                             ElseIf dsData.Tables.Contains(sTable1) Then
                                 dtD = dsData.Tables(sTable1)
-                                sRecord = GetColumnText(dtC, sField2, -1, False, False, True, sFormat, bIsDateTime, UCase(sField2) = "COUNT", False, 0, True, "", "", "")
+                                sRecord = GetColumnText(dtD, sField2, -1, False, False, True, sFormat, bIsDateTime, UCase(sField2) = "COUNT", False, 0, True, "", "", "")
                                 InsertIntoRtfBookmarksAndWithRepeat = sAftThen + ProcessEndings(sRecord, sType) + sB4
                                 bHasBeenChanged = True
                             Else
@@ -527,6 +529,7 @@ PROC_ERR:
 
         'Убираем из таблицы колонки, которых нет в списке полей
         If sFields > "" Then
+            dtA = dtA.Copy()
             For lColNo = dtA.Columns.Count - 1 To 0 Step -1
                 sField = ""
                 bRemove = False
@@ -558,7 +561,7 @@ PROC_ERR:
                         vbNewLine + "\clcbpat8" + _
                         vbNewLine + "\cltxlrtb"
                 lPos = GetWholeWordIn(sGridColWidth, sField, 1)
-                sWidth = Mid(sGridColWidth, lPos)
+                sWidth = If(lPos > 0, Mid(sGridColWidth, lPos), "")
                 sWidth = GetStartingIntegerNumber(AfterSubstr(sWidth, "=", False, 1, False, False, 1, 0))
                 lColLefts = lColLefts + IIf(Val(sWidth) > 0, Val(sWidth), 1500)
                 sInsert = sInsert + vbNewLine + "\cellx" + CStr(lColLefts)
@@ -686,6 +689,7 @@ PROC_ERR:
         Dim sValue As String
 
         If Not DataTableIsOpen(dtA, True, False, 0) Then
+            Return ""
         End If
 
         sAllInsert = ""
@@ -698,6 +702,7 @@ PROC_ERR:
 
         '1. Добавляем к строкам, выбранным запросом, строки шапки и подвала
         bHeaders = bTableFieldHeaders
+        bFooters = bTableFieldFooters
         If bHeaders Then iDtRowCount = iDtRowCount + 1
         If bFooters Then iDtRowCount = iDtRowCount + 1
 
@@ -751,7 +756,7 @@ PROC_ERR:
                         sFieldCaption = sListFieldCaption(iCol)
                     End If
                 End If
-                sFieldType = dtA.Columns(sField).DataType.Name
+                If dtA.Columns.Contains(sField) Then sFieldType = dtA.Columns(sField).DataType.Name
 
                 'Mark:DataTableToRtfTable-DoColHead
                 sAllInsert = sAllInsert + vbNewLine + "\clvertalt" + _
@@ -801,7 +806,7 @@ PROC_ERR:
                 sValue = ""
 
                 sField = Trim(sListFields(iCol))
-                sFieldType = dtA.Columns(sField).DataType.Name
+                If dtA.Columns.Contains(sField) Then sFieldType = dtA.Columns(sField).DataType.Name
                 If sField = "#" Then
                     'Обычно мы попадаем с #-колонкой в отдельную внешнюю подтаблицу-список внутри ProtocolObject,
                     'потому что если есть #-колонка, то она же дублируемая-Repeated-таблица (сейчас конец 2015 года)
@@ -988,15 +993,12 @@ PROC_ERR:
                     If sField = "_COUNT" Then
 
                     ElseIf EqualsAny(UCase(sBm), "ABSOLUTEPOSITION", "#") Then
-                        sSbm = 1
+                        sSbm = CStr(iRow + 1)
                         SearchBookmarksAndInsert = sB2 & IIf(sSbm = "", "&nbsp;", sSbm) & sB4
                         bHasBeenChanged = True
 
                     ElseIf sBm = sDbTable Then
                         sSbm = GetTableDataRtf(dtA, "", bTableFieldHeaders, bTableFieldFooters, "", "")
-                        If bIsRtf Then
-                            sSbm = PrepareValueForRTF(sSbm)
-                        End If
                         SearchBookmarksAndInsert = sB2 + sSbm + sB4
                         bHasBeenChanged = True
                         'Mark-SearchBookmarksAndInsert:InsertSelfField
@@ -1059,9 +1061,10 @@ PROC_ERR:
 
         bHasCr = Contains(PrepareValueForRTF, vbCr, False, 0)
 
-        If Contains(PrepareValueForRTF, "\", False, 0) And Not bHasCr Then
+        If Contains(PrepareValueForRTF, "\", False, 0) Then
             PrepareValueForRTF = Replace(PrepareValueForRTF, "\", "\\")
-        ElseIf bHasCr Then
+        End If
+        If bHasCr Then
             PrepareValueForRTF = ReplaceCRs(PrepareValueForRTF, "\par" + vbCr, True)
         End If
 
