@@ -26,7 +26,7 @@ Public Module MSpell
                         "SPELLTON|SPELLTONS|" + _
                         "SPELLDAYS|SPELLWORKDAYS|" + _
                        "DATEFULL|DATELONG|DATESHORT|TIMELONG|TIMESHORT|DATETIME|TIME|DATEDAY|DAY|DATEMONTH|MONTH|" + _
-                            "DATEMONTHSHORT|DATEMONTHSHORT|" + _
+                            "DATEMONTHSHORT|MONTHSHORT|" + _
                        "DATEYEAR|YEAR|COUNT|" + _
                        "INITIALS|INITIALS2|INITIALS3|" + _
                        "LCASE|UCASE|SPELLENG|SPELLNUMBERENG|SPELLDATEENG|MONTHENG|DATEMONTHENG|SPELLMETERENG|" + _
@@ -202,6 +202,9 @@ Public Module MSpell
         ElseIf EqualsAny(sEnding, "CODE39") Then
             sEnding_out = sEnding
 
+        ElseIf InStr(1, "|" & g_sEndingsLine & "|", "|" & sEnding & "|") > 0 Then
+            sEnding_out = sEnding
+
         Else
             'Нет, не стандартная завершайка.
             'Никаких действий выполнять не надо.
@@ -288,7 +291,7 @@ Public Module MSpell
         If sEnding_out > "" Then
             ' The recognised ending is removed first and the separating underscore second. In the
             ' other order the underscore would not be at the end.
-            sWithoutEnding_out = RemoveEndSubstr(sWithoutEnding_out, sEnding_out, False, True)
+            sWithoutEnding_out = RemoveEndSubstr(sWithoutEnding_out, Mid(sFieldWithEnding, InStrRev(sFieldWithEnding, "_") + 1), False, True)
             sWithoutEnding_out = RemoveEndSubstr(sWithoutEnding_out, "_", False, True)
         End If
 
@@ -510,15 +513,15 @@ Public Module MSpell
         End If
 
 
-        ' Left-pads the integer part to 12 digits so that each group sits at a fixed position. For
-        ' example, "1234" becomes "000000001234".
-        sKopecks = Right("000000000000" + sKopecks, 12)
-
         ' Amounts outside the range return this message text in place of the words.
         If Val(sKopecks) < 0 Or Val(sKopecks) > 999999999999.99 Then
             SpellNumber = "Cумма выходит за границы допустимого диапазона (0-999999999999.99)."
             Exit Function
         End If
+
+        ' Left-pads the integer part to 12 digits so that each group sits at a fixed position. For
+        ' example, "1234" becomes "000000001234".
+        sKopecks = Right("000000000000" + sKopecks, 12)
 
 
         ' ПРИВОДИМ ЧИСЛО В ФОРМАТ МАССИВА СИМВОЛОВ
@@ -580,6 +583,8 @@ Public Module MSpell
             ' The currency word is declined from the units group. For example, 21 gives "рубль",
             ' 22 gives "рубля" and 11 gives "рублей".
             ii = Declension(9, a_bytChar)
+            ' A fourth form, when the list has one, is used for amounts ending in 1 other than 1.
+            If ii = 0 And Val(sKopecks) <> 1 And UBound(arrLevel1) >= 3 Then ii = 3
             ' If the list has fewer forms than the index needs, the first form is used.
             If UBound(arrLevel1) >= ii Then
                 sCaseTex = arrLevel1(ii)
@@ -594,15 +599,22 @@ Public Module MSpell
         ' ОЗВУЧИВАЕМ, ЕСЛИ НЕОБХОДИМО, КОПЕЙКИ
         '------------------------------------------------------------------------------
         If bShowZeroKopecks Then
-            ' The kopecks stay as digits and only the unit word is declined. Only the last digit
-            ' picks the form: 1 gives form 0, 2-4 give form 1, anything else gives form 2.
+            ' The kopecks stay as digits and only the unit word is declined. The last digit
+            ' picks the form: 1 gives form 0, 2-4 give form 1, 11-19 or anything else gives form 2.
+            ' A fourth form, when given, replaces form 0 for amounts other than 1.
             ' Whenever bShowZeroKopecks is True, sCurrencyLevel2 must hold three comma-separated
             ' forms.
             If (sCaseKop = "0") Or (sCaseKop = "00") Then
                 sCaseKop = sCaseKop + " " + arrLevel2(2)
             Else
                 sLastDigit = Right(sCaseKop, 1)
-                If EqualsAny(sLastDigit, "1") Then
+                If Right(sCaseKop, 2) Like "1#" Then
+                    sCaseKop = sCaseKop + " " + arrLevel2(2)
+
+                ElseIf EqualsAny(sLastDigit, "1") And Val(sCaseKop) <> 1 And UBound(arrLevel2) >= 3 Then
+                    sCaseKop = sCaseKop + " " + arrLevel2(3)
+
+                ElseIf EqualsAny(sLastDigit, "1") Then
                     sCaseKop = sCaseKop + " " + arrLevel2(0)
 
                 ElseIf EqualsAny(sLastDigit, "2", "3", "4") Then
@@ -621,6 +633,7 @@ Public Module MSpell
         ' ИСКЛЮЧАЕМ НЕЛЕПОСТИ ПРИ СКЛОНЕНИИ ЧИСЕЛ В ЧИТАЕМОМ ВИДЕ
         '------------------------------------------------------------------------------
         sNumberSpell = Replace(sNumberSpell, "два гривны", "две гривны", 1, , vbTextCompare)
+        sNumberSpell = FirstCharToCapital(Replace(sNumberSpell, "один гривня", "одна гривня", 1, , vbTextCompare))
 
 
         If sNumberSpell > "" Then
@@ -888,8 +901,8 @@ Public Module MSpell
         ' base ending. For example, "SPELLMONEYUSD" spells as SPELLMONEY with dollar words. With
         ' no code the unit words are roubles.
         If Right$(sSpellEnding, 3) = "ENG" Then
-            sCurrencyLevel1 = "dollar,dollars,dollars"
-            sCurrencyLevel2 = "cent,cents,cents"
+            sCurrencyLevel1 = "dollar,dollars,dollars,dollars"
+            sCurrencyLevel2 = "cent,cents,cents,cents"
             sSpellMale = "one,two,three,four,five,six,seven,eight,nine"
             sSpellFemale = "one,two,three,four,five,six,seven,eight,nine"
             sSpellNumerals = "ten,eleven,twelve,thirteen,fourteen,fifteen,sixteen,seventeen,eighteen,nineteen"
@@ -991,7 +1004,8 @@ Public Module MSpell
             sSpellResult = SpellNumber(sIn, False, True, "килограмм,килограмма,килограммов", "грамм,грамма,граммов", sSpellMale, sSpellFemale, sSpellNumerals, sSpellTens, sSpellHundreds, sSpellThousands, sSpellMillions, sSpellBillions, False)
 
         ElseIf EqualsAny(sSpellEnding, "SPELLTON", "SPELLTONS") Then
-            sSpellResult = SpellNumber(sIn, False, True, "тонн,тонны,тонн", "килограмм,килограмма,килограммов", sSpellMale, sSpellFemale, sSpellNumerals, sSpellTens, sSpellHundreds, sSpellThousands, sSpellMillions, sSpellBillions, False)
+            sSpellResult = SpellNumber(sIn, False, True, "тонна,тонны,тонн", "килограмм,килограмма,килограммов", sSpellMale, sSpellFemale, sSpellNumerals, sSpellTens, sSpellHundreds, sSpellThousands, sSpellMillions, sSpellBillions, False)
+            sSpellResult = FirstCharToCapital(Replace(Replace(sSpellResult, "один тонна", "одна тонна", 1, , vbTextCompare), "два тонны", "две тонны", 1, , vbTextCompare))
 
 
         ElseIf EqualsAny(sSpellEnding, "SPELLDATE", "SPELLDATEFULL") Then
@@ -1037,7 +1051,7 @@ Public Module MSpell
 
 
         ElseIf sSpellEnding = "TIMESHORT" Then
-            sSpellResult = Format(CDate(sIn), DateFormat.ShortTime)
+            sSpellResult = FormatDateTime(CDate(sIn), DateFormat.ShortTime)
 
 
         ElseIf EqualsAny(sSpellEnding, "DATETIME", "TIME") Then
