@@ -9,11 +9,11 @@ Partial Public Module MSql
 
         If UCase(sCut) Like "* LIKE" Then
             sCut = "LIKE"
-        ElseIf sCut Like "*[<>]=" Then
+        ElseIf sCut Like "*[<>]=" Or sCut Like "*<>" Then
             sCut = Right(sCut, 2)
         ElseIf sCut Like "*[<>=]" Then
             sCut = Right(sCut, 1)
-        ElseIf sCut Like "[A-z]*" Then
+        Else
             ' A trailing word is kept only when it is LIKE, so a plain field name gives "".
             sCut = Trim(AfterSubstrRev(sCut, " ", True, False, False, -1, 0))
             If UCase(sCut) = "LIKE" Then
@@ -83,10 +83,11 @@ Partial Public Module MSql
                     ' This takes the text before the dot and after any "(", so "Max(t.F)"
                     ' gives "t".
                     sOtherTable_out = AfterSubstr(BeforeSubstr(ColumnNames(m), ".", False, 1, True, True, False, 0), "(", False, 1, True, False, 1, 0)
-                    ' A single letter from a to z is taken as an alias. The real table is then
+                    ' A single letter from a to z, or a name that follows " AS " in the view
+                    ' query, is taken as an alias. The real table is then
                     ' read as the last word before " alias " in the view query, with a
                     ' trailing " AS" dropped, e.g. "LEFT JOIN tblA AS t" gives "tblA".
-                    If sOtherTable_out Like "[a-z]" Then
+                    If sOtherTable_out Like "[a-z]" Or InStr(1, sViewSql, " AS " & sOtherTable_out & " ", vbTextCompare) > 0 Then
                         sOtherTableAlias = sOtherTable_out
                         sOtherTable_out = Trim(BeforeSubstrRev(sViewSql, " " & sOtherTable_out & " ", True, False))
                         If EndsWith(sOtherTable_out, " AS", False) Then sOtherTable_out = RemoveEndSubstr(sOtherTable_out, " AS", False, True)
@@ -191,6 +192,7 @@ check_next_dbo:
             ' continues at "SELECT". If no AS is found, the text is only trimmed.
             pos = InStr(1, S, vbCr & "AS", vbTextCompare)
             If pos = 0 Then pos = InStr(1, S, vbLf & "AS", vbTextCompare)
+            If pos = 0 Then pos = InStr(1, S, " AS ", vbTextCompare)
             If pos = 0 Then pos = InStr(1, S, " AS", vbTextCompare)
             If pos > 0 Then
                 S = Mid(S, pos + 4)
@@ -202,7 +204,7 @@ check_next_dbo:
 
     Public Function ReplaceWhere(ByVal sSql As String, ByVal sWhere As String) As String
         On Error Resume Next
-        Dim sOrder As String, BeginOfQuery As String
+        Dim sOrder As String, BeginOfQuery As String, sRest As String, pos As Integer
 
         ' With empty SQL the condition is returned as given. With an empty condition the SQL
         ' is returned without cleaning.
@@ -228,9 +230,13 @@ check_next_dbo:
             ' other branches a leading WHERE word is removed from the condition first.
             If Contains(sOrder, " WHERE ", False, 0) Then
                 ' Replace Existing WHERE Clause
+                sRest = Mid(sOrder, InStr(1, sOrder, " WHERE ", vbTextCompare) + 7)
+                pos = InStr(1, sRest, " GROUP BY ", vbTextCompare)
+                If pos = 0 Then pos = InStr(1, sRest, " ORDER BY ", vbTextCompare)
+                If pos > 0 Then sRest = Mid(sRest, pos) Else sRest = ""
                 sOrder = BeforeSubstr(sOrder, " WHERE ", False, 1, True, True, False, 0)
                 ' The WHERE keyword is added only if the condition lacks it.
-                sOrder = sOrder & " " & IIf(StartsWith(sWhere, "WHERE ", False), "", "WHERE ") & sWhere
+                sOrder = sOrder & " " & IIf(StartsWith(sWhere, "WHERE ", False), "", "WHERE ") & sWhere & sRest
             ElseIf Contains(sOrder, " GROUP BY ", False, 0) Then
                 ' Set a New WHERE Clause (before GROUP BY)
                 sOrder = Replace(sOrder, " GROUP BY ", " WHERE " & Trim(RemoveWholeWord(sWhere, "WHERE", False)) & " GROUP BY ", 1, -1, vbTextCompare)
@@ -255,8 +261,8 @@ check_next_dbo:
         a = sText
 
         ' Remove Surrounding parentheses ...
-        If IsInBrackets(a, "[", "]", True) And bExceptOuterBeackets Then
-            a = RemoveBrackets(a, "[", "]")
+        If IsInBrackets(a, sLeftBracket, sRightBracket, True) And bExceptOuterBeackets Then
+            a = RemoveBrackets(a, sLeftBracket, sRightBracket)
             bRemovedOuterBrackets = True
         End If
 
