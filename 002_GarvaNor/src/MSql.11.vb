@@ -252,7 +252,7 @@ Partial Public Module MSql
             Else
                 ' In the spaced search the found position is the leading space, and the +1 makes
                 ' it point at the operator itself.
-                If Contains(sText, " " & sOp & " ", True, lOperatorIn_out) Then
+                If Contains(sText, " " & Trim(sOp) & " ", True, lOperatorIn_out) Then
                     bContains = True
                     sOperator_out = Trim(sOp)
                     lOperatorIn_out = lOperatorIn_out + 1
@@ -350,6 +350,9 @@ Partial Public Module MSql
             BeforeOperator = Left(sText, lOperatorIn - 1)
         End If
 
+        sOperator_out = sOperator
+        lOperatorIn_out = lOperatorIn
+
     End Function
 
     Public Function AfterOperator(sText As String, Optional bTrimmed As Boolean = True, Optional bIncludeLIKE As Boolean = False, Optional ByRef sOperator_out As String = "", Optional ByRef lOperatorIn_out As Integer = 0) As String
@@ -361,7 +364,7 @@ Partial Public Module MSql
 
         AfterOperator = ""
 
-        If ContainsOperator(sText, bTrimmed, True, , sOperator_out, lOperatorIn_out) Then
+        If ContainsOperator(sText, bTrimmed, bIncludeLIKE, , sOperator_out, lOperatorIn_out) Then
             ' The text is taken from the operator on, and then the leading operator is stripped.
             ' With bTrimmed True the operator needs no spaces around it.
             AfterOperator = Trim(Mid(sText, lOperatorIn_out))
@@ -558,7 +561,11 @@ Partial Public Module MSql
 
         GetWhereClauseFromSql(sSql, lFromIn_Out, lWhereIn_Out)
 
-        BeforeWhereClause = Trim(Left(sSql, lWhereIn_Out - 1))
+        If lWhereIn_Out > 0 Then
+            BeforeWhereClause = Trim(Left(sSql, lWhereIn_Out - 1))
+        Else
+            BeforeWhereClause = Trim(sSql)
+        End If
 
     End Function
 
@@ -584,7 +591,7 @@ Partial Public Module MSql
 
     End Function
 
-    Public Function ContainsLogicalOperators(sText As String, Optional sOp_out As String = "", Optional lIn_out As Integer = 0) As Boolean
+    Public Function ContainsLogicalOperators(sText As String, Optional ByRef sOp_out As String = "", Optional ByRef lIn_out As Integer = 0) As Boolean
 
         On Error Resume Next
 
