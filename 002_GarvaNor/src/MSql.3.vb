@@ -176,10 +176,28 @@ Partial Public Module MSql
         sF = Trim(BeforeSubstrRev(sF, " ORDER BY ", False, True))
         sF = Trim(BeforeSubstrRev(sF, " HAVING ", False, True))
         sF = Trim(BeforeSubstr(sF, " JOIN ", False, 1, True, True, False, 0))
-        sF = Trim(BeforeSubstrRev(sF, " FROM ", False, False))
+        vPos = FindTopLevelSubstr(sF, " FROM ")
+        If vPos > 0 Then sF = Trim(Left(sF, vPos - 1)) Else sF = Trim(BeforeSubstrRev(sF, " FROM ", False, False))
 
         Return sF
 
+    End Function
+
+
+    Private Function FindTopLevelSubstr(ByVal sText As String, ByVal sSubstr As String) As Integer
+        Dim iDepth As Integer = 0
+        Dim i As Integer
+        For i = 1 To Len(sText)
+            Select Case Mid(sText, i, 1)
+                Case "("
+                    iDepth += 1
+                Case ")"
+                    If iDepth > 0 Then iDepth -= 1
+                Case Else
+                    If iDepth = 0 AndAlso String.Compare(Mid(sText, i, Len(sSubstr)), sSubstr, True) = 0 Then Return i
+            End Select
+        Next
+        Return 0
     End Function
 
 
@@ -423,6 +441,7 @@ Partial Public Module MSql
                 If sFirst = ")" Then
                     iPos1 = InStr(iPos + 1, sRes, ")")
                     sRes = Left(sRes, iPos - 1) & Mid(sRes, iPos1 + 1)
+                    iPos = iPos - 1
                 Else
                     ' A nested group comes first, so the tail starting at it is cleaned
                     ' recursively. iPos is stepped back so this "(" is examined again.
