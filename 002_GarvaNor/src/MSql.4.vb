@@ -141,7 +141,7 @@ Partial Public Module MSql
             If lCommPos > 0 Then
                 ' Commas inside parentheses or quotes are masked first, so "a, Nz(b,0)" yields
                 ' "Nz(b,0)" rather than "0)".
-                GetEndingExp = Trim(Mid(sString, lCommPos + 1)) 'send original string with in-parentheses content
+                GetEndingExp = Trim(Mid(Trim(sString), lCommPos + 1)) 'send original string with in-parentheses content
             Else
                 GetEndingExp = RemoveAllStartSubstrs(sString, False, "SELECT ", "TOP 1")
             End If
@@ -271,7 +271,7 @@ Partial Public Module MSql
             ' "CREATE " is seven characters and "ALTER " is six. Starting at 7 and trimming suits
             ' both.
             GetDbTableFromSql = Trim(Mid(sSqlOut, 7))
-            GetDbTableFromSql = RemoveStartSubstrs(GetDbTableFromSql, False, "TABLE", "VIEW")
+            GetDbTableFromSql = Trim(RemoveStartSubstrs(GetDbTableFromSql, False, "TABLE", "VIEW"))
             GetDbTableFromSql = BeforeNearestSubstr(GetDbTableFromSql, True, " ", "]")
             GetDbTableFromSql = RemoveStartSubstr(GetDbTableFromSql, "[", True)
         ElseIf StartsWithAny(sSqlOut, "SELECT ") Then
@@ -299,9 +299,14 @@ Partial Public Module MSql
         On Error Resume Next
 
         GetWhereClauseBySql = RemoveEndSubstrs(sSql, True, ";")
-        ' The last " WHERE " is used, so an earlier WHERE inside a subquery is skipped, e.g.
+        ' The last " WHERE " outside parentheses is used, so a WHERE inside a subquery is skipped, e.g.
         ' "SELECT a FROM t WHERE x=1 ORDER BY a;" gives "x=1".
-        GetWhereClauseBySql = Trim(AfterSubstrRev(GetWhereClauseBySql, " WHERE ", False))
+        Dim lWherePos As Integer = InStrRev(ReplaceContentInParenthesesWithSpaces(GetWhereClauseBySql, False), " WHERE ", , vbTextCompare)
+        If lWherePos > 0 Then
+            GetWhereClauseBySql = Trim(Mid(GetWhereClauseBySql, lWherePos + 7))
+        Else
+            GetWhereClauseBySql = Trim(AfterSubstrRev(GetWhereClauseBySql, " WHERE ", False))
+        End If
         GetWhereClauseBySql = BeforeNearestSubstr(GetWhereClauseBySql, False, _
             " ORDER BY ", " GROUP BY ", " HAVING ")
     End Function
@@ -409,6 +414,7 @@ Partial Public Module MSql
             lPos = InStr(sFromClause, " " & sAlias & " ")
             If lPos = 0 Then
                 lPos = InStr(sFromClause, " " & sAlias)
+                If Right(sFromClause, Len(sAlias) + 1) = " " & sAlias Then lPos = Len(sFromClause) - Len(sAlias)
             End If
             If lPos > 0 Then
                 sFromClause = Trim(Left(sFromClause, lPos))
