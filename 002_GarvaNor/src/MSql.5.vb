@@ -81,10 +81,12 @@ Partial Public Module MSql
                 sRight = Trim(Mid(sFromChanged, iAt + 1))
 
 
-                ' Only LEFT, RIGHT and FULL are moved into the join line. Any other word before
-                ' JOIN stays at the end of the preceding text.
-                If EndsWithAny(sLeft, " LEFT", " RIGHT", " FULL") Then
+                ' LEFT, RIGHT, FULL, INNER and LEFT/RIGHT/FULL OUTER are moved into the join line.
+                ' Any other word before JOIN stays at the end of the preceding text.
+                If EndsWithAny(sLeft, " LEFT", " RIGHT", " FULL", " INNER") Then
                     sJoin = AfterSubstrRev(sLeft, " ", False, False, False, -1, 0)
+                ElseIf EndsWithAny(sLeft, " LEFT OUTER", " RIGHT OUTER", " FULL OUTER") Then
+                    sJoin = AfterSubstrRev(Left(sLeft, Len(sLeft) - 6), " ", False, False, False, -1, 0) & " OUTER"
                 End If
                 ' At this point the line still holds everything after this JOIN, including any
                 ' later joins. The next pass cuts it down.
@@ -590,7 +592,7 @@ Partial Public Module MSql
 
                     If bOnlyIfWithBrackets Then
 
-                        sIsExpression = CStr(ContainsAll(sText, "[", "]"))
+                        sIsExpression = If(ContainsAll(sText, "[", "]"), "1", "0")
 
                     ElseIf Left(sText, 1) = "«" And Right(sText, 1) = "»" Then
 
@@ -702,8 +704,11 @@ Partial Public Module MSql
 
                 ' Because sText is ByRef, this overwrites the caller's variable with the
                 ' spaced-out form.
+                Dim sBeforeArrange As String = sText
                 sText = ArrangeExpression(sText)
-                sIsExpression = IsExpression(sIsExpression, False, "", "", "")
+                If sText <> sBeforeArrange Then
+                    sIsExpression = If(IsExpression(sText, False, "", "", ""), "1", "0")
+                End If
 
             End If
 
@@ -739,7 +744,7 @@ Partial Public Module MSql
         If Trim(sText) = "" Or lIn = 0 Then GetNumberContext = "" : Exit Function
 
         Dim sChar As String
-        Dim iFirstWordCharAt As Integer
+        Dim iFirstWordCharAt As Integer = 1
 
         Dim sResultWord As String
         sResultWord = ""
