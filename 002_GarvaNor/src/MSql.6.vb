@@ -40,9 +40,9 @@ Partial Public Module MSql
                     If p > 0 Then
                         nEndQ = GetNearestSubstrIn(sRightExp, True, "'", "#", Chr(34))
                         If nEndQ > 0 Then
-                            ' The minus itself is left out of the tested text, so for 'a-b'
-                            ' MyIsDate sees "ab". If it accepts that, the minus is kept as it is.
-                            sDateStr = Mid(sLeftExp, p + 1) & Left(sRightExp, nEndQ - 1)
+                            ' The minus itself is part of the tested text, so for 'a-b'
+                            ' MyIsDate sees "a-b". If it accepts that, the minus is kept as it is.
+                            sDateStr = Mid(sLeftExp, p + 1) & "-" & Left(sRightExp, nEndQ - 1)
                             If MDateTime.MyIsDate(sDateStr, Nothing, False) Then
                                 bIsMinusSign = False
                             End If
@@ -522,7 +522,7 @@ Partial Public Module MSql
         Dim sKeyWords_Separator As String = "SELECT TOP |SELECT | FROM | WHERE | ORDER BY | GROUP BY | HAVING | LEFT JOIN | RIGHT JOIN | FULL JOIN | JOIN | ON | AS |"
         sKeyWords_Separator = sKeyWords_Separator & "INSERT INTO |INSERT |INTO |UPDATE | SET |DELETE | NOT EXISTS | EXISTS | UNION |"
         sKeyWords_Separator = sKeyWords_Separator & "CREATE |ALTER | TABLE | VIEW | COLUMN | IS NOT NULL | IS NULL | NOT NULL | NULL |"
-        sKeyWords_Separator = sKeyWords_Separator & " DISTINCT | DISTINCTROW | SUM(| AVG(| COUNT(| FIRST(| LAST(| MIN(| MAX("
+        sKeyWords_Separator = sKeyWords_Separator & " DISTINCT | DISTINCTROW | SUM(| AVG(| COUNT(| FIRST(| LAST(| MIN(| MAX(|"
         sKeyWords_Separator = sKeyWords_Separator & " AND NOT | OR NOT | AND | OR "
         Dim sTwin1 As String, sTwin2 As String, Seperator As String, lPos As Integer, NextWord As String, sBetweenSubQuery As String
         Dim sTableName As String, StrAll As String
