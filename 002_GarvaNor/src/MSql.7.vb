@@ -244,7 +244,7 @@ Partial Public Module MSql
 	' 23-Jul-13
 	' Если sOperatorsLine не указан, то задаем все возможные операторы, за исключением "\",
 	' т.к. "\" может означать слеш также
-	Function EndsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByVal sOperator_out As String = "") As Boolean
+	Function EndsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByRef sOperator_out As String = "") As Boolean
 		'
 		' 04-May-14 10:46
 		' 15-Aug-14 12:59
@@ -263,7 +263,7 @@ Partial Public Module MSql
 	' 23-Jul-13
 	' Если sOperatorsLine не указан, то задаем все возможные операторы, за исключением "\",
 	' т.к. "\" может означать слеш также
-	Function StartsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByVal sOperator_out As String = "") As Boolean
+	Function StartsWithMathOperator(ByVal sText As String, Optional ByVal sOperatorsLine As String = "+|-|*|/|^|&", Optional ByRef sOperator_out As String = "") As Boolean
 		'
 		' 09-Feb-10 09:05
 		' 15-Aug-14 12:59
@@ -279,9 +279,9 @@ Partial Public Module MSql
 	End Function
 
 	Function ContainsMathOperator(ByVal sText As String _
-		, Optional ByVal sOperator_out As String = "" _
-		, Optional ByVal lIn_out As Integer = 0 _
-		, Optional ByVal bSurrounedWithSpaces_out As Boolean = False _
+		, Optional ByRef sOperator_out As String = "" _
+		, Optional ByRef lIn_out As Integer = 0 _
+		, Optional ByRef bSurrounedWithSpaces_out As Boolean = False _
 		) As Boolean
 		'
 		' 18-Oct-07 14:21
