@@ -170,7 +170,7 @@ Partial Public Module MSql
             ' not matched.
             If MStrings.StartsWith(sExpression_Trimmed, "LIKE ", False) Then
                 blnStartsWithOperator = True : sOperator_out = "LIKE"
-            ElseIf MStrings.StartsWith(sExpression_Trimmed, " NOT LIKE ", False) Then
+            ElseIf MStrings.StartsWith(sExpression_Trimmed, "NOT LIKE ", False) Then
                 blnStartsWithOperator = True : sOperator_out = "NOT LIKE"
             ElseIf MStrings.StartsWith(sExpression_Trimmed, "IS ", False) Then
                 blnStartsWithOperator = True : sOperator_out = "IS"
@@ -248,10 +248,10 @@ Partial Public Module MSql
         ElseIf bAdvanced Then
             ' Word operators need a leading space so a name that merely ends in LIKE or IS is not
             ' matched.
-            If MStrings.EndsWith(sExpression_Trimmed, " LIKE", False) Then
-                bEndsWithOperator = True : sOperator_out = "LIKE"
-            ElseIf MStrings.EndsWith(sExpression_Trimmed, " NOT LIKE", False) Then
+            If MStrings.EndsWith(sExpression_Trimmed, " NOT LIKE", False) Then
                 bEndsWithOperator = True : sOperator_out = "NOT LIKE"
+            ElseIf MStrings.EndsWith(sExpression_Trimmed, " LIKE", False) Then
+                bEndsWithOperator = True : sOperator_out = "LIKE"
             ElseIf MStrings.EndsWith(sExpression_Trimmed, " IS", False) Then
                 bEndsWithOperator = True : sOperator_out = "IS"
             End If
@@ -264,7 +264,7 @@ Partial Public Module MSql
                 If lIndPrevLast = 0 Then
                     bEndsWithOperator = True : sOperator_out = ">"
                 Else
-                    sChunkFromPrevLastAngle = Mid(sExpression_Trimmed, lIndPrevLast)
+                    sChunkFromPrevLastAngle = Mid(sExpression_Trimmed, lIndPrevLast + 1, Len(sExpression_Trimmed) - lIndPrevLast - 1)
                     If sChunkFromPrevLastAngle Like "*[!A-zА-я0-9_]*" Then
                         bEndsWithOperator = True : sOperator_out = ">"
                     Else
