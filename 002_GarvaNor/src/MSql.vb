@@ -50,6 +50,10 @@ Partial Public Module MSql
             sValue = ""
             Dim iFormatOK As Boolean = True
             sField = vKeys(iItemNo)
+            If IsDBNull(vValues(iItemNo)) Then
+                sReturn &= IIf(sReturn > "", " AND ", "") & MStrings.Brackets(sField, "[", "]") & " IS NULL"
+                Continue For
+            End If
             sValue = vValues(iItemNo)
             
             Dim sBareValue As String = MStrings.RemoveSurround(sValue, """", "'", "#")
@@ -206,7 +210,7 @@ Partial Public Module MSql
         Dim sReturn As String = ""
         Select Case True
             Case MStrings.LikesAny(sValue, True, "##/##/####*", "#*/#*/####*")
-                Dim sYear = Right(sValue, 4)
+                Dim sYear = Mid(sValue, InStrRev(sValue, "/") + 1, 4)
                 Dim sMonth As String = Trim(MStrings.BeforeSubstr(sValue, "/", False, 1, True, True, False, 0))
                 Dim sDay As String = Trim(MStrings.AfterAndBeforeSubstr(sValue, "/", "/", True, False, False, True, 1, ""))
                 If Val(sMonth) > 12 Then MMisc.ExchangeValues(sMonth, sDay)
@@ -221,7 +225,7 @@ Partial Public Module MSql
                 Dim sYear = Right(sValue, 2)
                 If MStrings.StartsWith(sYear, "0", False) Then
                     sYear = "20" & sYear
-                ElseIf (MStrings.StartsWith(sYear, "1", False)) Then
+                ElseIf Val(sYear) <= Year(Date.Now) Mod 100 Then
                     sYear = "20" & sYear
                 Else
                     sYear = "19" & sYear
@@ -303,7 +307,8 @@ Partial Public Module MSql
         Dim sReturn As String = sConj
         sReturn = Replace(sReturn, "ИЛИ", "OR",,, CompareMethod.Text)
         sReturn = Replace(sReturn, "И НЕ", "AND NOT",,, CompareMethod.Text)
-        sReturn = Replace(sReturn, "И", "AND",,, CompareMethod.Text)
+        sReturn = Mid(Replace(" " & sReturn & " ", " И ", " AND ",,, CompareMethod.Text), 2)
+        sReturn = Left(sReturn, Len(sReturn) - 1)
         TranslateConj = sReturn
     End Function
 
