@@ -520,7 +520,7 @@ Partial Public Module MStrings
 
     Function DoCumulativeReplace(ByVal sString As String, ByVal sFindWhat As String, ByVal sReplaceWith As String, _
         Optional ByVal bMatchCase As Boolean = False, Optional ByVal lCount As Integer = -1, _
-        Optional ByVal lReplaceWasTimes_out As Integer = 0) As String
+        Optional ByRef lReplaceWasTimes_out As Integer = 0) As String
 
         Dim sRemember As String, lLen As Integer
         Dim sLeft As String, sRight As String
@@ -530,13 +530,13 @@ Partial Public Module MStrings
         Dim sRes As String
         sRes = sString
         Do
-            lLen = InStr(1, sRes, sFindWhat, CompareMethod.Text)
+            lLen = InStr(1, sRes, sFindWhat, IIf(bMatchCase, CompareMethod.Binary, CompareMethod.Text))
             If lLen > 0 Then
                 If lLen = 1 Then
                     If Len(sRes) = 1 Then Exit Do
                 End If
                 sLeft = Left(sRes, lLen - 1)
-                sRight = Mid(sRes, lLen + 7)
+                sRight = Mid(sRes, lLen + Len(sFindWhat))
                 sRes = sLeft & sReplaceWith & sRight
                 lReplaceWasTimes_out = lReplaceWasTimes_out + 1
                 If lCount > -1 Then
