@@ -35,7 +35,7 @@ Partial Public Module MStrings
     If Left(ReplaceContentInQuotesWithChars, 1) = sQuote And _
        Right(ReplaceContentInQuotesWithChars, 1) = sQuote And _
        bExceptOuterQuotes Then
-      If SubstringCount(ReplaceContentInQuotesWithChars, sQuote, False, Nothing) = 1 Then
+      If SubstringCount(ReplaceContentInQuotesWithChars, sQuote, False, Nothing) = 2 Then
         ReplaceContentInQuotesWithChars = RemoveQuotes(ReplaceContentInQuotesWithChars, False, False)
         bRemovedOuterQuotes = True
       End If
@@ -337,6 +337,8 @@ Partial Public Module MStrings
                                 bShowMessage, _
                                 "", _
                                 True)
+    iLeftParCount_out = SubstringCount(sExpression, "(", False, Nothing)
+    iRightParCount_out = SubstringCount(sExpression, ")", False, Nothing)
     If OpenCloseParenthesisEqualOne Then
       If iLeftParCount_out = 1 And iRightParCount_out = 1 Then
         OpenCloseParenthesisEqualOne = True
@@ -354,8 +356,8 @@ Partial Public Module MStrings
   ''' the result is True.
   ''' </summary>
   Function OpenCloseParenthesisEqual(ByVal sExpression As String, _
-                                     Optional ByVal iLeftParCount_out As Integer = 0, _
-                                     Optional ByVal iRightParCount_out As Integer = 0, _
+                                     Optional ByRef iLeftParCount_out As Integer = 0, _
+                                     Optional ByRef iRightParCount_out As Integer = 0, _
                                      Optional ByVal bShowMessage As Boolean = False, _
                                      Optional ByVal sMessageTitle As String = "", _
                                      Optional ByVal bDoReplaceContentInQuotes As Boolean = True) As Boolean
