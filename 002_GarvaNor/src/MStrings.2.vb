@@ -235,7 +235,7 @@ Partial Public Module MStrings
         Return sReturn
     End Function
 
-    Public Function BeforeParenthesis(ByVal sString As String, Optional ByVal sParenthesisChar As String = "(", Optional ByVal sInsideParenthesis_out As String = "") As String
+    Public Function BeforeParenthesis(ByVal sString As String, Optional ByVal sParenthesisChar As String = "(", Optional ByRef sInsideParenthesis_out As String = "") As String
         On Error Resume Next
         Dim sReturn As String
 
@@ -531,7 +531,7 @@ Partial Public Module MStrings
         sReturn = Trim(sString)
         ' The scan runs backwards over the trimmed text, so the first hit is the rightmost start
         ' that any pattern matches.
-        For iPos = Len(sReturn) - ONE To FIRST Step MINUS_ONE
+        For iPos = Len(sReturn) To FIRST Step MINUS_ONE
             sFromPos = Mid(sReturn, iPos)
             For i = 0 To UBound(a_sPatterns)
                 If LikesAny(sFromPos, bMatchCase, a_sPatterns(i) & ASTERISK) Then
@@ -550,7 +550,7 @@ Partial Public Module MStrings
         Dim sReturn As String
 
         sReturn = Trim(sString)
-        For iPos = Len(sReturn) - ONE To FIRST Step MINUS_ONE
+        For iPos = Len(sReturn) To FIRST Step MINUS_ONE
             sFromPos = Mid(sReturn, iPos)
             For i = 0 To UBound(a_sSubstrs)
                 ' The substrings go through Like, so any wildcard or bracket character in them
