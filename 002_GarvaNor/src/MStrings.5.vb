@@ -48,19 +48,21 @@ Partial Public Module MStrings
     ''' <returns>Строка с замененными шаблонами</returns>
     ''' <remarks>Зависимые функции: GetPatternIn</remarks>
     Public Function ReplacePatterns(ByVal sString As String, ByVal sReplaceWith As String, ByVal bMatchCase As Boolean, ParamArray a_sPatterns() As String) As String
-        Dim lPos As Integer, i As Integer, sRes As String
+        Dim lPos As Integer, i As Integer, sRes As String, lStart As Integer
 
         sRes = sString
 
         For i = 0 To UBound(a_sPatterns, 1)
+            lStart = 1
             Do
-                ' Searching restarts from position 1 after each replacement, so text brought in by
-                ' sReplaceWith is searched again.
-                lPos = GetPatternIn(sRes, a_sPatterns(i), False, 1)
+                ' Searching resumes after the text inserted by the last replacement, so text brought
+                ' in by sReplaceWith is not searched again.
+                lPos = GetPatternIn(sRes, a_sPatterns(i), bMatchCase, lStart)
                 If lPos = 0 Then Exit Do
                 ' The cut length is the length of the pattern text. For a literal pattern "ab" at
                 ' position 3 of "xxabyy" with "Z", the result is "xxZyy".
                 sRes = VB.Left$(sRes, lPos - 1) & sReplaceWith & VB.Mid$(sRes, lPos + VB.Len(a_sPatterns(i)))
+                lStart = lPos + VB.Len(sReplaceWith)
             Loop
         Next
         ReplacePatterns = sRes
@@ -83,7 +85,7 @@ Partial Public Module MStrings
             ' Prefixes are tried from shortest to longest, so the shortest prefix matching
             ' sPattern is removed: "12abc" with "#" gives "2abc".
             For i = 1 To Len(sString)
-                If VB.Left$(sString, i) Like sPattern Then GoTo L_0
+                If LikesAny(VB.Left$(sString, i), bMatchCase, sPattern) Then GoTo L_0
             Next
 ' This is reached either by GoTo or after the loop ends. In the second case i = Len + 1 and the
 ' result is "".
@@ -133,7 +135,7 @@ L_0:        RemoveStartPattern = VB.Mid$(sString, i + 1)
 
         ' The 32767-pass cap stops the loop even if the pattern keeps matching.
         For i = 0 To 32766
-            If LikesAny(sTemp, bMatchCase, sPattern) Then
+            If LikesAny(sTemp, bMatchCase, sPattern & "*") Then
                 sTemp = RemoveStartPattern(sTemp, bMatchCase, sPattern)
             Else
                 Exit For
@@ -188,6 +190,7 @@ L_0:        RemoveStartPattern = VB.Mid$(sString, i + 1)
             ' lRightIndent drops that many characters after the insertion point, so with 1 the
             ' result is "ab-d".
             sTemp = Left$(sTemp, lPos - 1 + lLeftIndent) & sInsertString & Mid$(sTemp, lPos + lLeftIndent + lRightIndent)
+            If lLeftIndent <= 0 Then lPos = lPos + Len(sInsertString)
         Loop
 
         InsertIntoPattern = sTemp
@@ -222,7 +225,7 @@ L_0:        RemoveStartPattern = VB.Mid$(sString, i + 1)
                 ' The shortest prefix of the tail that matches is kept. If none matches, the whole
                 ' tail from lTemp is stored.
                 For i = 1 To VB.Len(sTemp)
-                    If Mid$(sTemp, 1, i) Like sPattern Then
+                    If LikesAny(Mid$(sTemp, 1, i), False, sPattern) Then
                         sTemp = Mid$(sTemp, 1, i)
                         GoTo L_0
                     End If
