@@ -71,7 +71,7 @@ Partial Public Module MStrings
 
             slet = Mid(sString, i, 1)
 
-            If IsNumeric(slet) Or (slet = "." Or slet = "," And sEndNumber > "") Then
+            If IsNumeric(slet) Or ((slet = "." Or slet = ",") And sEndNumber > "") Then
                 sEndNumber = slet & sEndNumber
             ElseIf sEndNumber > "" Then
                 Exit For
@@ -121,7 +121,7 @@ Partial Public Module MStrings
         Dim sResult As String
         sResult = sString
 
-        Dim i As Integer
+        Dim i As Integer = -1
         Dim j As Integer
         While True
             i = InStr(i + 2, sResult, sQuote, CompareMethod.Binary)
@@ -475,6 +475,7 @@ Partial Public Module MStrings
         ElseIf sRight Like "*.info" Then
             IsStartPage = True
         ElseIf sRight Like "*.????" And Not LikesAny(sRight, False, "*.html", "*.aspx") Then
+            IsStartPage = True
         End If
     End Function
 
@@ -499,9 +500,12 @@ Partial Public Module MStrings
 
         Dim iLength As Integer
         ' Both bounds are inclusive. Min 4 and max 8 give Int(5 * Rnd + 4), a length from 4 to 8.
+        Static bSeeded As Boolean
+        If Not bSeeded Then
+            Randomize()
+            bSeeded = True
+        End If
         iLength = Int((iMaxLength - iMinLength + 1) * Rnd() + iMinLength)
-
-        Randomize()
         While Len(sReturn) < iLength
             If bLetters And Not bNumbers Then
                 ' Rnd is in [0, 1), so this gives codes 97 to 122, the letters a to z. The 48 to
