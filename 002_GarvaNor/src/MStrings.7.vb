@@ -4,7 +4,7 @@ Partial Public Module MStrings
 
     Public Function ReplaceAllNumbersAndLetters(sString as string, sReplaceWithChar as string) as string
         On Error Resume Next
-        Return ReplaceAllLetters (sString, sReplaceWithChar)
+        Return ReplaceAllNumers(ReplaceAllLetters (sString, sReplaceWithChar), sReplaceWithChar)
     End Function
     
     'form=m.BeforeAfterSubstr&proc=AllSubstrsToLCase
@@ -31,7 +31,7 @@ Partial Public Module MStrings
         Dim lI As Integer
         Dim sResult As String
         sResult = ""
-        For lI = 0 To lNumber
+        For lI = 1 To lNumber
             sResult = sResult & sChar
         Next lI
         GetChars = sResult
@@ -113,7 +113,7 @@ Partial Public Module MStrings
             If sLeftChar = """" And sRightChar = """" Then
                 IsInQuotes = True
             End If
-            If bNoInnerQuotes Then
+            If bNoInnerQuotes And sLeftChar = """" And sRightChar = """" Then
                 IsInQuotes = SubstringCount(sString, """", False, Nothing) = 2
                 Assert(SubstringCount(sString, "'", False, Nothing) = 0)
             End If
@@ -173,7 +173,7 @@ Partial Public Module MStrings
     Public Function RemoveBrackets(sString As String, Optional sLeft As String = "[", Optional sRight As String = "]") As String
         Dim sResult As String = sString
         If Left(sResult, Len(sLeft)) = sLeft And Right(sResult, Len(sRight)) = sRight Then
-            sResult = Mid(sResult, 2)
+            sResult = Mid(sResult, Len(sLeft) + 1)
             sResult = Left(sResult, Len(sResult) - Len(sRight))
         ElseIf SubstringCount(sResult, sLeft, True, Nothing) <> SubstringCount(sResult, sRight, True, Nothing) Then
             sResult = Replace(sResult, sLeft, "")
