@@ -177,22 +177,22 @@ End Function
 #Region "ReformFullString"
 Public Function ReformFullString(ByVal sFullString$, Optional ByVal sFieldIndexesToInclude$ = "0", _
 Optional ByVal sRowDelim$ = "~", Optional ByVal sColDelim$ = "|")
-Dim i As Integer, j As Integer, sField As String, sNewString As String, vRows() As String, vCols() As String
+Dim i As Integer, j As Integer, sField As String, sNewString As String, vRows() As String, vCols() As String, bColAdded As Boolean
 If sFullString = "" Or sFieldIndexesToInclude = "" Then ReformFullString = "": Exit Function
 vRows = Split(sFullString, sRowDelim)
 For i = 0 To UBound(vRows)
-sField = ""
+sField = "": bColAdded = False
 '1. get string of: chosen fields delim by sFieldDelim
 vCols = Split(vRows(i), sColDelim)
 For j = 0 To UBound(vCols)
     'строка j-поля
     'условие с 'Not InStr: иначе каждый символ строки sFieldIndexesToInclude сравниваем с "e". Пример: sFieldIndexesToInclude="2", j=3, но т.к. "2" вх. в "3" - ошибка
     If "," & sFieldIndexesToInclude & "," Like "*," & CStr(j) & ",*" Then
-        sField = sField & IIf(sField > "", sColDelim, "") & vCols(j)
+        sField = sField & IIf(bColAdded, sColDelim, "") & vCols(j): bColAdded = True
     End If
 Next j
 ' A row with none of the chosen columns still adds an empty row, so the row count is kept.
-sNewString = sNewString & IIf(sNewString > "", sRowDelim, "") & sField
+sNewString = sNewString & IIf(i > 0, sRowDelim, "") & sField
 Next i
 ReformFullString = sNewString
 End Function
@@ -316,12 +316,12 @@ v(0) = SubstringCount(sString, c_sRD1, True, Nothing) 'row delimiter Chr(13) + C
 v(1) = SubstringCount(sString, c_sRD2, True, Nothing)
 v(2) = SubstringCount(sString, c_sRD8, True, Nothing)
 If v(0) = 0 And v(1) = 0 And v(2) = 0 Then
-    s = GetColDelim(sString)
+    s = GetColDelim(sString, "")
     If s = "" Then
         GetDelim = sDefaultRowDelim
     Else
         ' GetRowDelim also recognises a bare LF, which the counts above do not.
-        GetDelim = GetRowDelim(sString)
+        GetDelim = GetRowDelim(sString, sDefaultRowDelim)
     End If
 Else
     ' On equal counts CRLF wins over CR, and CR over "~".
@@ -394,7 +394,7 @@ If InStr(sString, sPossibleDelim1) > 0 Then
     GetPossibleDelim = sPossibleDelim1
 ElseIf InStr(sString, sPossibleDelim2) > 0 Then
     GetPossibleDelim = sPossibleDelim2
-ElseIf InStr(sString, sPossibleDelim3) > 0 Then
+ElseIf sPossibleDelim3 > "" And InStr(sString, sPossibleDelim3) > 0 Then
     GetPossibleDelim = sPossibleDelim3
 Else
     GetPossibleDelim = sPossibleDelim1
@@ -503,13 +503,13 @@ For i = 0 To UBound(v)
         Do 'while any sDeletedFields present
             If s Like "* & " & sDeletedField & " *" Then 'YTableName.FieldA & FieldB AS FieldC
                 s = Replace(s, " & " & sDeletedField & " ", " ")
-                If Not ContainsWholeWord(s, sDeletedField, False) Then Exit Do
                 b = True
+                If Not ContainsWholeWord(s, sDeletedField, False) Then Exit Do
             ElseIf s Like "* " & sDeletedField & " & *" Then
                 
                 s = Replace(s, " " & sDeletedField & " & ", " ")
-                If Not ContainsWholeWord(s, sDeletedField, False) Then Exit Do
                 b = True
+                If Not ContainsWholeWord(s, sDeletedField, False) Then Exit Do
             Else 'not found
                 b = False
                 Exit Do
@@ -571,7 +571,7 @@ Dim i%, sChar$
 For i = 1 To Len(sString)
     sChar = Mid(sString, i, 1)
     ' Only Latin and Cyrillic letters, digits and "_" pass.
-    If sChar Like "[A-zА-я0-9_]" Then
+    If sChar Like "[A-Za-zА-я0-9_]" Then
     Else
         ContainsOnlyCharsNumbersOrUnderscore = False
         Exit Function
