@@ -24,7 +24,7 @@ Partial Public Module MStrings
 		RemoveSharps = sString
 		sLeft = Left(RemoveSharps, 1)
 		sRight = Right(RemoveSharps, 1)
-		If sLeft = sRight And sLeft = "#" Then
+		If sLeft = sRight And sLeft = "#" And Len(RemoveSharps) > 1 Then
 			RemoveSharps = Mid(RemoveSharps, 2, Len(RemoveSharps) - 2)
 		End If
 	End Function
@@ -72,8 +72,8 @@ Partial Public Module MStrings
 		ReplaceAfterSubstrs = sString
 		lIndex = InStr(1, ReplaceAfterSubstrs, sAfterSubstr, IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
 		If lIndex > 0 Then
-			sLeft = Left(ReplaceAfterSubstrs, lIndex)
-			sRight = Mid(ReplaceAfterSubstrs, lIndex + 1)
+			sLeft = Left(ReplaceAfterSubstrs, lIndex + Len(sAfterSubstr) - 1)
+			sRight = Mid(ReplaceAfterSubstrs, lIndex + Len(sAfterSubstr))
 			sRight = Replace(sRight, sFind, sReplaceWith, 1, - 1, IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
 			ReplaceAfterSubstrs = sLeft & sRight
 		End If
@@ -146,7 +146,7 @@ Partial Public Module MStrings
 		GetNearestSubstrIn = 0
 		iUB = UBound(a_sSubstrs)
 		For lIndex = iLB To iUB
-			lSubstrPos = InStr(sString, a_sSubstrs(lIndex))
+			lSubstrPos = InStr(1, sString, a_sSubstrs(lIndex), IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
 			If lSubstrPos > 0 And (lSubstrPos < GetNearestSubstrIn Or GetNearestSubstrIn = 0) Then
 				GetNearestSubstrIn = lSubstrPos
 			End If
@@ -162,7 +162,7 @@ Partial Public Module MStrings
 		GetNearestSubstrInRev = 0
 		iUB = UBound(a_sSubstrs)
 		For lIndex = iLB To iUB
-			lSubstrPos = InStrRev(sString, a_sSubstrs(lIndex))
+			lSubstrPos = InStrRev(sString, a_sSubstrs(lIndex), - 1, IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
 			If lSubstrPos > 0 And (lSubstrPos > GetNearestSubstrInRev Or GetNearestSubstrInRev = 0) Then
 				GetNearestSubstrInRev = lSubstrPos
 			End If
@@ -181,7 +181,7 @@ Partial Public Module MStrings
 		GetNearestSubstrInEx = 0
 		iUB = UBound(a_sSubstrs)
 		For lIndex = iLB To iUB
-			lSubstrPos = InStr(lStart, sString, a_sSubstrs(lIndex))
+			lSubstrPos = InStr(lStart, sString, a_sSubstrs(lIndex), IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
 			If lSubstrPos > 0 And (lSubstrPos < GetNearestSubstrInEx Or GetNearestSubstrInEx = 0) Then
 				GetNearestSubstrInEx = lSubstrPos
 			End If
@@ -230,7 +230,7 @@ Partial Public Module MStrings
 		RemoveContentInParenthesis = sString
 		For lIndex = 0 To 999
 			lRight = 0
-			lLeft = InStr(lLeft + 2, RemoveContentInParenthesis, "(")
+			lLeft = InStr(If(lLeft = 0, 1, If(bWithParenthesis, lLeft, lLeft + 2)), RemoveContentInParenthesis, "(")
 			If lLeft > 0 Then
 				For lIIndex = lLeft + 1 To Len(RemoveContentInParenthesis) - 1
 					sLastParenthOn = Mid(RemoveContentInParenthesis, lIIndex, 1)
