@@ -111,7 +111,7 @@ CONTINUE_:
         Dim bResult As Boolean = False
         Dim i As Integer
         Dim sChar As String
-        For i = 1 To Len(sWord) - 1
+        For i = 1 To Len(sWord)
             sChar = Mid(sWord, i, 1)
             If IsEngChar(sChar) Then
             ElseIf sChar = "-" And bConsiderDashAsPartOfWord Then
@@ -196,7 +196,7 @@ CONTINUE_:
         If sChar = "" Then Exit Function
         ' Like follows the file's Option Compare setting. Under binary comparison the range
         ' A-z also covers the six ASCII symbols between Z and a.
-        IsCharacter = sChar Like ("[A-zА-я0-9_]")
+        IsCharacter = sChar Like ("[A-Za-zА-я0-9_]")
     End Function
     Public Function PatternCharPresent(ByVal sString As String) As Boolean
         ' These are the wildcard characters of Like. Case has no effect on them, so bMatchCase
@@ -292,7 +292,7 @@ CONTINUE_:
         Dim i As Integer, sChar As String
 
         ' When nothing matches, the loop runs past 1 and the result is 0.
-        For i = Len(sString) - 1 To 1 Step -1
+        For i = Len(sString) To 1 Step -1
             sChar = Mid(sString, i, 1)
             If sChar Like sPattern Then Exit For
             ' The fallback uppercases the pattern as well, so bracket ranges inside it are
