@@ -5,7 +5,7 @@ Imports Microsoft.VisualBasic.Compatibility
 Partial Public Module MVBScript
 #Region "Object Variables"
     'UPGRADE_WARNING: Couldn't resolve default property of object ReadObjectPropertyOrDoMethod(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-    Function ReadObjectPropertyOrDoMethod(ByVal sObjectName As String, ByVal sPropertyOrMethod As String, ByVal dicVarsTable As Object, Optional ByVal oObject As Object = Nothing, Optional ByVal sSuccess_out As String = "") As Object
+    Function ReadObjectPropertyOrDoMethod(ByVal sObjectName As String, ByVal sPropertyOrMethod As String, ByVal dicVarsTable As Object, Optional ByVal oObject As Object = Nothing, Optional ByRef sSuccess_out As String = "") As Object
         ' Dictionary
         On Error Resume Next
         sSuccess_out = ""
@@ -45,10 +45,10 @@ Partial Public Module MVBScript
                         Dim vParameters As Object : vParameters = RecognizeParameters(sPropertyOrMethod, dicVarsTable, sPropertyOrMethod, sParameters, lParametersCount)
                         ' Empty parameter text means the method takes no arguments.
                         If sParameters = vbNullString Then
-                            CallByName(dicVarsTable(sObjectName), sPropertyOrMethod, CallType.Method)
+                            vRet = CallByName(oObject, sPropertyOrMethod, CallType.Method)
                             Debug.Assert(Err.Number = 0)
                         Else
-                            MyCallByNameByObject(dicVarsTable(sObjectName), sPropertyOrMethod, 1, vParameters)
+                            vRet = MyCallByNameByObject(oObject, sPropertyOrMethod, 1, vParameters)
                             Debug.Assert(UBound(vParameters, 1) >= 0)
                         End If
                     Else
@@ -141,7 +141,7 @@ Partial Public Module MVBScript
             Else
                 vArg0 = CStr(vArg0)
             End If
-            If vArg0 Like "vb[A-Z][a-z]*" Then
+            If vArg0 Like "vb[A-Z][A-Za-z]*" Then
                 vArg0 = EvalVbConstant(vArg0)
             End If
         End If
@@ -154,7 +154,7 @@ Partial Public Module MVBScript
             Else
                 vArg1 = CStr(vArg1)
             End If
-            If vArg1 Like "vb[A-Z][a-z]*" Then
+            If vArg1 Like "vb[A-Z][A-Za-z]*" Then
                 vArg1 = EvalVbConstant(vArg1)
             End If
         End If
@@ -167,7 +167,7 @@ Partial Public Module MVBScript
             Else
                 vArg2 = CStr(vArg2)
             End If
-            If vArg2 Like "vb[A-Z][a-z]*" Then
+            If vArg2 Like "vb[A-Z][A-Za-z]*" Then
                 vArg2 = EvalVbConstant(vArg2)
             ElseIf IsReservedWord(vArg2) Then
                 vArg2 = MyCallByNameStandardVbaFunction(vArg2)
@@ -182,7 +182,7 @@ Partial Public Module MVBScript
             Else
                 vArg3 = CStr(vArg3)
             End If
-            If vArg3 Like "vb[A-Z][a-z]*" Then
+            If vArg3 Like "vb[A-Z][A-Za-z]*" Then
                 vArg3 = EvalVbConstant(vArg3)
             End If
         End If
@@ -195,7 +195,7 @@ Partial Public Module MVBScript
             Else
                 vArg4 = CStr(vArg4)
             End If
-            If vArg4 Like "vb[A-Z][a-z]*" Then
+            If vArg4 Like "vb[A-Z][A-Za-z]*" Then
                 vArg4 = EvalVbConstant(vArg4)
             End If
         End If
@@ -208,7 +208,7 @@ Partial Public Module MVBScript
             Else
                 vArg5 = CStr(vArg5)
             End If
-            If vArg5 Like "vb[A-Z][a-z]*" Then
+            If vArg5 Like "vb[A-Z][A-Za-z]*" Then
                 vArg5 = EvalVbConstant(vArg5)
             End If
         End If
@@ -242,6 +242,7 @@ Partial Public Module MVBScript
             vRet = Len(RemoveQuotation(vArg0))
         Else
             ' The number of arguments passed to CallByName is UB + 1.
+            Err.Clear()
             If UB = -1 Then
                 vRet = CallByName(oObject, sProcedure, CallType.Method)
             ElseIf UB = 0 Then
@@ -260,7 +261,7 @@ Partial Public Module MVBScript
                 ' With more than six arguments, only the first one is passed.
                 vRet = CallByName(oObject, sProcedure, CallType.Method, vArg0)
             End If
-            ' Err is never cleared in this function, so any earlier error also leads here. The
+            ' Err is cleared just before the call, so only an error from the call leads here. The
             ' call is then retried as a standard VBA function with all six arguments, and the
             ' first error text is shown only if that retry also fails.
             sErr = Err.Description
