@@ -41,7 +41,7 @@ Partial Public Module MVBScript
             sOriginalLine = ReadRecordsetProperty(sCodeLine, dicVarsTable, "", 0, False, True)
             ReplaceAllMentionsOfRecordsetVariableInCodeLine = sOriginalLine
             Exit Function
-        ElseIf sCodeLine Like "rst*.Fields(""[A-Z][A-z]"")" And Not ContainsSpaces(sCodeLine) Then
+        ElseIf sCodeLine Like "rst*.Fields(""[A-Z]*"")" And Not ContainsSpaces(sCodeLine) Then
             'Linked Child Table Field naming mistake without .Fields() or .Field()
             If sVariableName = vbNullString Then
                 sVariableName = GetStartingWord(sCodeLine, "", "", False)
@@ -77,13 +77,13 @@ Partial Public Module MVBScript
                 If StartsWith(sRight, sVariableName, False) And
                     sRight Like sVariableName & "(*).Value*" Then
 
-                    ' sVariableName is reassigned here, so later searches in this call look for
-                    ' the new text instead of the name passed in.
-                    sVariableName = BeforeSubstr(sRight, "Value", False, 1, True, True, True)
-                    sRight = RemoveStartSubstr(sRight, sVariableName, False)
+                    ' The full reference is kept in sFiedVariable, so later searches in this call
+                    ' still look for the name passed in.
+                    sFiedVariable = BeforeSubstr(sRight, "Value", False, 1, True, True, True)
+                    sRight = RemoveStartSubstr(sRight, sFiedVariable, False)
 
 
-                    vValue = ReadRecordsetProperty(sVariableName, dicVarsTable, "", iInStr, False, True)
+                    vValue = ReadRecordsetProperty(sFiedVariable, dicVarsTable, "", iInStr, False, True)
 
                     If IsDBNull(vValue) Then
                         sValue = ""
@@ -94,11 +94,10 @@ Partial Public Module MVBScript
                     ' Only a single apostrophe is swapped for a typographic quote, which keeps an
                     ' unbalanced quote out of the script. Two or more are kept as they are.
                     If SubstringCount(sValue, "'", False, Nothing) = 1 Then
-                        MsgBox(sReturnStatement, MsgBoxStyle.Exclamation, "ERROR")
                         sValue = Replace(sValue, "'", "‘")
                     End If
 
-                    sValue = DoSurroundOrNot(sVariableName, sValue,
+                    sValue = DoSurroundOrNot(sFiedVariable, sValue,
                                               sOriginalLine,
                                               sLeft, sRight,
                                               "", "", iInStr, "?",
