@@ -263,6 +263,7 @@ Partial Public Module MVBScript
                     End If
                     sTemp3 = AfterSubstr(sTemp3, ")", False, 1, False, False, 1)
                     sTemp1 = sTemp2 & sArrayItem & sTemp3
+                    sResult = ReplaceContentInDblQuotesWithChars(sTemp1, False, "$", False)
                 Else
                     ' A mention is replaced only when the characters on both sides are not
                     ' letters, digits, underscores or quotes. This skips hits inside longer
@@ -338,8 +339,8 @@ Partial Public Module MVBScript
                                         Else
 
                                             If StartsWith(sTemp3, " & """, False) Then
-                                                sTemp1 = Mid(sTemp3, 4)
-                                                sResult = Mid(sResult, 4)
+                                                sTemp1 = sTemp2 & Mid(sTemp3, 4)
+                                                sResult = ReplaceContentInDblQuotesWithChars(sTemp1, False, "$", False)
                                                 bNeedValueCheck = False
                                             Else
 
@@ -347,6 +348,7 @@ Partial Public Module MVBScript
                                                         StartsWithMathOperator(Trim(sTemp3), "+|-|*|/|^|&", "") Then
                                                     Debug.Assert(Day(Now) = 3)
                                                     sVariableValue = "0"
+                                                    bNeedValueCheck = True
                                                 Else
 
                                                     If UCase(sVariableValue) = "NULL" Then
