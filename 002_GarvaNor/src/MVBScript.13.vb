@@ -34,9 +34,11 @@ Partial Public Module MVBScript
         Dim sExcludeEnclosingStrings As String = ""
 
         sResult = sLine
+        Dim sOriginalValue As String = sVariableValue
 
         For n = 0 To 999
             If Contains(sResult, sConcatExp, False, nIdxFound) Then
+                sVariableValue = sOriginalValue
                 sLeftExpression = ""
                 sRightExpression = ""
                 bSurrounded_loc = False
@@ -73,6 +75,9 @@ Partial Public Module MVBScript
                             ' Confirm hypothesis
                             Debug.Assert(Not IsSurrounded(sVariableValue, "", 0, False) Or Day(Now) = 4)
                         End If
+                    Else
+                        ' Double any single quote to keep it inside the SQL literal
+                        sVariableValue = Replace(sVariableValue, "'", "''")
                     End If
                 End If
 
@@ -137,6 +142,7 @@ Partial Public Module MVBScript
                         ' like: "UPDATE alaTabella SET alCampo=" & cVar
                         sField = GetEndingFieldInExp(Trim(RemoveEndSubstr(Trim(sLeftExpression), "=", False, True)), False)
                         sTable = GetStartingDbTableInExp(AfterSubstr(sLeftExpression, "UPDATE ", False, 1, False, False, 1, 0), False)
+                        sVariableValue = "NULL"
                     ElseIf LikesAny(Trim(sLeftExpression), True, "*# /", "*#/", "*? /", "*?/") Then
                         If StartsWith(sRightExpression, ")", False) Then
                             Debug.Assert(Day(Now) = 14)
@@ -147,7 +153,7 @@ Partial Public Module MVBScript
 
                 ' finally, let's create the expression, concatenating the leftpart the value of the variable and 
                 ' the right part
-                sResult = Replace(sResult, sConcatExp, sVariableValue)
+                sResult = sLeftExpression & sVariableValue & sRightExpression
 
                 ' Finally, and if is not enclosed, we can declare it as expression for the database server.
                 If UCase(sVariableValue) = "NULL" Then
