@@ -195,9 +195,9 @@ Partial Public Module MVBScript
         sWords &= "~HAVING~HOUR~IDENTITY~Idle~IEEEDOUBLE~IEEESINGLE~IEEEDOUBLE~IEEESINGLE~If~IGNORE~IMAGE~IMMEDIATE~Imp~IN~Index"
         sWords &= "~Indexes~INDEX~INDICATOR~INHERITABLE~ININDEX~INITIALLY~INNER~INPUT~INSENSITIVE~INSERT~InsertText~INT~INTEGER"
         sWords &= "~INTEGER1~INTEGER2~INTEGER3~INTEGER4~INTERSECT~INTERVAL~INTO~IS~ISOLATION~JOIN~KEY~LANGUAGE~LAST~LastModified"
-        sWords &= "~INTEGER2LEADING~LEFT~Level~Like~LOCAL~LOGICAL~LOGICAL1~LONG~LONGBINARY~LONGTEXT~LONGCHAR~LOWER~Macro~Match"
+        sWords &= "~INTEGER2~LEADING~LEFT~Level~Like~LOCAL~LOGICAL~LOGICAL1~LONG~LONGBINARY~LONGTEXT~LONGCHAR~LOWER~Macro~Match"
         sWords &= "~Max~Min~Mod~MEMO~MIN~MINUTE~Module~MONEY~MONTH~Move~NAMES~NATIONAL~NATURAL~NCHAR~NEXT~NO~Not~Note~NewPassword"
-        sWords &= "~NULL~NULLIF~NUMBER~NUMERIC~NUMBER~Object~OCTET_LENGTH~OFF~OFOLEOBJECT~OLEOBJECT~ON~ONONLY~OPEN~OpenRecordset"
+        sWords &= "~NULL~NULLIF~NUMBER~NUMERIC~NUMBER~Object~OCTET_LENGTH~OFF~OF~OLEOBJECT~OLEOBJECT~ON~ON~ONLY~OPEN~OpenRecordset"
         sWords &= "~OPTION~OR~ORDER~Orientation~ORORDER~Outer~OUTPUT~OVERLAPS~OWNERACCESS~PAD~Parameter~PARAMETERS~Partial"
         sWords &= "~PASSWORD"
         sWords &= "~PERCENT"
@@ -325,7 +325,7 @@ Partial Public Module MVBScript
         If Strings.InStr(1, sCodeLine, sConcatenationChar) > 0 Then
             ' Pieces are evaluated one by one and joined without a separator. With x mapped to
             ' "b", "'a' & x" gives "a" & "b" = "ab".
-            aConcats = Split(MStrings.MyTrim(sCodeLine, ""), sConcatenationChar)
+            aConcats = SplitOutsideQuotes(MStrings.MyTrim(sCodeLine, ""), sConcatenationChar)
             For i = 0 To UBound(aConcats)
                 sResS = Trim(aConcats(i))
 
@@ -373,6 +373,29 @@ Partial Public Module MVBScript
         End If
 
         ConsiderConcatenations = sRes
+    End Function
+
+    Private Function SplitOutsideQuotes(ByVal sText As String, ByVal sSep As String) As String()
+        Dim aParts As New System.Collections.Generic.List(Of String)
+        Dim nStart As Integer = 1
+        Dim sQuote As String = ""
+        Dim i As Integer = 1
+        Do While i <= Len(sText)
+            Dim c As String = Mid(sText, i, 1)
+            If sQuote <> "" Then
+                If c = sQuote Then sQuote = ""
+            ElseIf c = "'" Or c = ControlChars.Quote Then
+                sQuote = c
+            ElseIf sSep <> "" AndAlso Mid(sText, i, Len(sSep)) = sSep Then
+                aParts.Add(Mid(sText, nStart, i - nStart))
+                nStart = i + Len(sSep)
+                i = nStart
+                Continue Do
+            End If
+            i += 1
+        Loop
+        aParts.Add(Mid(sText, nStart))
+        Return aParts.ToArray()
     End Function
 
 #End Region
@@ -475,7 +498,7 @@ Partial Public Module MVBScript
                 ElseIf IsInSharps(sPair) Then      'Date value: #01/15/2008#
                     aRes(nMaxElem) = RemoveSurround(sPair, ControlChars.Quote, "'", "#")
 
-                ElseIf sPair Like "vb[A-Z][a-z]*" And Not ContainsSpaces(sPair) Then        'VB Constants
+                ElseIf sPair Like "vb[A-Z][A-Za-z]*" And Not ContainsSpaces(sPair) Then        'VB Constants
                     sPair = EvalVbConstant(sPair)
                     aRes(nMaxElem) = sPair
 
@@ -504,7 +527,7 @@ Partial Public Module MVBScript
 
                             sPair = CompareTwoValues(sLeft, sRight, sOp, "", False)
 
-                        ElseIf sPair Like "vb[A-Z][a-z]*" Then
+                        ElseIf sPair Like "vb[A-Z][A-Za-z]*" Then
                             sPair = EvalVbConstant(sPair)
 
                         Else
