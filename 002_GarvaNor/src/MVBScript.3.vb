@@ -89,7 +89,7 @@ Partial Public Module MVBScript
                 ' ok, lCommasCount_R = 2, we know there is a compare exp, a true exp and a false exp	
                 lPosOfSecondComma = InStrRev(sExp2, ",")
                 '"True Part here, could have another SubFuction such as IIF, SWITCH, or functions (will be identified if it is in parenthesis), or a function (such as Nz(), RTrim(Trim(Nz())") & _
-                sFalsePart_1 = Left(sExp, lPosOfSecondComma - 1)
+                sFalsePart_1 = Left(sExp2, lPosOfSecondComma - 1)
                 ' The condition ends at the first comma of the text left of the second top-level
                 ' comma.
                 lPosOfFirstComma = InStr(sFalsePart_1, ",")
@@ -255,6 +255,7 @@ Partial Public Module MVBScript
             Else
                 sParams = sFalsePart
             End If
+            sVal = sParams
 
         ElseIf StartsWith(sParams, "SWITCH(", False) And (lCommasCount >= 1) Then
 
@@ -264,6 +265,12 @@ Partial Public Module MVBScript
 
             dicSwitch = ParseSwitchFunction(sParams)
             If dicSwitch IsNot Nothing Then
+                For Each vKey As Object In dicSwitch.Keys
+                    If CompareLogicalLine(CStr(vKey), Nothing) Then
+                        sVal = CStr(dicSwitch.Item(vKey))
+                        Exit For
+                    End If
+                Next
                 dicSwitch = Nothing
             End If
         End If
