@@ -94,17 +94,16 @@ Partial Public Module MVBScript
                 sOnlyOnePartLeft = PrepareCodeSideForCompare(sRight, dicVarsTable)
             End If
 
-            ' Not is applied to the resolved left value, not to the result of the comparison.
-            If bIsNotOperatorThere Then
-                Debug.Assert(IsBoolean(sLeftOrRightCodePart))
-                sLeftOrRightCodePart = CStr(Not (CBoolPS(sLeftOrRightCodePart)))
-            End If
+            ' Not is applied to the result of the comparison, not to the resolved left value.
 
             ' A whole line of "Else" in any case makes every part true.
             If UCase(sCompareLine) = "ELSE" Then
                 bResultOfCompare(i) = True
             Else
                 bResultOfCompare(i) = CompareTwoValues(sLeftOrRightCodePart, sOnlyOnePartLeft, sOperator)
+                If bIsNotOperatorThere Then
+                    bResultOfCompare(i) = Not bResultOfCompare(i)
+                End If
             End If
         Next
 
@@ -192,7 +191,7 @@ Partial Public Module MVBScript
                 End If
             ' Matches names such as "vbTab": "vb", then an upper-case letter, with letters and
             ' digits only.
-            Case (sl Like "vb[A-Z][a-z]*") And Not (sl Like "*[!A-z0-9]*")
+            Case (sl Like "vb[A-Z][A-Za-z]*") And Not (sl Like "*[!A-z0-9]*")
                 oOnlyConstantOrVariableEvaluated = EvalVbConstant(sl)
 
                 If CStr(oOnlyConstantOrVariableEvaluated) > "" Then
@@ -379,9 +378,9 @@ Partial Public Module MVBScript
             End If
         End If
 
-        ' From here A starts again from the input line. Only bReturn carries over from the checks
-        ' above.
-        A = sCodeLine
+        ' From here A starts again from the input line, unless the checks above already folded
+        ' it.
+        If Not bReturn Then A = sCodeLine
 
         ' In Like, # matches one digit, so "a" & 5 & "b" folds to "a5b". The next two blocks
         ' handle two and three digits, and longer numbers are not folded here.
