@@ -82,7 +82,7 @@ Partial Public Module MVBScript
                     sSecond = Mid(sCodeLineWork, nAmpInRow + 3)
                     sFirstType = TypeName(sFirst)
                     Debug.Assert(IsSimpleTypeName(sFirstType))
-                    sSecondType = TypeName(sSecondType)
+                    sSecondType = TypeName(sSecond)
                     Debug.Assert(IsSimpleTypeName(sSecondType))
                     ' When both sides are variables, their values are joined without any quoting,
                     ' and the result is returned at once.
@@ -201,8 +201,8 @@ Partial Public Module MVBScript
                     End If
                 End If
             End If
-            vKeys = dicVarsTable.Keys
-            vDic = dicVarsTable
+            vKeys = New List(Of String)(dicVarsTable.Keys)
+            vDic = New List(Of String)(dicVarsTable.Values)
             Dim nDicIndex As Integer
             For nDicIndex = 0 To dicVarsTable.Count - 1
                 ' The per-variable state is cleared for every key after the first, so a value or
@@ -298,7 +298,7 @@ Partial Public Module MVBScript
                                 End If
                                 Debug.Assert(Not (sCodeLineWork = "Null = """"") Or Day(Now) = 10)
                                 Debug.Assert(True)
-                            ElseIf sType = "Empty" And IsNothing(vDic(nDicIndex)) Then
+                            ElseIf sType = "Nothing" And IsNothing(vDic(nDicIndex)) Then
                                 ' Names shaped like "iCount" (i followed by a capital) are
                                 ' replaced by "0" when unset. Other unset names are replaced by an
                                 ' empty value.
@@ -316,12 +316,14 @@ Partial Public Module MVBScript
                                     Debug.Assert(OpenCloseParenthesisEqual(sCodeLineUsed, 0, 0, False, "", True))
                                     sCodeLineUsed = Not CBoolPS(sCodeLineUsed)
                                 Else
-                                    sCodeLineUsed = ReplaceAllMentionsOfRecordsetVariableInCodeLine(sCodeLineWork, sWoQR, sRowField, lngChar, dicVarsTable)
+                                    Dim sWoQRNow As String = ReplaceContentInQuotesWithChars(sCodeLineWork, True, """", " ", True)
+                                    ContainsWholeWord(sWoQRNow, sRowField, False, "[!A-zА-я0-9_]", lngChar, "", "")
+                                    sCodeLineUsed = ReplaceAllMentionsOfRecordsetVariableInCodeLine(sCodeLineWork, sWoQRNow, sRowField, lngChar, dicVarsTable)
                                     Debug.Assert(OpenCloseParenthesisEqual(sCodeLineUsed, 0, 0, False, "", True))
                                 End If
                                 sCodeLineWork = sCodeLineUsed
                             Else
-                                If Not IsNothing(vDic(nDicIndex)) Then
+                                If Not IsNothing(vDic(nDicIndex)) And sType <> "String" Then
                                     Debug.Assert(TypeName(vDic(nDicIndex)) > "" Or sWoQR > "")
                                     Debug.Assert(Not (sWoQR Like "*?.?* [&+] ?*") Or Day(Now) = 0)
                                     ' This handles the pattern "left & obj.Member". The left part
@@ -330,6 +332,7 @@ Partial Public Module MVBScript
                                     ' quoting.
                                     If sWoQR Like "*? [&+] *?.?*" Then
                                         sBefore = BeforeSubstr(sWoQR, " ", False, 1, True, True, False, nAmpInRow)
+                                        sBefore = Trim(Left(sCodeLineWork, nAmpInRow - 1))
                                         sAmpersand_Plus = Trim(Mid(sWoQR, nAmpInRow + 1, 1))
                                         sProperty = Trim(RemoveStartSubstrs(Trim(Mid(sWoQR, nAmpInRow + 2)), True, "&", "+"))
                                         If DicItemExists(dicVarsTable, sBefore) Then
@@ -409,6 +412,7 @@ Partial Public Module MVBScript
                                                     ' split into arguments. Up to four are passed one by
                                                     ' one to CallByName; five or more are passed as one
                                                     ' array.
+                                                    Err.Clear()
                                                     varObj = ParseParamsIntoArray(sMetProp, dicVarsTable)
                                                     methodCallType = GetCallTypeByPropertyOrMethod(sMet)
                                                     If UBound(varObj) = 0 Then
@@ -420,7 +424,7 @@ Partial Public Module MVBScript
                                                     ElseIf UBound(varObj) = 3 Then
                                                         vPropValue = CallByName(vDic(nDicIndex), sMet, methodCallType, varObj(0), varObj(1), varObj(2), varObj(3))
                                                     Else
-                                                        vPropValue = CallByName(vDic(nDicIndex), sMet, methodCallType, varObj)
+                                                        vPropValue = CallByName(vDic(nDicIndex), sMet, methodCallType, CType(varObj, Object()))
                                                     End If
                                                     ' Success of the late-bound call is judged only by
                                                     ' Err.Number, because On Error Resume Next lets a
