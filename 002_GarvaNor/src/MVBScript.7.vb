@@ -13,9 +13,9 @@ Partial Public Module MVBScript
 
     Public Function ReadRecordsetProperty(ByVal sRecordsetExp As String, _
                                 Optional ByVal dicVarsTable As Object = Nothing, _
-                                Optional ByVal sRecordsetProperty_out As String = "", _
-                                Optional ByVal lRecordsetFieldType_out As Integer = 0, _
-                                Optional ByVal bFractional_out As Boolean = False, _
+                                Optional ByRef sRecordsetProperty_out As String = "", _
+                                Optional ByRef lRecordsetFieldType_out As Integer = 0, _
+                                Optional ByRef bFractional_out As Boolean = False, _
                                 Optional bFractionalCommaToDot As Boolean = True) As Object
         ' Any failing late-bound call or lookup is skipped, so an unresolvable expression returns
         ' Nothing instead of raising.
@@ -49,6 +49,7 @@ Partial Public Module MVBScript
         ' pattern and one dot count cover both spellings.
         sWsExp = Replace(sWsExp, ".Fields(", "(", , , CompareMethod.Text)
         lRecordsets_cnt = SubstringCount(sWsExp, ".", False, Nothing)
+        If InStr(sWsExp, "(") > 0 Then lRecordsets_cnt = lRecordsets_cnt - SubstringCount(GetContentInParenthesis(sWsExp, "(", ")", False), ".", False, Nothing)
 
         If ((sWsExp Like "*.Fields(*).*" And lRecordsets_cnt = 2)) Then
             sWsExp = Replace(sWsExp, ".Fields(", "(", , , CompareMethod.Text)
@@ -138,7 +139,7 @@ Partial Public Module MVBScript
                     sMsg = Err.Description
 
                 Else
-                    If sFieldName = "Empty" Then
+                    If sFieldName = "Empty" Or sFieldName = "Nothing" Then
                         Debug.Assert(DateAndTime.Day(Now()) = 20)
                         If Not FieldExistsInRecordset(dicVarsTable(sRecordsetName), vIndex) Then
                             sWsExp = "VBScript Interpreter"
@@ -221,7 +222,7 @@ GoTo_Return:
     End Function
     Public Function FieldExistsInRecordset( _
                                                     ByVal rstA As Object, ByVal sField As String, _
-                                                    Optional ByVal lFieldType_out As Integer = 0, _
+                                                    Optional ByRef lFieldType_out As Integer = 0, _
                                                         Optional ByRef sFieldsLine_out As String = "", _
                                         Optional ByVal bFieldCanBeIndex As Boolean = True) As Boolean
         On Error Resume Next
