@@ -18,7 +18,7 @@ Partial Public Module MVBScript
             lWhere = GetContentInParenthesis(sValiableName, "(", ")", False)
             ' An index like "a(3)" first reads element 3 of the array stored under "a". If that
             ' gives Nothing, it tries the whole text "a(3)" as a key, which is where AssignValue
-            ' puts numerically indexed values.
+            ' puts numerically indexed values when no array is held under "a".
             vValue_out = dicVarsTable(sName)(lWhere)
             If vValue_out Is Nothing Then
                 vValue_out = dicVarsTable(sValiableName)
@@ -83,7 +83,7 @@ Partial Public Module MVBScript
             If sTypeName_out = "Nothing" Then
                 dicVarsTable(sValiableName) = Nothing
             Else
-                If CStr(vVariableValue) = "Nothing" Then
+                If sTypeName_out = "String" AndAlso CStr(vVariableValue) = "Nothing" Then
                     dicVarsTable(sValiableName) = Nothing
                 Else
                     dicVarsTable(sValiableName) = vVariableValue
@@ -100,21 +100,26 @@ Partial Public Module MVBScript
                     vVariableValue = RemoveEndSubstr(vVariableValue, " - vbEmptyString", True, True)
                 End If
             End If
-            ' A numeric index is stored under the full text key, e.g. "a(2)", not inside an array
-            ' held under "a". A variable index is first replaced by that variable's value: with i
-            ' = 3, "a(i)" is stored as "a(3)". If the index variable is not in the table, the
-            ' value is stored under "a(i)" by the steps below.
+            ' A numeric index writes into an array held under "a", else it is stored under the
+            ' full text key, e.g. "a(2)". A variable index is first replaced by that variable's
+            ' value: with i = 3, "a(i)" is stored as "a(3)". If the index variable is not in the
+            ' table, the value is stored under "a(i)" by the steps below.
             If sValiableName Like "*(?*)" Then
                 sName = BeforeParenthesis(sValiableName, "(", "")
                 sValueInParenthesis = GetContentInParenthesis(sValiableName, "(", ")", False)
                 If IsNumeric(sValueInParenthesis) Then
                     lWhere = Val(sValueInParenthesis)
-                    dicVarsTable(sValiableName) = vVariableValue
+                    If dicVarsTable.ContainsKey(sName) AndAlso IsArray(dicVarsTable(sName)) Then
+                        Dim aList As Object = dicVarsTable(sName)
+                        aList(lWhere) = vVariableValue
+                    Else
+                        dicVarsTable(sValiableName) = vVariableValue
+                    End If
                     Exit Sub
                 Else
                     If dicVarsTable.ContainsKey(sValueInParenthesis) Then
                         lWhere = dicVarsTable(sValueInParenthesis)
-                        dicVarsTable(Replace(sValiableName, sValueInParenthesis, lWhere)) = vVariableValue
+                        dicVarsTable(Replace(sValiableName, "(" & sValueInParenthesis & ")", "(" & lWhere & ")")) = vVariableValue
                         Exit Sub
                     End If
                 End If
@@ -285,8 +290,8 @@ Partial Public Module MVBScript
     Public Function RecognizeParameters(sLine As String,
                                         Optional ByRef dicVarsTable As Object = Nothing,
                                         Optional ByRef sPropertyOrMethod_out As String = "",
-                                        Optional sParams_out As String = "",
-                                        Optional iParamsCount_out As Integer = 0
+                                        Optional ByRef sParams_out As String = "",
+                                        Optional ByRef iParamsCount_out As Integer = 0
                                         ) As Object
 
         On Error Resume Next
@@ -308,6 +313,9 @@ Partial Public Module MVBScript
         If lWhere > 0 Then
             sBlankOrParenthesis = Mid(sLine, lWhere, 1)
             sParams_out = Trim(Mid(sLine, lWhere + 1))
+            If sBlankOrParenthesis = "(" AndAlso EndsWith(sParams_out, ")", False) Then
+                sParams_out = Trim(RemoveEndSubstr(sParams_out, ")", False, True))
+            End If
             sPropertyOrMethod_out = Left(sLine, lWhere - 1)
         Else
             sParams_out = ""
