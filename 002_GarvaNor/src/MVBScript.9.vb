@@ -51,7 +51,7 @@ Partial Public Module MVBScript
         Dim sPart As String
         Dim vPartValue As Object
 
-        If sVbConstantName Like "vb[A-Z][a-z]*" Then
+        If sVbConstantName Like "vb[A-Z][A-Za-z]*" Then
             ' "&" becomes "+" so that flag names joined by "&" are added numerically rather than
             ' joined as text.
             If Contains(sVbConstantName, "&", False, 0) Then sVbConstantName = Replace(sVbConstantName, "&", "+")
@@ -230,7 +230,7 @@ Partial Public Module MVBScript
                     Else
                         aVals(i) = RemoveQuotes(sVal, False, False)
                     End If
-                ElseIf sVal Like "vb[A-Z][a-z]*" And Not Contains(sVal, " ", False, 0) Then
+                ElseIf sVal Like "vb[A-Z][A-Za-z]*" And Not Contains(sVal, " ", False, 0) Then
                     'vbCrLf, etc
                     aVals(i) = EvalVbConstant(sVal)
                 ElseIf IsNumeric(sVal) Then
@@ -261,7 +261,7 @@ Partial Public Module MVBScript
                             If IsDate(aVals(i)) Then
                                 'The datatype of the datafield or SqlParameter is char, and so an expression representing a date must be contained between single ticks (#)
                                 'Let's see if the expression is between ticks
-                                If EndsWith(aVals(i - 1), "#", False) Then
+                                If i > 0 AndAlso i < UBound(aVals) AndAlso EndsWith(aVals(i - 1), "#", False) Then
                                     If StartsWith(RemoveQuotes(aVals(i + 1), False, False), "#", False) Then
                                         bValueInsideQuotesIsDateExpression = True
                                     End If
