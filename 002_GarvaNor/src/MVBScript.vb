@@ -148,8 +148,8 @@ Partial Public Module MVBScript
             'Если же строки не разделены запятыми, а в начале каждого параметра ':=' присутствует, то продолжаем...
 
             sParams = ReplaceContentInQuotesWithChars(sLine, True)
-            sParams = ReplaceContentInQuotesWithChars(sLine, True, """", " ")
-            sParams = ReplaceContentInParenthesesWithChars(sLine)
+            sParams = ReplaceContentInQuotesWithChars(sParams, True, """", " ")
+            sParams = ReplaceContentInParenthesesWithChars(sParams)
 
             ' Commas are counted on a copy with quoted and parenthesised content masked, so a
             ' comma inside "x,y" or f(1,2) does not split a value. The top-level comma positions
@@ -525,7 +525,7 @@ Partial Public Module MVBScript
         sProgramCommands = sProgramCommands & "~DoImport;SourceFile,[TargetTable],[MappingFileOrLine],[FieldHeaders],[Sheet]"
         sProgramCommands = sProgramCommands & "~GenerateBarcode"
         sProgramCommands = sProgramCommands & "~GenerateBarcodeEan13"
-        sProgramCommands = sProgramCommands & "~GetQRCodeString;[Name],[PersonalAcc],[BankName],[BIC],[CorrespAcc],[PayeeINN],[InvoiceDate],[InvoiceNumber],[LastName],[PayerAddress],[Sum]) As String"
+        sProgramCommands = sProgramCommands & "~GetQRCodeString;[Name],[PersonalAcc],[BankName],[BIC],[CorrespAcc],[PayeeINN],[InvoiceDate],[InvoiceNumber],[LastName],[PayerAddress],[Sum]"
         sProgramCommands = sProgramCommands & "~GetClientIdByFio;Fio,[ClientsTable],[ClientField]"
         sProgramCommands = sProgramCommands & "~GetInvoiceIdByPaymentText;PaymentText"
 
@@ -554,7 +554,7 @@ Partial Public Module MVBScript
         sCommands = sCommands + "~InputBox~InStr~InStrB~InStrRev~Int~IPmt~IRR"
         sCommands = sCommands + "~IsArray~IsDate~IsEmpty~IsError~IsMissing~IsNull~IsNumeric~IsObject~Kill"
         sCommands = sCommands + "~LCase~Left~LeftB~Len~LenB~Loc~LOF~Log"
-        sCommands = sCommands + "~LTrim~Mid~MidB~Minute~Mirr~MkDirr"
+        sCommands = sCommands + "~LTrim~Mid~MidB~Minute~Mirr~MkDir"
         sCommands = sCommands + "~Month~MonthName~MsgBox~Now~NPer~NPV~Oct~Partition~Pmt~PPmt~PV~QBColor"
         sCommands = sCommands + "~Randomize~Rate~Replace~Reset~RGB~Right~RightB~RmDir~Rnd~Round~RTrim~SaveSetting~Second~Seek~SendKeys~SetAttr~SGN~Shell~Sin~SLN~Space"
         sCommands = sCommands + "~Split~Sqr~Str~StrComp~StrConv~String~StrReverse~Switch~SYD~Tan"
