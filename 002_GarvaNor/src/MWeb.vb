@@ -61,11 +61,11 @@ Public Module MWeb
             If sCtlType = "HtmlTableRow" Then
                 For n = 0 To oMyCtrl.Cells.Count - 1
                     For x = 0 To oMyCtrl.Cells(n).Controls.Count - 1
-                        SetEnabled(oMyCtrl.Cells(n).Controls(x), bEnabled)
+                        If sDoNotTouchControlName = "" OrElse oMyCtrl.Cells(n).Controls(x).ID <> sDoNotTouchControlName Then SetEnabled(oMyCtrl.Cells(n).Controls(x), bEnabled)
                     Next
                 Next
             Else
-                SetEnabled(oMyCtrl, bEnabled)
+                If sDoNotTouchControlName = "" OrElse sCtlName <> sDoNotTouchControlName Then SetEnabled(oMyCtrl, bEnabled)
             End If
         Next
 
@@ -76,7 +76,7 @@ Public Module MWeb
 
             sCtlName = oPage.Request.Form.AllKeys(n).ToString()
             oMyCtrl = oPage.FindControl(sCtlName)
-            SetEnabled(oMyCtrl, bEnabled)
+            If Not oMyCtrl Is Nothing AndAlso (sDoNotTouchControlName = "" OrElse oMyCtrl.ID <> sDoNotTouchControlName) Then SetEnabled(oMyCtrl, bEnabled)
         Next
 
     End Sub
@@ -174,6 +174,7 @@ Public Module MWeb
 
                 ' Al posto dei backslash quelli normali
                 sMyURL &= Replace(sPath, "\", "/")
+                If Not EndsWith(sMyURL, "/", False) Then sMyURL &= "/"
                 sMyURL &= GetShortFileName(sFile, True)
             End If
         End If
@@ -217,7 +218,7 @@ Public Module MWeb
             pfFile = fupFile.PostedFile
 
             ' Don't process zero-length files
-            If pfFile.ContentLength > 0 Then
+            If Not pfFile Is Nothing AndAlso pfFile.ContentLength > 0 Then
                 sSourceFile = GetShortFileName(pfFile.FileName, True)
                 If sSourceFile > "" Then
                     sDestinationFile = BuildPath(sServerFolder, sSourceFile)
@@ -229,6 +230,7 @@ Public Module MWeb
         Next
         Return sReturnValue
 Errorhandler:
+        Err.Raise(Err.Number, Err.Source, Err.Description)
         Return ""
     End Function
 
