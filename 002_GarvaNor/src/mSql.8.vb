@@ -53,7 +53,7 @@ Public Function GetFromClauseTable(ByVal sSql As String, Optional ByVal bAllowPr
         
     ElseIf StartsWith(sNormSql, "UPDATE ", False) Then
         ' "UPDATE " is 7 characters; position 8 starts at the table name.
-        sFromClause = Trim(Mid(sSql, 8))
+        sFromClause = Trim(Mid(sNormSql, 8))
         sFromClause = GetStartingWord(sFromClause, "", "", False)
         
     ElseIf UCase(Left(sNormSql, 14)) = "SELECT * FROM " Then
@@ -252,7 +252,7 @@ Public Function IsDeleteQuery(ByVal sString As String, Optional ByRef sDbTable_o
     If StartsWithAny(Trim(RemoveStartSubstrs(sString, True, "FORMULA:", "(")), "DELETE FROM ") Then
         IsDeleteQuery = True
         ' "DELETE FROM " is 12 characters; position 13 starts at the table name.
-        sDbTable_out = GetStartingDbTableInExp(Trim(Mid(sString, 13)), False)
+        sDbTable_out = GetStartingDbTableInExp(Trim(Mid(Trim(RemoveStartSubstrs(sString, True, "FORMULA:", "(")), 13)), False)
     End If
     
 End Function
@@ -465,9 +465,9 @@ Dim i As Integer, u As Integer, iPrevPos As Integer
             iPrevPos = i
 
         Else
-            ' With no top-level comma the array is never allocated; a single item does not produce
-            ' a one-element array.
-            If iPrevPos > 0 Then
+            ' With no top-level comma a non-empty single item gives a one-element array; empty
+            ' text leaves the array unallocated.
+            If iPrevPos > 0 Or Trim(sSelectExpOrOther) <> "" Then
                 sTemp = Mid(sSelectExpOrOther, iPrevPos + 1)
                 u = u + 1
                 ReDim Preserve sFields(u)
