@@ -275,9 +275,9 @@ Public Class CConfig
 
 #Region "Xml Reading/Writing"
     Public Sub WriteAllAttributesToXml()
-        ' A failing write skips to the next key, so the file can end up partly updated without any
-        ' error reaching the caller.
-        On Error Resume Next
+        ' A failing write stops here and the error reaches the caller; keys written before it stay
+        ' saved in the file.
+        On Error GoTo 0
         ' CInt(True) is -1 in VB, so Math.Abs stores booleans as "1" or "0".
         WriteAttributeToXml("MsSqlCurrent", Math.Abs(CInt(m_bMsSqlCurrent)))
         WriteAttributeToXml("DebugMode", Math.Abs(CInt(m_bDebugMode)))
