@@ -12,7 +12,7 @@ Partial Public Class CDb
     ''' </summary>
     '''<param name="bDefault_out">Returns True, if default buttons returned</param>
     '''<param name="bDetailsToolbar">If True, returns "DetailsToolbarFullString" value else "ToolbarFullString"</param>
-    Public Shared Function GetToolbarString(ByVal sUserIdOrRole As String, ByVal sDbTable As String, Optional ByRef iToolbarCaptionsVisible_out As Integer = -1, Optional ByRef bWasBuilt_out As Boolean = False, Optional ByVal bDefault_out As Boolean = False, Optional ByVal bDetailsToolbar As Boolean = False, Optional ByRef sToolbarKey_out As String = "") As String
+    Public Shared Function GetToolbarString(ByVal sUserIdOrRole As String, ByVal sDbTable As String, Optional ByRef iToolbarCaptionsVisible_out As Integer = -1, Optional ByRef bWasBuilt_out As Boolean = False, Optional ByRef bDefault_out As Boolean = False, Optional ByVal bDetailsToolbar As Boolean = False, Optional ByRef sToolbarKey_out As String = "") As String
         sToolbarKey_out = ""
         Dim bPermissionsByRoles As Boolean = HttpContext.Current.Session("PermissionsByRoles")
         Dim i As Integer, sToolbarKey As String, sPairTable As String, sToolbarString As String, sPos As String, sSecondPart As String
@@ -135,8 +135,8 @@ Partial Public Class CDb
         If sMode Like "Подчиненная *" Then
             ' The parent table is the text after the first space of the mode.
             sParentTable = AfterSubstr(sMode, " ", False, 1, False, False, 1, 0)
-            sGridColVisible = GetGridColVisible(sUserIdOrRole, sDbTable, sParentTable, False, True, "")
-            sGridColMerge = ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".GridColMerge", "", Nothing, Nothing, False, False, False)
+            sGridColVisible = GetGridColVisible(sUserIdOrRole, sDbTable, sParentTable, False, False, "")
+            sGridColMerge = ReadDbSetting(sUserIdOrRole & "." & sParentTable & "." & sDbTable & ".GridColMerge", "", Nothing, Nothing, False, False, False)
         Else
             sGridColVisible = GetGridColVisible(sUserIdOrRole, sDbTable, "", False, True, "")
             sGridColMerge = ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".GridColMerge", "", Nothing, Nothing, False, False, False)
