@@ -74,7 +74,8 @@ Partial Public Class CDb
                 If ContainsWholeWord(sViewSql, sOldFieldName, False, "[!A-zА-я0-9_]", 0, "", "") Then
 
                     Do
-                        ' The search restarts one character past the last hit. The loop ends only
+                        ' The search restarts one character past the last hit, or past the inserted
+                        ' name after a replacement. The loop ends only
                         ' when no further whole-word match is found.
                         iViewSqlPosition = GetWholeWordIn(sViewSql, sOldFieldName, iViewSqlPosition + 1)
 
@@ -93,6 +94,7 @@ Partial Public Class CDb
                                 Debug.Assert(Not sAfterFirst Like "[A-zА-я0-9_]")  '  it could be letter "I" in ".[InvoiceItemDbTable]"
                                 sViewSql = sBeforeFirst & sNewFieldName & sAfterFirst
                                 bFieldRenamedInViews = True
+                                iViewSqlPosition = iViewSqlPosition + Len(sNewFieldName) - 1
                             Else
                                 iViewSqlPosition = iViewSqlPosition + Len(sOldFieldName)
                             End If
@@ -100,6 +102,7 @@ Partial Public Class CDb
                             Debug.Assert(Not sAfterFirst Like "[A-zА-я0-9_]")
                             sViewSql = sBeforeFirst & sNewFieldName & sAfterFirst
                             bFieldRenamedInViews = True
+                            iViewSqlPosition = iViewSqlPosition + Len(sNewFieldName) - 1
                         Else
                             If IxbeVex.MStrings.Contains(sViewSql, "[" & sOldFieldName & "]", False, 0) Then
                                 If EqualsAny(GetFromClauseTable(sViewSql, MApp.g_oConfig.MsSqlCurrent), sBaseTableOfField, sDbTable) Then
@@ -412,6 +415,8 @@ ErrorHandler:
 
             If bPartChanged Then
                 sSqlNow = Join(a_sParts, " UNION ")
+            Else
+                sSqlNow = sSqlWas
             End If
 
         Else
@@ -446,7 +451,7 @@ ErrorHandler:
         ' Nothing is written without a key, so one call updates only the rows matching that key.
         If sKeyField = "" Or sKeyFieldValue = "" Then Exit Sub
 
-        sParameterName = "@" & sField
+        sParameterName = "@FieldData"
         sKeyParameterName = "@" & sKeyField & "Key"
         sQuery = "UPDATE " & Brackets(sDbTable, "[", "]") & _
                 " SET " & Brackets(sField, "[", "]") & " = " & sParameterName & _
