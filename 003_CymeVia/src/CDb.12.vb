@@ -206,7 +206,7 @@ Partial Public Class CDb
                     sValue = sDefault
                     bIsBoolean = "0"
                 End If
-                If CBoolPS(bIsBoolean) Then
+                If bIsBoolean <> "0" Then
                     sFieldType_out = "DateTime"
                 End If
             End If
@@ -257,7 +257,7 @@ Partial Public Class CDb
                 If bIsSelectQuery Then
                     dtA_out = MyOpenDataTable(sConstantExpression_out, "")
                     If DataTableIsOpen(dtA_out, True, False, 0) Then
-                        sValue = CStr(dtA_out.AsEnumerable().ElementAtOrDefault(0)(0))
+                        sValue = Convert.ToString(dtA_out.AsEnumerable().ElementAtOrDefault(0)(0))
                     End If
                     sFieldType_out = dtA_out.Columns(0).DataType.Name
                 Else
