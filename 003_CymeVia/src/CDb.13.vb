@@ -28,7 +28,7 @@ Partial Public Class CDb
 #End If
 
 
-        Dim bSuccess As Boolean
+        Dim sError As String = ""
         If FieldExistsInDbTable(sBaseDbTable, sField) Then Exit Function
 
         Dim sSql As String
@@ -36,50 +36,50 @@ Partial Public Class CDb
         Select Case sMyFieldType
             Case "Текстовый", ""
                 sSql = "ALTER TABLE " & Brackets(sBaseDbTable) & " ADD COLUMN " & Brackets(sField) & " TEXT(255) WITH COMP NOT NULL DEFAULT """""
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
                 If SetAllowZeroLenthByADOX(sBaseDbTable, sField, True) Then
                     sSql = "UPDATE " & Brackets(sBaseDbTable) & " SET " & Brackets(sField) & "='' WHERE " & Brackets(sField) & " IS NULL"
-                    bSuccess = ExecSqlQuery(sSql)
+                    ExecSqlQuery(sSql, , , , , , , sError)
                 End If
             Case "Большой текст"
                 'Работает только для MsAccess
                 sSql = "ALTER TABLE " & Brackets(sBaseDbTable) & " ADD COLUMN " & Brackets(sField) & " LONGTEXT WITH COMP NOT NULL DEFAULT """""
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
                 'Команда "WITH COMP NOT NULL" подходит только для MsAccess, поэтому SetAllowZeroLenthByADOX для MsSql не сработает
                 If SetAllowZeroLenthByADOX(sBaseDbTable, sField, True) Then
                     sSql = "UPDATE " & Brackets(sBaseDbTable) & " SET " & Brackets(sField) & "='' WHERE " & Brackets(sField) & " IS NULL"
-                    bSuccess = ExecSqlQuery(sSql)
+                    ExecSqlQuery(sSql, , , , , , , sError)
                 End If
             Case "Числовой"
                 'Работает только для MsAccess
                 sSql = "ALTER TABLE " & Brackets(sBaseDbTable) & " ADD COLUMN " & Brackets(sField) & " INTEGER"
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
             Case "Числовой дробный"
                 'Работает только для MsAccess
                 sSql = "ALTER TABLE " & Brackets(sBaseDbTable) & " ADD COLUMN " & Brackets(sField) & " DOUBLE"
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
             Case "Да/Нет"
                 sSql = "ALTER TABLE " & Brackets(sBaseDbTable) & " ADD COLUMN " & Brackets(sField) & " YESNO NOT NULL DEFAULT 0"
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
                 sSql = "UPDATE " & Brackets(sBaseDbTable) & " SET " & Brackets(sField) & "=0 WHERE " & Brackets(sField) & " IS NULL"
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
                 If Not g_oConfig.MsSqlCurrent Then
                     Dim it As Object = CDb.Cat.Tables(sBaseDbTable)
                     'Бывали случаи, когда при вызове it.Refresh() возникала ошибка, которая не перехватывалась On Error GoTo err_.
                     it.Columns.Refresh()
-                    it.Columns(sField).Properties("Default") = 0
+                    it.Columns(sField).Properties("Default").Value = 0
                 End If
             Case "Дата и время"
                 'Работает только для MsAccess
                 sSql = "ALTER TABLE " & Brackets(sBaseDbTable) & " ADD COLUMN " & Brackets(sField) & " DATETIME"
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
             Case "Картинка"
                 If Not IsPicField(sField, , True) Then sField = GetNewFieldName(sBaseDbTable, "FieldPic", False)
                 sSql = "ALTER TABLE " & Brackets(sBaseDbTable) & " ADD COLUMN " & Brackets(sField) & " LONGBINARY"
-                bSuccess = ExecSqlQuery(sSql)
+                ExecSqlQuery(sSql, , , , , , , sError)
         End Select
         DbTablesFullLine = ""
-        Return True
+        Return sError = ""
 #If Debug Then
         Exit Function
 err_:
@@ -197,7 +197,7 @@ err_:
                 If bExcludeLast And nRow = nRows Then
                     DeleteDbSetting(sField)
                 Else
-                    Dim sExpr As String = Parentheses(sField)
+                    Dim sExpr As String = sCalcFormula
                     If Not Likes(sCalcFormula, "(select *)") Then sExpr = "(" & sCalcFormula & ")"
                     sFields = sFields & IIf(sFields > "", ", ", "") & sExpr & _
                        " AS " & Brackets(BeforeSubstr(AfterSubstr(sField, "."), "."))
@@ -235,6 +235,9 @@ err_:
 
         'Удааление настроек таблицы
         ExecSqlQuery("DELETE FROM tblSettings WHERE SettingName LIKE '" & Replace(sTable2, "'", "''") & ".%'")
+        Dim oCmd As New OleDbCommand("DELETE FROM tblSettings WHERE SettingName LIKE ?", Con)
+        oCmd.Parameters.AddWithValue("?", CDb.UserID & "." & sTable2 & ".%")
+        oCmd.ExecuteNonQuery()
 
         'Копирование настроек таблицы
         dt1 = GetDataTableBySql("SELECT * FROM tblSettings WHERE SettingName LIKE '" & Replace(sTable1, "'", "''") & ".%'")
