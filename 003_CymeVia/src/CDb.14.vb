@@ -30,6 +30,7 @@ Partial Public Class CDb
         Dim sDbTable As String, iSuccessfulFields As Integer, sDbTables As String
         Dim sAliasTable As String, sSubViews As String, sPartView As String
         Dim sWholeFields As String, sSql As String, sNewFields As String
+        Dim iGroupPos As Integer, iTailPos As Integer, iOrderPos As Integer
 
         bViewAlreadyHasThisTable = False
         bAllFieldsInQuery = False
@@ -90,11 +91,15 @@ Partial Public Class CDb
                             ' later FROM untouched.
                             sSql = Replace(sSql, " FROM ", ", " & sSubView & "." & sField & " FROM ", , 1, CompareMethod.Text)
                             If Contains(sSql, " GROUP BY ") Then
-                                ' Under GROUP BY the new field must also be grouped. Anything from
-                                ' ORDER BY on is cut so the field is appended to the end of the
-                                ' GROUP BY list.
-                                sSql = BeforeSubstrRev(sSql, " ORDER BY ", False, True)
-                                sSql = sSql & ", " & sSubView & "." & sField
+                                ' Under GROUP BY the new field must also be grouped. The field is
+                                ' inserted at the end of the GROUP BY list, before any HAVING or
+                                ' ORDER BY.
+                                iGroupPos = InStrRev(sSql, " GROUP BY ", -1, CompareMethod.Text)
+                                iTailPos = InStr(iGroupPos, sSql, " HAVING ", CompareMethod.Text)
+                                iOrderPos = InStr(iGroupPos, sSql, " ORDER BY ", CompareMethod.Text)
+                                If iTailPos = 0 Or (iOrderPos > 0 And iOrderPos < iTailPos) Then iTailPos = iOrderPos
+                                If iTailPos = 0 Then iTailPos = Len(sSql) + 1
+                                sSql = Left(sSql, iTailPos - 1) & ", " & sSubView & "." & sField & Mid(sSql, iTailPos)
                             End If
                             SetViewSql(sView, sSql)
                             UpdateFieldCaption(sView, sField, sFieldCaption, True)
@@ -119,13 +124,13 @@ Partial Public Class CDb
                 ' chained.
                 If Contains(sTable, " JOIN ") Then sTable = Parentheses(sTable)
 
-                ' The match is tested on bracket-free SQL, but the expression is cut from the raw
-                ' SQL, so a bracketed alias is found here yet not located below.
+                ' The match is tested and the expression is cut on bracket-free SQL, so a
+                ' bracketed alias is found and located alike.
                 If RemoveAllBrackets(sViewSql) Like "* AS " & sForeignKey & "[, ]*" Then
                     ' Takes the expression standing before " AS key", back to the nearest comma or
                     ' space, because an output alias cannot be used in ON. For example, "SELECT
                     ' t.ID, t.CustId AS Cust" with key Cust gives "t.CustId".
-                    sForeignKey = AfterAnySubstrRev(BeforePattern(sViewSql, " AS " & sForeignKey & "[, ]"), True, ",", " ")
+                    sForeignKey = AfterAnySubstrRev(BeforePattern(RemoveAllBrackets(sViewSql), " AS " & sForeignKey & "[, ]"), True, ",", " ")
                     sTable = sTable & " LEFT JOIN " & sOtherTable & " " & sAliasTable & " ON " & sForeignKey & " = " & sAliasTable & "." & sOtherTableKey
                 Else
                     sTable = sTable & " LEFT JOIN " & sOtherTable & " " & sAliasTable & " ON " & sSubView & "." & sForeignKey & " = " & sAliasTable & "." & sOtherTableKey
@@ -156,9 +161,9 @@ Partial Public Class CDb
                     ' add this table to this sCurTable
                     If Not sCurTableField Like "*.*" Then
                         sAliasTable = MSql.GetTableOfFieldBySql(sViewSql, sCurTableField, True, "")
-                        ' A bare field of the first table gets a prefix so it cannot become
+                        ' A bare field gets its own table as prefix so it cannot become
                         ' ambiguous once the other table is joined.
-                        If sAliasTable > "" Then sCurTableField = sSubView & "." & sCurTableField
+                        If sAliasTable > "" Then sCurTableField = sAliasTable & "." & sCurTableField
                     End If
                 End If
 
@@ -175,7 +180,7 @@ Partial Public Class CDb
                 ' Parentheses are added only for Jet. MS SQL takes chained joins as they are.
                 If Contains(sTable, " JOIN ") And Not g_oConfig.MsSqlCurrent Then sTable = Parentheses(sTable)
                 If RemoveAllBrackets(sViewSql) Like "* AS " & sForeignKey & "[, ]*" Then
-                    sForeignKey = AfterAnySubstrRev(BeforePattern(sViewSql, " AS " & sForeignKey & "[, ]"), True, ",", " ")
+                    sForeignKey = AfterAnySubstrRev(BeforePattern(RemoveAllBrackets(sViewSql), " AS " & sForeignKey & "[, ]"), True, ",", " ")
                     sTable = sTable & " LEFT JOIN " & sOtherTable & " ON " & sForeignKey & " = " & sOtherTable & "." & sOtherTableKey
                 Else
                     sTable = sTable & " LEFT JOIN " & sOtherTable & " ON " & sSubView & "." & sForeignKey & " = " & sOtherTable & "." & sOtherTableKey
@@ -303,7 +308,7 @@ Partial Public Class CDb
         ElseIf Contains(sSql, "(" & sOldFormula & ") AS " & sCalcField & " ") Then
             sNewSql = Replace(sSql, "(" & sOldFormula & ") AS " & sCalcField & " ", "(" & sNewFormula & ") AS " & sCalcField & " ", , 1)
         Else
-            Debug.Assert(True)
+            Debug.Assert(False)
             ' With no match, the bracket-free SQL is still validated and saved.
             sNewSql = sSql
         End If
