@@ -202,7 +202,7 @@ ExitFunction:
 
         If sGroupBy > "" Then
             sSelectFields = RemoveFieldFromEnum(sGroupBy, ",", sDeletedField)
-            If sSelectFields <> sGroupBy And sSelectFields > "" Then
+            If sSelectFields > "" Then
                 sFromClause = sFromClause & " GROUP BY " & sSelectFields
             End If
         End If
@@ -323,10 +323,14 @@ ExitFunction:
                 '*** for example: /... ...\ JOIN...
                 '***
                 If EndsWithAny(sMemberOfJoinTablesLeftRight, _
-                    New String() {" LEFT", " RIGHT", " FULL"}) Then
-                    ' The LEFT, RIGHT or FULL word before JOIN becomes part of this member. This
+                    New String() {" LEFT", " RIGHT", " FULL", " INNER"}) Then
+                    ' The LEFT, RIGHT, FULL or INNER word before JOIN becomes part of this member. This
                     ' lets the member be removed or re-attached as one unit.
                     sLeftPartOfJoinExpressionForm = AfterSubstrRev(sMemberOfJoinTablesLeftRight, " ")
+                ElseIf EndsWithAny(sMemberOfJoinTablesLeftRight, _
+                    New String() {" LEFT OUTER", " RIGHT OUTER", " FULL OUTER"}) Then
+                    sLeftPartOfJoinExpressionForm = AfterSubstrRev(Left(sMemberOfJoinTablesLeftRight, _
+                        Len(sMemberOfJoinTablesLeftRight) - 6), " ") & " OUTER"
                 End If
 
                 sRightPartOfJoinExpressionForm = sLeftPartOfJoinExpressionForm & " " & _
@@ -831,8 +835,9 @@ ExitFunction:
             sField = Trim(sFieldsArrLocal(iCount))
 
             ' Wrapping the list in ";" lets the first and last names match too. For example, "A;B"
-            ' becomes ";A;B;", which matches "*;A;*".
-            If (";" & sExistingFields & ";") Like "*;" & sField & ";*" Then
+            ' becomes ";A;B;", which contains ";A;".
+            If InStr(1, ";" & sExistingFields & ";", ";" & sField & ";", vbBinaryCompare) > 0 Or _
+                InStr(1, ";" & sExistingFields & ";", ";" & RemoveBrackets(sField, "[", "]") & ";", vbBinaryCompare) > 0 Then
 
                 Debug.Assert(True)
 
