@@ -26,7 +26,7 @@ Partial Public Class CDb
                     Optional ByVal iRow As Integer = 0, _
                     Optional ByVal sErrorTextStarts As String = "", _
                     Optional ByVal bErrorInMsgBox As Boolean = False, _
-                    Optional ByVal sError_out As String = "", _
+                    Optional ByRef sError_out As String = "", _
                     Optional ByVal sErrDialogTitle As String = "", _
                     Optional ByVal sKeyFieldInfo As String = "", _
                     Optional ByVal sVerifyIsExpression As String = "", _
@@ -116,7 +116,7 @@ Partial Public Class CDb
                             Exit Function
                         End If
                         If sExp Like "*#,#*" Then sExp = MNumbers.ReplaceCommaToDotInNumbers(sExp, False)
-                        sQuery = "SELECT TOP 1 " & MStrings.Parentheses(sExp, "(", ")", True) & " AS TEST FROM " & sTable
+                        sQuery = "SELECT TOP 1 " & MStrings.Parentheses(sExp, "(", ")", True) & " AS TEST" & If(sTable > "", " FROM " & sTable, "")
 
                         If Not dtA Is Nothing AndAlso dtA.Rows.Count > 0 AndAlso dtA.Columns.Contains("ID") Then
                             sId = CStr(IxbeVex.MDatasets.GetFieldValue(dtA, "ID", -1, "", "", False, Nothing, False, False, "", False, "", False, -1))
