@@ -79,7 +79,7 @@ Public Shared Function ReplaceSubqueriesWithValues(ByVal sSql As String, Optiona
                                                 sNewSql2 = sNewSubselect & " WHERE " & Replace(sVals, sDbTable & ".ID", sCurVal)
                                                 vValue = ExecSqlQuery(sNewSql2)
                                                 sFieldTypeForSubselect = rsNew.Columns(sNewValue).DataType.Name
-                                                ExecSqlQuery("UPDATE " & sDbTable & " SET " & sNewValue & " = " & vValue & " WHERE ID = " & MDatasets.Surround(sCurVal, sFieldTypeForSubselect), , , iAffected)
+                                                ExecSqlQuery("UPDATE " & sDbTable & " SET " & sNewValue & " = " & MDatasets.Surround(vValue & "", sFieldTypeForSubselect) & " WHERE ID = " & MDatasets.Surround(sCurVal, rsNew.Columns("ID").DataType.Name), , , iAffected)
                                                 If iAffected > 0 Then
                                                     iAffected_out = iAffected_out + iAffected
                                                 End If
@@ -119,7 +119,7 @@ Public Shared Function ReplaceSubqueriesWithValues(ByVal sSql As String, Optiona
                                 vValue = MDatasets.Surround(CStr(vValue), sFieldTypeForSubselect)
                                 If IxbeVex.MDatasets.DateTimeFieldType(sFieldTypeForSubselect) And IsDate(rr.Rows(0).Item(0)) Then
                                     If MsSqlCurrent Then
-                                        vValue = "CONVERT(DATETIME, " & "'" & Format(rr.Rows(0).Item(0), "yyyyMMdd") & "'" & ")"
+                                        vValue = "CONVERT(DATETIME, " & "'" & Format(rr.Rows(0).Item(0), "yyyyMMdd HH\:mm\:ss\.fff") & "'" & ")"
                                     End If
                                 End If
                             End If
