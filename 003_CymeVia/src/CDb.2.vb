@@ -169,7 +169,11 @@ Partial Public Class CDb
                         bCheck = ((sDelim & sCheckedItems & sDelim) Like ("*" & sDelim & IIf(bFieldCaptions, sFieldCaption, sFieldName) & sDelim & "*"))
                     End If
                     If bReturnDataTable Then
-                        dt.Rows.Add(sFieldName, sFieldCaption)
+                        If bWithFieldTypes Then
+                            dt.Rows.Add(sFieldName, sFieldCaption, sFieldType)
+                        Else
+                            dt.Rows.Add(sFieldName, sFieldCaption)
+                        End If
                     Else
                         sOneRozpLine = IIf(bFieldCaptions, sFieldCaption, sFieldName)
                         If bWithFieldTypes Then sOneRozpLine = sOneRozpLine & "|" & sFieldType
@@ -210,7 +214,7 @@ Partial Public Class CDb
         dt.Columns.Add("FieldCaption", GetType(String))
         If bAddCaptionAndFieldColumn Then dt.Columns.Add("CaptionAndField", GetType(String))
 
-        sBySql = "SELECT * FROM " & sDbTableOrView & " WHERE 0 = 1"
+        sBySql = "SELECT * FROM " & Brackets(sDbTableOrView, "[", "]") & " WHERE 0 = 1"
         rst = GetDataTableBySql(sBySql, Nothing, Nothing, False, False, False, Nothing, "", "", "", 0)
         For i = 0 To rst.Columns.Count - 1
             sFieldName = "" : sFieldCaption = "" : sCaptionAndField = ""
