@@ -109,6 +109,9 @@ Partial Public Class CDb
         JRO = CreateObject("JRO.JetEngine")
         JRO.CompactDatabase(sConStringNew, "Data Source=" & sNewDbName & ";")
         JRO = Nothing
+        If Err.Number <> 0 Or Not FileExists(sNewDbName) Then
+            Return "ОШИБКА: Не удалось создать БД по пути " & sNewDbName & ". " & Err.Description
+        End If
 
         If FileExists(sNewDbName) Then
             DeleteFile(sTempFilePath)
@@ -280,13 +283,14 @@ ErrHandler:
         If sSettingName = "" Then Exit Sub
 
         sError = ""
+        bIsInsertOrUpdate = True
         If sSettingValue = "" Then
             bIsInsertOrUpdate = False
         ElseIf sSettingValue > "" And sSettingValue = sDefault Then
             bIsInsertOrUpdate = False
         End If
 
-        If bIsInsertOrUpdate Then
+        If Not bIsInsertOrUpdate Then
             DeleteDbSetting(sSettingName, iAffected)
         Else
             sSql = "UPDATE tblSettings SET SettingValue=" & Quotes(sSettingValue) & " WHERE SettingName=" & Quotes(sSettingName)
