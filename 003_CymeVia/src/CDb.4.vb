@@ -340,7 +340,7 @@ Partial Public Class CDb
         For i = 0 To UBound(sTables)
             sTable = sTables(i)
             If sTable > "" Then
-                iType = GetFieldType(sTable, sField, False, False)
+                iType = Val(GetFieldType(sTable, sField, False, False))
                 If iType > 0 Then
                     Exit For
                 End If
@@ -350,7 +350,7 @@ Partial Public Class CDb
         If iType = 0 And sSql > "" Then
             Dim sTable__ As String = GetTableOfFieldBySql(sSql, sField, False, "")
             If sTable__ > "" Then
-                iType = GetFieldType(sTable__, sField, False, False)
+                iType = Val(GetFieldType(sTable__, sField, False, False))
                 Debug.Assert(iType > 0)
             End If
         End If
