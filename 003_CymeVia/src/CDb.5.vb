@@ -153,6 +153,7 @@ Partial Public Class CDb
             bPersonateSubTables = False
             sSql = ""
             sColorizeCaption = ""
+            sMasterTableFieldValue = ""
             sSubTableRow = arrSubTablesList(iRow)
             ' Fields by position are SubTable, RelationType, BoundField, an unused fourth field,
             ' MainTableField, then the optional AddCondition and flag. A row needs at least five
