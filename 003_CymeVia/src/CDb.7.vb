@@ -106,7 +106,8 @@ Partial Public Class CDb
     ' Changes sql of a view.
     Shared Function SetViewSql(ByVal sView As String, ByVal sNewSql As String) As Boolean
         Dim bDeletePreviousDefinition As Boolean
-        Dim sSql As String
+        Dim sOldSql As String = ""
+        Dim sSql As String, sError As String = ""
         Dim nAffected As Integer
 
         ' access db engine cant handle "union all" queries.
@@ -117,6 +118,8 @@ Partial Public Class CDb
 
         End If
 
+        On Error Resume Next
+        sOldSql = GetViewSql(sView)
         bDeletePreviousDefinition = DropTableOrView(sView, True)
 
         On Error GoTo L0
@@ -128,7 +131,11 @@ Partial Public Class CDb
             IIf(StartsWith(sSql, "SELECT "), "", "SELECT ") & sSql
         End If
 
-        ExecSqlQuery(sSql, , , nAffected)
+        ExecSqlQuery(sSql, , , nAffected, , , , sError)
+        If sError > "" And bDeletePreviousDefinition And sOldSql > "" Then
+            ExecSqlQuery("CREATE VIEW " & Brackets(sView) & " AS " & IIf(StartsWith(sOldSql, "SELECT "), "", "SELECT ") & sOldSql, , , nAffected)
+            DbTablesFullLine = ""
+        End If
         Return True
 
 L0:     ErrorHandler("SetViewSql")
@@ -179,6 +186,8 @@ L0:     ErrorHandler("SetViewSql")
                 sMsg = "CREATE VIEW " & Brackets(sDbTable) & " AS " & sViewSql
                 ExecSqlQuery(sMsg)
                 DbTablesFullLine = ""
+            Else
+                Return "ОШИБКА создания таблицы: неверный SQL запрос."
             End If
 
         End If
@@ -366,8 +375,10 @@ L0:     Return "ОШИБКА удаления таблицы: " & RemoveSubstr(E
         ElseIf sFieldCaption Like "[tq][bd][lf]*[A-z].[A-z]*" Then
 
             ' table.field reference given
-            DeleteField(sUserIdOrRole, BeforeSubstr(sFieldCaption, ".", False, 1, True, True, False), AfterSubstr(sFieldCaption, ".", False, 1, False, False, 1), "")
+            Return DeleteField(sUserIdOrRole, BeforeSubstr(sFieldCaption, ".", False, 1, True, True, False), AfterSubstr(sFieldCaption, ".", False, 1, False, False, 1), "")
 
+        Else
+            Return "ОШИБКА удаления поля: поле не найдено."
         End If
         Return "Поле успешно удалено."
 L0:     sSql = Err.Number & ": " & Err.Description
