@@ -321,7 +321,7 @@ Partial Public Class CDb
             sForeignKey_out = IxbeVex.MStrings.AfterSubstr(IxbeVex.MStrings.BeforeSubstr(sFrom, "="), ".", False, 1, True)
             sOtherTableKey_out = IxbeVex.MStrings.AfterSubstr(IxbeVex.MStrings.AfterSubstr(sFrom, "="), ".", False, 1, True)
         Else
-            sFrom = IxbeVex.MStrings.AfterSubstr(sFrom, " " & sFromJoined & " ON ")
+            sFrom = IxbeVex.MStrings.BeforeNearestSubstr(IxbeVex.MStrings.AfterSubstr(sFrom, " " & sFromJoined & " ON "), True, ")", " ")
             sForeignKey_out = IxbeVex.MStrings.AfterSubstr(IxbeVex.MStrings.BeforeSubstr(sFrom, "="), ".", False, 1, True)
             sOtherTableKey_out = IxbeVex.MStrings.AfterSubstr(IxbeVex.MStrings.AfterSubstr(sFrom, "="), ".", False, 1, True)
         End If
