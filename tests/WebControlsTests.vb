@@ -21,6 +21,9 @@ Public Class WebControlsTests
         ds.ExtendedProperties("Title") = "Заказы"
         MXml.FillFormByDataSet(oPage, ds)
         Assert.Equal("Заказы", lbl.Text)
+        Dim pnl As New System.Web.UI.WebControls.Panel()
+        pnl.Controls.Add(New System.Web.UI.WebControls.CheckBox() With {.ID = "chkActive", .Checked = True})
+        Assert.Equal("True", MDetails.BuildDatasetByControls(pnl).Tables(0).Rows(0)("Active"))
     End Sub
 
 End Class
