@@ -123,6 +123,9 @@ Public Class DataJobsBTests
         dt = CymeVia.CService1.MoveRecordUp("1", dt, 2, "Ordinal")
         Assert.Equal("Ручки;Папки;Бумага", Names(dt, "ItemName"))
         Assert.Equal("1;2;3", Names(dt, "Ordinal"))
+        dt.Rows(2)("Ordinal") = 5
+        dt = CymeVia.CService1.MoveRecordUp("1", dt, 2, "Ordinal")
+        Assert.Equal("1;5;2", Names(dt, "Ordinal"))
 
         Dim dtTables As DataTable = CymeVia.CService1.GetFormList("1", "DeleteTable").Tables("List")
         Assert.Equal("Заказы", dtTables.Select("Item = 'tblOrders'")(0)("Caption"))
