@@ -86,8 +86,8 @@ Public Module MConvert
             Return (oColor)
         End If
 
-        ' Matches only with a space after each comma, so "rgb(1,2,3)" goes on to FromHtml.
-        b = LCase(sColor) Like "rgb(*, *, *)"
+        ' Matches with or without spaces after the commas.
+        b = LCase(sColor) Like "rgb(*,*,*)"
         If b = True Then
             s = AfterAndBeforeSubstr(sColor, "(", ")")
             sArrColor = Split(s, ",")
@@ -130,9 +130,9 @@ Public Module MConvert
             iB = Val(Trim(sArrColor(2)))
             iRet = RGB(iR, iG, iB)
         Else
-            b = IsNumeric(sColor) Or StartsWith(sColor, "#")
+            b = IsNumeric(sColor)
             If (b = True) Then
-                iRet = System.Drawing.ColorTranslator.ToWin32(System.Drawing.ColorTranslator.FromHtml(sColor))
+                iRet = CInt(sColor)
             Else
                 iRet = System.Drawing.ColorTranslator.ToWin32(System.Drawing.ColorTranslator.FromHtml(sColor))
             End If
