@@ -1,6 +1,6 @@
 Public Module MMisc
 
-    Public Sub ExchangeValues(ByVal sVariable1 As String, ByVal sVariable2 As String)
+    Public Sub ExchangeValues(ByRef sVariable1 As String, ByRef sVariable2 As String)
        Dim sTemp As String
 
        sTemp = sVariable1
@@ -193,7 +193,7 @@ Public Module MMisc
             sDivisor = AfterDot(sAdd)
             lDivisor = Len(sDivisor)
             
-            sOut = MyCDbl(oValue)
+            sOut = Format(MyCDbl(oValue), "0." & StrDup(lDivisor, "0"))
             ' Uses whichever of "," or "." the converted number contains, so the current locale's
             ' decimal separator is kept.
             sDelim = GetNearestSubstr(sOut, ",", ".")
@@ -290,7 +290,7 @@ Public Module MMisc
     
        If sOperator_out > "" Then
           'Expression contains the compare operator...
-          If SubstringCount(sExpression, sOperator_out, False, Nothing) = 1 Then
+          If SubstringCount(sExpression, sOperator_out, False, Nothing) = 1 And UBound(MySplitExpressionByAndOr(ReplaceContentInQuotesWithChars(sExpression), "")) = 0 Then
              'but does not contain AND, OR, NOR, XOR, etc.
              sResult = "1"
              If lIn_Operator > 0 Then
@@ -355,9 +355,21 @@ Public Module MMisc
       Dim sOperator As String
       sOperator = ""
       
-      lIn = InStr(sExp, "=")
+      lIn = InStr(sExp, ">=")
       If lIn > 0 Then
-         sOperator = "="
+         sOperator = ">="
+      End If
+      If lIn = 0 Then
+         lIn = InStr(sExp, "<=")
+         If lIn > 0 Then
+            sOperator = "<="
+         End If
+      End If
+      If lIn = 0 Then
+         lIn = InStr(sExp, "=")
+         If lIn > 0 Then
+            sOperator = "="
+         End If
       End If
       If lIn = 0 Then
          lIn = InStr(sExp, "<>")
@@ -377,18 +389,6 @@ Public Module MMisc
          lIn = InStr(sExp, " < ")
          If lIn > 0 Then
             sOperator = "<"
-         End If
-      End If
-      If lIn = 0 Then
-         lIn = InStr(sExp, ">=")
-         If lIn > 0 Then
-            sOperator = ">="
-         End If
-      End If
-      If lIn = 0 Then
-         lIn = InStr(sExp, "<=")
-         If lIn > 0 Then
-            sOperator = "<="
          End If
       End If
       ' This is the 1-based position of the operator, or 0 when none is found.
