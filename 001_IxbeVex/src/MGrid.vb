@@ -374,7 +374,7 @@ Public Module MGrid
                 If grdA.Columns(iCol).ItemStyle.HorizontalAlign = System.Web.UI.WebControls.HorizontalAlign.Right Then
                     If sColName Like "*ID" Or EqualsAny(sColName, "Order") Then
                         sColSystType = "Integer"
-                    ElseIf CType(grdA.Columns(iCol), System.Web.UI.WebControls.BoundColumn).DataFormatString = "{N}" Then
+                    ElseIf TypeOf grdA.Columns(iCol) Is System.Web.UI.WebControls.BoundColumn AndAlso CType(grdA.Columns(iCol), System.Web.UI.WebControls.BoundColumn).DataFormatString = "{N}" Then
                         sColSystType = "Double"
                     Else
                         sColSystType = "Double"
@@ -555,6 +555,8 @@ Public Module MGrid
                     sColSystType = dtSource.Columns(iCol).DataType.Name
                     If sColSystType = "Boolean" Then
                         oRowVals(iCol) = CBoolPS(arrRowVals(iCol))
+                    ElseIf sColSystType <> "String" And arrRowVals(iCol) = "" Then
+                        oRowVals(iCol) = System.DBNull.Value
                     Else
                         oRowVals(iCol) = arrRowVals(iCol)
                     End If
@@ -648,7 +650,7 @@ Public Module MGrid
                 ElseIf sFieldType = "Boolean" Then
                     oNewRow(iColIndex) = 0
                 Else
-                    oNewRow(iColIndex) = ""
+                    oNewRow(iColIndex) = System.DBNull.Value
                 End If
             End If
         Next
@@ -707,10 +709,12 @@ Public Module MGrid
         ReDim oNewRow(dtSource.Columns.Count - 1)
         For iColIndex = 0 To dtSource.Columns.Count - 1
             sType = dtSource.Columns(iColIndex).DataType.Name
-            ' Unlike AddNewRow, this ignores keys and defaults: Boolean columns get False and
-            ' every other column gets "".
+            ' Unlike AddNewRow, this ignores keys and defaults: Boolean columns get False, String
+            ' columns "" and every other column DBNull.
             If sType = "Boolean" Then
                 oNewRow(iColIndex) = False
+            ElseIf sType <> "String" Then
+                oNewRow(iColIndex) = System.DBNull.Value
             Else
                 oNewRow(iColIndex) = ""
             End If
