@@ -66,7 +66,7 @@ Public Module MList
    ' texts unless sDataValueField was given.
    ddlA.Text = sSelectedText
   ElseIf sSelectedValue > "" Then
-   iSelectIndexResult = GetListIndexByValue(ddlA, sSelectedValue)
+   iSelectIndexResult = ddlA.Items.IndexOf(ddlA.Items.FindByValue(sSelectedValue))
    ' This is -1 when no item has the value.
    ddlA.SelectedIndex = iSelectIndexResult
   ElseIf bKeepCurrentText And sTextBefore > "" Then
@@ -134,7 +134,7 @@ Public Module MList
     Next
    Case "DataRowCollection"
     For Each oX In oItemsCollection
-     sText = oX(sDataTextField)
+     sText = oX(sDataTextField).ToString
      ddlA.Items.Add(sText)
     Next
    Case Else
@@ -269,9 +269,9 @@ Public Module MList
    Dim bAdd As Boolean
 
    oColor = DirectCast([Enum].Parse(GetType(KnownColor), sColor), KnownColor)
-   ' Values up to 27 are kept for 1 or 2, and higher values for 0 or 2, so 2 yields every name.
-   If oColor <= 27 Then
-    bAdd = iUsualSystemOrBoth > 0
+   ' Usual colours are kept for 0 or 1, system colours (Color.IsSystemColor) for 0 or 2.
+   If Not Color.FromKnownColor(oColor).IsSystemColor Then
+    bAdd = iUsualSystemOrBoth = 0 Or iUsualSystemOrBoth = 1
    Else
     bAdd = iUsualSystemOrBoth = 0 Or iUsualSystemOrBoth = 2
    End If
@@ -572,7 +572,7 @@ next_item:
   ' This falls back to a value match, so an item can be found by its value when no text equals the
   ' string.
   If iResult = -1 Then
-   iListIndex = GetListIndexByValue(oComboOrListBox, oText)
+   iListIndex = oComboOrListBox.Items.IndexOf(oComboOrListBox.Items.FindByValue(sText))
    If iListIndex > -1 Then iResult = iListIndex
   End If
 
