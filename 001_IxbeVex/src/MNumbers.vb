@@ -37,12 +37,11 @@ Public Module MNumbers
 		End If
 	End Function
 	Public Function Coalesce(ByVal oValue As Object, Optional ByVal oEvalValue As Object = Nothing, Optional ByVal oRetValue As Object = "") As Object
-		' Only both Nothing is handled here. A single Nothing throws on ToString, since there is
-		' no error handler.
+		' A single Nothing never equals the other value, so oValue is returned.
 		If oValue Is Nothing And oEvalValue Is Nothing Then
 			Return oRetValue
 		Else
-			If oValue.ToString = oEvalValue.ToString Then
+			If oValue IsNot Nothing AndAlso oEvalValue IsNot Nothing AndAlso oValue.ToString = oEvalValue.ToString Then
 				Return oRetValue
 			Else
 				Return oValue
@@ -93,7 +92,7 @@ Public Module MNumbers
 	End Function
 	''' <summary>
 	''' Tries the text as it is, then with "." and "," swapped, and only then rewrites both to the
-	''' UI culture's separator. Every error is swallowed, so unparsable input returns 0 rather than
+	''' current culture's separator. Every error is swallowed, so unparsable input returns 0 rather than
 	''' throwing.
 	''' </summary>
 	Public Function MyCDbl(ByVal vNumber As Object, Optional ByRef sDecimalSep_out As String = "") As Double
@@ -297,9 +296,9 @@ Public Module MNumbers
 		End If
 	End Function
 	Public Function GetDecimalSep() As String
-		' This reads the UI culture's currency separator, while IsNumeric and CDbl parse with the
-		' current culture. The two can differ.
-		GetDecimalSep = CultureInfo.CurrentUICulture.NumberFormat.CurrencyDecimalSeparator
+		' This reads the currency separator of the current culture, which IsNumeric and CDbl parse
+		' with.
+		GetDecimalSep = CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator
 	End Function
 	Public Function GetCultureName() As String
 		GetCultureName = Thread.CurrentThread.CurrentCulture.Name
@@ -414,7 +413,7 @@ Public Module MNumbers
 				If IsDate(vValue2) = False Then vValue2 = CDate(ParseDateTime(vValue2))
 				bVal1 = DoCompare(vValue1, vValue2, sOp)
 			ElseIf UCase(RemoveEndParenthesis(CStr(vValue1))) = "DATE" Then
-				vValue1 = CDate(DateString)
+				vValue1 = Today
 				If sFieldType = "" Then sFieldType = "DateTime"
 				If IsDate(vValue2) = False Then vValue2 = CDate(ParseDate(vValue2))
 				bVal1 = DoCompare(vValue1, vValue2, sOp)
@@ -424,7 +423,7 @@ Public Module MNumbers
 				If IsDate(vValue1) = False Then vValue1 = CDate(ParseDateTime(vValue1))
 				bVal1 = DoCompare(vValue1, vValue2, sOp)
 			ElseIf UCase(RemoveEndParenthesis(CStr(vValue2))) = "DATE" Then
-				vValue2 = CDate(DateString)
+				vValue2 = Today
 				If sFieldType = "" Then sFieldType = "DateTime"
 				If IsDate(vValue1) = False Then vValue1 = MyCDate(ParseDate(CStr(vValue1)))
 				bVal1 = DoCompare(vValue1, vValue2, sOp)
@@ -474,11 +473,11 @@ Public Module MNumbers
 						Debug.Assert(TypeName(vValue1) = "Date" Or vValue1 = 0) 'У меня был тип vbString. Почему? Может у ДБ в таком виде ?
 						Select Case Trim(sOp)
 							Case "="
-								' Both bounds are strict and are midnights, so "=" takes values
-								' after Monday 00:00 and before the following Monday 00:00.
-								bVal1 = (vValue1 > CDate(sBefore) And vValue1 < CDate(sAfter))
+								' Both bounds are midnights, so "=" takes values from Monday 00:00
+								' up to before the following Monday 00:00.
+								bVal1 = (vValue1 >= CDate(sBefore) And vValue1 < CDate(sAfter))
 							Case "<>"
-								bVal1 = Not (vValue1 > CDate(sBefore) And vValue1 < CDate(sAfter))
+								bVal1 = Not (vValue1 >= CDate(sBefore) And vValue1 < CDate(sAfter))
 							Case ">"
 								' For ">" and "<=" the bound is moved to that week's Sunday (-lDay
 								' + 7), e.g. dt + 4 days for a Wednesday.
@@ -546,21 +545,21 @@ Public Module MNumbers
 						vValue1 = Format(vValue1, "yyyy")
 
 					ElseIf vValue2 = "Текущее время любой даты" Then
-						vValue2 = Format(Now, "hh:mm")
-						vValue1 = Format(vValue1, "hh:mm")
+						vValue2 = Format(Now, "HH:mm")
+						vValue1 = Format(vValue1, "HH:mm")
 
 					ElseIf vValue2 = "Текущий квартал" Then
-						vValue2 = Format(Now, "yyyy-q")
-						vValue1 = Format(vValue1, "yyyy-q")
+						vValue2 = FormatYearQuarter(Now)
+						vValue1 = FormatYearQuarter(vValue1)
 					ElseIf vValue2 = "Прошлый квартал" Then
-						vValue2 = Format(DateAdd("q", -1, Now), "yyyy-q")
-						vValue1 = Format(vValue1, "yyyy-q")
+						vValue2 = FormatYearQuarter(DateAdd("q", -1, Now))
+						vValue1 = FormatYearQuarter(vValue1)
 					ElseIf vValue2 = "Позапрошлый квартал" Then
-						vValue2 = Format(DateAdd("q", -2, Now), "yyyy-q")
-						vValue1 = Format(vValue1, "yyyy-q")
+						vValue2 = FormatYearQuarter(DateAdd("q", -2, Now))
+						vValue1 = FormatYearQuarter(vValue1)
 					ElseIf vValue2 = "Следующий квартал" Then
-						vValue2 = Format(DateAdd("q", 1, Now), "yyyy-q")
-						vValue1 = Format(vValue1, "yyyy-q")
+						vValue2 = FormatYearQuarter(DateAdd("q", 1, Now))
+						vValue1 = FormatYearQuarter(vValue1)
 					ElseIf LikesAnySubstring(CStr(vValue2), False, "Понедельник,Вторник,Среда,Четверг,Пятница,Суббота,Воскресенье", ",") Then
 						vValue2 = GetWeekDayNumberByName(CStr(vValue2))
 						vValue1 = Weekday(vValue1, vbMonday)
@@ -572,7 +571,7 @@ Public Module MNumbers
 						vValue2 = BeforeSubstr(CStr(vValue2), " ")
 						vValue2 = GetMonthNumberByName(CStr(vValue2))
 						vValue2 = Right("0" & vValue2, 2) & "." & CStr(lPattern)
-						vValue1 = Format(vValue1, "MM.YYYY")
+						vValue1 = Format(vValue1, "MM.yyyy")
 					Else
 						Debug.Assert(True)
 					End If
@@ -669,6 +668,10 @@ Public Module MNumbers
 		End If
 LeaveSub:
 		CompareTwoValues = bVal1
+	End Function
+
+	Private Function FormatYearQuarter(ByVal oDate As Object) As String
+		Return Format(oDate, "yyyy") & "-" & DatePart("q", oDate)
 	End Function
 
 	Private Function DoCompare(ByVal vValue1 As Object, ByVal vValue2 As Object, ByVal sOperator As String) As Boolean
@@ -826,8 +829,8 @@ LeaveSub:
 				MyIsEmpty = True
 			End If
 		ElseIf DateTimeFieldType(sFieldType) Then
-			' The 1/1/1899 date also counts as empty.
-			MyIsEmpty = (sExp = "" Or MyCDate(oValue) = #1/1/1899#)
+			' The 1/1/1899 date and the default date also count as empty.
+			MyIsEmpty = (sExp = "" Or MyCDate(oValue) = #1/1/1899# Or MyCDate(oValue) = Date.MinValue)
 		ElseIf sFieldType = "Boolean" Then
 			MyIsEmpty = (sExp = "" Or oValue = "0" Or oValue = "False" Or oValue Like "0[,.]00")
 		ElseIf NumericFieldType(sFieldType) Then
@@ -959,7 +962,7 @@ LeaveSub:
 				If sDec Like "0#*" Then MyIsNumeric = False
 			End If
 			If MyIsNumeric = True And bDontContainSpace = True Then
-				If Contains(sDec, " ") Then MyIsNumeric = False
+				If Contains(sText, " ") Then MyIsNumeric = False
 			End If
 		End If
 	End Function
