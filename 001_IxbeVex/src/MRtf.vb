@@ -82,6 +82,8 @@ Public Function ExportToRtf(ByVal sUserIdOrRole As String, _
 
 err_:
     sErr = Err.Number & " " & Err.Description
+    If oFile IsNot Nothing Then oFile.Close()
+    If oDocFile IsNot Nothing Then oDocFile.Close()
 
     Return "ОШИБКА: " & sErr
 End Function
@@ -215,7 +217,7 @@ Private Function InsertIntoRtfBookmarksAndWithRepeat(ByVal sUserIdOrRole As Stri
             ElseIf sBkFullName = sCurrTable Then
                 ' Заполнение таблицы
                 sGridColWidth = ""
-                sFieldValue = DataTableToRtfTable(dsData.Tables(sKeyField), _
+                sFieldValue = DataTableToRtfTable(rs, _
                                                   bTableFieldHeaders, bTableFieldFooters, "", _
                                                   sGridColWidth)
                 sTemplateContent = sPreText & _
@@ -653,6 +655,7 @@ Private Function DataTableToRtfTable(ByVal dtA As DataTable, _
                  "\brdrs\brdrw10"
 
     If sFields > "" Then
+        dtA = dtA.Copy()
         For iCol = dtA.Columns.Count - 1 To 0 Step -1
             sField = ""
             bIsChangedFields = False
@@ -701,7 +704,7 @@ Private Function DataTableToRtfTable(ByVal dtA As DataTable, _
             sResult = sResult & _
                        vbCrLf & "\cltxlrtb"
             iStart = GetWholeWordIn(sGridColWidth, sField, 1)
-            sCommand = Mid(sGridColWidth, iStart)
+            sCommand = If(iStart > 0, Mid(sGridColWidth, iStart), "")
             sValue = GetStartingIntegerNumber( _
                      AfterSubstr(sCommand, "="))
             lColWidth = lColWidth + _
@@ -847,7 +850,7 @@ Public Function DataTableToRtfTable(ByVal dtA As DataTable, ByVal sFields As Str
     Dim sFirstPart As String
     Dim sValue As String
 
-    DataTableIsOpen(dtA)
+    If Not DataTableIsOpen(dtA) Then Return ""
     sResult = ""
     oColumn = Nothing
     sAlign = ""
@@ -858,6 +861,7 @@ Public Function DataTableToRtfTable(ByVal dtA As DataTable, ByVal sFields As Str
     If Trim(sFields) = "*" Then sFields = Join(dtA.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray(), ";")
 
     bHasH = bTableFieldHeaders
+    bHasF = bTableFieldFooters
     If bHasH Then
         lRowCount = lRowCount + 1
     End If
@@ -903,7 +907,7 @@ Public Function DataTableToRtfTable(ByVal dtA As DataTable, ByVal sFields As Str
             If aCaptions IsNot Nothing AndAlso iCol <= UBound(aCaptions) Then
                 sCaption = aCaptions(iCol)
             End If
-            sFieldType = dtA.Columns(sField).DataType.Name
+            If dtA.Columns.Contains(sField) Then sFieldType = dtA.Columns(sField).DataType.Name
             sResult = sResult & vbCrLf & "\clvertalt"
             sResult = sResult & vbCrLf & "\clbrdrt\brdrs\brdrw10"
             sResult = sResult & vbCrLf & "\clbrdrl\brdrs\brdrw10"
@@ -935,7 +939,7 @@ Public Function DataTableToRtfTable(ByVal dtA As DataTable, ByVal sFields As Str
             sFormat = ""
             sValue = ""
             sField = Trim(aFields(iCol))
-            sFieldType = dtA.Columns(sField).DataType.Name
+            If dtA.Columns.Contains(sField) Then sFieldType = dtA.Columns(sField).DataType.Name
             If sField = "#" Then
                 Debug.Assert(True)
             ElseIf sField = "" Then
@@ -1111,7 +1115,7 @@ Private Function SearchBookmarksAndInsert(ByVal sText As String, ByVal dtA As Da
 
             If sEndings <> "_COUNT" Then
                 If EqualsAny(UCase(sBkFullName), "ABSOLUTEPOSITION", "#") Then
-                    sFieldValue = CStr(1)
+                    sFieldValue = CStr(iRow + 1)
                     sResult = sPreText & IIf(sFieldValue = "", "&nbsp;", sFieldValue) & sPostText
                     bFilled = True
                 ElseIf sBkFullName = sDbTable Then
@@ -1155,9 +1159,10 @@ Private Function PrepareValueForRTF(ByVal sValue As String) As String
     Dim sResult As String = sValue
 
     bHasCR = Contains(sResult, vbCr)
-    If Contains(sResult, "\") And Not bHasCR Then
+    If Contains(sResult, "\") Then
         sResult = Replace(sResult, "\", "\\")
-    ElseIf bHasCR Then
+    End If
+    If bHasCR Then
         sResult = ReplaceCRs(sResult, "\par" & vbCr, True)
     End If
     Return sResult
