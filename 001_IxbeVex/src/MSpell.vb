@@ -10,7 +10,7 @@ Public Module MSpell
 Public Const g_sEndingsLine As String = "ПРОПИСЬЮ|SPELL|SPELLMONEY|SPELLMONEYINT|SPELLMONEYDEC|SPELLNUMBER|SPELLNUMBERINT|SPELLSQUAREMETER|SPELLSQUAREMETERS|SPELLCUBICMETER|" &
         "SPELLCUBICALMETER|SPELLCUBICMETERS|SPELLCUBICALMETERS|SPELLDATE|SPELLDATEFULL|SPELLDATESHORT|SPELLMETER|SPELLMETERS|SPELLGRAMM|SPELLGRAMMS|SPELLKILOGRAMM|SPELLKILOGRAMMS|" &
         "SPELLTON|SPELLTONS|SPELLDAYS|SPELLWORKDAYS|" &
-        "DATEFULL|DATELONG|DATESHORT|TIMELONG|TIMESHORT|DATETIME|TIME|DATEDAY|DAY|DATEMONTH|MONTH|DATEMONTHSHORT|DATEMONTHSHORT|DATEYEAR|YEAR|" &
+        "DATEFULL|DATELONG|DATESHORT|TIMELONG|TIMESHORT|DATETIME|TIME|DATEDAY|DAY|DATEMONTH|MONTH|DATEMONTHSHORT|MONTHSHORT|DATEYEAR|YEAR|" &
         "COUNT|INITIALS|INITIALS2|INITIALS3|LCASE|UCASE|" &
         "SPELLENG|SPELLNUMBERENG|SPELLDATEENG|MONTHENG|DATEMONTHENG|SPELLMETERENG|SPELLMETERSENG|SPELLSQUAREMETERENG|SPELLSQUAREMETERSENG|DATEFULLENG|DATEDAYENG|DATEMONTHENG|DATEYEARENG|" &
         "SPELLUAH|SPELLNUMBERUAH|SPELLDATEUAH|MONTHUAH|DATEMONTHUAH|SPELLMETERUAH|SPELLMETERSUAH|SPELLSQUAREMETERUAH|SPELLSQUAREMETERSUAH|DATEFULLUAH|DATEDAYUAH|DATEMONTHUAH|DATEYEARUAH|" &
@@ -125,6 +125,8 @@ Public Function RecognizeStandardEnding(ByVal sFieldWithEnding As String, Option
                         RecognizeStandardEnding = sEnding
                     Case "CODE39"
                         RecognizeStandardEnding = sEnding
+                    Case Else
+                        If InStr(1, "|" & g_sEndingsLine & "|", "|" & sEnding & "|") > 0 Then RecognizeStandardEnding = sEnding
                 End Select
             End If
     End Select
@@ -166,7 +168,7 @@ Public Function RemoveStandardEnding(ByVal sFieldWithEnding As String, Optional 
     If sEnding_out > "" Then
         ' The ending is removed first; only then is the underscore before it at the end of the
         ' string and removable.
-        sFieldWithoutEnding = RemoveEndSubstr(sFieldWithoutEnding, sEnding_out, False, True)
+        sFieldWithoutEnding = RemoveEndSubstr(sFieldWithoutEnding, Mid(sFieldWithEnding, InStrRev(sFieldWithEnding, "_") + 1), False, True)
         sFieldWithoutEnding = RemoveEndSubstr(sFieldWithoutEnding, "_", False, True)
     End If
 
@@ -323,12 +325,11 @@ Private Function SpellNumber(sAmount As String, _
     Else
         sFract = "00"
     End If
-    sAmount = Right("000000000000" & sAmount, 12)
-
     If (Val(sAmount) < 0) Or (Val(sAmount) > 999999999999.99) Then
         SpellNumber = "Cумма выходит за границы допустимого диапазона (0-999999999999.99)."
         Exit Function
     End If
+    sAmount = Right("000000000000" & sAmount, 12)
 
     For iCharPos = 1 To 12
         abytChar(iCharPos) = Val(Mid(sAmount, iCharPos, 1))
@@ -363,6 +364,8 @@ Private Function SpellNumber(sAmount As String, _
 
     If bShowCurrency = True And sCurrencyLevel1 > "" Then
         iDeclension = Declension(9, abytChar)
+        ' A fourth form, when the list has one, is used for amounts ending in 1 other than 1.
+        If iDeclension = 0 And Val(sAmount) <> 1 And UBound(asCurrencyLevel1) >= 3 Then iDeclension = 3
         ' A currency list with fewer forms than the declension index falls back to its first form.
         If UBound(asCurrencyLevel1) >= iDeclension Then
             sIntegralCurrency = asCurrencyLevel1(iDeclension)
@@ -373,7 +376,8 @@ Private Function SpellNumber(sAmount As String, _
     End If
 
     ' The fraction stays as digits, not words. Its word form follows the last digit: 1 takes the
-    ' first form, 2-4 the second, anything else, and 11-19, the third.
+    ' first form (or the fourth, when given, for other than 1), 2-4 the second, anything else, and
+    ' 11-19, the third.
     If bShowZeroKopecks = True Then
         If sFract = "0" Or sFract = "00" Or sFract Like "1#" Then
             sFract = sFract & " " & asCurrencyLevel2(2)
@@ -381,7 +385,7 @@ Private Function SpellNumber(sAmount As String, _
             sLastChar = Right(sFract, 1)
             Select Case sLastChar
                 Case "1"
-                    sFract = sFract & " " & asCurrencyLevel2(0)
+                    sFract = sFract & " " & asCurrencyLevel2(IIf(Val(sFract) <> 1 And UBound(asCurrencyLevel2) >= 3, 3, 0))
                 Case "2", "3", "4"
                     sFract = sFract & " " & asCurrencyLevel2(1)
                 Case Else
@@ -391,9 +395,10 @@ Private Function SpellNumber(sAmount As String, _
         SpellNumber = Trim(SpellNumber & " " & sFract)
     End If
 
-    ' The units group is always masculine, so the feminine hryvnia needs this one correction after
+    ' The units group is always masculine, so the feminine hryvnia needs these corrections after
     ' the text is built.
     SpellNumber = Replace(SpellNumber, "два гривны", "две гривны", 1, -1, CompareMethod.Text)
+    SpellNumber = FirstCharToCapital(Replace(SpellNumber, "один гривня", "одна гривня", 1, -1, CompareMethod.Text))
 
 End Function
 
@@ -616,8 +621,8 @@ Public Function ProcessEndings(vAmountOrOther As Object, Optional sEndingType As
     ' words. Without a suffix, rubles are used.
     If Right(sEnding, 3) = "ENG" Then
 
-        sIntegralCurrency = "dollar,dollars,dollars"
-        sFractCurrency = "cent,cents,cents"
+        sIntegralCurrency = "dollar,dollars,dollars,dollars"
+        sFractCurrency = "cent,cents,cents,cents"
         sCurrencyLevel1 = "one,two,three,four,five,six,seven,eight,nine"
         sCurrencyLevel2 = "one,two,three,four,five,six,seven,eight,nine"
         sSpellMale = "ten,eleven,twelve,thirteen,fourteen,fifteen,sixteen,seventeen,eighteen,nineteen"
@@ -739,7 +744,8 @@ Public Function ProcessEndings(vAmountOrOther As Object, Optional sEndingType As
             ProcessEndings = SpellNumber(sAmount, False, True, "килограмм,килограмма,килограммов", "грамм,грамма,граммов", sCurrencyLevel1, sCurrencyLevel2, sSpellMale, sSpellFemale, sSpellNumerals, sSpellThousands, sSpellMillions, sSpellBillions, False)
 
         Case "SPELLTON", "SPELLTONS"
-            ProcessEndings = SpellNumber(sAmount, False, True, "тонн,тонны,тонн", "килограмм,килограмма,килограммов", sCurrencyLevel1, sCurrencyLevel2, sSpellMale, sSpellFemale, sSpellNumerals, sSpellThousands, sSpellMillions, sSpellBillions, False)
+            ProcessEndings = SpellNumber(sAmount, False, True, "тонна,тонны,тонн", "килограмм,килограмма,килограммов", sCurrencyLevel1, sCurrencyLevel2, sSpellMale, sSpellFemale, sSpellNumerals, sSpellThousands, sSpellMillions, sSpellBillions, False)
+            ProcessEndings = FirstCharToCapital(Replace(Replace(ProcessEndings, "один тонна", "одна тонна", 1, -1, CompareMethod.Text), "два тонны", "две тонны", 1, -1, CompareMethod.Text))
 
         Case "SPELLDATE", "SPELLDATEFULL"
             ProcessEndings = SpellDate(CDate(sAmount))
