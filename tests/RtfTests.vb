@@ -24,6 +24,11 @@ Public Class RtfTests
         Assert.Contains(vbCrLf & "\clvertalt" & vbCrLf, sRtf)
         Assert.Contains(vbCrLf & "\ql Петров\cell ", sRtf)
         Assert.DoesNotContain("[", sRtf)
+
+        ' "#" in a repeated block numbers the rows.
+        IO.File.WriteAllText(sTemplate, "{\rtf1\ansi{\fonttbl{\f0 Arial;}}" & vbCrLf & "[REPEAT] [#]. [Name]\par [/REPEAT]}", Text.Encoding.GetEncoding(1251))
+        Assert.Equal(sTarget, MRtf.ExportToRtf("admin", "tblClients", "1", sTemplate, sTarget, True, False, , , , , dsData, oCon))
+        Assert.Contains("2. Петров", IO.File.ReadAllText(sTarget, Text.Encoding.GetEncoding(1251)))
     End Sub
 
 End Class

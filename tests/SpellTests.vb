@@ -18,6 +18,7 @@ Public Class SpellTests
         Assert.StartsWith("Одна тысяча двести тридцать четыре рубля 50 копеек", sSpelled)
         Assert.Equal("Пять рублей 12 копеек", MSpell.ProcessEndings("5.12", "_SPELL"))
         Assert.Equal("00 копеек", MSpell.ProcessEndings("123", "_SPELLMONEYDEC"))
+        Assert.StartsWith("Cумма выходит за границы", MSpell.ProcessEndings("1000000000000", "_SPELL"))
         Dim sEnding As String = ""
         Assert.True(MSpell.HasStandardEnding("Sum_SPELL", sEnding))
         Assert.Equal("SPELL", sEnding)
