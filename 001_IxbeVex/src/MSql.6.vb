@@ -34,7 +34,7 @@ Partial Public Module MSql
                     If idxFirstQute > 0 Then
                         idxEndQute = GetNearestSubstrIn(sRight, True, New String() {"'", "#", """"})
                         If idxEndQute > 0 Then
-                            sAfterEq = Mid(sLeft, idxFirstQute + 1) & Left(sRight, idxEndQute - 1)
+                            sAfterEq = Mid(sLeft, idxFirstQute + 1) & "-" & Left(sRight, idxEndQute - 1)
                             If MyIsDate(sAfterEq, Date.MinValue, False) Then
                                 bSurroundWithSpaces = False
                             End If
