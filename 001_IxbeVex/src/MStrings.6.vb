@@ -47,9 +47,8 @@ Dim sResult As String
 
     sResult = sString
     If Left(sResult, Len(sLeft)) = sLeft And Right(sResult, Len(sRight)) = sRight Then
-        ' Only one leading character is dropped here, while Len(sRight) characters come off the
-        ' end.
-        sResult = Mid(sResult, 2)
+        ' Len(sLeft) characters are dropped at the start and Len(sRight) at the end.
+        sResult = Mid(sResult, Len(sLeft) + 1)
         sResult = Left(sResult, Len(sResult) - Len(sRight))
 
     ElseIf Not SubstringCount(sResult, sLeft, True, Nothing) = SubstringCount(sResult, sRight, True, Nothing) Then
