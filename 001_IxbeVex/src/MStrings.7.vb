@@ -89,12 +89,13 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
        Dim lRow As Integer
        Dim lCol As Integer
        Dim sRow As String
+       Dim bColAdded As Boolean
 
        Dim sResult As String
        sResult = ""
        asRows = Split(sFullString, sRowDelim)
        For lRow = 0 To UBound(asRows)
-           sRow = ""
+           sRow = "" : bColAdded = False
            asCols = Split(asRows(lRow), sColDelim)
            For lCol = 0 To UBound(asCols)
                ' Wrapping both sides in commas makes "1" match only a whole entry, not "10" or
@@ -102,15 +103,13 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
                If ("," & sFieldIndexesToInclude & ",") _
                        Like ("*," & lCol & ",*") Then
                    sRow = _
-                       IIf(sRow > "", sRow & sColDelim, "") & _
-                       asCols(lCol)
+                       IIf(bColAdded, sRow & sColDelim, "") & _
+                       asCols(lCol) : bColAdded = True
                End If
            Next
-           ' Empty rows before the first non-empty one are dropped, because no delimiter is added
-           ' while sResult is empty. Later empty rows keep their place. Empty leading columns
-           ' within a row behave the same way.
+           ' Every row and chosen column keeps its delimiter, even when empty.
            sResult = _
-               IIf(sResult > "", sResult & sRowDelim, "") & _
+               IIf(lRow > 0, sResult & sRowDelim, "") & _
                sRow
        Next
        ReformFullString = sResult
@@ -381,7 +380,7 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
            sRes = sPossibleDelim1
        ElseIf InStr(sString, sPossibleDelim2) > 0 Then
            sRes = sPossibleDelim2
-       ElseIf InStr(sString, sPossibleDelim3) > 0 Then
+       ElseIf sPossibleDelim3 > "" And InStr(sString, sPossibleDelim3) > 0 Then
            sRes = sPossibleDelim3
        Else
            sRes = sPossibleDelim1
@@ -552,17 +551,17 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
                    If sField Like "* & " & sDeletedField & " *" Then
                        sField = Replace(sField, _
                            " & " & sDeletedField & " ", " ")
+                       bDeleteThisField = True
                        If Not ContainsWholeWord(sField, sDeletedField, False, "[!A-zА-я0-9_]", 0, "", "") Then
                            Exit For
                        End If
-                       bDeleteThisField = True
                    ElseIf sField Like "* " & sDeletedField & " & *" Then
                        sField = Replace(sField, _
                            " " & sDeletedField & " & ", " ")
+                       bDeleteThisField = True
                        If Not ContainsWholeWord(sField, sDeletedField, False, "[!A-zА-я0-9_]", 0, "", "") Then
                            Exit For
                        End If
-                       bDeleteThisField = True
                    Else
                        bDeleteThisField = False
                        Exit For
@@ -635,7 +634,7 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
        ' An empty string returns True because the loop never runs.
        For lAt = 1 To Len(sString)
            sChar = Mid(sString, lAt, 1)
-           If sChar Like "[A-zА-я0-9_]" Then
+           If sChar Like "[A-Za-zА-я0-9_]" Then
                'do nothing, wait until the cycle is complete
            Else
                ContainsOnlyCharsNumbersOrUnderscore = False
@@ -710,7 +709,7 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
        sLastChar = Right(sResult, 1)
        ' One "#" is stripped from each end only when both ends have it. Example: "#abc#" gives
        ' "abc", and "#abc" is returned unchanged.
-       If sFirstChar = sLastChar And sFirstChar = "#" Then
+       If sFirstChar = sLastChar And sFirstChar = "#" And Len(sResult) > 1 Then
            sResult = Mid(sResult, 2, Len(sResult) - 2)
        End If
        RemoveSharps = sResult
@@ -796,12 +795,11 @@ PARTIAL_MODULE_MStrings And USE_UNSTABLE_REGION Then
        Dim sResult As String
        sResult = sString
        lLeftBracketIn = InStr(1, sResult, sAfterSubstr, IIf(bMatchCase, CompareMethod.Binary, CompareMethod.Text))
-       ' Only text after the first occurrence of sAfterSubstr changes. The cut falls after its
-       ' first character, so the rest of a longer sAfterSubstr is also open to replacement.
+       ' Only text after the first occurrence of sAfterSubstr changes; sAfterSubstr itself is kept.
        ' Example: replacing "," with ";" after "(" in "a,b(c,d)" gives "a,b(c;d)".
        If lLeftBracketIn > 0 Then
-           sLeft = Left(sResult, lLeftBracketIn)
-           sRight = Mid(sResult, lLeftBracketIn + 1)
+           sLeft = Left(sResult, lLeftBracketIn + Len(sAfterSubstr) - 1)
+           sRight = Mid(sResult, lLeftBracketIn + Len(sAfterSubstr))
            sRight = Replace(sRight, sFind, sReplaceWith, , -1, _
                IIf(bMatchCase, CompareMethod.Binary, CompareMethod.Text))
            sResult = sLeft & sRight
