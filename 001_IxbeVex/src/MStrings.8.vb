@@ -117,7 +117,7 @@ Partial Public Module MStrings
 
         For i = 0 To 999
             lPosParEnd = 0
-            lPosParStart = InStr(lPosParStart + 2, RemoveContentInParenthesis, "(")
+            lPosParStart = InStr(If(lPosParStart = 0, 1, If(bWithParenthesis, lPosParStart, lPosParStart + 2)), RemoveContentInParenthesis, "(")
 
             If lPosParStart <= 0 Then Exit For
 
