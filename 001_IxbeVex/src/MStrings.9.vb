@@ -309,7 +309,7 @@ Partial Public Module MStrings
     End Function
 
     Public Function DoCumulativeReplace(ByVal sString As String, ByVal sFindWhat As String, ByVal sReplaceWith As String, _
-    Optional ByVal bMatchCase As Boolean = False, Optional ByVal lCount As Integer = -1, Optional ByVal lReplaceWasTimes_out As Integer = 0) As String
+    Optional ByVal bMatchCase As Boolean = False, Optional ByVal lCount As Integer = -1, Optional ByRef lReplaceWasTimes_out As Integer = 0) As String
         Dim iPos As Integer
         Dim sBefore As String
         Dim sAfter As String
@@ -320,11 +320,11 @@ Partial Public Module MStrings
         If sString = "" Then Exit Function
         sOut = sString
         Do
-            iPos = InStr(1, sOut, sFindWhat, vbTextCompare)
+            iPos = InStr(1, sOut, sFindWhat, IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
             If iPos <= 0 Then Exit Do
             If iPos = 1 And Len(sOut) = 1 Then Exit Do
             sBefore = Left(sOut, iPos - 1)
-            sAfter = Mid(sOut, iPos + 7)
+            sAfter = Mid(sOut, iPos + Len(sFindWhat))
             sOut = sBefore & sReplaceWith & sAfter
             lReplaceWasTimes_out = lReplaceWasTimes_out + 1
             ' A count of -1 or less means no limit.
@@ -538,7 +538,7 @@ Partial Public Module MStrings
         sSplitted = ReplaceWrongQuotes(sSplitted, True)
         iPos = 0
         If Left(sSplitted, 1) = sQuote And Right(sSplitted, 1) = sQuote And bExceptOuterQuotes Then
-            If SubstringCount(sSplitted, sQuote, False, Nothing) = 1 Then
+            If SubstringCount(sSplitted, sQuote, False, Nothing) = 2 Then
                 sSplitted = RemoveQuotes(sSplitted, False, False)
                 bStartQuoteRemoved = True
             End If
