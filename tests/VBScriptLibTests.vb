@@ -15,6 +15,7 @@ Public Class VBScriptLibTests
         Dim aParams() As Object = MVBScript.ParseParamsIntoArray("('a', 'b')")
         Assert.Equal({"a", "b"}, aParams.Select(Function(o) CStr(o)).ToArray())
         Assert.True(MVBScript.IsVbaFunction("Trim"))
+        Assert.Equal("2 + 1", MVBScript.FindAndReplaceVariablesWithValues("n + 1", New Dictionary(Of String, String) From {{"n", "2"}}))
     End Sub
 
     <Fact>
