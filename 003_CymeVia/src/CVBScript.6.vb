@@ -26,7 +26,7 @@ Partial Public Class CVBScript
                     sArg1 = CType(sArg1, String)
                 End If
             End If
-            If sArg1 Like "vb[A-Z][a-z]*" Then
+            If sArg1 Like "vb[A-Z][A-Za-z]*" Then
                 sArg1 = IxbeVex.MXml.EvalVbConstant(sArg1)
             End If
         End If
@@ -41,7 +41,7 @@ Partial Public Class CVBScript
                     sArg2 = CType(sArg2, String)
                 End If
             End If
-            If sArg2 Like "vb[A-Z][a-z]*" Then
+            If sArg2 Like "vb[A-Z][A-Za-z]*" Then
                 sArg2 = IxbeVex.MXml.EvalVbConstant(sArg2)
             End If
         End If
@@ -56,7 +56,7 @@ Partial Public Class CVBScript
                     sArg3 = CType(sArg3, String)
                 End If
             End If
-            If sArg3 Like "vb[A-Z][a-z]*" Then
+            If sArg3 Like "vb[A-Z][A-Za-z]*" Then
                 sArg3 = IxbeVex.MXml.EvalVbConstant(sArg3)
             Else
                 If IxbeVex.MVBScript.IsReservedWord(CType(sArg3, String)) Then
@@ -75,7 +75,7 @@ Partial Public Class CVBScript
                     sArg4 = CType(sArg4, String)
                 End If
             End If
-            If sArg4 Like "vb[A-Z][a-z]*" Then
+            If sArg4 Like "vb[A-Z][A-Za-z]*" Then
                 sArg4 = IxbeVex.MXml.EvalVbConstant(sArg4)
             End If
         End If
@@ -90,7 +90,7 @@ Partial Public Class CVBScript
                     sArg5 = CType(sArg5, String)
                 End If
             End If
-            If sArg5 Like "vb[A-Z][a-z]*" Then
+            If sArg5 Like "vb[A-Z][A-Za-z]*" Then
                 sArg5 = IxbeVex.MXml.EvalVbConstant(sArg5)
             End If
         End If
@@ -105,7 +105,7 @@ Partial Public Class CVBScript
                     sArg6 = CType(sArg6, String)
                 End If
             End If
-            If sArg6 Like "vb[A-Z][a-z]*" Then
+            If sArg6 Like "vb[A-Z][A-Za-z]*" Then
                 sArg6 = IxbeVex.MXml.EvalVbConstant(sArg6)
             End If
         End If
@@ -143,6 +143,7 @@ Partial Public Class CVBScript
                     If UCase(sProcedure) = "LEN" Then
                         v = Len(IxbeVex.MStrings.RemoveQuotation(sArg1))
                     Else
+                        Err.Clear()
                         If lUBound = -1 Then
                             v = CallByName(oObject, sProcedure, CallType.Method)
                         ElseIf lUBound = 0 Then
