@@ -21,8 +21,10 @@ Partial Public Module MVBScript
     p_sSurroundConcat = ""
     p_sTestLine = sLine
     pos = 0
+    Dim p_sOriginalValue As String = sVariableValue
     Do
       If Contains(p_sTestLine, sConcatExp, , posConcat) Then
+        sVariableValue = p_sOriginalValue
         p_sBeforeConcat = ""
         p_sAfterConcat = ""
         p_bValueShouldBeSurrounded = False
@@ -80,6 +82,7 @@ Partial Public Module MVBScript
           If Trim(UCase(p_sBeforeConcat)) Like "*UPDATE * SET *=" Then
             p_sFoundField = GetEndingFieldInExp(Trim(RemoveEndSubstr(Trim(p_sBeforeConcat), "=")))
             p_sFoundTable = GetStartingDbTableInExp(AfterSubstr(p_sBeforeConcat, "UPDATE "))
+            sVariableValue = "NULL"
           ElseIf LikesAny(Trim(p_sBeforeConcat), True, "*# /", "*#/", "*? /", "*?/") Then
             If StartsWith(p_sAfterConcat, ")") Then
               Debug.Assert(Day(Now) = 14)
@@ -87,7 +90,7 @@ Partial Public Module MVBScript
             End If
           End If
         End If
-        p_sTestLine = Replace(p_sTestLine, sConcatExp, sVariableValue)
+        p_sTestLine = p_sBeforeConcat & sVariableValue & p_sAfterConcat
         If UCase(sVariableValue) = "NULL" Then
           p_sTestLine = Replace(p_sTestLine, "'NULL'", "NULL", , , CompareMethod.Text)
         End If
