@@ -228,7 +228,7 @@ Public Module MXml
                   If Not LikesAny(oControl.ID, True, "txtTip") Then
                      sControlID = oControl.ID
                   End If
-               Case "DropDownList", "CheckBox", "CheckBoxList", "RadioButton"
+               Case "DropDownList", "CheckBox", "CheckBoxList", "RadioButton", "ListBox"
                   sControlID = oControl.ID
                Case "DataGrid"
                   sControlID = oControl.ID
@@ -339,7 +339,7 @@ Public Module MXml
       On Error Resume Next
       ' "vb" must be followed by one capital and then a lowercase letter. "vbCrLf" passes, "vbYES"
       ' fails. No match falls through to the default False.
-      If sData Like "vb[A-Z][a-z]*" Then
+      If sData Like "vb[A-Z][A-Za-z]*" Then
          ' Under binary comparison, the range A-z also admits the characters between "Z" and "a".
          If Not sData Like "*[!A-z0-9]*" Then
             Return True
@@ -347,7 +347,7 @@ Public Module MXml
       End If
    End Function
 
-   Function EvalVbConstantByVbScript(Optional ByVal sData As String = "vbYes", Optional ByVal bFound_out As Boolean = False)
+   Function EvalVbConstantByVbScript(Optional ByVal sData As String = "vbYes", Optional ByRef bFound_out As Boolean = False)
       On Error Resume Next
 
       bFound_out = False
