@@ -73,7 +73,9 @@ Public Module MArraysAndCollections
         Dim oItem As Object
 
         For Each oItem In oCollection
-            If CallByName(oItem, sPropName, vbGet) = sPropValue Then
+            Dim bMatch As Boolean = False
+            bMatch = (CallByName(oItem, sPropName, vbGet) = sPropValue)
+            If bMatch Then
                 GetItem = oItem
                 Exit Function
             End If
@@ -561,7 +563,7 @@ Public Module MArraysAndCollections
     Public Function GetArrayElementByPattern(ByVal a_sArray() As String, _
                                              ByVal sPattern As String, _
                                              Optional ByVal bMatchCase As Boolean = False, _
-                                             Optional ByVal iElementIndex_out As Integer = -1) As String
+                                             Optional ByRef iElementIndex_out As Integer = -1) As String
 
         '---Purpose:   Returns the first string from the array that is like the pattern.
         '---           sPattern - e.g. "*Auto*"
