@@ -56,7 +56,7 @@ Public Module MDateTime
             sLikeFormat_DateWithSmallTime = "##[./-]##[./-]#### #:##:##"
             sLikeFormat_DateWithSmallTime2 = "####[./-]##[./-]## #:##:##"
             sLikeFormat_DateInSQLFormat = "####-##-##"
-            sLikeFormat_Mmyyyy = "2[12]##[./-][01]#"
+            sLikeFormat_Mmyyyy = "2[012]##[./-][01]#"
             sLikeFormat_MONTHNAME = "##[./-]####"
             If sText Like sLikeFormat_DateOnly Then
                 sReturnValue = "1"
