@@ -30,6 +30,7 @@ Public Class DatasetsTests
         Dim dic2 As Dictionary(Of String, String) = MDictionary.GetDictionaryByFullString(MDictionary.GetFullStringByDictionary(dic))
         Assert.Equal("v2", MDictionary.GetDicItem(dic2, "k2"))
         Assert.Equal("none", MDictionary.GetDicItem(dic2, "k3", "none"))
+        Assert.Equal("k2", MDictionary.GetDicItemKeyByValue(dic2, "v2"))
     End Sub
 
 End Class
