@@ -29,6 +29,11 @@ Public Class DbTests
         Dim dt As DataTable = MDb.DbGetDataTableBySql("SELECT * FROM tblSettings WHERE Changed <= Now() ORDER BY ID", sDb)
         Assert.Equal(2, dt.Rows.Count)
         Assert.Equal(New Date(2024, 3, 15), dt.Rows(0)("Changed"))
+        Dim oConn As New OleDbConnection
+        oConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;data source=" & sDb
+        oConn.Open()
+        Assert.Equal(2, MDb.DbGetDataTableBySql("SELECT * FROM tblSettings", oConn).Rows.Count)
+        oConn.Close()
         Assert.Equal("tblSettings", MDb.DbGetDataSetBySql("SELECT * FROM tblSettings", , sDb).Tables(0).TableName)
     End Sub
 
