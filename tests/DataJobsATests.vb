@@ -165,6 +165,9 @@ Public Class DataJobsATests
         Dim dtSaved As DataTable = CymeVia.CService1.GetGrobalConstants("1").Tables("Constants")
         Assert.Equal("ООО ""Тест""", dtSaved.Rows(0)("ConstantValue"))
         Assert.Contains(Rows(dtSaved), Function(r) r("ConstantName") = "НАШ_САЙТ" AndAlso r("ConstantValue") = "test.example")
+        dtConstants.Rows.Add("ИТОГО", "FORMULA: 2*3")
+        CymeVia.CService1.UpdateGlobalConstants("1", dtConstants)
+        Assert.Equal("6", CymeVia.CDb.GetGlobalConstant("ИТОГО"))
 
         dtConstants.Rows.Clear()
         CymeVia.CService1.UpdateGlobalConstants("1", dtConstants)
