@@ -137,6 +137,8 @@ Public Class DataJobsATests
         Assert.Equal("Green", CymeVia.CService1.ReadDbSetting("Theme", ""))
         Assert.Equal("Arial", CymeVia.CService1.ReadDbSetting("Font", ""))
         Assert.Equal("нет", CymeVia.CService1.ReadDbSetting("Missing", "нет"))
+        CymeVia.CService1.WriteDbSetting("Font", "", "")
+        Assert.Equal(0, CymeVia.CService1.GetDataTableBySql("SELECT * FROM tblSettings WHERE SettingName = 'Font'", "1").Rows.Count)
 
         Assert.Equal("ОШИБКА: Пользователь 'nobody' не найден.", CymeVia.CService1.UpdateSettings("1", "nobody", dtSettings))
     End Sub
