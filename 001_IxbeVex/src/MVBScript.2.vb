@@ -515,7 +515,7 @@ Partial Public Module MVBScript
 
                     myArray(iArr) = RemoveSurround(sParamContent, """", "'", "#")
 
-                ElseIf sParamContent Like "vb[A-Z][a-z]*" And Not ContainsSpaces(sParamContent) Then
+                ElseIf sParamContent Like "vb[A-Z][A-Za-z]*" And Not ContainsSpaces(sParamContent) Then
 
                     sParamContent = EvalVbConstant(sParamContent)
                     myArray(iArr) = sParamContent
@@ -569,7 +569,7 @@ Partial Public Module MVBScript
                                           , Nothing _
                                           )
 
-                                    ElseIf sParamContent Like "vb[A-Z][a-z]*" Then
+                                    ElseIf sParamContent Like "vb[A-Z][A-Za-z]*" Then
 
                                         sParamContent = EvalVbConstant(sParamContent)
 
@@ -621,7 +621,7 @@ Partial Public Module MVBScript
         Dim sConcatenatedParts As String = ""
         If InStr(1, sCodeLine, sConcatenationChar) > 0 Then
 
-            sConcat = Split(MyTrim(sCodeLine, ""), sConcatenationChar)
+            sConcat = MySplitEx(MyTrim(sCodeLine, ""), sConcatenationChar, , , , ReplaceContentInQuotesWithChars(ReplaceContentInQuotesWithChars(MyTrim(sCodeLine, ""), True, "'", "X"), True, """", "X"))
 
             For i = 0 To UBound(sConcat)
 
