@@ -154,7 +154,7 @@ Partial Public Module MVBScript
                 bCompareResult = CompareTwoValues(sLeftSide, sRightSide, sOperator, "", False, Nothing)
                 PrepareCodeSideForCompare = CStr(bCompareResult)
             End If
-        ElseIf PrepareCodeSideForCompare Like "vb[A-Z][a-z]*" And Not PrepareCodeSideForCompare Like "*[!A-z0-9]*" Then
+        ElseIf PrepareCodeSideForCompare Like "vb[A-Z][A-Za-z]*" And Not PrepareCodeSideForCompare Like "*[!A-z0-9]*" Then
             ' This is reached only for a single word of "vb", an upper-case letter and lower-case
             ' letters, such as vbTab. An empty result keeps the name as text.
             oEvalResult = EvalVbConstant(PrepareCodeSideForCompare)
