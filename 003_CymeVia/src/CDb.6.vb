@@ -119,7 +119,7 @@ Partial Public Class CDb
             Dim dt As DataTable
 
             ' "WHERE 0 = 1" returns the columns with no rows.
-            sStaticSql = "SELECT * FROM " & sDbTable & " WHERE 0 = 1"
+            sStaticSql = "SELECT * FROM " & Brackets(sDbTable, "[", "]") & " WHERE 0 = 1"
 
             dt = GetDataTableBySql(sStaticSql)
             If DataTableIsOpen(dt, True, False, i) Then
@@ -212,7 +212,7 @@ Partial Public Class CDb
         End If
 
         Dim sSql As String
-        sSql = "SELECT 1 FROM " & sDbTableOrView & " WHERE 0 = 1"
+        sSql = "SELECT 1 FROM " & Brackets(sDbTableOrView, "[", "]") & " WHERE 0 = 1"
 
         dbcmd.Connection = Con()
         dbcmd.CommandText = sSql
@@ -270,7 +270,7 @@ L_ErrorHandler:
 
         Dim sSql As String
 
-        sSql = "SELECT * FROM " & sDbTable & " WHERE 0 = 1"
+        sSql = "SELECT * FROM " & Brackets(sDbTable, "[", "]") & " WHERE 0 = 1"
 
         dt = MyOpenDataTable(sSql)
 
