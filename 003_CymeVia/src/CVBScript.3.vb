@@ -138,7 +138,7 @@ Partial Public Class CVBScript
                 Else
                     asStrings(iVar) = RemoveQuotes(sCurrentString)
                 End If
-            ElseIf sCurrentString Like "vb[A-Z][a-z]*" And Not sCurrentString.Contains(" ") Then
+            ElseIf sCurrentString Like "vb[A-Z][A-Za-z]*" And Not sCurrentString.Contains(" ") Then
                 asStrings(iVar) = MXml.EvalVbConstant(sCurrentString)
             ElseIf IsNumeric(sCurrentString) Then
                 asStrings(iVar) = sCurrentString
