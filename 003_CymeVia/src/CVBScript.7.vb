@@ -124,7 +124,7 @@ Partial Public Class CVBScript
                         Debug.Assert(True)
                     End If
                 End If
-            ElseIf LikesAny(sTemp, True, "vb[A-Z][a-z]*, *") Then
+            ElseIf LikesAny(sTemp, True, "vb[A-Z][A-Za-z]*, *") Then
                 sParam1 = Trim(BeforeSubstr(sTemp, ",", False, 1, True, True, False, 0))
                 ' A "+" means combined constants such as vbYesNo + vbQuestion; a single name goes
                 ' through EvalVbConstant instead.
@@ -151,7 +151,7 @@ Partial Public Class CVBScript
                     sPrompt_out = Replace(sPrompt_out, " """"", " """)
                     sPrompt_out = Replace(sPrompt_out, """"" ", """ ")
                 End If
-            ElseIf LikesAny(sTemp, True, "*"", vb[A-Z][a-z]*") Then
+            ElseIf LikesAny(sTemp, True, "*"", vb[A-Z][A-Za-z]*") Then
                 sParam1 = Trim(AfterSubstr(sTemp, ",", False, 1, False, False, 1, 0))
                 If Contains(sParam1, "+", False, 0) Then
                     lButtons_out = GetVbConstantValue(sParam1, False)
@@ -173,9 +173,9 @@ Partial Public Class CVBScript
         Else
             ' The prompt is not quoted here (a variable or expression) and is followed by a vb
             ' constant.
-            If sValue Like "*, vb[A-Z][a-z]*" Then
+            If sValue Like "*, vb[A-Z][A-Za-z]*" Then
                 lCommaPos = InStr(sValue, ", vb")
-            ElseIf sValue Like "*,vb[A-Z][a-z]*" Then
+            ElseIf sValue Like "*,vb[A-Z][A-Za-z]*" Then
                 lCommaPos = InStr(sValue, ", vb")
             End If
             If lCommaPos > 0 Then
@@ -257,7 +257,7 @@ Partial Public Class CVBScript
             sStr = Val(sStr)
         Else
             sStr = RemoveQuotes(sStr, False, False)
-            If sStr Like "vb[A-Z][a-z]*" Then
+            If sStr Like "vb[A-Z][A-Za-z]*" Then
                 sStr = MXml.EvalVbConstant(sStr)
             End If
             sStr = Val(sStr)
