@@ -159,7 +159,7 @@ Partial Public Class CVBScript
             vParam = CStr(vParam)
         End If
         ' The check runs after unquoting, so a quoted "vbCrLf" is evaluated as a constant as well.
-        If CStr(vParam) Like "vb[A-Z][a-z]*" Then
+        If CStr(vParam) Like "vb[A-Z][A-Za-z]*" Then
             vParam = EvalVbConstant(vParam)
         End If
 
