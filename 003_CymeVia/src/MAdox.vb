@@ -234,7 +234,7 @@ Public Function GetViewFullLineByADO( _
       Dim sDbTable As String
 
       '--- попробуем получаить список бполей на базе DAO
-      sDbTable = "SELECT TOP 1 * FROM " & sViewName & " WHERE 0 = 1"
+      sDbTable = "SELECT TOP 1 * FROM " & Brackets(sViewName, "[", "]") & " WHERE 0 = 1"
       oRst = MyOpenDataTable(sDbTable)
 
       If DataTableIsOpen(oRst) Then
