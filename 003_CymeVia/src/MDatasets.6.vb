@@ -139,7 +139,7 @@ Label_Next_ColIndex:
         FieldsArr = Split(sFieldsFullString, sDelim)
 
         If bCheckFieldExistance Then
-            dt = GetDataTableBySql("SELECT * FROM " & sDbTable & " WHERE 0 = 1", , , , , , , sUserIdOrRole)
+            dt = GetDataTableBySql("SELECT * FROM " & Brackets(sDbTable, "[", "]") & " WHERE 0 = 1", , , , , , , sUserIdOrRole)
             sFieldNamePrefix = PSD.GetDataTableFields(dt, "|")
         End If
 
@@ -201,7 +201,7 @@ Label_Next_ColIndex:
 
         If sFields = "" Or sDbTable = "" Then Return ""
 
-        dt = GetDataTableBySql("SELECT * FROM " & sDbTable & " WHERE 0 = 1")
+        dt = GetDataTableBySql("SELECT * FROM " & Brackets(sDbTable, "[", "]") & " WHERE 0 = 1")
         sAllFields = PSD.GetDataTableFields(dt, "|")
 
         AllFieldsArr = Split(sFields, ",")
