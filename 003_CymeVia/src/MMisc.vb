@@ -287,7 +287,11 @@ L0:
         sExp = RemoveParentheses(sExp)
         sExp = ReplaceContentInParenthesesWithChars(sExp)
 
-        If InStr(sExp, "=") > 0 Then
+        If InStr(sExp, ">=") > 0 Then
+            sOperator_out = ">="
+        ElseIf InStr(sExp, "<=") > 0 Then
+            sOperator_out = "<="
+        ElseIf InStr(sExp, "=") > 0 Then
             sOperator_out = "="
         ElseIf InStr(sExp, "<>") > 0 Then
             sOperator_out = "<>"
@@ -295,10 +299,6 @@ L0:
             sOperator_out = ">"
         ElseIf InStr(sExp, " < ") > 0 Then
             sOperator_out = "<"
-        ElseIf InStr(sExp, ">=") > 0 Then
-            sOperator_out = ">="
-        ElseIf InStr(sExp, "<=") > 0 Then
-            sOperator_out = "<="
         End If
 
         If sOperator_out > "" Then
