@@ -137,6 +137,8 @@ Public Class DataJobsATests
         Assert.Equal("Green", CymeVia.CService1.ReadDbSetting("Theme", ""))
         Assert.Equal("Arial", CymeVia.CService1.ReadDbSetting("Font", ""))
         Assert.Equal("нет", CymeVia.CService1.ReadDbSetting("Missing", "нет"))
+        CymeVia.CService1.WriteDbSetting("Font", "", "")
+        Assert.Equal(0, CymeVia.CService1.GetDataTableBySql("SELECT * FROM tblSettings WHERE SettingName = 'Font'", "1").Rows.Count)
 
         Assert.Equal("ОШИБКА: Пользователь 'nobody' не найден.", CymeVia.CService1.UpdateSettings("1", "nobody", dtSettings))
     End Sub
@@ -165,6 +167,9 @@ Public Class DataJobsATests
         Dim dtSaved As DataTable = CymeVia.CService1.GetGrobalConstants("1").Tables("Constants")
         Assert.Equal("ООО ""Тест""", dtSaved.Rows(0)("ConstantValue"))
         Assert.Contains(Rows(dtSaved), Function(r) r("ConstantName") = "НАШ_САЙТ" AndAlso r("ConstantValue") = "test.example")
+        dtConstants.Rows.Add("ИТОГО", "FORMULA: 2*3")
+        CymeVia.CService1.UpdateGlobalConstants("1", dtConstants)
+        Assert.Equal("6", CymeVia.CDb.GetGlobalConstant("ИТОГО"))
 
         dtConstants.Rows.Clear()
         CymeVia.CService1.UpdateGlobalConstants("1", dtConstants)
