@@ -490,14 +490,10 @@ Partial Public Module MSql
       
       ' A new WHERE must come before GROUP BY, and before ORDER BY when there is no GROUP BY.
       ' Otherwise it is appended at the end.
-      If FindOuterSubstr(sFromToGroupByPart, " GROUP BY ", False) > 0 Then
+      lPos = FindOuterSubstr(sFromToGroupByPart, " GROUP BY ", False)
+      If lPos = 0 Then lPos = FindOuterSubstr(sFromToGroupByPart, " ORDER BY ", False)
+      If lPos > 0 Then
       
-        lPos = FindOuterSubstr(sFromToGroupByPart, " GROUP BY ", False)
-        sFromToGroupByPart = Left(sFromToGroupByPart, lPos - 1) & " " & Trim(sWhere) & Mid(sFromToGroupByPart, lPos)
-      
-      ElseIf FindOuterSubstr(sFromToGroupByPart, " ORDER BY ", False) > 0 Then
-      
-        lPos = FindOuterSubstr(sFromToGroupByPart, " ORDER BY ", False)
         sFromToGroupByPart = Left(sFromToGroupByPart, lPos - 1) & " " & Trim(sWhere) & Mid(sFromToGroupByPart, lPos)
         
       Else
@@ -517,21 +513,15 @@ Partial Public Module MSql
   ' position when bLast is True, else the first; 0 when there is none.
   Private Function FindOuterSubstr(sText As String, sSub As String, bLast As Boolean) As Integer
 
-    Dim i As Integer, iLevel As Integer, lRes As Integer
+    ' Parenthesised groups are blanked with "~" of the same length, so positions match sText and
+    ' a group never stands in for a space of sSub.
+    Dim sOuter As String = ReplaceContentInParenthesesWithSpaces(sText, False, "~")
 
-    lRes = 0
-    For i = 1 To Len(sText)
-      If Mid(sText, i, 1) = "(" Then
-        iLevel = iLevel + 1
-      ElseIf Mid(sText, i, 1) = ")" Then
-        iLevel = iLevel - 1
-      ElseIf iLevel = 0 And String.Compare(Mid(sText, i, Len(sSub)), sSub, True) = 0 Then
-        lRes = i
-        If Not bLast Then Exit For
-      End If
-    Next
-
-    FindOuterSubstr = lRes
+    If bLast Then
+      FindOuterSubstr = InStrRev(sOuter, sSub, , vbTextCompare)
+    Else
+      FindOuterSubstr = InStr(1, sOuter, sSub, vbTextCompare)
+    End If
 
   End Function
 

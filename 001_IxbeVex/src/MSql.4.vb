@@ -395,7 +395,7 @@ Partial Public Module MSql
 
         ' The last " WHERE " outside parentheses is used, so with subqueries the outer condition
         ' is taken. It ends at ORDER BY, GROUP BY or HAVING.
-        lPos = InStrRev(ReplaceContentInParenthesesWithSpaces(sRes, False, " "), " WHERE ", , vbTextCompare)
+        lPos = FindOuterSubstr(sRes, " WHERE ", True)
         If lPos > 0 Then
             sRes = Trim(Mid(sRes, lPos + 7))
         Else
