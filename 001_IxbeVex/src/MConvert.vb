@@ -83,8 +83,6 @@ Public Module MConvert
             cOleColor = RGB(R, G, B)
         ElseIf IsNumeric(sColor) Then
             cOleColor = CInt(sColor)
-        ElseIf StartsWith(sColor, "#", False) Then
-            cOleColor = ColorTranslator.ToWin32(ColorTranslator.FromHtml(sColor))
         Else
             cOleColor = ColorTranslator.ToWin32(ColorTranslator.FromHtml(sColor))
         End If
