@@ -661,9 +661,9 @@ Partial Public Module MStrings
         Dim sAtRight As String
 
         sRet = Trim(sString)
-        ' Scanning starts at Len - 1 and moves left, so the first hit is the rightmost start
-        ' position. A match that starts on the final character is never tested, and a hit at
-        ' position 1 gives "". Example: "a-b-c" with "-" stops at 4 and returns "a-b".
+        ' Scanning starts at the last character and moves left, so the first hit is the rightmost
+        ' start position, and a hit at position 1 gives "". Example: "a-b-c" with "-" stops at 4
+        ' and returns "a-b".
         For i = Len(sRet) To 1 Step -1
             sAtRight = Mid(sRet, i)
             For j = 0 To UBound(a_sPatterns)
