@@ -155,8 +155,8 @@ Partial Public Module MVBScript
                 PrepareCodeSideForCompare = CStr(bCompareResult)
             End If
         ElseIf PrepareCodeSideForCompare Like "vb[A-Z][A-Za-z]*" And Not PrepareCodeSideForCompare Like "*[!A-z0-9]*" Then
-            ' This is reached only for a single word of "vb", an upper-case letter and lower-case
-            ' letters, such as vbTab. An empty result keeps the name as text.
+            ' This is reached only for a single word of "vb", an upper-case letter and more letters,
+            ' such as vbTab or vbOKCancel. An empty result keeps the name as text.
             oEvalResult = EvalVbConstant(PrepareCodeSideForCompare)
             If CStr(oEvalResult) > "" Then
                 PrepareCodeSideForCompare = CStr(oEvalResult)
