@@ -133,7 +133,7 @@ Partial Public Class CDb
 
         ExecSqlQuery(sSql, , , nAffected, , , , sError)
         If sError > "" And bDeletePreviousDefinition And sOldSql > "" Then
-            ExecSqlQuery("CREATE VIEW " & Brackets(sView) & " AS " & IIf(StartsWith(sOldSql, "SELECT "), "", "SELECT ") & sOldSql, , , nAffected)
+            SetViewSql(sView, sOldSql)
             DbTablesFullLine = ""
         End If
         Return True
