@@ -161,15 +161,12 @@ PROC_ERR:
             ' appends the new file path, so the provider and settings before it carry over.
             m_sConn = m_sConn.BeforeSubstr("data source=", False, 1, True, True, True, 0) & sDbFullName
         Else
-            ' For MS SQL the in-memory config is switched and given the new connection string
-            ' before the open is tried. The XML file is written only further down.
-            MApp.g_oConfig.MsSqlCurrent = True
+            ' For MS SQL the new connection string is built here. The in-memory config is
+            ' switched to it once the open succeeds. The XML file is written only further down.
             If sMsSqlConnectionString > "" Then
                 m_sConn = sMsSqlConnectionString
-                MApp.g_oConfig.MsSqlConnectionString = sMsSqlConnectionString
             Else
                 m_sConn = MSqlServer.BuildMsSqlConnectionString(sMsSqlServer, sMsSqlDb, sMsSqlLogin, sMsSqlPassword, bExpressEdition)
-                MApp.g_oConfig.MsSqlConnectionString = m_sConn
             End If
         End If
 
@@ -178,6 +175,10 @@ PROC_ERR:
         ' If Open throws, control goes to PROC_ERR and nothing is saved to the configuration file.
         m_oCon.Open()
         If m_oCon.State = ConnectionState.Open Then
+            If bMsSql Then
+                MApp.g_oConfig.MsSqlCurrent = True
+                MApp.g_oConfig.MsSqlConnectionString = m_sConn
+            End If
             If bWriteInConfigFile Then 'сохранить в конфиг
                 If Not bMsSql Then
                     MApp.g_oConfig.MsSqlCurrent = False
@@ -452,6 +453,8 @@ PROC_ERR:
             Dim sColumnsNames As String, sColumnsTypes As String, sColumnsCaptions As String
             Dim sPairTableName As String, sTableCaption As String
             Dim sFullRow As String
+            Dim sTablesFullLine As String = "", sTablesNames As String = ""
+            Dim sViewsFullLine As String = "", sViewsNames As String = ""
 
             Dim fBegTime As Single = Timer
 
@@ -469,6 +472,7 @@ PROC_ERR:
                 m_sTablesFullLine = ""
                 m_sViewsFullLine = ""
 
+                On Error GoTo PROC_ERR
                 datatable0 = Con.GetSchema("TABLES")
                 datatable1 = Con.GetSchema("COLUMNS")
                 datatable2 = Con.GetSchema("INDEXES")
@@ -547,30 +551,35 @@ PROC_ERR:
                                 'index column names
                                 sFullRow = String.Concat(sTableName, COLD, sColumnsNames, COLD, sColumnsTypes, COLD, sColumnsCaptions, COLD, sTableCaption, COLD, sIndexFieldNames)
 
-                                m_sTablesFullLine = IIf(m_sTablesFullLine > "", m_sTablesFullLine & ROWD, "") & sFullRow
+                                sTablesFullLine = IIf(sTablesFullLine > "", sTablesFullLine & ROWD, "") & sFullRow
                                 ' TablesNames holds the same tables joined by ";" in schema order.
-                                m_sTablesNames = IIf(m_sTablesNames > "", m_sTablesNames & ";", "") & sTableName
+                                sTablesNames = IIf(sTablesNames > "", sTablesNames & ";", "") & sTableName
                             End If
                         End If
                     End With
                 Next
 
                 'VIEWS
-                If Trim(m_sViewsFullLine) = "" Then
+                If Trim(sViewsFullLine) = "" Then
                     If g_oConfig.MsSqlCurrent Then
-                        m_sViewsFullLine = MSqlServer.GetViewsFullLineForMsSql(COLD, ROWD, dic, m_sViewsNames)
+                        sViewsFullLine = MSqlServer.GetViewsFullLineForMsSql(COLD, ROWD, dic, sViewsNames)
                     Else 'MS Access
-                        m_sViewsFullLine = MAdox.GetViewsFullLineByADO(COLD, ROWD, dic, m_sViewsNames)
+                        sViewsFullLine = MAdox.GetViewsFullLineByADO(COLD, ROWD, dic, sViewsNames)
                     End If
                 End If
                 ' Tables come first, then views, split by one ROWD. With no views the result ends
                 ' with ROWD, and with no tables it starts with it.
-                m_sDbTablesFullLine = m_sTablesFullLine & ROWD & m_sViewsFullLine
+                m_sTablesNames = sTablesNames
+                m_sViewsNames = sViewsNames
+                m_sTablesFullLine = sTablesFullLine
+                m_sViewsFullLine = sViewsFullLine
+                m_sDbTablesFullLine = sTablesFullLine & ROWD & sViewsFullLine
 
                 datatable0 = Nothing : datatable3 = Nothing : datatable1 = Nothing
 
                 ' Saved to the session so later requests of the same session read the outline
                 ' without querying the schema again.
+                On Error Resume Next
                 HttpContext.Current.Session("DbTablesFullLine") = m_sDbTablesFullLine
                 HttpContext.Current.Session("TablesNames") = m_sTablesNames
                 HttpContext.Current.Session("ViewsNames") = m_sViewsNames

@@ -34,7 +34,7 @@ Public Module MMisc
         Dim sServerPort As String, sServerLogin As String, sServerPassword As String
 
         sServerPort = ReadDbSetting("SmtpServer", , Nothing, Nothing)
-        iPort = ReadDbSetting("SmtpServerPort", , Nothing, Nothing)
+        iPort = Val(ReadDbSetting("SmtpServerPort", , Nothing, Nothing))
 
         sServerLogin = ReadDbSetting("SmtpServerLogin", , Nothing, Nothing)
         sServerPassword = ReadDbSetting("SmtpServerPassword", , Nothing, Nothing)
