@@ -22,7 +22,7 @@ Imports IxbeVex.MXml
 Public Class CMenu
 
     Const ROWD As String = vbNewLine
-    Private Shared m_sMenuString As String
+    <ThreadStatic()> Private Shared m_sMenuString As String
     Private Shared m_bWasBuiltByAdmin As Boolean
 
     Public Shared Function GetMenuString(ByVal sUserIdOrRole As String, Optional ByVal bDoCheck As Boolean = False) As String
@@ -170,6 +170,7 @@ L0:
             sUserRole = sUserIdOrRole
         End If
         bIsAdmin = sUserRole = "Администратор"
+        If bIsAdmin And iAdminNo = 0 Then iAdminNo = CDb.AdminUserID
 
         sMenuString = sMenuString & "mnuFile|1|1|Файл||" & ROWD
         iRow = iRow + 1
@@ -241,7 +242,7 @@ L0:
         End If
 
         If Not LikesAny(sMenuTable, True, "Ad*", "FindResults", "CookRecepts", "MyDiscs") Then
-            sMenuString = sMenuString & "mnuServiceItems" & iRow & "|1|" & Abs(CInt(Not (CDb.GetUserRoleByID(iAdminNo) = "Гость"))) & "|Рассылка...|Mailing|" & ROWD
+            sMenuString = sMenuString & "mnuServiceItems" & iRow & "|1|" & Abs(CInt(Not (sUserRole = "Гость"))) & "|Рассылка...|Mailing|" & ROWD
             iRow = iRow + 1
         End If
         sMenuString = sMenuString & "mnuServiceItems" & iRow & "|1|1|Поиск дублей...|FindDuplicates|" & ROWD
@@ -448,11 +449,11 @@ L0:
         Else
             k = UBound(Split(sBeforeReports, ROWD)) + 2
             bEnabled = CDb.GetUserRoleByID(sUserIdOrRole) = "Администратор"
-            sBeforeReports = MyTrim(sBeforeReports) & ROWD & "mnuTablesItems" & k & "|#|#|-||" & ROWD
+            sBeforeReports = MyTrim(sBeforeReports) & ROWD & "mnuTablesItems" & k & "|1|1|-||" & ROWD
             k = k + 1
-            sBeforeReports = sBeforeReports & "mnuTablesItems" & k & "|#|" & Abs(CInt(bEnabled)) & "|Добавить таблицу...|AddTable|" & ROWD
+            sBeforeReports = sBeforeReports & "mnuTablesItems" & k & "|1|" & Abs(CInt(bEnabled)) & "|Добавить таблицу...|AddTable|" & ROWD
             k = k + 1
-            sBeforeReports = sBeforeReports & "mnuTablesItems" & k & "|#|" & Abs(CInt(bEnabled)) & "|Удалить таблицу...|DeleteTable|" & ROWD
+            sBeforeReports = sBeforeReports & "mnuTablesItems" & k & "|1|" & Abs(CInt(bEnabled)) & "|Удалить таблицу...|DeleteTable|" & ROWD
             k = k + 1
         End If
 
@@ -486,7 +487,7 @@ L0:
 
         If bSettings Then
             sTablesString = Join(aMenu, ROWD)
-            m_sMenuString = MyTrim(BeforeSubstr(m_sMenuString, "mnuTablesItems1|", False, 1, True, True, False)) & ROWD & _
+            m_sMenuString = MyTrim(BeforeSubstr(m_sMenuString, "mnuTablesItems", False, 1, True, True, False)) & ROWD & _
                             MyTrim(sTablesString) & ROWD & _
                             MyTrim(sAfterReports)
             m_sMenuString = ReNumberTablesAndReportsMenu(m_sMenuString)
@@ -531,7 +532,7 @@ L0:
         sListOfReports = GetReportNamesString()
         aMenu = Split(sListOfReports, " ")
         For i = 0 To UBound(aMenu, 1)
-            If Not sBeforeReports Like "*mnuReportsItems*|#|#|*|OpenReport|" & aMenu(i) & "*" Then
+            If Not ReplaceCRs(sBeforeReports, "~", True) & "~" Like "*mnuReportsItems*|#|#|*|OpenReport|" & aMenu(i) & "~*" Then
                 sBeforeReports = sBeforeReports & ROWD & "mnuReportsItems|1|1|" & GetReportTitleByName(aMenu(i)) & "|OpenReport|" & aMenu(i)
                 bSettings = True
             End If
@@ -571,16 +572,16 @@ L0:
         Else
             cReports = UBound(Split(sBeforeReports, ROWD)) + 2
             bEnabled = CDb.GetUserRoleByID(sUserIdOrRole) = "Администратор"
-            sBeforeReports = MyTrim(sBeforeReports) & ROWD & "mnuReportsItems" & cReports & "|#|#|-||" & ROWD
+            sBeforeReports = MyTrim(sBeforeReports) & ROWD & "mnuReportsItems" & cReports & "|1|1|-||" & ROWD
             cReports = cReports + 1
-            sBeforeReports = sBeforeReports & "mnuReportsItems" & cReports & "|#|" & Abs(CInt(bEnabled)) & "|Добавить отчет...|AddReport|" & ROWD
+            sBeforeReports = sBeforeReports & "mnuReportsItems" & cReports & "|1|" & Abs(CInt(bEnabled)) & "|Добавить отчет...|AddReport|" & ROWD
             cReports = cReports + 1
-            sBeforeReports = sBeforeReports & "mnuReportsItems" & cReports & "|#|" & Abs(CInt(bEnabled)) & "|Удалить отчет...|DeleteReport|" & ROWD
+            sBeforeReports = sBeforeReports & "mnuReportsItems" & cReports & "|1|" & Abs(CInt(bEnabled)) & "|Удалить отчет...|DeleteReport|" & ROWD
             cReports = cReports + 1
         End If
 
         If bSettings Then
-            m_sMenuString = MyTrim(BeforeSubstr(m_sMenuString, "mnuReportsItems1|", False, 1, True, True, False)) & ROWD & _
+            m_sMenuString = MyTrim(BeforeSubstr(m_sMenuString, "mnuReportsItems", False, 1, True, True, False)) & ROWD & _
                             MyTrim(sBeforeReports) & ROWD & _
                             MyTrim(sAfterReports)
             m_sMenuString = ReNumberTablesAndReportsMenu(m_sMenuString)
@@ -882,6 +883,9 @@ L0:
 
                 If bExecute Then
                     vResult = ExecSqlQuery(sSql, Nothing, Nothing, iAffectedRecords, False, "", False, sError)
+                    If sError > "" Then
+                        Return sError
+                    End If
                     If iAffectedRecords > 0 Then
                         iAffected_out = iAffectedRecords
                     End If
