@@ -12,8 +12,8 @@ Imports IxbeVex
 
 Partial Public Class CVBScript
 
-	Public Sub ParseMidParameters(sCode As String, sString_out As String, lStart_out As Integer, _
-						   lLength_out As Integer, _
+	Public Sub ParseMidParameters(sCode As String, ByRef sString_out As String, ByRef lStart_out As Integer, _
+						   ByRef lLength_out As Integer, _
 						   Optional oGridOrForm As Object = Nothing, _
 						   Optional dicVarsTable As Object = Nothing)
 
@@ -321,7 +321,9 @@ Partial Public Class CVBScript
 
                                 If Contains(sContent, ",", False, 0) Then
                                     'recursive
-                                    ReplaceParamsWithValues(dicParams_out, dicVarsTable, sParameters_out, Nothing)
+                                    Dim dicNested As Object = CreateObject("Scripting.Dictionary")
+                                    ReplaceParamsWithValues(dicNested, dicVarsTable, sContent, Nothing)
+                                    sParam = Replace(sParam, sContent, EnumAllDicItems(dicNested, ", ", False))
                                     bReplaced = True
                                 Else
                                     If dicVarsTable.Exists(sContent) Then
