@@ -44,11 +44,11 @@ Partial Public Class CVBScript
 
         lLoopIn_out = GetRightLoopIn(sEntire, sConditionAfterLoop)
 
-        If lLoopIn_out > 0 Then
+        If lLoopIn_out > 0 Or Likes(Trim(Split(sEntire, vbCr)(0)), "Loop*") Then
             ' The body stops lLoopIn_out - 1 characters in, just before the vbCr ahead of Loop,
             ' and the tail starts at lLoopIn_out + 5, just past the word Loop. For "a" & vbCr &
             ' "Loop Until x" the body is "a" and the tail is "Until x".
-            sChildLine = Left(sEntire, lLoopIn_out - 1).MyTrim
+            sChildLine = Left(sEntire, Math.Max(lLoopIn_out - 1, 0)).MyTrim
             sDoLoopFirstLine = Trim(Mid(sEntire, lLoopIn_out + 5))
 
             If Len(sDoLoopFirstLine) > 1 Then
@@ -187,7 +187,7 @@ Partial Public Class CVBScript
 
             sLine = Trim(arrLines(j))
 
-            If StartsWith(sLine, "Do ") Then
+            If StartsWith(sLine, "Do ") Or StrComp(sLine, "Do", vbTextCompare) = 0 Then
 
                 i += 1
 
@@ -269,12 +269,12 @@ Partial Public Class CVBScript
             vValue1 = ParseCodeLineAndCall(vValue1, False, m_dicVarsTable, Nothing, False, Nothing)
         End If
 
-        If dicVarsTable.ContainsKey(vValue1) Then
+        If m_dicVarsTable.ContainsKey(vValue1) Then
 
             vValue1 = IxbeVex.MVBScript.ReadValue(vValue1, m_dicVarsTable)
         End If
 
-        If dicVarsTable.ContainsKey(vValue2) Then
+        If m_dicVarsTable.ContainsKey(vValue2) Then
             vValue2 = IxbeVex.MVBScript.ReadValue(vValue2, m_dicVarsTable)
         End If
 
@@ -284,7 +284,7 @@ Partial Public Class CVBScript
             Dim sSecondPart = CStr(vValue1).AfterSubstr(".")
             Dim sTypeName As String
 
-            If dicVarsTable.ContainsKey(sFirstPart) Then
+            If m_dicVarsTable.ContainsKey(sFirstPart) Then
 
 
                 sTypeName = TypeName(m_dicVarsTable(sFirstPart))
@@ -356,8 +356,8 @@ Partial Public Class CVBScript
 
         sEntire = sEntire.AfterSubstr(vbCr).MyTrim
 
-        ' The For Each body ends at the first "Next" after the header, not at a matching one.
-        Dim lPos As Integer = sEntire.GetNearestSubstrIn(False, {"Next"})
+        ' The For Each body ends at the "Next" that matches the header.
+        Dim lPos As Integer = GetRightNextIn(sEntire)
 
 
         Debug.Assert(lPos > 0)
@@ -420,6 +420,11 @@ Partial Public Class CVBScript
 
             ExecuteVBScript(sExpression, True, False, Nothing, "", sExecutionResult, False)
 
+            If HttpContext.Current.Session("g_sGlobalOperation") = "EXIT FOR" Then
+                HttpContext.Current.Session("g_sGlobalOperation") = ""
+                Exit For
+            End If
+
             If HttpContext.Current.Session("g_sGlobalOperation") Like "ERROR*" Or
                sExecutionResult Like "ERROR*" Then
 
@@ -456,6 +461,22 @@ Partial Public Class CVBScript
 
     End Sub
 
+    Private Function GetRightNextIn(ByVal sEntire As String) As Integer
+        Dim arrLines As String() = Split(sEntire, vbCr)
+        Dim lDepth As Integer, lOffset As Integer
+        For j As Integer = 0 To UBound(arrLines)
+            Dim sLine As String = Trim(arrLines(j))
+            If StartsWith(sLine, "For ") Then
+                lDepth += 1
+            ElseIf Likes(sLine, "Next*") Then
+                If lDepth = 0 Then Return lOffset + 1
+                lDepth -= 1
+            End If
+            lOffset += Len(arrLines(j)) + 1
+        Next
+        Return 0
+    End Function
+
     Private Sub EmulateForNextConstruction(ByVal sForNextConstruction As String,
             Optional ByRef dicVarsTable As Dictionary(Of String, String) = Nothing)
 
@@ -483,7 +504,7 @@ Partial Public Class CVBScript
 
             Debug.Assert(True)
         Else
-            sMessage = GetUndeclaredVariableMessage(sForNextFirstLine, sForNextFirstLine.BeforeEqual)
+            sMessage = GetUndeclaredVariableMessage(sForNextFirstLine, sVariable)
 
             MsgBox(sMessage, vbExclamation, "VBScript ERROR")
 
@@ -525,7 +546,7 @@ Partial Public Class CVBScript
             ' This must run before the whole-word replace. With a loop variable named i, that
             ' replace would rewrite the i inside this pattern first, and the pattern would no
             ' longer match. At i = 3, "x" & i & "y" becomes "x3y".
-            sExpression = Replace(sExpression, """ & i & """, i)
+            sExpression = Replace(sExpression, """ & " & sVariable & " & """, i)
             ' The loop variable reaches the body twice: stored in the table above and substituted
             ' as text here. With variable n at 3, "Print n" runs as "Print 3".
             sExpression = sExpression.ReplaceWholeWord(sVariable, i)

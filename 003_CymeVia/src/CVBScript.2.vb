@@ -147,6 +147,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                 End If
                 If UCase(sCodeLine) = "EXIT FOR" Then
                     sExitFor = "EXIT FOR"
+                    HttpContext.Current.Session("g_sGlobalOperation") = "EXIT FOR"
                     GoTo ExitFunction
                 End If
 
