@@ -18,9 +18,9 @@ Partial Public Class CVBScript
     ''' <param name="dicVarsTable"></param>
     ''' <remarks></remarks>
     Private Sub ParseForNextFirstLine(ByVal sForNextFirstLine As String,
-                                      ByVal sCounterVariable_out As String,
-                                      ByVal sStartCounterValue_out As String,
-                                      ByVal sMaxCounterValue_out As String,
+                                      ByRef sCounterVariable_out As String,
+                                      ByRef sStartCounterValue_out As String,
+                                      ByRef sMaxCounterValue_out As String,
                                       Optional ByRef sStep_out As String = "",
                                       Optional ByRef dicVarsTable As Dictionary(Of String, String) = Nothing)
         ' Errors are swallowed. sStep_out is cleared first so a header without Step returns it
@@ -155,7 +155,7 @@ Partial Public Class CVBScript
         sEndIfStatement = MStrings.MyTrim(MStrings.AfterSubstrRev(sIfThenBlock, vbCr, False, False, False, -1, 0), "")
         Debug.Assert(MStrings.EndsWithAny(sEndIfStatement, New String() {"End If", "EndIf"}) Or _
                      (Now.Day = 4))
-        bFirstLineCompareResult_out = ParseIfThenFirstLine(sIfThenLine, sFirstLine_out)
+        bFirstLineCompareResult_out = ParseIfThenFirstLine(sIfThenLine, sFirstLine_out, If(m_dicVarsTable, New Dictionary(Of String, String)))
         sIfThenBlock = MStrings.MyTrim(MStrings.RemoveStartSubstr(sIfThenBlock, sFirstLine_out, False, bFound), "")
         ' If the stored first line is not found at the start of the block, everything up to
         ' the first vbCr is dropped instead.
@@ -170,13 +170,17 @@ Partial Public Class CVBScript
         If bFirstLineCompareResult_out Then
             If sBlockInIfThen > "" Then
                 res = ExecuteVBScript(sBlockInIfThen, True, False, oGridOrForm, "", sError, False)
+                g_sGlobalOperation = CStr(HttpContext.Current.Session("g_sGlobalOperation"))
             End If
-            ' Errors and return or quit requests all collapse to "EXIT".
+            ' Errors and return or quit requests all collapse to "EXIT". The session keeps an error
+            ' as "ERROR", which the loops test.
             If g_sGlobalOperation Like "ERROR*" Or sError Like "ERROR*" Then
                 g_sGlobalOperation = "EXIT"
+                HttpContext.Current.Session("g_sGlobalOperation") = "ERROR"
             ElseIf MStrings.EqualsAny(g_sGlobalOperation, New String() {"RETURN", "WScript.Quit", "EXIT SUB", "EXIT FUNCTION"}) Then
                 Debug.Assert(True)
                 g_sGlobalOperation = "EXIT"
+                HttpContext.Current.Session("g_sGlobalOperation") = g_sGlobalOperation
             ElseIf MStrings.EqualsAny(g_sGlobalOperation, New String() {"EXIT"}) Then
                 Debug.Assert(True)
             End If
@@ -460,7 +464,7 @@ Partial Public Class CVBScript
             sDoLoopConstructionBody = IIf(sDoLoopConstructionBody > "", sDoLoopConstructionBody & vbCr, "") & sCodeLine
             ' The start line is the outer Do and is not counted. Example: "Do While x", "Do
             ' Until y", "Loop", "Loop" ends at the fourth line.
-            If MStrings.StartsWith(sCodeLine, "Do ", False) And i > iStartLineI_out Then
+            If (MStrings.StartsWith(sCodeLine, "Do ", False) Or MStrings.Likes(sCodeLine, "Do", False)) And i > iStartLineI_out Then
                 iLinesOpenCloseNumDelta += 1
             ElseIf MStrings.Likes(sCodeLine, "Loop", False) Then
                 If iLinesOpenCloseNumDelta > 0 Then
