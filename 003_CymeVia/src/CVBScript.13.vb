@@ -10,10 +10,10 @@ Partial Public Class CVBScript
 
     ''' <summary>
     ''' Returns the lines from the For line through its closing Next, joined with vbCr.
-    ''' iStartLineI_out is passed ByVal, so the end index set below stays local to this function.
+    ''' iStartLineI_out is passed ByRef, so the caller receives the end index set below.
     ''' </summary>
     Private Function GetForNextConstructionBody(ByVal a_sLines() As String, _
-                                         ByVal iStartLineI_out As Integer, _
+                                         ByRef iStartLineI_out As Integer, _
                                          Optional ByRef sCycleFirstLine As String = "" _
                                          ) As String
         'Функция предназначена для вычленения целого цикла For - Next из заданного блока строк кода.
@@ -148,7 +148,7 @@ Partial Public Class CVBScript
 
             curCycleBody = IIf(curCycleBody > "", curCycleBody & vbCr, "") & curLine
 
-            If Likes(curLine, "If * Then*") And curLineI > iStartLineI_out Then
+            If Likes(curLine, "If * Then") And curLineI > iStartLineI_out Then
 
                 nestedIfs = nestedIfs + 1
 
@@ -445,13 +445,13 @@ Partial Public Class CVBScript
                         Else
                             lIndexI = GetEndingIntegerNumber(sIndexI, False)
                         End If
-                        ' The entry is cut at "(" and then not added, because bIsUnique is set to
-                        ' False. Example: "sDims(5) as string" adds no key.
+                        ' The entry is cut at "(" and added here with an array sized by the index as
+                        ' its value. Example: "sDims(5) as string" adds the key "sDims". A table of
+                        ' texts refuses the array, and the plain Add below adds the key.
                         str = Left(str, lLeftA - 1)
 
                         ReDim vValues(lIndexI)
-
-                        bIsUnique = False
+                        oDictionary.Add(str, vValues)
 
                     End If
                 End If
