@@ -69,7 +69,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     If lDeclaredParamsCount = 1 And UBound(a_sParamValues) = 1 Then
                         MDictionary.SetDicItem(DicArr, Trim(a_sParamNames(0)), sCallParams)
                     Else
-                        For lPos = 0 To UBound(a_sParamValues)
+                        For lPos = 0 To Math.Min(UBound(a_sParamValues), UBound(a_sParamNames))
                             MDictionary.SetDicItem(DicArr, Trim(a_sParamNames(lPos)), MStrings.RemoveSurround(Trim(a_sParamValues(lPos)), """", "'", "#"))
                         Next
                     End If
@@ -293,7 +293,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     sConditionEditedText = GetIfThenConstructionBody(a_sLines, lPos)
                     If sConditionEditedText > "" Then
                         vResult = EmulateIfThenConstruction(sConditionEditedText, sOR, bProcedureExit, oGridOrForm)
-                        If MStrings.EqualsAny(sExitFor, "RETURN", "EXIT") Then
+                        If Not IsNothing(vResult) Or MStrings.EqualsAny(sExitFor, "RETURN", "EXIT") Then
                             ExecuteVBScript = vResult
                             sExitFor = ""
                             GoTo ExitFunction
@@ -359,6 +359,8 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     ElseIf DicArr.ContainsKey(sAppId) Then
                         sAppId = DicArr(sAppId)
                     End If
+                    oObject = Nothing
+                    oObject = GetObject(sAppId)
                     sClassName = TypeName(oObject)
                     If Not IsNothing(oObject) Then
                         sPropertyName = MStrings.BeforeNonCharOrNumber(MStrings.AfterDot(sCodeLine), "", "", "", "", 0)
@@ -575,6 +577,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                                     sLastErrorDescription = Err.Description
                                     If lLastErrorNumber <> 0 Then
                                         sAnalysis = MSql.AnalyseSql(CStr(a_vParams(0)), True, "")
+                                        sError_out = "ERROR: " & sLastErrorDescription & vbCr & sAnalysis
                                         sExitFor = "EXIT"
                                         GoTo ExitFunction
                                     End If
@@ -635,7 +638,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     Else
                         sObjectName = MStrings.BeforeSubstr(sCodeLine, ".", False, 1, True, True, False, 0)
                         sMethodName = MStrings.BeforeNearestSubstr(MStrings.AfterSubstr(sCodeLine, ".", False, 1, False, False, 1, 0), True, " ", "(")
-                        sClassName = TypeName(DicArr(sObjectName))
+                        If DicArr.ContainsKey(sObjectName) Then sClassName = TypeName(DicArr(sObjectName))
                         Debug.Assert(MStrings.SubstringCount(sCodeLine, " ", False, Nothing) <= 1 Or Day(Now) = 25)
                         If DicArr.ContainsKey(sObjectName) Then
                             If sClassName = "Recordset" Then
@@ -673,8 +676,8 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                         sIndex = MStrings.GetContentInParenthesis(sName, "(", ")", False)
                         If IsNumeric(sIndex) Then
                             lIndex = CInt(sIndex)
-                        ElseIf DicArr.ContainsKey(sArrayName) Then
-                            lIndex = CInt(DicArr(sArrayName))
+                        ElseIf DicArr.ContainsKey(sIndex) Then
+                            lIndex = CInt(DicArr(sIndex))
                         End If
                         If DicArr.ContainsKey(sArrayName) Then
                             ReDim Preserve a_vValues(lIndex)
