@@ -67,12 +67,12 @@ Partial Public Class CVBScript
 
         'CREATE ANOTHER AND ANOTHER AFTER
         If Contains(sCodeLineWoutQuotes, ":") Then
-            ' Each part runs on its own with no dtA, its result is discarded, and the whole line
-            ' returns Nothing.
+            ' Each part runs on its own with the caller's dtA, its result is discarded, and the
+            ' whole line returns Nothing.
             asd = Split(sCodeLine, ":")
             For asdke = 0 To UBound(asd)
                 sHelp = Trim(asd(asdke))
-                ParseCodeLineAndCall(sHelp, bArrayOrObjectSuit, dicVarsTable, Nothing, Nothing)
+                ParseCodeLineAndCall(sHelp, bArrayOrObjectSuit, dicVarsTable, dtA, bStartWithSet, oCollection)
             Next
             Return Nothing
         End If
@@ -302,7 +302,7 @@ Partial Public Class CVBScript
                                 HttpContext.Current.Response.Redirect("Details.aspx", True)
                             ElseIf ProcedureExists(sCodeLineFirstChunk) Then 'in this case sCodeLine is procedure with params!
                                 ' Only the name and dtA are passed; vParams is not used here.
-                                ExecuteProcedure(sCodeLineFirstChunk, "", 0, dtA)
+                                ParseCodeLineAndCall = ExecuteProcedure(sCodeLineFirstChunk, "", 0, dtA)
                             ElseIf sCodeLineFirstChunk = "DoWebRequest" Then
                                 sB = sParams
                                 'THIS MUST RETURN AN OBJECT!!!!! NOT A STRING!
