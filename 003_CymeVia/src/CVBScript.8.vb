@@ -36,9 +36,9 @@ Partial Public Class CVBScript
 
         sCountVal = ExecSqlQuery(sCountSql)
 
-        ' Only a count of exactly one counts as existing. Because errors are skipped, a failed
+        ' A count of one or more counts as existing. Because errors are skipped, a failed
         ' parse or count query leaves the result False, and the insert then runs.
-        If sCountVal = "1" Then
+        If Val(sCountVal) > 0 Then
             InsertedRecordAlreadyExists = True
         End If
 
@@ -233,6 +233,7 @@ Partial Public Class CVBScript
                 Else
                     If ConsiderCodePartsWithColon(sCodeLineNew, m_dicVarsTable, lColonDotPlace, vCode_DelQuotes) Then
                         Debug.Assert(True)
+                        bLabelsColons = False
                     Else
                         bLabelsColons = True
                     End If
@@ -267,7 +268,7 @@ Partial Public Class CVBScript
                 Exit Function
             Else
                 If StartsWith(sCodeLineNew, "If (") Then
-                    If EndsWith(sCodeLineNew, ") Then") Then
+                    If EndsWith(sCodeLineNew, ") Then") AndAlso FirstParenClosesAtEnd(sCodeLineNew) Then
                         ' Only the first "(" is removed, together with the closing ") Then". So If
                         ' (a = 1) Then becomes If a = 1 Then.
                         sCodeLineNew = Replace(sCodeLineNew, "(", "", 1, 1)
@@ -281,6 +282,24 @@ Partial Public Class CVBScript
 
     End Function
 
+
+    Private Function FirstParenClosesAtEnd(sLine As String) As Boolean
+        Dim sMasked As String = ReplaceContentInDblQuotesWithChars(sLine)
+        Dim iFirst As Integer = InStr(sMasked, "(")
+        Dim iLast As Integer = InStrRev(sMasked, ")")
+        Dim iDepth As Integer = 0, i As Integer
+        If iFirst = 0 Or iLast <= iFirst Then Return False
+        For i = iFirst To iLast
+            Select Case Mid(sMasked, i, 1)
+                Case "("
+                    iDepth += 1
+                Case ")"
+                    iDepth -= 1
+                    If iDepth = 0 And i < iLast Then Return False
+            End Select
+        Next
+        Return iDepth = 0
+    End Function
 
     Private Function GetUndeclaredVariableMessage(sLine As String, Optional sBeforeEqual As String = "") As String
 
@@ -335,6 +354,7 @@ Partial Public Class CVBScript
         Else
 
             sAfterOpenParenthesis = Trim(sCodeNew)
+            sBeforeCloseParenthesis = "' '"
 
         End If
 
