@@ -706,7 +706,7 @@ Partial Public Class CVBScript
             Else
               If bStartsWithSet Then
                 If oObject IsNot Nothing Then
-                  MyCallByNameByObject(oObject, sItem0, 1, vChilds)
+                  ParseAfterEqual = MyCallByNameByObject(oObject, sItem0, 1, vChilds)
                 Else
                   ParseAfterEqual = MyCallByName(sItem0, 1, vChilds, sAfterEqual)
                 End If
