@@ -189,7 +189,7 @@ Public Shared Function DuplicateValueError(ByVal sDbTable As String) As String
     Dim sUnique As String
 
     DuplicateValueError = "Внесено повторяющиеся значение в уникальное поле!"
-    sUnique = MAdox.GetIndexedFields(sDbTable, True, ", ")
+    sUnique = MAdox.GetIndexedFields(sDbTable, True, ", ", True)
     sUnique = RemoveStartSubstr(sUnique, "ID, ")
     DuplicateValueError = DuplicateValueError & IIf(sUnique > "", " Уникальные поля: " & sUnique, "")
     DuplicateValueError = DuplicateValueError & "<br>Введите новое УНИКАЛЬНОЕ значение или снимите галочку ""Уникальные значения"" в свойствах поля " & sUnique

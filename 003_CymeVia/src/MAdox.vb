@@ -177,8 +177,8 @@ Public Function GetViewFullLineByADO( _
       Debug.Assert(True)
       bLookupError = True
     Else
-      ' The list is split on ", " exactly, and only items containing " AS " are kept. Unaliased
-      ' columns are left out in this branch.
+      ' The list is split on ", " exactly, and only items containing " AS " are kept. Any
+      ' unaliased item sends the procedure to the fallback below.
       aColumns = Split(sLine, ", ")
 
       For iError = 0 To UBound(aColumns)
@@ -225,11 +225,16 @@ Public Function GetViewFullLineByADO( _
             '--- готовим строку с наименованиями полей
             sFieldsCaption = sFieldsCaption & IIf(sFieldsCaption > "", ";", "") & sFieldCaption
           End If
+        Else
+          bLookupError = True
         End If
       Next
     End If
 
     If bLookupError Then
+      sFieldsList = ""
+      sFieldsTypes = ""
+      sFieldsCaption = ""
       '-------------------  ОТКРЫВАЕМ ЗАПРОС --------------------
       Dim sDbTable As String
 
@@ -435,7 +440,7 @@ Function GetFromClauseByView( _
   End If
 
   sViewSql_out = CDb.GetViewSql(sView, True, "")
-  Return GetFromClauseBySql(sViewSql_out, True)
+  Return GetFromClauseBySql(sViewSql_out, bCutOffWhere)
 End Function
 
 '==================================================================================================
@@ -471,7 +476,7 @@ Public Function GetIndexedFields( _
 
   '-----------------------------------------------------------------------------------
   For i = 0 To CDb.Cat.Tables(sBaseDbTable).Indexes.Count - 1
-    If CDb.Cat.Tables(sBaseDbTable).Indexes(i).Unique Then
+    If CDb.Cat.Tables(sBaseDbTable).Indexes(i).Unique Or Not bOnlyUnique Then
       For j = 0 To CDb.Cat.Tables(sBaseDbTable).Indexes(i).Columns.Count - 1
         sField = CDb.Cat.Tables(sBaseDbTable).Indexes(i).Columns(j).Name
 
