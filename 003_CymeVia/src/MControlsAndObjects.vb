@@ -154,7 +154,7 @@ Public Module MControlsAndObjects
 
             ElseIf sAParam = "URL" Then
 
-                sUrl = sALine
+                sUrl = sLine
 
             ElseIf StartsWithAny(LCase(sLine), "http") Then
                 sUrl = sLine
@@ -363,12 +363,12 @@ Public Module MControlsAndObjects
                 sReturn = ""
 
                 If FieldExistsInDataTable(dtResults, "FieldName", "", "") Then
-                    sInBrackets = GetValid(GetFieldValue(dtResults, "FieldName", -1, "", "", False, Nothing, False, False, "", False, "", False, -1), "", False)
+                    sInBrackets = GetValid(GetFieldValue(dtResults, "FieldName", -1, "", "", False, Nothing, False, False, "", False, "", False, r), "", False)
                 ElseIf FieldExistsInDataTable(dtResults, "Field", "", "") Then
-                    sInBrackets = GetValid(GetFieldValue(dtResults, "Field", -1, "", "", False, Nothing, False, False, "", False, "", False, -1), "", False)
+                    sInBrackets = GetValid(GetFieldValue(dtResults, "Field", -1, "", "", False, Nothing, False, False, "", False, "", False, r), "", False)
                 End If
 
-                sBeforeText = GetValid(GetFieldValue(dtResults, "AfterText", -1, "", "", False, Nothing, False, False, "", False, "", False, -1), "", False)
+                sBeforeText = GetValid(GetFieldValue(dtResults, "AfterText", -1, "", "", False, Nothing, False, False, "", False, "", False, r), "", False)
                 ' The search is case-insensitive and uses only the first occurrence. An empty
                 ' AfterText matches at position 1, so the value is then read from the start of the
                 ' text.
@@ -471,7 +471,7 @@ Public Module MControlsAndObjects
 
         sErrorCodes = ""
 
-        dic = Nothing
+        dic = New Dictionary(Of String, String)
 
         '-- Parse Request
 
@@ -548,10 +548,12 @@ Public Module MControlsAndObjects
 
 
             '-- Test if bFillForm is a FORM
-            oControl = oCollection.FindControl("Form1")
-            oTemp = oControl.Controls
+            If oCollection IsNot Nothing Then
+                oControl = oCollection.FindControl("Form1")
+                oTemp = oControl.Controls
+            End If
 
-            ' oCollection is used without a check, so a call without it ends in the error handler.
+            ' Without oCollection there is no form to test, so bFillForm keeps its given value.
             If TypeName(oControl) = "HtmlForm" Then
                 bFillForm = True
             End If
