@@ -64,7 +64,10 @@ Dim sSql As String
 
 ErrorHandler:
     MMisc.ErrorHandler("SetViewSqlByDao", "", "", 0, "")
+    On Error GoTo -1
     On Error Resume Next
+    oDb.Close()
+    oDbEngine.Workspaces(0).Close()
   Exit Function
 
 End Function
@@ -110,7 +113,13 @@ Public Sub SetFieldNullableByDAO(sBaseDbTable As String, sField As String,
     If (bCreateUniqueIndex = True) Then
       sSql = "CREATE UNIQUE INDEX " & IxbeVex.MStrings.Brackets(sField, "[", "]") & " ON " & IxbeVex.MStrings.Brackets(sBaseDbTable, "[", "]") & " " & _
            "(" & IxbeVex.MStrings.Brackets(sField, "[", "]") & ") " & "WITH IGNORE NULL"
-      oDb.Execute(sSql)
+      Try
+        oDb.Execute(sSql)
+      Catch
+        oDb.Close()
+        oDbEngine.Workspaces(0).Close()
+        Throw
+      End Try
     End If
 
   Else
