@@ -66,7 +66,7 @@ Partial Public Module MDatasets
         Dim sViewSql As String = ""
         Dim sSelectClause As String = ""
         Dim sCurrentField As String = ""
-        Dim bTest As Boolean = ""
+        Dim bTest As Boolean = False
         Dim sResOleError As String = ""
 
         ' Without a connection argument the shared CDb.Con is used. A closed connection yields
@@ -209,8 +209,10 @@ Partial Public Module MDatasets
                         objCmd.CommandText = sSql
 
                         If bFilledSelectedTable Then
-                            objAdp.Fill(dsResult.Tables(dsResult.Tables.Count - 1))
+                            dsResult.Tables(sDbTable).Rows.Clear()
+                            objAdp.Fill(dsResult.Tables(sDbTable))
                         Else
+                            If dsResult.Tables.Count > 0 Then dsResult.Tables(dsResult.Tables.Count - 1).Rows.Clear()
                             objAdp.Fill(dsResult)
                         End If
 
@@ -230,9 +232,13 @@ Partial Public Module MDatasets
             End If
         End If
 
-        ' The last table in the set is the one just filled in both paths. It is renamed to
-        ' sDbTable so that setting keys and lookups by name match it.
-        dt = dsResult.Tables(dsResult.Tables.Count - 1)
+        ' The table just filled is the one named sDbTable in a supplied dataset and the last table
+        ' otherwise. It is renamed to sDbTable so that setting keys and lookups by name match it.
+        If bFilledSelectedTable Then
+            dt = dsResult.Tables(sDbTable)
+        Else
+            dt = dsResult.Tables(dsResult.Tables.Count - 1)
+        End If
 
         If sDbTable = "" Then
             sDbTable = GetDbTableFromSql(sSql)
@@ -856,6 +862,12 @@ L0:
         End If
 
         rst = Nothing
+
+        If bClosed Then
+            On Error GoTo -1
+            On Error Resume Next
+            oCon.Close()
+        End If
 
     End Function
 
