@@ -172,7 +172,7 @@ Partial Public Module MDatasets
         If sValue Like "*;*" And bConsiderSemicolon And (sField <> "Ad") Then ' обрабатываем списки
             sValueArr = Split(sValue, ";")
             For i = 0 To UBound(sValueArr)
-                sExpOperand = GetOneExpForWhere(sLeftBracket, sField, sOp, sValueArr(i), sRightBracket, sDbTable)
+                sExpOperand = GetOneExpForWhere("", sField, sOp, sValueArr(i), "", sDbTable)
 
                 If sExpOperand > "" Then
                     Select Case Trim(sOp)
@@ -183,7 +183,7 @@ Partial Public Module MDatasets
                     End Select
                 End If
             Next
-            sExpWhere = "(" & sExpWhere & ")"
+            sExpWhere = sLeftBracket & "(" & sExpWhere & ")" & sRightBracket
         Else
             If sOp = " LIKE " Or sOp = " NOT LIKE " Then
                 sValue = sValue.PrepareMaskForSql
@@ -242,7 +242,7 @@ Partial Public Module MDatasets
                         Case "<", ""
                             sExpWhere = "0 = 1"
                         Case ">="
-                            sExpWhere = "TRUE"
+                            sExpWhere = "1 = 1"
                         Case "Contains", "Not contains", "Starts with", "Not starts with", "Ends with", "Not ends with", _
                              "Содержит", "Не содержит", "Начинается с", "Не начинается с", "Кончается на", "Не кончается на"
                             sExpWhere = "0 = 1"
