@@ -64,7 +64,7 @@ Label_Next_ColIndex:
 
         For iR = 0 To dtTable.Rows.Count - 1
             For iC = 0 To dtTable.Columns.Count - 1
-                a_sArray(iR, iC) = dtTable.Rows(iR)(iC)
+                a_sArray(iR, iC) = dtTable.Rows(iR)(iC).ToString
             Next
         Next
 
@@ -84,6 +84,7 @@ Label_Next_ColIndex:
             Obj1 = Replace(Obj1, ",0000", "")
             If PSD.FieldExistsInDataTable(rRow2.Table, ColName) Then
                 Obj2 = rRow2(ColName).ToString
+                Obj2 = Replace(Obj2, ",0000", "")
                 If Obj1 <> Obj2 Then
                     sResult += IIf(sResult > "", vbCr, "") & ColName & ": " & Obj1 & IIf(Obj1 > "", " -> ", "") & Obj2
                 End If
@@ -151,7 +152,7 @@ Label_Next_ColIndex:
             If bItemIsVisible Then
                 If sFieldNamePrefix > "" AndAlso ("|" & sFieldNamePrefix & "|") Like ("*|" & sItemName & "|*") Then
                     sResult += IIf(sResult > "", ", ", "") & sItemName
-                Else
+                ElseIf Not bCheckFieldExistance Then
                     sResult += IIf(sResult > "", ", ", "") & sItemName
                 End If
             End If
