@@ -130,11 +130,10 @@ Partial Public Module MDatasets
                         Else
                             ' Even without bDoCalcDefaultValues, a validation rule equal to the
                             ' default-value marker forces the value to be computed. The value is
-                            ' written into the first row, so the table needs at least one row
-                            ' here.
+                            ' written into the first row when the table has one.
                             If EqualsAny(sValidationRool, "= <DefaulyValue>", "= <ЗначениеПоУмолчанию>") Then
                                 sPropValue = GetDefaultValue(sTableName, sField, col.DataType.Name, dtA, 0, sDefaultValueDef, "", sDefValOverride)
-                                dtA.Rows(0)(sField) = sPropValue
+                                If dtA.Rows.Count > 0 Then dtA.Rows(0)(sField) = sPropValue
                             End If
                         End If
                         HttpContext.Current.Session(sTableName & "." & sField & ".DefaultValueDef") = sDefaultValueDef
@@ -181,7 +180,7 @@ Partial Public Module MDatasets
                 If sProperty = "Caption" Then
                     col.Caption = sPropValue
                 Else
-                    If sPropValue > "" Then
+                    If sPropValue > "" AndAlso Not col.ExtendedProperties.ContainsKey(sProperty) Then
                         col.ExtendedProperties.Add(sProperty, sPropValue)
                     End If
                 End If
@@ -397,9 +396,8 @@ Partial Public Module MDatasets
                         sSelectList = EnumDataTableFields(dtA, ", ", True, -1, "", "", False, 0)
                         asFields = Split(sSelectList, ", ")
                         GetSelectArray = asFields
-                        ' "SELECT * " is 9 characters, so from position 10 the remainder starts at
-                        ' FROM.
-                        sFromAndRest_out = Trim(Mid(sSelect, 10))
+                        ' The remainder starts at the first FROM after the star.
+                        sFromAndRest_out = Trim(Mid(sSelect, InStr(1, sSelect, " FROM ", CompareMethod.Text)))
                         Exit Function
                     End If
                     Debug.Assert(False Or Day(Now) = 7)
