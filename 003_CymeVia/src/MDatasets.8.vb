@@ -156,6 +156,7 @@ Partial Public Module MDatasets
     Public Function Surround2(ByVal vValue As Object, ByVal dtA As DataTable, ByVal sField As String) As String
 
         On Error Resume Next
+        If IsDBNull(vValue) Then Return "NULL"
         If sField = "" Then
             Return CStr(vValue)
         End If
@@ -197,7 +198,7 @@ Partial Public Module MDatasets
                 If sT = "" Then
                     sT = dtA.Columns(sField).DataType.Name
                 End If
-                vRet = Surround(CStr(vRet), sT)
+                vRet = Surround(If(IsDBNull(vRet), "NULL", CStr(vRet)), sT)
             End If
         Else
             Return Nothing
