@@ -188,7 +188,7 @@ Partial Public Module MDatasets
 
         ElseIf IsNumeric(nVal) Then
 
-            nVal = CLng(nVal)
+            nVal = CDbl(nVal)
 
         ElseIf IsInBrackets(nVal, "[", "]", True) Then
 
@@ -211,7 +211,7 @@ Partial Public Module MDatasets
 
         If StartsWithAny(RemoveStartSubstrs(sTemp, True, "("), "SELECT", "EXISTS") Then
             nVal = ExecSqlQuery(nVal, Nothing, Nothing, 0, False, "", False, "", False, False, False, "", "", False)
-        ElseIf nVal = True Or nVal = False Then
+        ElseIf TypeOf nVal Is Boolean Then
             Debug.Assert(True)
         Else
             Debug.Assert(True)
