@@ -461,6 +461,7 @@ Partial Public Module MDatasets
             ' Setting the default value of sKeyFieldValue if nothing is transferred to this
             If sKeyFieldValue = "" And DsGrid.Tables(sDbTable).Rows.Count > 0 Then
                 iPageFirstRecNum = (iPageSize * iPageIndex)
+                If iPageFirstRecNum >= DsGrid.Tables(sDbTable).Rows.Count Then iPageFirstRecNum = 0
                 sKeyFieldValue = IxbeVex.MNumbers.GetValid(DsGrid.Tables(sDbTable).Rows(iPageFirstRecNum).Item(0), "", False)
             End If
 
