@@ -222,7 +222,7 @@ Partial Public Module MDatasets
 
                 '-------------------------------------------------
                 sFullField = "" : FieldType = "" : DefaultValue = "" : sFormat = ""
-                bOK = True
+                bOK = True : sDefaultValueDef = ""
 
                 sFullField = xTbl.Columns(i).ColumnName
                 If sFullField = "AddTime" Then

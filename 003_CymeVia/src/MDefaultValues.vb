@@ -137,7 +137,6 @@ Public Module MDefaultValues
     Public Function GetDefaultValue(ByVal sDbTable As String, ByVal sField As String, Optional ByVal sFieldType As String = "", Optional ByRef dtA As DataTable = Nothing, Optional ByVal iRow As Integer = 0, Optional ByRef sDefaultValueDef_out As String = "", Optional ByRef sError_out As String = "", Optional ByRef sFinalExp_out As String = "") As String
         On Error Resume Next
 
-        sDefaultValueDef_out = ""
         sError_out = ""
         sFinalExp_out = ""
 
@@ -267,6 +266,8 @@ Public Module MDefaultValues
                     Else
                         sValue = Val(GetValid(v2, 0)) + 1
                     End If
+                Else
+                    sValue = GetValid(v2, "")
                 End If
             ElseIf sDefaultValueDef_out = "Максимальное плюс один" Then
                 If NumericFieldType(sFieldType, False, True) Then
@@ -401,7 +402,7 @@ Public Module MDefaultValues
         For i = 0 To UBound(arr)
             sField = arr(i)
             If ContainsWholeWord(MakeLinksOnFieldsOfCurrentTableInAngles, sField) Then
-                MakeLinksOnFieldsOfCurrentTableInAngles = Replace(MakeLinksOnFieldsOfCurrentTableInAngles, sField, sLeftAngle & sField & sRightAngle, 1, 1)
+                MakeLinksOnFieldsOfCurrentTableInAngles = New System.Text.RegularExpressions.Regex("\b" & System.Text.RegularExpressions.Regex.Escape(sField) & "\b").Replace(MakeLinksOnFieldsOfCurrentTableInAngles, (sLeftAngle & sField & sRightAngle).Replace("$", "$$"), 1)
             End If
         Next i
     End Function
