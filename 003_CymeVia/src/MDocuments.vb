@@ -101,7 +101,7 @@ Public Module MDocuments
                         SaveFileNameInField = "Affected=0"
                     End If
                 Else
-                    SaveFileNameInField = "ОШИБКА: " & Err.Number & " " & Err.Description
+                    SaveFileNameInField = sErr
                 End If
             Else '  like *.*
                 sDbTable = RemoveBrackets(BeforeSubstr(sFieldExp, ".", True, 1, True, True, False, 0), "[", "]")
