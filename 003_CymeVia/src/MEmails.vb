@@ -28,7 +28,7 @@ Module MEmails
 
         Dim arrTmpLst() As String, i As Integer, iAffected As Integer, sEmailFrom As String
         Dim sUpdateAfterSendOperation, sUpdateAfterSendFieldname, sUpdateAfterSendValue As String
-        Dim sUpdateSql As String
+        Dim sUpdateSql As String, sItemResult As String
 
         If Trim(sTo) = "" Then
             SendEmail = "0"
@@ -45,6 +45,7 @@ Module MEmails
         If CBoolPS(sSmtpServerSSL) = True Then
             If iSmtpServerPort = 25 Then
                 SendEmail = "ОШИБКА SendMail: Incorrect Port when using SSL. It mustn't be 25"
+                Exit Function
             End If
         End If
         If sProxyServer = "" Then sProxyServer = CDb.ReadDbSetting("ProxyServer")
@@ -64,11 +65,12 @@ Module MEmails
             arrTmpLst = Split(sTo, ";")
             For i = 0 To UBound(arrTmpLst)
                 ' Ф-ция повторяется многократно для каждого адреса в массиве
-                SendEmail(Trim(arrTmpLst(i)), sFrom, "", sSubject, sBody, sAttachment, sSmtpServer, sSmtpServerLogin, _
+                sItemResult = SendEmail(Trim(arrTmpLst(i)), sFrom, "", sSubject, sBody, sAttachment, sSmtpServer, sSmtpServerLogin, _
                 sSmtpServerPassword, iSmtpServerPort, sSmtpServerSSL, sProxyServer, sFormat, sCharset, sDbTable, sEmailField, _
                 sUpdateAfterSendFullString, sUserIdOrRole, bBccToAdmin)
+                If sItemResult Like "ОШИБКА*" Then SendEmail = sItemResult
             Next
-            SendEmail = "1"
+            If SendEmail = "" Then SendEmail = "1"
 
         ElseIf sTo Like "*@*" And Not sTo Like "*_" Then
             ' если не список - то единичный адрес
@@ -111,7 +113,7 @@ Module MEmails
                                 Optional ByRef dicVarsTable As Object = Nothing, Optional ByVal sUserIdOrRole As String = "", _
                                 Optional ByRef iAccountID_out As Integer = 0, Optional ByRef iTemplateID_out As Integer = 0) As String
 
-        On Error Resume Next
+        On Error GoTo ErrParseSend
 
         Dim i As Integer, dtRecepients As DataTable, dtEmailInfo As DataTable, UUb As Integer, UU As Integer
         Dim iAccountID, iTemplateID, iAffected, iSmtpPort, iSentCount As Integer
@@ -207,6 +209,7 @@ Module MEmails
                         If Not FileExists(sAttachement) Then
                             sRowId = "ОШИБКА: Файл вложения " & sAttachement & " не найден."
                             sAttachement = ""
+                            GoTo Embed929282
                         End If
                     End If
                 End If
@@ -257,6 +260,10 @@ Module MEmails
                         End If
 
                         sAttachmentNow = ProcesssAttachment(sAttachement, dtRecepients, i)
+                        If sAttachmentNow Like "ОШИБКА*" Then
+                            sBodyNow = sBodyNow & " " & vbCr & sAttachmentNow
+                            sAttachmentNow = ""
+                        End If
 
                         If sEmailFrom = "" Then
                             sEmailFrom = MyGetSetting("From", "", "Settings")
@@ -355,7 +362,13 @@ Module MEmails
                 sEmailTo = RemoveQuotes(sEmailTo)
                 System.Diagnostics.Debug.Assert(True)
                 sResult = SendEmail(sEmailTo, sEmailFrom, sEmailFrom, sSubject, sMessage, sAttachement, sSmtpServer, sSmtpServerLogin, sSmtpServerPassword, iSmtpPort, sSmtpServerSSL)
+                If BeforeSubstr(sResult, "|") = "1" Then
+                    sEmailSentTo = sEmailSentTo & IIf(sEmailSentTo > "", ", ", "") & sEmailTo
+                ElseIf sResult Like "ОШИБКА*" Then
+                    sRowId = sResult
+                End If
             Next i
+            If sRowId > "" Then sResult = sRowId
         End If
 
         If sUpdateAfterSendSql > "" Then
@@ -364,12 +377,16 @@ Module MEmails
             ExecSqlQuery(sUpdateAfterSendSql, , , iAffected)
         End If
 
-        sEmailSentTo_out = sEmailTo
+        sEmailSentTo_out = sEmailSentTo
         Return sResult ' При отправке success возвращаем 1
 
 Embed929282:
         sEmailSentTo_out = sEmailTo
         Return sRowId
+
+ErrParseSend:
+        sEmailSentTo_out = sEmailSentTo
+        Return "ОШИБКА: " & Err.Description
 
     End Function ' Function ParseEmailInfoAndSend() As String
 
@@ -572,9 +589,9 @@ Embed929282:
 
         If IsShortFileName(sAttachmentNow) Then
             ' Если имя краткое, то приписываем папку документов, а если там файла нет - папку шаблонов
-            sAttachmentNow = BuildPath(sDocumentsFolder, sAttachmentNow)
-            bFileExists = FileExists(sAttachmentNow)
+            bFileExists = FileExists(BuildPath(sDocumentsFolder, sAttachmentNow))
             If bFileExists Then
+                sAttachmentNow = BuildPath(sDocumentsFolder, sAttachmentNow)
                 System.Diagnostics.Debug.Assert(True)
             Else
                 System.Diagnostics.Debug.Assert(True)
