@@ -112,7 +112,7 @@ Public Module MFiles
                         If UCase(sFunction_Name) = "SENDEMAIL" Then
                             DivideProcedureAndParams(sNewCommand, sProcedureName, sProcedureParams)
                             If ContainsBookmarksInAngles(sProcedureParams, "<", ">", False, True) Then
-                                sProcedureParams = ReplaceSomethingInAngles(sProcedureParams, dtAngles, CInt(sFunction_Name), "", "?", True, True, True)
+                                sProcedureParams = ReplaceSomethingInAngles(sProcedureParams, dtAngles, 0, "", "?", True, True, True)
                             End If
                             ParseEmailInfoAndSend(sProcedureParams, Nothing, "", "", Nothing, "", 0, 0)
                             Return Nothing
@@ -120,7 +120,7 @@ Public Module MFiles
                         If UCase(sFunction_Name) = "SENDSMS" Then
                             DivideProcedureAndParams(sNewCommand, sProcedureName, sProcedureParams)
                             If ContainsBookmarksInAngles(sProcedureParams, "<", ">", False, True) Then
-                                sProcedureParams = ReplaceSomethingInAngles(sProcedureParams, dtAngles, CInt(sFunction_Name), "", "?", True, True, True)
+                                sProcedureParams = ReplaceSomethingInAngles(sProcedureParams, dtAngles, 0, "", "?", True, True, True)
                             End If
                             ParseSmsInfoAndSend(sProcedureParams, Nothing, "", Nothing)
                             Return Nothing
@@ -168,7 +168,7 @@ Public Module MFiles
     ''' built in sParamsTranslated_out. Bookmarks and bracketed constants in the parameters are
     ''' resolved.
     ''' </summary>
-    Public Function TranslateCommandLineParams(ByVal sCommandLine As String, ByVal sParamsTranslated_out As String, _
+    Public Function TranslateCommandLineParams(ByVal sCommandLine As String, ByRef sParamsTranslated_out As String, _
                                                Optional ByVal sCurDbTable As String = "") As String
 
         On Error Resume Next
@@ -282,6 +282,7 @@ Public Module MFiles
         sLine = Replace(sLine, "' + '", "")
         sLine = Replace(sLine, """ & """, "")
         sLine = Replace(sLine, """ + """, "")
+        If iPos > 0 And InStr(1, sLine, sSeparator) > 0 Then iPos = InStr(1, sLine, sSeparator)
 
         If iPos > 0 Then
             sParams = Mid(sLine, iPos)
