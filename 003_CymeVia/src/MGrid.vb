@@ -24,8 +24,8 @@ Module MGrid
         'Return value should not be nothing
         sDbTable_out = ""
         sActiveFormName_out = ""
-        sDbTable = CStr(HttpContext.Current.Session("DbTable"))
-        sDbTable = CStr(HttpContext.Current.Session("Active"))
+        If sDbTable = "" Then sDbTable = CStr(HttpContext.Current.Session("DbTable"))
+        sActiveFormName = CStr(HttpContext.Current.Session("Active"))
         sMainTabs = CStr(HttpContext.Current.Session("MainTabs"))
         sTabs = CDb.GetSubTables(CStr(HttpContext.Current.Session("UserIdOrRole")), sDbTable)
         sUserIdOrRole = CStr(HttpContext.Current.Session("UserIdOrRole"))
