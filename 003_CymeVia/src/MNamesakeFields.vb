@@ -10,7 +10,7 @@ Imports System.Web
 Public Module MNamesakeFields
 
 	Public Function FillNamesakeFieldsInForm(ByRef dsTo As DataSet, ByVal sChoosenField As String, ByVal sChoosenValue As String, ByRef iFilledCount_out As Integer) As DataSet
-		On Error Resume Next
+		On Error GoTo 0
 		iFilledCount_out = 0
 		If sChoosenField = "" Then Return dsTo
 		Dim sarrValue() As String
