@@ -57,8 +57,8 @@ Public Module MPermissions
 	End Function
 
 	Public Function UpdatePermissions(ByVal sUserIdOrRole As String, ByVal sUserName As String, ByVal sFieldsPermissions As String, ByVal sRecordsPermissions As String) As String
-		On Error Resume Next
-		Dim iUserID, iWriteToSetting As Integer
+		On Error GoTo ErrHandler
+		Dim iUserID, iWriteToSetting, iAffected As Integer
 		Dim sSetting As String
 
 		If sUserIdOrRole = "0" Then Return "ОШИБКА: Данную операцию может выполнять только администратор."
@@ -68,10 +68,14 @@ Public Module MPermissions
 
 		iWriteToSetting = iUserID
 		sSetting = CStr(iWriteToSetting) & ".FieldsPermissions"
-		CDb.WriteDbSetting(sSetting, sFieldsPermissions, "", 0)
+		CDb.WriteDbSetting(sSetting, sFieldsPermissions, "", iAffected)
+		If iAffected = 0 And sFieldsPermissions > "" Then Return "ОШИБКА: Настройки не сохранены."
 		sSetting = CStr(iWriteToSetting) & ".RecordsPermissions"
-		CDb.WriteDbSetting(sSetting, sRecordsPermissions, "", 0)
+		CDb.WriteDbSetting(sSetting, sRecordsPermissions, "", iAffected)
+		If iAffected = 0 And sRecordsPermissions > "" Then Return "ОШИБКА: Настройки не сохранены."
 		Return "Настройки успешно сохранены"
+ErrHandler:
+		Return "ОШИБКА: " & Err.Description
 	End Function
 
 	Public Sub ApplyFieldsPermissions(ByVal dtResult As DataTable, ByVal sUserIdOrRole As String, ByVal sDbTable As String, Optional ByVal sBaseDbTable As String = "")
@@ -155,7 +159,11 @@ Public Module MPermissions
 							sPermission = sarrSetting(3)
 							sValue = sarrSetting(4)
 							If sValue = "NO" Then
-								sCriteriaAddFromPerm &= IIf(sCriteriaAddFromPerm > "", " AND ", "") & "NOT " & MDatasets.GetOneExpForWhere("", sField, sOp, sPermission, "", sDbTable, True, False, "", False, False)
+								If sField = "" And sOp = "" And sPermission = "" Then
+									sCriteriaAddFromPerm &= IIf(sCriteriaAddFromPerm > "", " AND ", "") & "0 = 1"
+								Else
+									sCriteriaAddFromPerm &= IIf(sCriteriaAddFromPerm > "", " AND ", "") & "NOT " & MDatasets.GetOneExpForWhere("", sField, sOp, sPermission, "", sDbTable, True, False, "", False, False)
+								End If
 							End If
 						End If
 					Next
@@ -222,6 +230,20 @@ Public Module MPermissions
 					sOp = sarrSetting(2)
 					sToValue = sarrSetting(3)
 					sPermission = sarrSetting(4)
+					If PS.MStrings.IsInAngles(sToValue, "<", ">", False) Then
+						ToValue = PS.MStrings.RemoveAngles(sToValue, "<", ">")
+						sConstValue = PS.MDb.GetGlobalConstantBySession(ToValue, "", bTemp, "", "", Nothing, Nothing)
+						If bTemp Then
+							sToValue = sConstValue
+						End If
+					ElseIf MSql.ContainsBookmarksInAngles(sToValue, "<", ">", False, True) Then
+						sConstValue = PS.MDb.GetGlobalConstantBySession("CurrentUser", "", bTemp, "", sToType, Nothing, Nothing)
+						If bTemp Then sToValue = Replace(sToValue, "<CurrentUser>", MDatasets.Surround(sConstValue, sToType, "NULL", True, True, "'", "", False))
+					End If
+					If sField = "" And sOp = "" And sToValue = "" And sPermission = "NO" Then
+						sRecordPermission_out = sPermission
+						Return False
+					End If
 					If MDatasets.RecordMeetParams(dtResult, sField, sOp, sToValue, "", True, iRow) Then
 						sRecordPermission_out = sPermission
 						If sPermission = "RO" Then
