@@ -458,9 +458,9 @@ Cont:
 
     Public Function GetReplaceWith(dtA As DataTable, iRow As Integer, sBookmark As String, Optional bConsiderOnlyCurrentTab As Boolean = False, _
                                    Optional bSurround As Boolean = False, Optional sOperation As String = "", Optional sLeftBracket As String = "<", _
-                                   Optional sRightBracket As String = ">", Optional bFound_out As Boolean = False, _
+                                   Optional sRightBracket As String = ">", Optional ByRef bFound_out As Boolean = False, _
                                    Optional sExp As String = "", Optional sLeft As String = "", Optional sRight As String = "", _
-                                   Optional sFieldType_out As String = "", Optional bRemoveNumberFormat As Boolean = False, Optional sReplaceNotFoundWith As String = "NULL") As String
+                                   Optional ByRef sFieldType_out As String = "", Optional bRemoveNumberFormat As Boolean = False, Optional sReplaceNotFoundWith As String = "NULL") As String
         On Error Resume Next
 
         bFound_out = False
@@ -623,7 +623,7 @@ Cont:
     End Function
 
     Public Function DoSurroundOrNot(sReplaceWhat As String, sReplaceWith As String, sExpression As String, _
-                                    sLeft As String, sRight As String, sTable As String, sField As String,
+                                    ByRef sLeft As String, sRight As String, sTable As String, sField As String,
                                     sFieldType As String, sSurround As String, Optional sCalledFrom As String = "", _
                                     Optional ByVal sSurrChar As String = "'", Optional sOperation As String = "") As String
         On Error Resume Next
@@ -1502,7 +1502,7 @@ L0:
     ''' <summary>
     ''' Определить тип поля по его местопложению на выбранном Keyword (this bookmark)
     ''' </summary>
-    Public Function GetFieldTypeByBookmarkPositionInSql(sSql As String, sBookmark As String, Optional ByVal sField_out As String = "") As String
+    Public Function GetFieldTypeByBookmarkPositionInSql(sSql As String, sBookmark As String, Optional ByRef sField_out As String = "") As String
         On Error Resume Next
         sField_out = ""
         If sSql = "" Or sBookmark = "" Then
@@ -1547,7 +1547,7 @@ L0:
             obj = ParseInsertIntoAndGetDictionary(sQuery)
             j = obj.Count
             arrQuery = obj.Keys
-            For i = 0 To j
+            For i = 0 To j - 1
                 ssFld = arrQuery(i)
                 ssFld_1 = obj(ssFld)
 
