@@ -102,7 +102,7 @@ Public Module MRtf
         Dim bTableFieldFooters As Boolean = GetDicItem(dicSettings, sUserIdOrRole & "." & sDbTable & ".ExportToRtf.TableFieldFooters", "0")
         Dim bEachRecord As Boolean = GetDicItem(dicSettings, sUserIdOrRole & "." & sDbTable & ".ExportToRtf.EachRecord", "0")
         Dim sSaveFileNameInField As String = GetDicItem(dicSettings, sUserIdOrRole & "." & sDbTable & ".ExportToRtf.SaveFileNameInField", "")
-        Dim sInTable As String = CDb.ReadDbSetting(CDb.UserIdentifier() & "." & sDbTable & ".ExportToRtf.InTable", "", Nothing, Nothing, True, False, False)
+        Dim sInTable As String = CDb.ReadDbSetting(sUserIdOrRole & "." & sDbTable & ".ExportToRtf.InTable", "", Nothing, Nothing, True, False, False)
         Dim bAllRecords As Boolean = GetDicItem(dicSettings, sUserIdOrRole & "." & sDbTable & ".ExportToRtf.AllRecords", "0")
         Dim sSubTables As String = CDb.GetSubTables(sUserIdOrRole, sDbTable)
         Dim asSubTables() As String = Split(sSubTables, "~")
@@ -187,7 +187,7 @@ Public Module MRtf
 
             Dim asIDList() As String = Split(sIDList, "~")
 
-            For i = 0 To UBound(asIDList)
+            For i = 0 To If(sIDList > "", UBound(asIDList), -1)
                 Dim sID As String = asIDList(i)
 
                 sFilter = "ID = " & sID
