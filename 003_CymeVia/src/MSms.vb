@@ -183,6 +183,7 @@ Module MSms
                    vbExclamation, "Отправка сообщения SMS")
         End If
         sSmsTo = CorrectPhoneForSms(sSmsTo)
+        If sSmsTo = "" Then Exit Function
 
         'Проверяем наличие текста сообщения.
         If sMessage = "" Then
@@ -283,6 +284,10 @@ ErrHandler:
         Dim sSendedMessage As String, sNow As String, sMessage2 As String
 
         sSmsPhone = CorrectPhoneForSms(sSmsPhone)
+        If sSmsPhone = "" Then
+            SendSmsByHttpGet = ""
+            Exit Function
+        End If
 
         If bWriteInLog Then
             sNow = AbsDateTimeFormat(Now, "", True, False, True, False)
@@ -539,7 +544,7 @@ ErrHandler:
         sXml = sXml & "</authentification>" & vbCrLf
         sXml = sXml & "<message>" & vbCrLf
         sXml = sXml & "<sender>" & sender & "</sender>" & vbCrLf
-        sXml = sXml & "<text>" & text & "</text>" & vbCrLf
+        sXml = sXml & "<text>" & System.Security.SecurityElement.Escape(text) & "</text>" & vbCrLf
         sXml = sXml & "<type></type>"
         sXml = sXml & "<asender></asender>"
         sXml = sXml & "</message>" & vbCrLf
@@ -548,7 +553,7 @@ ErrHandler:
         sXml = sXml & "</numbers>" & vbCrLf
         sXml = sXml & "</SMS>"
 
-        Call dom.send("XML=" & sXml)
+        Call dom.send("XML=" & System.Uri.EscapeDataString(sXml))
 
         sRes = dom.responseText
 
@@ -629,13 +634,13 @@ ErrHandler:
             'Task #####: 22.01.17  15:12  Приводим к одному виду все случаи, когда для отправки указано 2 номера телефона
             Debug.Assert(Microsoft.VisualBasic.Day(Now) = 29)
             If ContainsAny(sInfo, True, ";", ",") Then
-                If sInfo Like "*;*" Then
+                If InStr(sInfo, ";") > 0 And (InStr(sInfo, ",") = 0 Or InStr(sInfo, ";") < InStr(sInfo, ",")) Then
                     sDelim = ";"
                 ElseIf sInfo Like "*,*" Then
                     sDelim = ","
                 End If
 
-                Params = Split(sInfo, sDelim)
+                Params = Split(sInfo, sDelim, 2)
                 sSmsTo = RemoveQuotation(Trim(Params(0)))
                 sMessage = RemoveQuotation(Trim(Params(1)))
 
@@ -738,6 +743,7 @@ ErrHandler:
 
                 If Not IsPhoneNumber(sSmsTo_out) Then
                     sError = "Выражение " & sSql & " не вернуло правильный номер телефона для отправки SMS!"
+                    MsgBox(sError, vbExclamation, "Отправка SMS")
                 End If
             End If
 
