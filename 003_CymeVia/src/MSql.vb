@@ -50,11 +50,13 @@ Public Module MSql
                         sPart1 = Left(sSql, iPos - 1)
                         sSql = Mid(sSql, iPos)
                         iClose = InStr(1, sSql, sOpenT)
+                        If iClose > 0 Then sSql = Left(sSql, iClose - 1)
                     Else
                         If sOpenT = "'" Then
                             sPart1 = Left(sSql, iPos - 1)
                             sSql = Mid(sSql, iPos)
                             iClose = InStr(1, sSql, sOpenT)
+                            If iClose > 0 Then sSql = Left(sSql, iClose - 1)
                         Else
                             sPart1 = Left(sSql, iPos - 1)
                             sSql = Mid(sSql, iPos)
@@ -149,6 +151,7 @@ Public Module MSql
         ':::EXAMPLES:	1.- Select ColA from tblA
         ':::			2.- Select tblA.ColA from tblA
         ':::			3.- Select Col1, (Select ColB from tblB) as ColC from tblA
+        If sTableOfField = "" Then
         iPos = 0
         Do
             iPos = InStr(iPos + 1, sSql, sField, vbTextCompare)
@@ -198,6 +201,7 @@ Public Module MSql
                 Exit Do
             End If
         Loop
+        End If
 
         If sTableOfField = "" Then 'Ie. Customer: Select Customer from ProductsCust AS D ORDER BY Customer
             If Likes(sSql, "* AS " & sField & "[!0-9A-zА-я]*", False) Then
@@ -389,7 +393,7 @@ Public Module MSql
                     k = k + 1
                     ReDim Preserve vTables(k)
                     vTables(k) = sTable
-                    If AfterAndBeforeSubstr(sLastTail, sTable & " ", " ", True, False, False, True, 1, "") Like "[a-z]" Then 'Alias
+                    If AfterAndBeforeSubstr(sLastTail, sTable & " ", " ", True, False, False, True, 1, "") Like "[A-zА-я]*" And Not IsReservedWord(AfterAndBeforeSubstr(sLastTail, sTable & " ", " ", True, False, False, True, 1, ""), False) Then 'Alias
                         vTables(k) = vTables(k) & " " & AfterAndBeforeSubstr(sLastTail, sTable & " ", " ", True, False, False, True, 1, "")
                     End If
                 End If
@@ -779,7 +783,7 @@ Public Module MSql
                         sPart1 = Trim(BeforeSubstr(sWhereStatement, "=", False, 1, True, True, False, 0))
                         sRight = Trim(AfterSubstr(sWhereStatement, "=", False, 1, False, False, 1, 0))
                         If sSqlWork Like "*.*" Then
-                            iPos = InStrRev(sSqlWork, ".")
+                            iPos = InStr(1, sSqlWork, ".")
                             sAliasTable = GetEndingWord(BeforeSubstr(sSqlWork, ".", False, 1, True, True, False, 0), "", "", "")
                             If Not IsDbTable(sAliasTable) Then
                                 sAliasTable = GetTableOfAlias(sSqlWork, sAliasTable)
@@ -1121,7 +1125,7 @@ Public Module MSql
         If bIncludeFigureBrackets Then
             If Not ContainsBookmarksInAngles And sInFigureBracketsCheck = "" Then
                 sInFigureBracketsCheck = "1"
-                If ContainsBookmarksInAngles(sExpression, "{", "}", False, True) Then
+                If ContainsBookmarksInAngles(sExpression, "{", "}", bIgnoreGlobalConstants, True) Then
                     ContainsBookmarksInAngles = True
                 End If
                 sInFigureBracketsCheck = ""
