@@ -19,17 +19,23 @@ Public Module MSqlServer
     Public Function GetAllMsSqlConnectionStrings(ByVal sMsSqlServer As String, ByVal sMsSqlDb As String,
         ByVal sMsSqlLogin As String, ByVal sMsSqlPassword As String, ByVal bExpressEdition As Boolean) As String()
         Dim asRes(2) As String
-        ' Values are inserted as given without quoting, so a value containing ";" ends early and
-        ' the rest is read as further keywords.
+        ' Server and database names are inserted as given without quoting, so such a value
+        ' containing ";" ends early and the rest is read as further keywords. Login and password
+        ' are quoted when they contain ";".
         asRes(0) = "Provider=SQLNCLI.1;Persist Security Info=False;Server=" & sMsSqlServer & _
-                    IIf(bExpressEdition, "\SQLEXPRESS", "") & ";User ID=" & sMsSqlLogin & ";Password=" & sMsSqlPassword & _
+                    IIf(bExpressEdition, "\SQLEXPRESS", "") & ";User ID=" & QuoteConnectionValue(sMsSqlLogin) & ";Password=" & QuoteConnectionValue(sMsSqlPassword) & _
                     ";Initial Catalog=" & sMsSqlDb & ";"
         asRes(1) = "Provider=SQLOLEDB.1;Persist Security Info=False;Data Source=" & sMsSqlServer & _
-                    IIf(bExpressEdition, "\SQLEXPRESS", "") & ";User ID=" & sMsSqlLogin & ";Password=" & sMsSqlPassword & _
+                    IIf(bExpressEdition, "\SQLEXPRESS", "") & ";User ID=" & QuoteConnectionValue(sMsSqlLogin) & ";Password=" & QuoteConnectionValue(sMsSqlPassword) & _
                     ";Initial Catalog=" & sMsSqlDb & ";"
         asRes(2) = "Provider=SQLOLEDB.1;Integrated Security=SSPI;Persist Security Info=False;" & _
                    "Data Source=" & sMsSqlServer & IIf(bExpressEdition, "\SQLEXPRESS", "") & ";Initial Catalog=" & sMsSqlDb & ";"
         Return asRes
+    End Function
+
+    Private Function QuoteConnectionValue(ByVal sValue As String) As String
+        If InStr(sValue, ";") = 0 Then Return sValue
+        Return """" & Replace(sValue, """", """""") & """"
     End Function
 
     ''' <summary>
@@ -220,13 +226,13 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                 sNewSql = MSql.ReplaceAsteriskForFieldsEnum(sNewSql, True)
             End If
             ' SQL Server rejects ORDER BY in a view body unless TOP or OFFSET is present, so the
-            ' last top-level ORDER BY of a CREATE VIEW is cut off. Parenthesised content is
+            ' last top-level ORDER BY of a CREATE VIEW without a top-level TOP is cut off. Parenthesised content is
             ' blanked first so an ORDER BY inside a subquery is not taken. The position found in s
             ' is applied to sNewSql, which relies on the blanking keeping the length.
             If UCase(sNewSql) Like "CREATE VIEW * FROM * ORDER BY *" Then
                 s = IxbeVex.MSql.ReplaceContentInParenthesesWithChars(sNewSql, True, " ")
                 j = InStrRev(s, " ORDER BY ", , vbTextCompare)
-                If j > 0 Then sNewSql = Trim(Left(sNewSql, j - 1))
+                If j > 0 And Not UCase(Left(s, j)) Like "* TOP *" Then sNewSql = Trim(Left(sNewSql, j - 1))
             End If
         End If
 
@@ -453,7 +459,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                     ' "ISNULL(" is 7 characters. It is cut from the end of sTempl and emitted
                     ' again inside CONVERT(VARCHAR, ...). The first ")" after the word is doubled
                     ' to close the new CONVERT.
-                    sExp_Clean = Left(sTempl, Len(sTempl) - 7) & "CONVERT(VARCHAR, ISNULL(" & sWord & Replace(Mid(sExp_Clean, iStart + 4), ")", "))", 1, 1)
+                    sExp_Clean = Left(sTempl, Len(sTempl) - 7) & "CONVERT(VARCHAR, ISNULL(" & sWord & Replace(Mid(sExp_Clean, iStart + 1 + Len(sWord) - InStr(sWord, "Xxxx")), ")", "))", 1, 1)
                 Else
                     If Not IxbeVex.MStrings.Contains(sTempl, "CONVERT", False, 0) Then
                         sExp_Clean = Replace(sExp_Clean, sWord, "CONVERT(VARCHAR, " & sWord & ")")
@@ -486,7 +492,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                 sTempl = IxbeVex.MStrings.BeforeSubstr(sExp_Clean, sWord, True, 1, True, True, False, 0)
 
                 If IxbeVex.MStrings.EndsWith(sTempl, "ISNULL(", False) Then
-                    sExp_Clean = Left(sTempl, Len(sTempl) - 7) & "CONVERT(VARCHAR, ISNULL(" & sWord & Replace(Mid(sExp_Clean, iStart + 4), ")", "))", 1, 1)
+                    sExp_Clean = Left(sTempl, Len(sTempl) - 7) & "CONVERT(VARCHAR, ISNULL(" & sWord & Replace(Mid(sExp_Clean, iStart + 1 + Len(sWord) - InStr(sWord, "Xxxx")), ")", "))", 1, 1)
                 Else
                     If Not IxbeVex.MStrings.Contains(sTempl, "CONVERT", False, 0) Then
                         sExp_Clean = Replace(sExp_Clean, sWord, "CONVERT(VARCHAR, " & sWord & ")")
@@ -554,7 +560,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                             sSQL_clean = Left(sSQL_clean, Len(sSQL_clean) - 1) & ", 4000)"
                             MidToSubstring = sTempl & "SUBSTRING" & sSQL_clean & Mid(MidToSubstring, iEnd + 1)
                         Else
-                            MidToSubstring = Left(MidToSubstring, iStart) & "SUBSTRING" & sSQL_clean & Mid(MidToSubstring, iEnd + 1)
+                            MidToSubstring = sTempl & "SUBSTRING" & sSQL_clean & Mid(MidToSubstring, iEnd + 1)
                         End If
                     End If
                 Else
@@ -778,7 +784,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                     Debug.Assert(IxbeVex.MStrings.OpenCloseParenthesisEqual(sParams, 0, 0, False, "", True))
                     sSqlExpressionWithoutParam1 = IxbeVex.MSql.ReplaceContentInParenthesesWithChars(sParams, True, " ")
                     Debug.Assert(IxbeVex.MStrings.OpenCloseParenthesisEqual(sSqlExpressionWithoutParam1, 0, 0, False, "", True))
-                    sSqlExpressionWithoutParam1 = IxbeVex.MSql.ReplaceContentInQuotesWithSpaces(sParams, True)
+                    sSqlExpressionWithoutParam1 = IxbeVex.MSql.ReplaceContentInQuotesWithSpaces(sSqlExpressionWithoutParam1, True)
                     ' Only commas outside string literals are counted. Exactly two means
                     ' condition, true value and false value; any other count leaves this IIF
                     ' unchanged.
@@ -1023,7 +1029,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                         sParam1 = IxbeVex.MStrings.RemoveQuotes(sParam1, False, False)
                         sWrongExpression = Mid(sWrongExpression, iLastChar)
 
-                        sSql_end = sTempl & sFunction & "(" & sParam1 & ", " & sParam2 & ", " & sParam3 & sWrongExpression
+                        sSql_end = sTempl & sFunction & "(" & sParam1 & ", " & sParam2 & IIf(sParam3 > "", ", " & sParam3, "") & sWrongExpression
                     End If
                 Else
                     Exit Do
@@ -1266,17 +1272,17 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                                 'UPDATE Комментарий SET НовоеПоле = (ISNULL(Заказ)=-1)
                                 Debug.Assert(sValue2 = "")
                                 sValue2 = Trim(IxbeVex.MStrings.AfterSubstr(sRight, ")", False, 1, False, False, 1, 0))
-                                sValue2 = IxbeVex.MStrings.RemoveStartSubstr(sValue2, "=", False, False)
-                                sValue2 = IxbeVex.MWords.GetStartingFieldInExp(sValue2, False)
+                                sValue2 = Trim(IxbeVex.MStrings.RemoveStartSubstr(sValue2, "=", False, False))
+                                If sValue2 Like "-1" Or sValue2 Like "-1[!0-9.]*" Then sValue2 = "-1" Else sValue2 = IxbeVex.MWords.GetStartingFieldInExp(sValue2, False)
                                 sSql_iif_Statement = Trim(IxbeVex.MStrings.AfterSubstr(sRight, "=", False, 1, False, False, 1, 0))
                                 sSql_iif_Statement = IxbeVex.MStrings.RemoveStartSubstr(sSql_iif_Statement, sValue2, False, False)
-                                ' Boolean literals are mapped for T-SQL: TRUE to 1, FALSE to 0.
-                                If UCase(sValue2) = "TRUE" Then
+                                ' Boolean literals are mapped for T-SQL: TRUE and -1 to 1, FALSE to 0.
+                                If UCase(sValue2) = "TRUE" Or sValue2 = "-1" Then
                                     sValue2 = "1"
                                 ElseIf UCase(sValue2) = "FALSE" Then
                                     sValue2 = "0"
                                 End If
-                                sIsNullExp = "ISNULL(" & sValue1 & ", " & sValue2 & ") = " & sValue2
+                                sIsNullExp = "CASE WHEN " & sValue1 & " IS NULL THEN 1 ELSE 0 END = " & sValue2
                                 sSql_end = sPrev & sIsNullExp & sSql_iif_Statement
                             Else
                                 sField = Trim(IxbeVex.MWords.GetStartingFieldInExp(sSql_iif_Statement, False))
@@ -1528,6 +1534,7 @@ Start:
         ' sides is not matched.
         iPos = InStr(iPos + 1, sSqlOrExp_end, " & ")
         If iPos > 0 Then
+            bIsReplacingExp = False
             sExp = Trim(Left(sSqlOrExp_end, iPos - 1)) : sLast = Trim(Mid(sSqlOrExp_end, iPos + 3))
             ' A dbo.FORMAT(...) result is already text, so it is left without a cast.
             If IxbeVex.MStrings.EndsWith(sExp, "dbo.FORMAT" & IxbeVex.MSql.GetEndingExp(sExp, True), False) Then
@@ -2021,7 +2028,7 @@ Start:
                             ' the inserted text so the next search starts after it.
                             sTempl = " + CONVERT(VARCHAR, " & sNumber & ")"
                             sExp = sBefore & sTempl & IxbeVex.MStrings.RemoveStartSubstr(sLast, sNumber, False, False)
-                            sExpConstsAsX = sBefore & sTempl & Trim(Mid(sExpConstsAsX, iPos + 1))
+                            sExpConstsAsX = sBefore & sTempl & IxbeVex.MStrings.RemoveStartSubstr(Trim(Mid(sExpConstsAsX, iPos + 1)), sNumber, False, False)
                             iPos = iPos + Len(sTempl) - 1
                         Else
                             Debug.Assert(True)
@@ -2063,7 +2070,7 @@ Start:
                             sStartingNumber = IxbeVex.MWords.GetStartingNumber(sLast, False)
                             sTempl = " + CONVERT(VARCHAR, " & sStartingNumber & ")"
                             sExp = sBefore & sTempl & IxbeVex.MStrings.RemoveStartSubstr(sLast, sStartingNumber, False, False)
-                            sExpConstsAsX = sBefore & sTempl & Trim(Mid(sExpConstsAsX, iPos + 1))
+                            sExpConstsAsX = sBefore & sTempl & IxbeVex.MStrings.RemoveStartSubstr(Trim(Mid(sExpConstsAsX, iPos + 1)), sStartingNumber, False, False)
                             iPos = iPos + Len(sTempl) - 1
                         End If
                     Else
