@@ -163,8 +163,8 @@ L0:
                                        ByVal sDbTable As String,
                                        ByVal sTargetUsers As String) As String
         ' Copies sUserFrom's toolbar for sDbTable to each name in the "|"-separated sTargetUsers.
-        ' Returns "1" when the source user resolves to a non-zero id and the list is non-empty,
-        ' otherwise "".
+        ' Returns "1" when the source user resolves to a non-zero id, the list is non-empty and
+        ' every save succeeds, the first save's error text when one fails, otherwise "".
         Dim a() As String
         Dim sMsg As String = ""
         Dim sToolbar As String
@@ -184,9 +184,10 @@ L0:
                 ' Names that resolve to id 0 are skipped without a message.
                 If iTo <> 0 Then
                     Dim dtToolbar As DataTable = Nothing
-                    ' The empty table makes UpdateToolbar save the string. Its result is not
-                    ' checked, so "1" means the loop ran, not that every save succeeded.
-                    UpdateToolbar(iTo, sDbTable, dtToolbar, sToolbar)
+                    ' The empty table makes UpdateToolbar save the string. A result other than
+                    ' "1" is returned at once.
+                    Dim sResult As String = UpdateToolbar(iTo, sDbTable, dtToolbar, sToolbar)
+                    If sResult <> "1" Then Return sResult
                 End If
             Next
             sMsg = "1"
