@@ -351,7 +351,7 @@ l_Error:
                     sConditionSql = sSql
                 End If
 
-                sKeyValue = CStr(dr(sKeyName))
+                sKeyValue = If(IsDBNull(dr(sKeyName)), "", CStr(dr(sKeyName)))
                 If sKeyValue = "" Then
                     sSql = "SELECT MAX(" & sKeyName & ") FROM " & Brackets(sDbTable)
                     sKeyValue = CStr(ExecSqlQuery(sSql, Nothing, Nothing, 0, False, "", False, "", True, False, False, "", "", False))
@@ -419,7 +419,11 @@ l_Error:
                         sCheckSql = "SELECT TOP 1 1 FROM " & Brackets(sDbTable) & " WHERE " & sConditionSql
 
                         If sKeyName > "" And sKeyValue > "" Then
-                            sCheckSql &= " AND " & sKeyName & " = " & sKeyValue
+                            If dtA.Columns(sKeyName).DataType Is GetType(String) Then
+                                sCheckSql &= " AND " & sKeyName & " = '" & Replace(sKeyValue, "'", "''") & "'"
+                            Else
+                                sCheckSql &= " AND " & sKeyName & " = " & sKeyValue
+                            End If
                         End If
 
                         dt = MyOpenDataTable(sCheckSql)
@@ -475,7 +479,7 @@ l_Error:
 
             If LikesAny(sMessage, False, "CONDITIONSQL", "<CONDITIONSQL>") Then
                 sMsgBoxMessage &= vbCr & vbCr & "Условие" & IIf(CBoolPS(sResult), "", " НЕ") & " выполняется."
-                MsgBox(sMsgBoxMessage, MsgBoxStyle.Information, "Условие")
+                If Environment.UserInteractive Then MsgBox(sMsgBoxMessage, MsgBoxStyle.Information, "Условие")
             End If
 
         End If
@@ -580,9 +584,9 @@ l_Error:
                     sDbObjectName = "ProcedureName = " & Quotes(sProcedureName)
                     CDb.FillVariablesWithFieldValues("tblProcedures", sDbObjectName, "ProcedureType", sProcedureType, "ProcedureCode", sProcedureCode)
 
-                    Call ExecuteTrigger(sWhen, sCommandType, sCondition, sMessage, sProcedureCode, dtA, iRow, iAffected_out, sEmailSent_out)
+                    sRowsAffected = ExecuteTrigger(sWhen, sCommandType, sCondition, sMessage, sProcedureCode, dtA, iRow, iAffected_out, sEmailSent_out, sDocumentByTemplateCreated_out)
 
-                    Return True
+                    Return sRowsAffected
                 Else
                     Debug.Assert(True)
                 End If
