@@ -71,22 +71,26 @@ Public Module MVBScript1
         
         Dim iPos As Integer
         
+        sExpression_out = ""
+        sTruePart_out = ""
+        sFalsePart_out = ""
+        
         sTrimedLine = Trim(sFullExpLine)
         
         ' Removes function name and first parenthesis
         sTrimedLine = AfterSubstr(sTrimedLine, "(", False, 1, False, False, 1, 0)
         sTrimedLine = Trim(RemoveEndSubstr(sTrimedLine, ")", False, True))
         
-        iTotalCommas = SubstringCount(sTrimedLine, ",", False, Nothing)
+        'Count commas that are not in quotes and not between parenthesis or apostrophes
+        sModifiedLine = sTrimedLine
+        sModifiedLine = ReplaceContentInDblQuotesWithChars(sModifiedLine, True, "X", False)
+        sModifiedLine = ReplaceContentInQuotesWithChars(sModifiedLine, True, "'", "X", False)
+        sModifiedLine = ReplaceContentInParenthesesWithChars(sModifiedLine, True, "X")
+        iTotalCommas = SubstringCount(sModifiedLine, ",", False, Nothing)
         
         ' Only the last two top-level commas split the parts, so commas inside the condition stay
         ' with it. For example, "f(x, y), 1, 2" gives "f(x, y)", "1" and "2".
         If iTotalCommas > 2 Then
-            'Count commas that are not in quotes and not between parenthesis or apostrophes
-            sModifiedLine = sTrimedLine
-            sModifiedLine = ReplaceContentInDblQuotesWithChars(sModifiedLine, True, "X", False)
-            sModifiedLine = ReplaceContentInQuotesWithChars(sModifiedLine, True, "'", "X", False)
-            sModifiedLine = ReplaceContentInParenthesesWithChars(sModifiedLine, True, "X")
         
             ' Comma positions found in the masked copy are used to cut sTrimedLine, so the masking
             ' must keep the text length unchanged.
@@ -99,8 +103,8 @@ Public Module MVBScript1
         
         ElseIf iTotalCommas = 2 Then
         
-            iLastCommaPos = InStrRev(sTrimedLine, ",")
-            iSecondLastCommaPos = InStrRev(Left(sTrimedLine, iLastCommaPos - 1), ",")
+            iLastCommaPos = InStrRev(sModifiedLine, ",")
+            iSecondLastCommaPos = InStrRev(Left(sModifiedLine, iLastCommaPos - 1), ",")
             
             sExpression_out = Trim(Left(sTrimedLine, iSecondLastCommaPos - 1))
             sTruePart_out = Trim(MyMid(sTrimedLine, iSecondLastCommaPos + 1, iLastCommaPos - 1, False))
@@ -108,11 +112,12 @@ Public Module MVBScript1
             
         ElseIf iTotalCommas = 1 Then
         
-            ' This Sub never resets its outputs. With one comma the false part keeps the caller's
-            ' value, and with no comma all three do.
-            iPos = InStr(sTrimedLine, ",")
+            ' The outputs are cleared at the start, so with one comma the false part is empty.
+            iPos = InStr(sModifiedLine, ",")
             sExpression_out = Trim(Left(sTrimedLine, iPos - 1))
             sTruePart_out = Trim(Mid(sTrimedLine, iPos + 1))
+        Else
+            sExpression_out = Trim(sTrimedLine)
         End If
         
         If IsInParenthesis(sTruePart_out, "(", ")", False, True) Then
@@ -156,6 +161,8 @@ Public Module MVBScript1
         Dim parts_dic As Object
         Dim vKey As String
         Dim vValue As String
+        Dim sMaskedLine As String
+        Dim lStart As Integer
         
         lPairsCount_out = 0
         
@@ -177,13 +184,18 @@ Public Module MVBScript1
         sLine = AfterSubstr(sLine, "(", False, 1, False, False, 1, 0)
         sLine = Trim(RemoveEndSubstr(sLine, ")", False, True))
         
-        parts_array = Split(sLine, ",")
-        ' Rounds half pairs to even, so 4 parts give 2 pairs, 3 parts give 2 (1.5) and 5 parts
-        ' give 2 (2.5).
-        lPairsCount_out = CInt((UBound(parts_array) + 1) / 2)
+        sMaskedLine = ReplaceContentInDblQuotesWithChars(sLine, True, "X", False)
+        sMaskedLine = ReplaceContentInQuotesWithChars(sMaskedLine, True, "'", "X", False)
+        sMaskedLine = ReplaceContentInParenthesesWithChars(sMaskedLine, True, "X")
+        parts_array = Split(sMaskedLine, ",")
+        lStart = 1
+        ' Counts whole pairs only, so 4 parts give 2 pairs, 3 parts give 1 and 5 parts
+        ' give 2.
+        lPairsCount_out = (UBound(parts_array) + 1) \ 2
         
         For lIndex = 0 To UBound(parts_array)
-            sCurrentPart = parts_array(lIndex)
+            sCurrentPart = Mid(sLine, lStart, Len(parts_array(lIndex)))
+            lStart = lStart + Len(parts_array(lIndex)) + 1
             ' Even indexes are conditions and odd indexes are values. A trailing condition with no
             ' value is never added.
             If IsEvenNumber(lIndex) Then
