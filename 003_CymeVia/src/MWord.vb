@@ -183,7 +183,7 @@ PROC_ERR:
 
         oBookmark.Select()
 
-        If sField_DataType = "LongVarBinary" Then
+        If sField_DataType = "Byte[]" Then
 
         Else
 
