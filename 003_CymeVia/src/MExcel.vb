@@ -255,7 +255,7 @@ L2:
 
         dtA = dsA.Tables(0)
         sFieldType = dtA.Columns(sField).DataType.Name
-        If sFieldType = "LongVarBinary" Then
+        If sFieldType = "Byte[]" Then
         Else
             If oValue Is Nothing Then
                 If sFieldType = "Boolean" Then
