@@ -27,10 +27,11 @@ Partial Public Module MVBScript
                               Optional ByVal bRemoveQuotesFromParts As Boolean = True, _
                               Optional ByVal bInsertNullIfEmptyIntoParts As Boolean = True _
                  ) As String
-        ' Errors are skipped and execution goes on, so an out part whose step fails keeps the
-        ' value it had on entry.
+        ' Errors are skipped and execution goes on. The out parts are cleared first, so a part
+        ' whose step fails is empty.
         On Error Resume Next
 
+        sCompareExp_out = "" : sTruePart_out = "" : sFalsePart_out = ""
         Dim sParams As String
         sParams = Trim(sFullExpLine)
 
@@ -38,9 +39,9 @@ Partial Public Module MVBScript
 
         Dim nParamsCount As Integer
         nParamsCount = MStrings.SubstringCount(sParams, ",")
-        ' More than two commas means some sit inside quotes or nested calls, so only the
-        ' top-level commas may split the parts.
-        If nParamsCount > 2 Then
+        ' Commas may sit inside quotes or nested calls, so only the top-level commas may split
+        ' the parts.
+        If nParamsCount > 0 Then
             'try to skip ',' in parenthesis or apostrophes
 
             Dim sTempParams As String, sTempComa_character As String = "X"
@@ -56,8 +57,8 @@ Partial Public Module MVBScript
             If nParamsCount = 1 Then
                 Dim nFirstComa As Integer
                 nFirstComa = InStrRev(sTempParams, ",", , vbBinaryCompare)
-                sTruePart_out = Trim(Left(sParams, nFirstComa - 1))
-                sFalsePart_out = Trim(Mid(sParams, nFirstComa + 1))
+                sCompareExp_out = Trim(Left(sParams, nFirstComa - 1))
+                sTruePart_out = Trim(Mid(sParams, nFirstComa + 1))
             ElseIf nParamsCount = 2 Then
                 ' For "a=1, f(1,2), 3" the top-level commas are at 4 and 12, giving compare
                 ' "a=1", true "f(1,2)" and false "3".
@@ -71,24 +72,6 @@ Partial Public Module MVBScript
                 sTruePart_out = Trim(MStrings.MyMid(sParams, nFirstComa + 1, nSecondComa - 1))
                 sFalsePart_out = Trim(Mid(sParams, nSecondComa + 1))
             End If
-
-        ElseIf nParamsCount = 2 Then
-            Dim nSecondComa As Integer, nFirstComa As Integer
-            nSecondComa = InStrRev(sParams, ",", , vbBinaryCompare)
-            nFirstComa = InStrRev(Left(sParams, nSecondComa - 1), ",", , vbBinaryCompare)
-
-            sCompareExp_out = Trim(Left(sParams, nFirstComa - 1))
-            sTruePart_out = Trim(MStrings.MyMid(sParams, nFirstComa + 1, nSecondComa - 1))
-            sFalsePart_out = Trim(Mid(sParams, nSecondComa + 1))
-
-        ElseIf nParamsCount = 1 Then
-            Dim nFirstComa As Integer
-            nFirstComa = InStr(sParams, ",", vbBinaryCompare)
-
-            ' Only one comma, so sFalsePart_out is not assigned here and keeps the caller's
-            ' value.
-            sCompareExp_out = Trim(Left(sParams, nFirstComa - 1))
-            sTruePart_out = Trim(Mid(sParams, nFirstComa + 1))
 
         End If
 
