@@ -567,7 +567,7 @@ WayOut1:
         Return sResult
     End Function
 
-    Public Function DoSurroundOrNot(ByVal sReplaceWhat As String, ByVal sReplaceWith As String, ByVal sExp As String, ByVal sLeft As String, ByVal sRight As String, ByVal sTable As String, ByVal sField As String, ByVal sFieldType As String, ByVal sSurround As String, Optional ByVal sCalledFrom As String = "") As String
+    Public Function DoSurroundOrNot(ByVal sReplaceWhat As String, ByVal sReplaceWith As String, ByVal sExp As String, ByRef sLeft As String, ByVal sRight As String, ByVal sTable As String, ByVal sField As String, ByVal sFieldType As String, ByVal sSurround As String, Optional ByVal sCalledFrom As String = "") As String
         Dim sSurroundRequired As String = "", sReplaceWithDelimited As String = ""
 
         On Error Resume Next
