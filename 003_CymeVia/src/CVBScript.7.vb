@@ -32,7 +32,7 @@ Partial Public Class CVBScript
     '''  General Syntax:
     '''  MsgBox(prompt[, buttons[, title]])
     ''' </summary>
-    Public Sub ParseMsgBoxParameters(sCode As String, sPrompt_out As String, lButtons_out As Integer, sTitle_out As String, Optional oGridOrForm As Object = Nothing, Optional dicVarsTable As Object = Nothing)
+    Public Sub ParseMsgBoxParameters(sCode As String, ByRef sPrompt_out As String, ByRef lButtons_out As Integer, ByRef sTitle_out As String, Optional oGridOrForm As Object = Nothing, Optional dicVarsTable As Object = Nothing)
         ' With On Error Resume Next, a failing helper skips only its own statement, and parsing
         ' carries on with whatever values were already set.
         On Error Resume Next
@@ -60,7 +60,7 @@ Partial Public Class CVBScript
         Dim sStr As String
 
         If ContainsBookmarksInAngles(sCode, "<", ">", False, True) Then
-            sCode = ReplaceSomethingInAngles(sCode, oGridOrForm, "VBScript", "", "?", True, True, True)
+            sValue = Trim(ReplaceSomethingInAngles(sCode, oGridOrForm, 0, "VBScript", "?", True, True, True))
         End If
 
         ' Mid(sValue, 8) skips the seven characters of "MsgBox(" and the closing bracket is cut
@@ -176,7 +176,7 @@ Partial Public Class CVBScript
             If sValue Like "*, vb[A-Z][A-Za-z]*" Then
                 lCommaPos = InStr(sValue, ", vb")
             ElseIf sValue Like "*,vb[A-Z][A-Za-z]*" Then
-                lCommaPos = InStr(sValue, ", vb")
+                lCommaPos = InStr(sValue, ",vb")
             End If
             If lCommaPos > 0 Then
                 sPrompt_out = Left(sValue, lCommaPos - 1)
@@ -218,8 +218,8 @@ Partial Public Class CVBScript
         End If
 
 
-        sBtns = ReplaceContentInQuotesWithChars(sValue, True, "'", "X", False)
         sBtns = ReplaceContentInQuotesWithChars(sValue, True, """", "X", False)
+        sBtns = ReplaceContentInQuotesWithChars(sBtns, True, "'", "X", False)
         lDelimiterCount = MStrings.SubstringCount(sBtns, ",", False, Nothing)
 
         Debug.Assert(lDelimiterCount <= 2)
@@ -251,8 +251,8 @@ Partial Public Class CVBScript
             End If
         End If
 
-        ' The buttons text ends as a number string; anything that is neither numeric nor a vb
-        ' constant becomes 0 through Val.
+        ' The buttons text ends as a number string; anything that is neither numeric, a vb
+        ' constant nor a variable becomes 0 through Val.
         If IsNumeric(sStr) Then
             sStr = Val(sStr)
         Else
@@ -260,7 +260,7 @@ Partial Public Class CVBScript
             If sStr Like "vb[A-Z][A-Za-z]*" Then
                 sStr = MXml.EvalVbConstant(sStr)
             End If
-            sStr = Val(sStr)
+            If Not DicItemExists(dicVarsTable, sStr) Then sStr = Val(sStr)
         End If
 
         ' Only a prompt that matches a variable name exactly is looked up; variables inside a
@@ -296,8 +296,8 @@ Partial Public Class CVBScript
         sPrompt_out = RemoveQuotes(sPrompt, False, True)
         sTitle_out = RemoveQuotes(sTitle, False, True)
 
-        ' sStr has already been through Val, so the buttons value is 0 when nothing numeric was
-        ' found.
+        ' sStr has been through Val or the variables table, so the buttons value is 0 when nothing
+        ' numeric was found.
         lButtons_out = Val(sStr)
     End Sub
 
@@ -336,7 +336,7 @@ Partial Public Class CVBScript
         ' Limitation, You can't place a text within InputBox button definitions.
 
         If ContainsBookmarksInAngles(sCode, "<", ">", False, True) Then
-            sCode = ReplaceSomethingInAngles(sCode, oGridOrForm, "VBScript", "", "?", True, True, True)
+            sValue = Trim(ReplaceSomethingInAngles(sCode, oGridOrForm, 0, "VBScript", "?", True, True, True))
         End If
 
         If StartsWith(sValue, "InputBox(", False) Then
@@ -385,8 +385,8 @@ Partial Public Class CVBScript
         End If
 
 
-        sBtns = ReplaceContentInQuotesWithChars(sValue, True, "'", "X", False)
         sBtns = ReplaceContentInQuotesWithChars(sValue, True, """", "X", False)
+        sBtns = ReplaceContentInQuotesWithChars(sBtns, True, "'", "X", False)
         lDelimiterCount = MStrings.SubstringCount(sBtns, ",", False, Nothing)
 
         Debug.Assert(lDelimiterCount <= 2)
