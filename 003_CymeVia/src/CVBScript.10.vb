@@ -70,7 +70,7 @@ Partial Public Class CVBScript
 		End If
 
 		If ContainsBookmarksInAngles(sString, "<", ">", False, True) Then
-			sString = ReplaceSomethingInAngles(sString, oGridOrForm, "VBScript", "", "no", True, True, True)
+			sString = ReplaceSomethingInAngles(sString, oGridOrForm, 0, "VBScript", "no", True, True, True)
 		End If
 
 		sString = FindAndReplaceVariablesWithValues(sString, dicVarsTable, "", False, Nothing)
@@ -343,7 +343,7 @@ Partial Public Class CVBScript
 
 
                     If ContainsBookmarksInAngles(sParam, "<", ">", False, False) Then
-                        sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, "VBScript", "", "", True, True, True)
+                        sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, 0, "VBScript", "", True, True, True)
                     End If
 
                     ' Keys are 1-based: key1 holds the first parameter.
@@ -409,7 +409,7 @@ Partial Public Class CVBScript
 			End If
 
 			If ContainsBookmarksInAngles(sParam, "<", ">", False, True) Then
-				sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, "VBScript", "", "", True, True, True)
+				sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, 0, "VBScript", "", True, True, True)
 				bReplaced = True
 			End If
 

@@ -175,7 +175,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     If DicArr.ContainsKey(sName) Then
                         If MStrings.IsInAngles(sResult, "<", ">", True) Then
                             If MStrings.LikesAny(sResult, True, "<*>.<*>", "<*>") Then
-                                vReplaced = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "", True, "0", True, True, True)
+                                vReplaced = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "0", True, True, True)
                                 If sExecuteResult > "" Then
                                     If TypeName(vReplaced) = "String" Then
                                         MVBScript.AssignValue(sName, vReplaced, DicArr, bIsSet, sExecuteResult)
@@ -184,7 +184,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                                 End If
                             End If
                             If sAssigned <> "0" Then
-                                s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "VBScript", "", "0", True, True, True)
+                                s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "0", True, True, True)
                                 sResult = s
                                 MVBScript.AssignValue(sName, sResult, DicArr, bIsSet, "")
                                 sAssigned = "0"
@@ -193,7 +193,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                             If MStrings.IsInQuotesOrInApostrophes(sResult, True) Then
                                 If MSql.ContainsBookmarksInAngles(sResult, "<", ">", False, True) Then
                                     sResult = MStrings.RemoveQuotes(sResult, False, False)
-                                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "VBScript", "", "0", True, True, True)
+                                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "0", True, True, True)
                                     sResult = s
                                     MVBScript.AssignValue(sName, sResult, DicArr, bIsSet, "")
                                     sAssigned = "0"
@@ -209,14 +209,14 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
 
                 If MStrings.StartsWith(sCodeLine, "ExecuteSQL(", False) And MStrings.EndsWith(sCodeLine, ")", False) Then
                     sSql = MStrings.RemoveEndSubstr(Trim(Mid(sCodeLine, 12)), ")", False, True)
-                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, "VBScript", "", "?", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, 0, "VBScript", "?", True, True, True)
                     sSql = s
                     bNonexistent = IxbeVex.MSql.SeeNonexistent(sSql)
                     Debug.Assert(Not bNonexistent)
                     sCodeLine = "ExecuteSQL(" & sSql & ")"
                 ElseIf MStrings.StartsWith(sCodeLine, "ExecuteSQL ", False) Then
                     sSql = Trim(Mid(sCodeLine, 12))
-                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, "VBScript", "", "?", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, 0, "VBScript", "?", True, True, True)
                     sSql = s
                     bNonexistent = IxbeVex.MSql.SeeNonexistent(sSql)
                     s = MVBScript.FindAndReplaceVariablesWithValues(sSql, DicArr, "0", False, Nothing)
@@ -251,11 +251,11 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     ElseIf MStrings.ContainsWholeWord(sCodeLine, "MsgBox", False, "[!A-zА-я0-9_]", 0, "", "") Then
                         Debug.Assert(True)
                     ElseIf MSql.ContainsBookmarksInAngles(sCodeLine, "<", ">", False, True) Then
-                        s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, "VBScript", "", "?", True, True, True)
+                        s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, 0, "VBScript", "?", True, True, True)
                         sCodeLine = s
                     End If
                 Else
-                    s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, "VBScript", "", "?", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, 0, "VBScript", "?", True, True, True)
                     sCodeLine = s
                 End If
 
@@ -413,7 +413,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                             If MStrings.IsInQuotes(sValue, True, False) Then
                                 sValue = MStrings.RemoveQuotes(sValue, False, False)
                             End If
-                            s = MReplace.ReplaceSomethingInAngles(sValue, oGridOrForm, "VBScript", "", "?", True, True, True)
+                            s = MReplace.ReplaceSomethingInAngles(sValue, oGridOrForm, 0, "VBScript", "?", True, True, True)
                             sValue = s
                             If DicArr.ContainsKey(sValue) Then
                                 sValue = MVBScript.ReadValue(sValue, DicArr, "", "")
@@ -668,7 +668,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     If sResult = "" Then
                         sResult = Trim(MStrings.AfterSubstr(sCodeLine, "=", False, 1, False, False, 1, 0))
                     End If
-                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "VBScript", "", "", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "", True, True, True)
                     sResult = s
 
                     If MStrings.LikesAny(sName, True, "*(#*)") Then

@@ -270,7 +270,7 @@ Partial Public Class CVBScript
         End If
 
         If ContainsBookmarksInAngles(sPrompt, "<", ">", False, True) Then
-            sPrompt = ReplaceSomethingInAngles(sPrompt, oGridOrForm, "VBScript", "", "no", True, True, True)
+            sPrompt = ReplaceSomethingInAngles(sPrompt, oGridOrForm, 0, "VBScript", "no", True, True, True)
         End If
         sPrompt = IxbeVex.MVBScript.FindAndReplaceVariablesWithValues(sPrompt, dicVarsTable, "", False, Nothing)
         If MStrings.IsInQuotesOrInApostrophes(sPrompt, True) Then sPrompt = RemoveQuotes(sPrompt, False, False)
@@ -288,7 +288,7 @@ Partial Public Class CVBScript
         End If
 
         If ContainsBookmarksInAngles(sTitle, "<", ">", False, True) Then
-            sTitle = ReplaceSomethingInAngles(sTitle, oGridOrForm, "VBScript", "", "no", True, True, True)
+            sTitle = ReplaceSomethingInAngles(sTitle, oGridOrForm, 0, "VBScript", "no", True, True, True)
         End If
         sTitle = IxbeVex.MVBScript.FindAndReplaceVariablesWithValues(sTitle, dicVarsTable, "", False, Nothing)
         If MStrings.IsInQuotesOrInApostrophes(sTitle, True) Then sTitle = RemoveQuotes(sTitle, False, False)
@@ -429,7 +429,7 @@ Partial Public Class CVBScript
         End If
 
         If ContainsBookmarksInAngles(sValuePrompt, "<", ">", False, True) Then
-            sValuePrompt = ReplaceSomethingInAngles(sValuePrompt, oGridOrForm, "VBScript", "", "no", True, True, True)
+            sValuePrompt = ReplaceSomethingInAngles(sValuePrompt, oGridOrForm, 0, "VBScript", "no", True, True, True)
         End If
         sValuePrompt = IxbeVex.MVBScript.FindAndReplaceVariablesWithValues(sValuePrompt, dicVarsTable, "", False, Nothing)
         If MStrings.IsInQuotesOrInApostrophes(sValuePrompt, True) Then sValuePrompt = RemoveQuotes(sValuePrompt, False, False)
@@ -446,7 +446,7 @@ Partial Public Class CVBScript
             sValueTitle = RemoveOuterDblQuotes(sValueTitle)
         End If
         If ContainsBookmarksInAngles(sValueTitle, "<", ">", False, True) Then
-            sValueTitle = ReplaceSomethingInAngles(sValueTitle, oGridOrForm, "VBScript", "", "no", True, True, True)
+            sValueTitle = ReplaceSomethingInAngles(sValueTitle, oGridOrForm, 0, "VBScript", "no", True, True, True)
         End If
         sValueTitle = IxbeVex.MVBScript.FindAndReplaceVariablesWithValues(sValueTitle, dicVarsTable, "", False, Nothing)
         If MStrings.IsInQuotesOrInApostrophes(sValueTitle, True) Then sValueTitle = RemoveQuotes(sValueTitle, False, False)
@@ -462,7 +462,7 @@ Partial Public Class CVBScript
         End If
 
         If ContainsBookmarksInAngles(sValueDefault, "<", ">", False, True) Then
-            sValueDefault = ReplaceSomethingInAngles(sValueDefault, oGridOrForm, "VBScript", "", "no", True, True, True)
+            sValueDefault = ReplaceSomethingInAngles(sValueDefault, oGridOrForm, 0, "VBScript", "no", True, True, True)
         End If
         sValueDefault = IxbeVex.MVBScript.FindAndReplaceVariablesWithValues(sValueDefault, dicVarsTable, "", False, Nothing)
         If MStrings.IsInQuotesOrInApostrophes(sValueDefault, True) Then sValueDefault = RemoveQuotes(sValueDefault, False, False)
