@@ -448,7 +448,7 @@ Partial Public Class CVBScript
     ''' <param name="iStartLineI_out"></param>
     ''' <returns>Do ... code lines ... Loop  block</returns>
     ''' <remarks></remarks>
-    Private Function GetDoLoopConstructionBody(ByVal a_sLines As String(), ByVal iStartLineI_out As Integer) As String
+    Private Function GetDoLoopConstructionBody(ByVal a_sLines As String(), ByRef iStartLineI_out As Integer) As String
         ' Returns the lines from the Do line through its matching Loop, joined with vbCr.
         ' Without a matching Loop it returns every line to the end of the array.
         On Error Resume Next

@@ -203,7 +203,7 @@ Partial Public Class CVBScript
     End Function
 
     Private Function GetSelectCaseConstructionBody(ByVal a_sLines() As String, _
-                                             ByVal iStartLineI_out As Integer _
+                                             ByRef iStartLineI_out As Integer _
                                              ) As String
         'Функция предназначена для вычленения целого блока Select Case ... End Select из заданного блока строк кода.
 
@@ -220,7 +220,7 @@ Partial Public Class CVBScript
         Dim curCycleBody As String = "", curLine As String
 
         ' Works the same way as the If scan. nestedIfs counts inner Select Case lines here, and
-        ' iStartLineI_out is ByVal, so the caller does not get the end index.
+        ' iStartLineI_out is ByRef, so the caller gets the end index.
         For curLineI = iStartLineI_out To UBound(a_sLines)
 
             curLine = ""
