@@ -24,6 +24,14 @@ Public Class VBScriptLineTests
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblProcedures (ProcedureName, ProcedureType, ProcedureCode) VALUES ('RecountOrders', 'SQL', '')")
         CymeVia.CService1.SessionStart()
         Assert.Equal("Не задана команда SQL для выполнения функции ExecuteSQL.", CymeVia.CService1.ParseCodeLineAndCall("RecountOrders", False, dicVars, Nothing, oCollection))
+
+        ' Script blocks as ExecuteProcedure runs a VBScript procedure: an If that compares, a
+        ' Return inside it, and the lines after a Select Case or Do block.
+        Dim oVBS As New CymeVia.CVBScript
+        Assert.Equal("5", oVBS.ExecuteVBScript(Join({"If 1 = 1 Then", "Return 5", "End If", "Return 7"}, vbCr)))
+        Assert.Equal("7", oVBS.ExecuteVBScript(Join({"If 1 = 1 Then", "Dim y", "End If", "Return 7"}, vbCr)))
+        Assert.Equal("7", oVBS.ExecuteVBScript(Join({"Select Case 1", "Case 1", "Dim q", "Case 2", "Return 9", "End Select", "Return 7"}, vbCr)))
+        Assert.Equal("7", oVBS.ExecuteVBScript(Join({"Do Until True", "Return 9", "Loop", "Return 7"}, vbCr)))
     End Sub
 
 End Class
