@@ -75,6 +75,8 @@ Public Class MailTests
         ' An empty address sends nothing.
         Assert.Equal("0", CymeVia.CService1.SendEmail("", "service@localhost", "", "s", "b", "", "", "", "", 0, "", "", "", "", "", "", "", "1"))
         Assert.Single(IO.Directory.GetFiles(m_sMailDir & "/new"))
+        ' A list whose sends fail, here for a missing attachment, answers the failure.
+        Assert.StartsWith("ОШИБКА", CymeVia.CService1.SendEmail("a@localhost; b@localhost", "service@localhost", "", "s", "b", "/no/such/file.txt", "", "", "", 0, "", "", "", "", "", "", "", "1"))
     End Sub
 
     <Fact>
