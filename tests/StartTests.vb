@@ -27,6 +27,8 @@ Public Class StartTests
         Environment.SetEnvironmentVariable("MSSQL_DB_FOLDER", sAppFolder)
         Assert.StartsWith("ОШИБКА: Не удалось подобрать строку соединения", CymeVia.CService1.TestMsSqlConnection("localhost", "Nowhere", "sa", "", "False", ""))
         Assert.StartsWith("ОШИБКА: ", CymeVia.CService1.SetCurrentDb(True, "", True, "localhost", "sa", "", "Nowhere", False, ""))
+        ' The failed switch leaves the configuration on the database that was open.
+        Assert.Equal("1", CymeVia.CService1.OpenDb())
         Assert.StartsWith("ОШИБКА: ", CymeVia.CService1.SetCurrentDb(False, "Nowhere.mdb", True, "", "", "", "", False, ""))
         Assert.Contains("<add key=""MsSqlDb"" value="""" />", IO.File.ReadAllText(IO.Path.Combine(sAppFolder, "Web.config")))
     End Sub
