@@ -24,6 +24,8 @@ Public Class DataJobsATests
         Assert.Equal("1", CymeVia.CService1.UpdateMenu("1", dtMenu))
         Assert.Contains("mnuFileItems1|0|1|Создать базу данных...|NewDb|", CymeVia.CService1.GetMenuString("1"))
         Assert.Equal("1", CymeVia.CService1.GetDefaultMenuDataSet("1").Tables("Menu").Rows(1)("Visible"))
+        ' Built for the administrator's role name, the admin items are enabled.
+        Assert.Equal("1", CymeVia.CService1.GetDefaultMenuDataSet("Администратор").Tables("Menu").Select("Command = 'AddTable'")(0)("Enabled"))
 
         Assert.Equal("1", CymeVia.CService1.CopyMenuToUsers("admin", "operator"))
         Assert.Equal(CymeVia.CService1.GetMenuString("1"), CymeVia.CService1.ReadDbSetting("2.Menu", ""))
