@@ -12,8 +12,8 @@ Imports IxbeVex
 
 Partial Public Class CVBScript
 
-	Public Sub ParseMidParameters(sCode As String, sString_out As String, lStart_out As Integer, _
-						   lLength_out As Integer, _
+	Public Sub ParseMidParameters(sCode As String, ByRef sString_out As String, ByRef lStart_out As Integer, _
+						   ByRef lLength_out As Integer, _
 						   Optional oGridOrForm As Object = Nothing, _
 						   Optional dicVarsTable As Object = Nothing)
 
@@ -70,7 +70,7 @@ Partial Public Class CVBScript
 		End If
 
 		If ContainsBookmarksInAngles(sString, "<", ">", False, True) Then
-			sString = ReplaceSomethingInAngles(sString, oGridOrForm, "VBScript", "", "no", True, True, True)
+			sString = ReplaceSomethingInAngles(sString, oGridOrForm, 0, "VBScript", "no", True, True, True)
 		End If
 
 		sString = FindAndReplaceVariablesWithValues(sString, dicVarsTable, "", False, Nothing)
@@ -321,7 +321,9 @@ Partial Public Class CVBScript
 
                                 If Contains(sContent, ",", False, 0) Then
                                     'recursive
-                                    ReplaceParamsWithValues(dicParams_out, dicVarsTable, sParameters_out, Nothing)
+                                    Dim dicNested As Object = CreateObject("Scripting.Dictionary")
+                                    ReplaceParamsWithValues(dicNested, dicVarsTable, sContent, Nothing)
+                                    sParam = Replace(sParam, sContent, EnumAllDicItems(dicNested, ", ", False))
                                     bReplaced = True
                                 Else
                                     If dicVarsTable.Exists(sContent) Then
@@ -341,7 +343,7 @@ Partial Public Class CVBScript
 
 
                     If ContainsBookmarksInAngles(sParam, "<", ">", False, False) Then
-                        sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, "VBScript", "", "", True, True, True)
+                        sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, 0, "VBScript", "", True, True, True)
                     End If
 
                     ' Keys are 1-based: key1 holds the first parameter.
@@ -407,7 +409,7 @@ Partial Public Class CVBScript
 			End If
 
 			If ContainsBookmarksInAngles(sParam, "<", ">", False, True) Then
-				sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, "VBScript", "", "", True, True, True)
+				sParam = ReplaceSomethingInAngles(sParam, oGridOrForm, 0, "VBScript", "", True, True, True)
 				bReplaced = True
 			End If
 

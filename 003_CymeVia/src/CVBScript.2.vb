@@ -69,7 +69,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     If lDeclaredParamsCount = 1 And UBound(a_sParamValues) = 1 Then
                         MDictionary.SetDicItem(DicArr, Trim(a_sParamNames(0)), sCallParams)
                     Else
-                        For lPos = 0 To UBound(a_sParamValues)
+                        For lPos = 0 To Math.Min(UBound(a_sParamValues), UBound(a_sParamNames))
                             MDictionary.SetDicItem(DicArr, Trim(a_sParamNames(lPos)), MStrings.RemoveSurround(Trim(a_sParamValues(lPos)), """", "'", "#"))
                         Next
                     End If
@@ -147,6 +147,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                 End If
                 If UCase(sCodeLine) = "EXIT FOR" Then
                     sExitFor = "EXIT FOR"
+                    HttpContext.Current.Session("g_sGlobalOperation") = "EXIT FOR"
                     GoTo ExitFunction
                 End If
 
@@ -174,7 +175,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     If DicArr.ContainsKey(sName) Then
                         If MStrings.IsInAngles(sResult, "<", ">", True) Then
                             If MStrings.LikesAny(sResult, True, "<*>.<*>", "<*>") Then
-                                vReplaced = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "", True, "0", True, True, True)
+                                vReplaced = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "0", True, True, True)
                                 If sExecuteResult > "" Then
                                     If TypeName(vReplaced) = "String" Then
                                         MVBScript.AssignValue(sName, vReplaced, DicArr, bIsSet, sExecuteResult)
@@ -183,7 +184,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                                 End If
                             End If
                             If sAssigned <> "0" Then
-                                s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "VBScript", "", "0", True, True, True)
+                                s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "0", True, True, True)
                                 sResult = s
                                 MVBScript.AssignValue(sName, sResult, DicArr, bIsSet, "")
                                 sAssigned = "0"
@@ -192,7 +193,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                             If MStrings.IsInQuotesOrInApostrophes(sResult, True) Then
                                 If MSql.ContainsBookmarksInAngles(sResult, "<", ">", False, True) Then
                                     sResult = MStrings.RemoveQuotes(sResult, False, False)
-                                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "VBScript", "", "0", True, True, True)
+                                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "0", True, True, True)
                                     sResult = s
                                     MVBScript.AssignValue(sName, sResult, DicArr, bIsSet, "")
                                     sAssigned = "0"
@@ -208,14 +209,14 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
 
                 If MStrings.StartsWith(sCodeLine, "ExecuteSQL(", False) And MStrings.EndsWith(sCodeLine, ")", False) Then
                     sSql = MStrings.RemoveEndSubstr(Trim(Mid(sCodeLine, 12)), ")", False, True)
-                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, "VBScript", "", "?", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, 0, "VBScript", "?", True, True, True)
                     sSql = s
                     bNonexistent = IxbeVex.MSql.SeeNonexistent(sSql)
                     Debug.Assert(Not bNonexistent)
                     sCodeLine = "ExecuteSQL(" & sSql & ")"
                 ElseIf MStrings.StartsWith(sCodeLine, "ExecuteSQL ", False) Then
                     sSql = Trim(Mid(sCodeLine, 12))
-                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, "VBScript", "", "?", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sSql, oGridOrForm, 0, "VBScript", "?", True, True, True)
                     sSql = s
                     bNonexistent = IxbeVex.MSql.SeeNonexistent(sSql)
                     s = MVBScript.FindAndReplaceVariablesWithValues(sSql, DicArr, "0", False, Nothing)
@@ -250,11 +251,11 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     ElseIf MStrings.ContainsWholeWord(sCodeLine, "MsgBox", False, "[!A-zА-я0-9_]", 0, "", "") Then
                         Debug.Assert(True)
                     ElseIf MSql.ContainsBookmarksInAngles(sCodeLine, "<", ">", False, True) Then
-                        s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, "VBScript", "", "?", True, True, True)
+                        s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, 0, "VBScript", "?", True, True, True)
                         sCodeLine = s
                     End If
                 Else
-                    s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, "VBScript", "", "?", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sCodeLine, oGridOrForm, 0, "VBScript", "?", True, True, True)
                     sCodeLine = s
                 End If
 
@@ -292,7 +293,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     sConditionEditedText = GetIfThenConstructionBody(a_sLines, lPos)
                     If sConditionEditedText > "" Then
                         vResult = EmulateIfThenConstruction(sConditionEditedText, sOR, bProcedureExit, oGridOrForm)
-                        If MStrings.EqualsAny(sExitFor, "RETURN", "EXIT") Then
+                        If Not IsNothing(vResult) Or MStrings.EqualsAny(sExitFor, "RETURN", "EXIT") Then
                             ExecuteVBScript = vResult
                             sExitFor = ""
                             GoTo ExitFunction
@@ -358,6 +359,8 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     ElseIf DicArr.ContainsKey(sAppId) Then
                         sAppId = DicArr(sAppId)
                     End If
+                    oObject = Nothing
+                    oObject = GetObject(sAppId)
                     sClassName = TypeName(oObject)
                     If Not IsNothing(oObject) Then
                         sPropertyName = MStrings.BeforeNonCharOrNumber(MStrings.AfterDot(sCodeLine), "", "", "", "", 0)
@@ -410,7 +413,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                             If MStrings.IsInQuotes(sValue, True, False) Then
                                 sValue = MStrings.RemoveQuotes(sValue, False, False)
                             End If
-                            s = MReplace.ReplaceSomethingInAngles(sValue, oGridOrForm, "VBScript", "", "?", True, True, True)
+                            s = MReplace.ReplaceSomethingInAngles(sValue, oGridOrForm, 0, "VBScript", "?", True, True, True)
                             sValue = s
                             If DicArr.ContainsKey(sValue) Then
                                 sValue = MVBScript.ReadValue(sValue, DicArr, "", "")
@@ -574,6 +577,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                                     sLastErrorDescription = Err.Description
                                     If lLastErrorNumber <> 0 Then
                                         sAnalysis = MSql.AnalyseSql(CStr(a_vParams(0)), True, "")
+                                        sError_out = "ERROR: " & sLastErrorDescription & vbCr & sAnalysis
                                         sExitFor = "EXIT"
                                         GoTo ExitFunction
                                     End If
@@ -634,7 +638,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     Else
                         sObjectName = MStrings.BeforeSubstr(sCodeLine, ".", False, 1, True, True, False, 0)
                         sMethodName = MStrings.BeforeNearestSubstr(MStrings.AfterSubstr(sCodeLine, ".", False, 1, False, False, 1, 0), True, " ", "(")
-                        sClassName = TypeName(DicArr(sObjectName))
+                        If DicArr.ContainsKey(sObjectName) Then sClassName = TypeName(DicArr(sObjectName))
                         Debug.Assert(MStrings.SubstringCount(sCodeLine, " ", False, Nothing) <= 1 Or Day(Now) = 25)
                         If DicArr.ContainsKey(sObjectName) Then
                             If sClassName = "Recordset" Then
@@ -664,7 +668,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                     If sResult = "" Then
                         sResult = Trim(MStrings.AfterSubstr(sCodeLine, "=", False, 1, False, False, 1, 0))
                     End If
-                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, "VBScript", "", "", True, True, True)
+                    s = MReplace.ReplaceSomethingInAngles(sResult, oGridOrForm, 0, "VBScript", "", True, True, True)
                     sResult = s
 
                     If MStrings.LikesAny(sName, True, "*(#*)") Then
@@ -672,8 +676,8 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                         sIndex = MStrings.GetContentInParenthesis(sName, "(", ")", False)
                         If IsNumeric(sIndex) Then
                             lIndex = CInt(sIndex)
-                        ElseIf DicArr.ContainsKey(sArrayName) Then
-                            lIndex = CInt(DicArr(sArrayName))
+                        ElseIf DicArr.ContainsKey(sIndex) Then
+                            lIndex = CInt(DicArr(sIndex))
                         End If
                         If DicArr.ContainsKey(sArrayName) Then
                             ReDim Preserve a_vValues(lIndex)
