@@ -183,48 +183,13 @@ ErrHandler:
 		If sRecordsPermissions = "" Then Return True
 		sarrPermissions = Split(sRecordsPermissions, "~")
 
-		For iPermission = 0 To UBound(sarrPermissions)
-			sSetting = sarrPermissions(iPermission)
-			sarrSetting = Split(sSetting, "|")
-			If sarrSetting(0) = sDbTable Then
-				bHasRows = True
-				sField = sarrSetting(1)
-				sOp = sarrSetting(2)
-				sToValue = sarrSetting(3)
-				sPermission = sarrSetting(4)
-				If PS.MStrings.IsInAngles(sToValue, "<", ">", False) Then
-					ToValue = PS.MStrings.RemoveAngles(sToValue, "<", ">")
-					sConstValue = PS.MDb.GetGlobalConstantBySession(ToValue, "", bTemp, "", "", Nothing, Nothing)
-					If bTemp Then
-						sToValue = sConstValue
-					End If
-				ElseIf MSql.ContainsBookmarksInAngles(sToValue, "<", ">", False, True) Then
-					sConstValue = PS.MDb.GetGlobalConstantBySession("CurrentUser", "", bTemp, "", sToType, Nothing, Nothing)
-					If bTemp Then sToValue = Replace(sToValue, "<CurrentUser>", MDatasets.Surround(sConstValue, sToType, "NULL", True, True, "'", "", False))
-				End If
-				If sField = "" And sOp = "" And sToValue = "" And sPermission = "NO" Then
-					sRecordPermission_out = sPermission
-					Return False
-				End If
-
-				If MDatasets.RecordMeetParams(dtResult, sField, sOp, sToValue, "", True, iRow) Then
-					sRecordPermission_out = sPermission
-					If sPermission = "RO" Then
-						Return False
-					ElseIf sPermission = "NO" Then
-						Return False
-					Else
-						Return True
-					End If
-				End If
-			End If
-		Next
-		If Not bHasRows Then
-			sBaseDbTable = PS.MArraysAndCollections.ReadExtendedProperty(dtResult, "BaseDbTable", False)
+		' The rules of the table itself count; only when it has none do those of its base table.
+		sBaseDbTable = PS.MArraysAndCollections.ReadExtendedProperty(dtResult, "BaseDbTable", False)
+		For Each sRulesTable As String In {sDbTable, sBaseDbTable}
 			For iPermission = 0 To UBound(sarrPermissions)
 				sSetting = sarrPermissions(iPermission)
 				sarrSetting = Split(sSetting, "|")
-				If sarrSetting(0) = sBaseDbTable Then
+				If sarrSetting(0) = sRulesTable Then
 					bHasRows = True
 					sField = sarrSetting(1)
 					sOp = sarrSetting(2)
@@ -244,6 +209,7 @@ ErrHandler:
 						sRecordPermission_out = sPermission
 						Return False
 					End If
+
 					If MDatasets.RecordMeetParams(dtResult, sField, sOp, sToValue, "", True, iRow) Then
 						sRecordPermission_out = sPermission
 						If sPermission = "RO" Then
@@ -256,7 +222,8 @@ ErrHandler:
 					End If
 				End If
 			Next
-		End If
+			If bHasRows Then Exit For
+		Next
 		Return True
 	End Function
 
