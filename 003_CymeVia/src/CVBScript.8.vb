@@ -268,9 +268,10 @@ Partial Public Class CVBScript
                 Exit Function
             Else
                 If StartsWith(sCodeLineNew, "If (") Then
-                    If EndsWith(sCodeLineNew, ") Then") AndAlso FirstParenClosesAtEnd(sCodeLineNew) Then
-                        ' Only the first "(" is removed, together with the closing ") Then". So If
-                        ' (a = 1) Then becomes If a = 1 Then.
+                    If EndsWith(sCodeLineNew, ") Then") AndAlso GetClosingParenthesisIn(ReplaceContentInDblQuotesWithChars(sCodeLineNew), 4) = Len(sCodeLineNew) - 5 Then
+                        ' Only the first "(" is removed, together with the closing ") Then", and only
+                        ' when they are a pair. So If (a = 1) Then becomes If a = 1 Then, and If (a)
+                        ' And (b) Then stays.
                         sCodeLineNew = Replace(sCodeLineNew, "(", "", 1, 1)
                         sCodeLineNew = ReplaceEndSubstr(sCodeLineNew, False, ") Then", " Then")
                     End If
@@ -282,24 +283,6 @@ Partial Public Class CVBScript
 
     End Function
 
-
-    Private Function FirstParenClosesAtEnd(sLine As String) As Boolean
-        Dim sMasked As String = ReplaceContentInDblQuotesWithChars(sLine)
-        Dim iFirst As Integer = InStr(sMasked, "(")
-        Dim iLast As Integer = InStrRev(sMasked, ")")
-        Dim iDepth As Integer = 0, i As Integer
-        If iFirst = 0 Or iLast <= iFirst Then Return False
-        For i = iFirst To iLast
-            Select Case Mid(sMasked, i, 1)
-                Case "("
-                    iDepth += 1
-                Case ")"
-                    iDepth -= 1
-                    If iDepth = 0 And i < iLast Then Return False
-            End Select
-        Next
-        Return iDepth = 0
-    End Function
 
     Private Function GetUndeclaredVariableMessage(sLine As String, Optional sBeforeEqual As String = "") As String
 
