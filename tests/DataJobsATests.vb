@@ -1,4 +1,4 @@
-' Service jobs S5, S6, S13, S17-S20, S27 through CService1 on the demo database (admin has ID 1).
+' Service jobs through CService1 on the demo database (admin has ID 1).
 Public Class DataJobsATests
 
     ' A second user, "operator" with ID 2, registered by the admin.
@@ -15,7 +15,7 @@ Public Class DataJobsATests
     End Function
 
     <Fact>
-    Public Sub S5_MenuIsSavedCopiedToAUserAndTheTopMenuKept()
+    Public Sub MenuIsSavedCopiedToAUserAndTheTopMenuKept()
         ServiceHost.StartNew()
         RegisterOperator()
         Dim dtMenu As DataTable = CymeVia.CService1.GetFormMenu("1").Tables("Menu")
@@ -39,7 +39,7 @@ Public Class DataJobsATests
     End Sub
 
     <Fact>
-    Public Sub S6_ToolbarIsSavedAndCopiedToAUser()
+    Public Sub ToolbarIsSavedAndCopiedToAUser()
         ServiceHost.StartNew()
         RegisterOperator()
         Dim ds As DataSet = CymeVia.CService1.GetFormToolbar("1", "tblClients")
@@ -56,7 +56,7 @@ Public Class DataJobsATests
     End Sub
 
     <Fact>
-    Public Sub S13_NewDatabaseCopiesTheStructureAndClearsTheChosenTables()
+    Public Sub NewDatabaseCopiesTheStructureAndClearsTheChosenTables()
         Dim sApp As String = ServiceHost.StartNew()
         Dim ds As DataSet = CymeVia.CService1.GetFormNewDb("1", sApp)
         Assert.Equal("NewDb1.mdb", ds.ExtendedProperties("NewDbFile"))
@@ -79,7 +79,7 @@ Public Class DataJobsATests
     End Sub
 
     <Fact>
-    Public Sub S17_DuplicatesAreFoundByOneOrTwoFieldsAndDeleted()
+    Public Sub DuplicatesAreFoundByOneOrTwoFieldsAndDeleted()
         ServiceHost.StartNew()
         Dim ds As DataSet = CymeVia.CService1.GetFormDeDuplicate("1")
         Assert.Contains(Rows(ds.Tables("DbTables")), Function(r) r("DbTable") = "tblClients" AndAlso CStr(r("FieldCaptions")).Contains("Клиент;Город"))
@@ -103,7 +103,7 @@ Public Class DataJobsATests
     End Sub
 
     <Fact>
-    Public Sub S18_BulkUpdateSetsAppendsAndAddsRecords()
+    Public Sub BulkUpdateSetsAppendsAndAddsRecords()
         ServiceHost.StartNew()
         Dim ds As DataSet = CymeVia.CService1.GetFormBulkUpdate("1", "tblClients")
         Assert.Contains(Rows(ds.Tables("Fields")), Function(r) r("FieldCaption") = "Город")
@@ -124,7 +124,7 @@ Public Class DataJobsATests
     End Sub
 
     <Fact>
-    Public Sub S19_SettingsAreWrittenReadAndAppliedToTheSession()
+    Public Sub SettingsAreWrittenReadAndAppliedToTheSession()
         ServiceHost.StartNew()
         Dim dtSettings As DataTable = CymeVia.CService1.GetFormSettings("1").Tables("Settings")
         Dim drPageSize As DataRow = Rows(dtSettings).Single(Function(r) r("SettingName") = "WebPageSize")
@@ -146,7 +146,7 @@ Public Class DataJobsATests
     End Sub
 
     <Fact>
-    Public Sub S20_PermissionsOfAUserAreSavedAndShown()
+    Public Sub PermissionsOfAUserAreSavedAndShown()
         ServiceHost.StartNew()
         RegisterOperator()
         Assert.Equal("Настройки успешно сохранены", CymeVia.CService1.UpdatePermissions("1", "operator", "tblClients|Phone|NO~tblClients|Amount|RO", "tblClients|City|=|Тула|RO"))
@@ -160,7 +160,7 @@ Public Class DataJobsATests
     End Sub
 
     <Fact>
-    Public Sub S27_GlobalConstantsAreSavedAndTheDefaultsComeBackWhenEmpty()
+    Public Sub GlobalConstantsAreSavedAndTheDefaultsComeBackWhenEmpty()
         ServiceHost.StartNew()
         Dim dtConstants As DataTable = CymeVia.CService1.GetGrobalConstants("1").Tables("Constants")
         dtConstants.Rows(0)("ConstantValue") = "ООО ""Тест"""

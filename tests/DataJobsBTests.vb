@@ -1,4 +1,4 @@
-' S21-S26, S28: the data jobs through CService1 on the demo database (tblOrders with its
+' The data jobs through CService1 on the demo database (tblOrders with its
 ' sub table tblOrderItems, tblCustomers), each with more than one item and once with a harmless
 ' mistake that the code checks for.
 Public Class DataJobsBTests
@@ -26,7 +26,7 @@ Public Class DataJobsBTests
     End Function
 
     <Fact>
-    Public Sub S21_TablesAndViews()
+    Public Sub TablesAndViews()
         StartAsAdmin()
         ' A new caption on the first menu change: each table stays once in the menu.
         Dim dtClients As DataTable = CymeVia.CService1.GetFormTableProp("1", "tblClients").Tables("TableProps")
@@ -70,7 +70,7 @@ Public Class DataJobsBTests
     End Sub
 
     <Fact>
-    Public Sub S22_Fields()
+    Public Sub Fields()
         StartAsAdmin()
         Assert.Equal("tblOrders.Phone", CymeVia.CService1.AddField("1", "tblOrders", "Phone", "Телефон", "Телефон заказчика", "", 0, False, False, False, "Текстовый", "", "", 0, "", False, False, False, "", "", "", False, False, False, False, "", "", "", "", "", False, False))
         Assert.Equal("tblOrders.Qty", CymeVia.CService1.AddField("1", "tblOrders", "Qty", "Количество", "", "0", 0, False, False, False, "Числовой", "", "", 0, "1", False, True, False, "", "", "", False, False, False, False, "", "", "", "", "", False, False))
@@ -93,7 +93,7 @@ Public Class DataJobsBTests
     End Sub
 
     <Fact>
-    Public Sub S23_Records()
+    Public Sub Records()
         StartAsAdmin()
         Dim ds As DataSet = CymeVia.CService1.GetTableDataset("tblOrders", "", "ID", "", 0, 10, "", "", "", False)
         Assert.Equal("1;2;3", Names(ds.Tables("tblOrders"), "ID"))
@@ -139,7 +139,7 @@ Public Class DataJobsBTests
     End Sub
 
     <Fact>
-    Public Sub S24_FormValues()
+    Public Sub FormValues()
         StartAsAdmin()
         Dim ds As DataSet = CymeVia.CService1.GetDetailedRecord("tblOrders", "ID", "1", "", True)
         Dim n As Integer
@@ -161,7 +161,7 @@ Public Class DataJobsBTests
     End Sub
 
     <Fact>
-    Public Sub S25_Triggers()
+    Public Sub Triggers()
         StartAsAdmin()
         Dim dt As DataTable = CymeVia.CService1.GetTriggers("1", "tblOrders").Tables("Triggers")
         Assert.Equal(0, dt.Rows.Count)
@@ -184,7 +184,7 @@ Public Class DataJobsBTests
     End Sub
 
     <Fact>
-    Public Sub S26_SqlAndSchema()
+    Public Sub SqlAndSchema()
         StartAsAdmin()
         Assert.Equal("Заказ 1;Заказ 3", Names(CymeVia.CService1.GetDatasetBySql("SELECT * FROM tblOrders WHERE Customer = 'Иванов' ORDER BY ID", "1").Tables(0), "OrderName"))
         Assert.Equal(0, CymeVia.CService1.GetDatasetBySql("SELECT * FROM tblNone", "1").Tables.Count)
@@ -208,7 +208,7 @@ Public Class DataJobsBTests
     End Sub
 
     <Fact>
-    Public Sub S28_FilesAndFolders()
+    Public Sub FilesAndFolders()
         Dim sAppFolder As String = StartAsAdmin()
         Assert.Equal("1", CymeVia.CService1.NewFolder("1", "Акты"))
         Assert.Equal("1", CymeVia.CService1.NewFolder("1", "Счета"))

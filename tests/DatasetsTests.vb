@@ -1,7 +1,7 @@
 Public Class DatasetsTests
 
     <Fact>
-    Public Sub L9_TablesArraysAndDictionaries()
+    Public Sub TablesArraysAndDictionaries()
         Dim dt As DataTable = MDatasets.GetDataTableByFullString("1|Anna" & vbCr & "2|Boris", vbCr, "|", "ID Name")
         Assert.Equal(2, dt.Rows.Count)
         Assert.Equal("ID Name", MDatasets.GetFieldsLineByDataTable(dt))

@@ -1,7 +1,7 @@
 Public Class DateTimeTests
 
     <Fact>
-    Public Sub L5_DatesInTextAndNames()
+    Public Sub DatesInTextAndNames()
         System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("ru-RU")
         Dim dt As Date
         Assert.True(MDateTime.MyIsDate("25.12.2023", dt))

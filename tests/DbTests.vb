@@ -14,8 +14,8 @@ Public Class DbTests
     End Sub
 
     <Fact>
-    Public Sub L10_WritesAndReadsRowsThroughMDb()
-        Dim sDb As String = NewDbFile("L10_"), sError As String = "", vAddedId As Object = 0
+    Public Sub WritesAndReadsRowsThroughMDb()
+        Dim sDb As String = NewDbFile("MDb_"), sError As String = "", vAddedId As Object = 0
         SetSessionDb(sDb)
         MDb.DbExecSqlQuery("CREATE TABLE tblSettings (ID COUNTER PRIMARY KEY, SettingName TEXT(50), SettingValue MEMO, [Memo] MEMO, Changed DATETIME)", , , , sError, sDb)
         Assert.Equal("", sError)

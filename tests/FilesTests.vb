@@ -1,7 +1,7 @@
 Public Class FilesTests
 
     <Fact>
-    Public Sub L14_FilesAndSettings()
+    Public Sub FilesAndSettings()
         Dim sFolder As String = MFiles.BuildPath(System.IO.Path.GetTempPath(), "ixbevex_" & Guid.NewGuid().ToString("N"))
         Try
             Assert.Equal(sFolder, MFiles.CreateFolder(sFolder))

@@ -1,7 +1,7 @@
 Public Class HtmlTests
 
     <Fact>
-    Public Sub L11_TableHtmlColouringAndScript()
+    Public Sub TableHtmlColouringAndScript()
         Dim oSession = WebContext.NewSession()
         Dim dt As New DataTable("Orders")
         dt.Columns.Add("Name", GetType(String))

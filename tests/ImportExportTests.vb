@@ -1,7 +1,7 @@
 Public Class ImportExportTests
 
     <Fact>
-    Public Sub S7_ImportFromCsvFileAddsMappedRows()
+    Public Sub ImportFromCsvFileAddsMappedRows()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU") ' as on the web service's server
         Dim sFile As String = IO.Path.Combine(ServiceHost.StartNew(), "import.csv")
         IO.File.WriteAllText(sFile, "Клиент;Город;Сумма" & vbCrLf & "ООО ""Импорт"";Омск;700" & vbCrLf & "ИП Петров;Омск;300" & vbCrLf, Text.Encoding.GetEncoding(1251))
@@ -23,7 +23,7 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
-    Public Sub S8_ScanFolderAndImportTheFilesFound()
+    Public Sub ScanFolderAndImportTheFilesFound()
         Dim sFolder As String = IO.Path.Combine(ServiceHost.StartNew(), "Scan")
         IO.Directory.CreateDirectory(IO.Path.Combine(sFolder, "sub"))
         IO.File.WriteAllText(IO.Path.Combine(sFolder, "a.txt"), "12345")
@@ -42,7 +42,7 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
-    Public Sub S11_ExportRecordToRtfByTemplate()
+    Public Sub ExportRecordToRtfByTemplate()
         ServiceHost.StartNew()
         CymeVia.CService1.Authenticate("admin", "admin")
         Dim dsForm As DataSet = CymeVia.CService1.GetFormExportToRtf("tblClients", "2", "1")
@@ -63,7 +63,7 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
-    Public Sub S12_ExportCheckedFieldsToCsv()
+    Public Sub ExportCheckedFieldsToCsv()
         ServiceHost.StartNew()
         Dim dsForm As DataSet = CymeVia.CService1.GetFormExportToCsv("tblClients", "", "1")
         Dim sFile As String = CymeVia.CService1.ExportToCsv("1", "tblClients", "SELECT * FROM tblClients ORDER BY ID", IO.Path.GetFileName(dsForm.ExtendedProperties("TargetFile")), True, False, ";", "Клиент;Город")
@@ -73,7 +73,7 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
-    Public Sub S14_ReportGroupedWithSubtotalsSavedIntoTheMenuAndDeleted()
+    Public Sub ReportGroupedWithSubtotalsSavedIntoTheMenuAndDeleted()
         ServiceHost.StartNew()
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblClients (ClientName, City, Amount) VALUES ('Казань-2', 'Казань', 5800)")
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblClients (ClientName, City, Amount) VALUES ('Казань-3', 'Казань', 6000)")
@@ -100,7 +100,7 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
-    Public Sub S9_WordAndExcelByTemplateFillTheRecord()
+    Public Sub WordAndExcelByTemplateFillTheRecord()
         ServiceHost.StartNew()
         Dim dsForm As DataSet = CymeVia.CService1.GetFormExportByTemplate("tblClients", "Word", ".docx", "2", "1")
         Assert.EndsWith("шаблон.docx", dsForm.ExtendedProperties("Template"))
@@ -128,7 +128,7 @@ Public Class ImportExportTests
     End Sub
 
     <Fact>
-    Public Sub S10_TablePrintToWordAndExcel()
+    Public Sub TablePrintToWordAndExcel()
         ServiceHost.StartNew()
         Dim dsForm As DataSet = CymeVia.CService1.GetFormExportTable("tblClients", "Word", ".docx", "", "1")
         Dim sFile As String = CymeVia.CService1.ExportTableToWord("1", "tblClients", "", "SELECT * FROM tblClients WHERE ID <= 3 ORDER BY ID", dsForm.ExtendedProperties("File"), True, "Список клиентов", True, False, "Клиент;Город", "", False, False, False, "")

@@ -1,7 +1,7 @@
 Public Class LocalizationTests
 
     <Fact>
-    Public Sub L7_TypeAndOperatorNames()
+    Public Sub TypeAndOperatorNames()
         Assert.Equal("Integer", MLocalization.TranslateFieldTypeInEng(ADODB.DataTypeEnum.adInteger))
         Assert.Equal("DateTime", MLocalization.TranslateFieldTypeInEng(ADODB.DataTypeEnum.adDBTimeStamp))
         Assert.Equal("Числовой дробный", MLocalization.TranslateToMyFieldType(ADODB.DataTypeEnum.adCurrency))

@@ -1,4 +1,4 @@
-' Mail and SMS jobs (S15, S16, RemindPassword of S3, L15). Each test runs the SMTP server of this
+' Mail and SMS jobs (with RemindPassword and SendMail). Each test runs the SMTP server of this
 ' machine (Debian's python3-aiosmtpd, each message written to a Maildir folder) on 127.0.0.1:2525,
 ' where the demo settings point, and reads what arrived; SMS tests run the gateway stand-in on
 ' 127.0.0.1:2526 and read what it took.
@@ -49,7 +49,7 @@ Public Class MailTests
     End Function
 
     <Fact>
-    Public Sub S15_GetFormEmailing_GivesTheTableAddressesAndSettingsThatSendEmailUses()
+    Public Sub GetFormEmailing_GivesTheTableAddressesAndSettingsThatSendEmailUses()
         ServiceHost.StartNew()
         Dim ds As DataSet = CymeVia.CService1.GetFormEmailing("1", "tblUsers", "UserEmail")
         Dim p As PropertyCollection = ds.ExtendedProperties
@@ -65,7 +65,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S15_SendEmail_SendsToTheAddressThroughTheDatabaseSettings()
+    Public Sub SendEmail_SendsToTheAddressThroughTheDatabaseSettings()
         ServiceHost.StartNew()
         Dim sResult As String = CymeVia.CService1.SendEmail("buyer@localhost", "service@localhost", "", "Счёт [UserName]", "Ваш счёт готов", "",
             "", "", "", 0, "", "", "", "", "tblUsers", "UserEmail", "", "1")
@@ -80,7 +80,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S15_ParseEmailInfoAndSend_SendsThroughTheFirstEmailAccount()
+    Public Sub ParseEmailInfoAndSend_SendsThroughTheFirstEmailAccount()
         ServiceHost.StartNew()
         Dim sResult As String = CymeVia.CService1.ParseEmailInfoAndSend("EmailTo: client@localhost Subject: Напоминание Message: Срок оплаты завтра", "1")
         Assert.StartsWith("1|", sResult)
@@ -98,7 +98,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S15_SendEmailToAdmins_MailsEachAdministratorWithAnAddress()
+    Public Sub SendEmailToAdmins_MailsEachAdministratorWithAnAddress()
         ServiceHost.StartNew()
         CymeVia.CService1.ExecSqlQuery("INSERT INTO tblUsers (UserName, UserPassword, UserRole, UserEmail) VALUES ('admin2', 'x', 'Администратор', '')")
         CymeVia.CService1.SendEmailToAdmins("CDb.DeleteRecord", "block 7", "record 12")
@@ -109,7 +109,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S3_RemindPassword_MailsTheUsersPassword()
+    Public Sub RemindPassword_MailsTheUsersPassword()
         ServiceHost.StartNew()
         Assert.Equal("Пароль отправлен на адрес admin@localhost.", CymeVia.CService1.RemindPassword("admin@localhost"))
         Dim sMail As String = Mails("admin@localhost").Single()
@@ -120,7 +120,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub L15_SendMail_SendsWithCopiesAndReportsFailures()
+    Public Sub SendMail_SendsWithCopiesAndReportsFailures()
         Assert.Equal("1|Email sent to: to@localhost", IxbeVex.MEmails.SendMail("to@localhost;bcc@localhost,cc@localhost", "service@localhost", "",
             "Отчёт", "Готово", sSmtpServer:="127.0.0.1", iSmtpPort:=2525, bBccToAdmin:=False))
         Dim sMail As String = Mails("to@localhost").Single()
@@ -132,7 +132,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub L15_MyDebugAssert_MailsTheErrorThroughTheApplicationsServer()
+    Public Sub MyDebugAssert_MailsTheErrorThroughTheApplicationsServer()
         ServiceHost.StartNew()
         IxbeVex.MEmails.MyDebugAssert("ExecSqlQuery line 5", "ОШИБКА: no such table")
         Dim sMail As String = Mails("admin@mail.example").Single()
@@ -140,7 +140,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S16_GetFormSmsing_GivesThePhonesAndSettingsThatSendSmsUses()
+    Public Sub GetFormSmsing_GivesThePhonesAndSettingsThatSendSmsUses()
         Using oGateway As New SmsGateway("http://127.0.0.1:2526/")
             ServiceHost.StartNew()
             Dim p As PropertyCollection = CymeVia.CService1.GetFormSmsing("1", "tblUsers", "UserPhone").ExtendedProperties
@@ -156,7 +156,7 @@ Public Class MailTests
     End Sub
 
     <Fact>
-    Public Sub S16_SendSms_SendsByGetAndBySms16Post()
+    Public Sub SendSms_SendsByGetAndBySms16Post()
         Using oGateway As New SmsGateway("http://127.0.0.1:2526/")
             ServiceHost.StartNew()
             Assert.Equal("1001=accepted", CymeVia.CService1.SendSms("8 (999) 000-00-02", "ProstorSMS", "Привет", "", "", "", "", "", "", "", "", "", "1"))

@@ -1,7 +1,7 @@
 Public Class NumbersTests
 
     <Fact>
-    Public Sub L4_NumbersAndConversions()
+    Public Sub NumbersAndConversions()
         System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("ru-RU")
         System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo("ru-RU")
         Assert.Equal(1234.5, MNumbers.MyCDbl("1 234.5"))

@@ -1,7 +1,7 @@
 Public Class ProtectTests
 
     <Fact>
-    Public Sub L16_WrongAndMalformedCodesAreRefused()
+    Public Sub WrongAndMalformedCodesAreRefused()
         Assert.False(MProtect.GoodCode("   "))
         Assert.False(MProtect.GoodCode("Q0123456-AB-123456"))
         Assert.False(MProtect.CorrectMask("A123456-B1-123456"))

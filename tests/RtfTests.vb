@@ -1,8 +1,8 @@
 Public Class RtfTests
 
     <Fact>
-    Public Sub L13_ExportToRtfFillsBookmarksAndRepeatsRowsReadThroughConnection()
-        Dim sDb As String = DbTests.NewDbFile("L13_"), sError As String = ""
+    Public Sub ExportToRtfFillsBookmarksAndRepeatsRowsReadThroughConnection()
+        Dim sDb As String = DbTests.NewDbFile("Rtf_"), sError As String = ""
         MDb.DbExecSqlQuery("CREATE TABLE tblClients (ID INTEGER PRIMARY KEY, Name TEXT(50), City TEXT(50))", , , , sError, sDb)
         MDb.DbExecSqlQuery("INSERT INTO tblClients (Name, City) VALUES ('Иванов', 'Москва'), ('Петров', 'Тверь')", , , , sError, sDb)
         Assert.Equal("", sError)

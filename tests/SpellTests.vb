@@ -6,7 +6,7 @@ Public Class SpellTests
     End Sub
 
     <Fact>
-    Public Sub L3_AmountsAndDatesInWords()
+    Public Sub AmountsAndDatesInWords()
         UseRussianCulture()
         Assert.Equal("Пятнадцатое марта две тысячи двадцать четвертого года", MSpell.SpellDate(#3/15/2024#))
         Assert.Equal("15 марта 2024 года", MSpell.ProcessEndings("15.03.2024", "_SPELLDATESHORT"))
@@ -28,7 +28,7 @@ Public Class SpellTests
     End Sub
 
     <Fact>
-    Public Sub L3_YearsOfWholeThousandsAndHundreds()
+    Public Sub YearsOfWholeThousandsAndHundreds()
         UseRussianCulture()
         Assert.Equal("Первое января двухтысячного года", MSpell.SpellDate(#1/1/2000#))
         Assert.Equal("Тридцать первое декабря тысяча девятисотого года", MSpell.SpellDate(#12/31/1900#))

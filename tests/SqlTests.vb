@@ -1,7 +1,7 @@
 Public Class SqlTests
 
     <Fact>
-    Public Sub L6_SqlParts()
+    Public Sub SqlParts()
         Dim sSql As String = "SELECT a, b AS c FROM tblOrders WHERE a = 1 ORDER BY b"
         Assert.Equal("a = 1", MSql.GetWhereClauseBySql(sSql))
         Assert.Equal("tblOrders", MSql.GetFromClauseBySql("SELECT * FROM tblOrders WHERE a = 1"))
@@ -17,7 +17,7 @@ Public Class SqlTests
     End Sub
 
     <Fact>
-    Public Sub L6_DatesForSql()
+    Public Sub DatesForSql()
         System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("ru-RU")
         Assert.Equal("#2024-03-15#", MSql.AbsDateFormat("15.03.2024"))
         Assert.Equal("'2024-03-15'", MSql.AbsDateFormat(#3/15/2024#, "", True, True, True))

@@ -1,7 +1,7 @@
 Public Class StartTests
 
     <Fact>
-    Public Sub S1_OpensTheDemoDatabaseSwitchesToSqlServerAndBack()
+    Public Sub OpensTheDemoDatabaseSwitchesToSqlServerAndBack()
         Dim sAppFolder As String = ServiceHost.StartNew()
         Assert.Equal("1", CymeVia.CService1.OpenDb())
         Assert.Equal("Demo.mdb", CymeVia.CService1.GetFormOpenDb().Tables("Databases").Rows(0)("Database"))
@@ -22,7 +22,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub S1_ACatalogOrFileThatIsNotThereGivesTheCodesError()
+    Public Sub ACatalogOrFileThatIsNotThereGivesTheCodesError()
         Dim sAppFolder As String = ServiceHost.StartNew()
         Environment.SetEnvironmentVariable("MSSQL_DB_FOLDER", sAppFolder)
         Assert.StartsWith("ОШИБКА: Не удалось подобрать строку соединения", CymeVia.CService1.TestMsSqlConnection("localhost", "Nowhere", "sa", "", "False", ""))
@@ -34,7 +34,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub S2_NewsAndAboutShowTheTrialAndTheApplicationFolder()
+    Public Sub NewsAndAboutShowTheTrialAndTheApplicationFolder()
         Dim sAppFolder As String = ServiceHost.StartNew()
         Assert.Equal("Пробный период: осталось дней - 30.", CymeVia.CService1.GetNews(Nothing).Tables("News").Rows(0)("NewsText"))
         Assert.Equal("0", CymeVia.CService1.GetFormAbout().Tables("About").Select("Name = 'Registered'")(0)("Value"))
@@ -42,7 +42,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub S3_SignsInRegistersAUserAndNotesTheLogout()
+    Public Sub SignsInRegistersAUserAndNotesTheLogout()
         ServiceHost.StartNew()
         Dim dsUser As DataSet = CymeVia.CService1.Authenticate("admin", "admin")
         Assert.Equal("Администратор", dsUser.Tables("User").Rows(0)("UserRole"))
@@ -64,7 +64,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub S3_WrongPasswordIsRefusedAndRolesGiveTheSessionItsUserIdOrRole()
+    Public Sub WrongPasswordIsRefusedAndRolesGiveTheSessionItsUserIdOrRole()
         ServiceHost.StartNew()
         Dim ds As DataSet = CymeVia.CService1.Authenticate("admin", "Admin")
         Assert.Equal(0, ds.Tables("User").Rows.Count)
@@ -79,7 +79,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub S3_RegistrationRefusesATakenNameAndARoleGivenByNonAdmin()
+    Public Sub RegistrationRefusesATakenNameAndARoleGivenByNonAdmin()
         ServiceHost.StartNew()
         Dim dsForm As DataSet = CymeVia.CService1.GetFormRegistration("", "")
         dsForm.Tables(0).Rows(0)("UserName") = "admin"
@@ -91,7 +91,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub S4_AFreshInstallIsInTrialAndWrongCodesAreRefused()
+    Public Sub AFreshInstallIsInTrialAndWrongCodesAreRefused()
         Dim sAppFolder As String = ServiceHost.StartNew()
         Assert.StartsWith("1|", CymeVia.CService1.GetFormAbout().Tables("About").Select("Name = 'Trial'")(0)("Value"))
         Assert.Equal("", CymeVia.CService1.InputCode(""))
@@ -102,7 +102,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub S4_TheTrialEndsAfterItsDays()
+    Public Sub TheTrialEndsAfterItsDays()
         ServiceHost.StartNew()
         CymeVia.CService1.WriteDbSetting("WebFirstStart", Format(Today.AddDays(-CymeVia.MApp.TRIAL_DAYS), "yyyy-MM-dd"), "")
         Example.Host.NewRequest()

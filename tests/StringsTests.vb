@@ -1,7 +1,7 @@
 Public Class StringsTests
 
     <Fact>
-    Public Sub L1_SubstringsQuotesAndBrackets()
+    Public Sub SubstringsQuotesAndBrackets()
         Assert.Equal("abc", MStrings.BeforeSubstr("abc=def", "="))
         Assert.Equal("def", MStrings.AfterSubstr("abc=def", "="))
         Assert.Equal("[x]", MStrings.Brackets("x"))

@@ -1,7 +1,7 @@
 Public Class VBScriptLibTests
 
     <Fact>
-    Public Sub L8_ExpressionsAndCalls()
+    Public Sub ExpressionsAndCalls()
         Assert.True(MVBScript.CompareLogicalLine("If 5 > 3 And 'a' = 'a' Then"))
         Assert.False(MVBScript.CompareLogicalLine("If 2 >= 3 Or Not 1 = 1 Then"))
         Assert.True(MVBScript.CompareLogicalLine("If 2 + 3 = 5 Then", New Dictionary(Of String, String)))
@@ -19,14 +19,14 @@ Public Class VBScriptLibTests
     End Sub
 
     <Fact>
-    Public Sub L8_CompareLogicalLineCallsFunctionsWithVariables()
+    Public Sub CompareLogicalLineCallsFunctionsWithVariables()
         Dim dicVars As Object = New Dictionary(Of String, String) From {{"x", " a "}}
         Assert.True(MVBScript.CompareLogicalLine("If Trim(x) = 'a' Then", dicVars))
         Assert.False(MVBScript.CompareLogicalLine("If LTrim(x) = 'a' Then", dicVars))
     End Sub
 
     <Fact>
-    Public Sub L8_ConsiderIIfSwitchHandsBackTheChosenPart()
+    Public Sub ConsiderIIfSwitchHandsBackTheChosenPart()
         ' CMenu calls ConsiderIIfSwitch(sParams, dtA) and then reads sParams.
         Dim sParams As String = "IIF(2 > 1, 'yes', 'no')"
         MVBScript.ConsiderIIfSwitch(sParams)

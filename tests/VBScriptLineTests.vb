@@ -1,9 +1,9 @@
-' S29: one code line through CService1.ParseCodeLineAndCall on the demo database, with the
+' One code line through CService1.ParseCodeLineAndCall on the demo database, with the
 ' variables table as the script engine keeps it (names and values as text).
 Public Class VBScriptLineTests
 
     <Fact>
-    Public Sub S29_CodeLine()
+    Public Sub CodeLine()
         ServiceHost.StartNew()
         Dim dicVars As New Dictionary(Of String, String)
         dicVars("n") = "2"

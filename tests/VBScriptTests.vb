@@ -1,8 +1,8 @@
 Public Class VBScriptTests
 
-    ' L8: MXml.EvalVbConstant hands the text to the ScriptControl that CreateObject makes.
+    ' MXml.EvalVbConstant hands the text to the ScriptControl that CreateObject makes.
     <Fact>
-    Public Sub L8_EvalVbConstantThroughScriptControl()
+    Public Sub EvalVbConstantThroughScriptControl()
         Assert.Equal("6", MXml.EvalVbConstant("vbYes"))
         Assert.Equal("36", MXml.EvalVbConstant("vbYesNo + vbQuestion"))
         Assert.Equal(vbCrLf, MXml.EvalVbConstant("vbCrLf"))

@@ -1,7 +1,7 @@
 Public Class WebControlsTests
 
     <Fact>
-    Public Sub L12_ListsFormsAndControls()
+    Public Sub ListsFormsAndControls()
         Dim ddl As New System.Web.UI.WebControls.DropDownList()
         MList.FillDropDownByFullString(ddl, "red~green~blue", "~", False, True)
         Assert.Equal(4, ddl.Items.Count)

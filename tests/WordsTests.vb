@@ -1,7 +1,7 @@
 Public Class WordsTests
 
     <Fact>
-    Public Sub L2_WholeWordsPluralsAndDeclension()
+    Public Sub WholeWordsPluralsAndDeclension()
         Assert.Equal("SELECT x FROM y", MWords.ReplaceWholeWord("SELECT a FROM y", "a", "x"))
         Assert.Equal("band b", MWords.ReplaceWholeWord("band a", "a", "b"))
         Assert.True(MWords.ContainsAnyWholeWord("one, two", False, "three", "two"))
@@ -18,7 +18,7 @@ Public Class WordsTests
     End Sub
 
     <Fact>
-    Public Sub L2_SingularRusListedWordsIgnoreCase()
+    Public Sub SingularRusListedWordsIgnoreCase()
         ' Listed words give a capitalised singular whatever the input case.
         Assert.Equal("Продукт", MWords.SingularRus("продукты"))
         Assert.Equal("Заказ", MWords.SingularRus("ЗАКАЗЫ"))
