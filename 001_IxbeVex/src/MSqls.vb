@@ -156,17 +156,17 @@ Partial Public Module MSql
         On Error Resume Next
 
         Dim sFrom As String = ""
-        Dim sTmp1 As String = ""
-        Dim sTmp2 As String = ""
-        Dim sTmp3 As String = ""
         Dim sWhere As String = ""
         Dim sOrderBy As String = ""
-        Dim iParenthesisCount As Integer = 0
+        Dim sGroupBy As String = ""
+        Dim sHaving As String = ""
+        Dim sFromAndRest As String = ""
+        Dim lFromIn As Integer = 0
 
         ParseSql(sSql, sSelect_out, _
-                sFrom, sTmp1, _
-                sTmp2, sTmp3, sWhere, _
-                sOrderBy, iParenthesisCount, _
+                sFrom, sWhere, _
+                sOrderBy, sGroupBy, sHaving, _
+                sFromAndRest, lFromIn, _
                 True)
 
         GetFromClause = sFrom
