@@ -113,7 +113,6 @@ Partial Public Module MSql
             sFromClauseTable = _
                 ReplaceContentInParenthesesWithChars(sSqlClean, True)
 
-            ' Id 3448:
             Debug.Assert(SubstringCount(sFromClauseTable, "FROM ") <= 1 Or _
                 Contains(sFromClauseTable, "UNION "))
 
@@ -677,8 +676,8 @@ Partial Public Module MSql
     End Function
 
 
-    '31-Jan-06 Id 0077 Find SELECT FROM: remove unusual spaces.
-    '                  Query included double-spaces after Select, after ( a few times.
+    'Find SELECT FROM: remove unusual spaces.
+    'Query included double-spaces after Select, after ( a few times.
     Public Function ChangeSelectClause(sSql As String, sNewSelect As String, _
                         Optional ByVal bRemoveOrderBy As Boolean = False) As String
 
@@ -696,7 +695,6 @@ Partial Public Module MSql
             ' 20-may-14:
             sRet = Mid(sRet, 8)
 
-            ' 05-Feb-06 Id 0579
             If StartsWith(sRet, sSelectClause) Then
                 sRet = RemoveStartSubstr(sRet, sSelectClause, False)
             Else
