@@ -14,10 +14,10 @@ Partial Public Module MSql
         Debug.Assert(sViewSql > "")
 
         Dim f As Integer, i As Integer
-        Dim sComma As String
-        Dim sLawo, sReszta, sTemp As String
+        Dim sSelect As String
+        Dim sWhere, sFrom, sTemp As String
         Dim asFields() As String
-        Dim sViewLlokal As String
+        Dim sTableAlias As String
         Dim s As String
         
         ' The outputs are cleared first so that every early exit leaves them empty.
@@ -26,14 +26,14 @@ Partial Public Module MSql
         sForeignKey_out = ""
         sOtherTableKey_out = ""
         
-        sComma = "": sReszta = "": sLawo = ""
-        sViewLlokal = ""
+        sSelect = "": sFrom = "": sWhere = ""
+        sTableAlias = ""
         If (sViewSql = "") Then
             Exit Sub
         End If
         
-        Call ParseSql(sViewSql, sComma, sReszta, sLawo, "", "", "", "", 0, True) 'get fields
-        asFields = Split(sComma, ",")
+        Call ParseSql(sViewSql, sSelect, sFrom, sWhere, "", "", "", "", 0, True) 'get fields
+        asFields = Split(sSelect, ",")
         
         For i = 0 To UBound(asFields)
             asFields(i) = Trim(asFields(i))
@@ -51,7 +51,7 @@ Partial Public Module MSql
                     ' taken as a table alias. The real name is the word just before the last " x "
                     ' in the view SQL, with a trailing " AS" dropped.
                     If sOtherTable_out Like "[a-z]" Or InStr(1, sViewSql, " AS " & sOtherTable_out & " ", vbTextCompare) > 0 Then
-                        sViewLlokal = sOtherTable_out
+                        sTableAlias = sOtherTable_out
                         sOtherTable_out = Trim(MStrings.BeforeSubstrRev(sViewSql, " " & sOtherTable_out & " ", True, False))
                         'remove in Creation of tbl AS tbl, return last tbl only
                         If MStrings.EndsWith(sOtherTable_out, " AS", False) Then
@@ -67,29 +67,29 @@ Partial Public Module MSql
         Next i
         ' Equal signs lose their spaces so that the ON condition splits on "=" into its two
         ' "table.Key" sides.
-        sReszta = Replace(sReszta, " = ", "=")
+        sFrom = Replace(sFrom, " = ", "=")
         
         ' If the text after FROM, with leading "(" removed, begins with this table, it is the base
         ' table and not a joined one, so nothing is returned for it.
-        If MStrings.StartsWith(MStrings.RemoveAllStartSubstr(sReszta, "(", False), sOtherTable_out, False) Then
+        If MStrings.StartsWith(MStrings.RemoveAllStartSubstr(sFrom, "(", False), sOtherTable_out, False) Then
             sOtherTable_out = ""
             sOtherTableField_out = ""
             Exit Sub
         End If
-        If sViewLlokal = "" Then
-            f = InStr(1, sReszta, " JOIN " & sOtherTable_out & " ON ", vbTextCompare)
+        If sTableAlias = "" Then
+            f = InStr(1, sFrom, " JOIN " & sOtherTable_out & " ON ", vbTextCompare)
             If f = 0 Then
                 ' When "tblX" is not joined under that name, the paired name is tried:
                 ' "tblOrganizations" becomes "qdfOrganizations", and any other name gets "tbl" in
                 ' place of its first three characters.
                 sTemp = IIf(sOtherTable_out Like "tbl*", "qdf", "tbl") & Mid(sOtherTable_out, 4)
-                f = InStr(1, sReszta, " JOIN " & sTemp & " ON ", vbTextCompare)
+                f = InStr(1, sFrom, " JOIN " & sTemp & " ON ", vbTextCompare)
             End If
             
             If f > 0 Then
                 ' Mid from f + 6 skips " JOIN ", so the search for " ON " starts at the table
                 ' name.
-                s = MStrings.AfterSubstr(Mid(sReszta, f + 6), " ON ", False, 1, False, False, 1, 0)
+                s = MStrings.AfterSubstr(Mid(sFrom, f + 6), " ON ", False, 1, False, False, 1, 0)
 
                 ' The ON condition ends at the nearest ")" or space, so only the first
                 ' "a.Key=b.Key" pair is read.
@@ -106,9 +106,9 @@ Partial Public Module MSql
         Else
             
             ' For an alias the join is found as " x ON " rather than " JOIN table ON ".
-            f = InStr(1, sReszta, " " & sViewLlokal & " ON ", vbTextCompare)
+            f = InStr(1, sFrom, " " & sTableAlias & " ON ", vbTextCompare)
             If f > 0 Then
-                s = MStrings.AfterSubstr(Mid(sReszta, f), " ON ", False, 1, False, False, 1, 0)
+                s = MStrings.AfterSubstr(Mid(sFrom, f), " ON ", False, 1, False, False, 1, 0)
                 
                 s = MStrings.BeforeNearestSubstr(s, True, ")", " ")
                 sForeignKey_out = MStrings.AfterSubstr(MStrings.BeforeSubstr(s, "=", False, 1, True, True, False, 0), ".", False, 1, True, False, 1, 0)
