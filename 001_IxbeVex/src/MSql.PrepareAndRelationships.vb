@@ -189,7 +189,7 @@ Partial Public Module MSql
     '**************************************************************************
     Public Function ReplaceWhere(sSql As String, sWhere As String) As String
         On Error Resume Next
-        Dim sSqlContainWhere As Boolean
+        Dim bSqlContainsWhere As Boolean
         Dim sFinalPart As String
         Dim sFromPart As String
         Dim sTailPart As String
@@ -214,8 +214,8 @@ Partial Public Module MSql
     
             sFromPart = _
                 MStrings.BeforeSubstrRev(ReplaceWhere, sFinalPart, False, False)
-            sSqlContainWhere = MStrings.Contains(sFinalPart, " WHERE ", False, 0)
-            If sSqlContainWhere Then
+            bSqlContainsWhere = MStrings.Contains(sFinalPart, " WHERE ", False, 0)
+            If bSqlContainsWhere Then
                 ' With an existing WHERE, the new condition takes the place of the old condition,
                 ' and any GROUP BY or ORDER BY after it is kept.
                 sTailPart = Mid(sFinalPart, InStr(1, sFinalPart, " WHERE ", vbTextCompare) + 7)
