@@ -309,10 +309,7 @@ Partial Public Module MSql
                 Optional bExceptOuterQuotes As Boolean = True, _
                 Optional sChar As String = " ", _
                 Optional bDontReplaceInParenthesis As Boolean = False) As String
-        Dim s As String
-
-        s = MStrings.ReplaceContentInQuotesWithChars(sText, bExceptOuterQuotes, """", sChar, bDontReplaceInParenthesis)
-        ReplaceContentInDblQuotesWithChars = s
+        ReplaceContentInDblQuotesWithChars = MStrings.ReplaceContentInQuotesWithChars(sText, bExceptOuterQuotes, """", sChar, bDontReplaceInParenthesis)
     End Function
 
     '**************************************************************************
