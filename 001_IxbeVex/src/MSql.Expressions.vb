@@ -11,47 +11,47 @@ Partial Public Module MSql
         Dim lPos As Integer
 
         Dim I As Integer
-        Dim sTablx2, sAlias2, sDelim As String
-        Dim sResult As String = ""
+        Dim sJoinType, sAfterAlias, sAliasAfterAs As String
+        Dim sLeadingTable As String = ""
 
         Dim sarrJoins(-1) As String
         Dim lJoinsIn As Integer = -1
 
-        Dim sMemox8, sBeforeJoin, sJoined, sJoinedWhole, sTablx, sAlias As String
+        Dim sNewFrom, sBeforeJoin, sJoined, sJoinedWhole, sTablx, sAlias As String
 
-        sMemox8 = sFrom
-        sMemox8 = Replace(sMemox8, " = ", "=")
+        sNewFrom = sFrom
+        sNewFrom = Replace(sNewFrom, " = ", "=")
         ' This is a single pass, so runs of three or more spaces are only partly reduced.
-        sMemox8 = Replace(sMemox8, "  ", " ")
+        sNewFrom = Replace(sNewFrom, "  ", " ")
 
-        sMemox8 = RemoveSubstrs(sMemox8, True, New String() {"[", "]"})
+        sNewFrom = RemoveSubstrs(sNewFrom, True, New String() {"[", "]"})
 
         'твори sarrJoins
         lPos = 0
         ' At most 100 joins are split. Text past that stays in the last entry.
         For I = 0 To 99
 
-            lPos = InStr(lPos + 1, sMemox8, " JOIN ", vbTextCompare)
+            lPos = InStr(lPos + 1, sNewFrom, " JOIN ", vbTextCompare)
 
             If lPos > 0 Then
 
                 sBeforeJoin = ""
                 sJoined = ""
-                sTablx2 = ""
+                sJoinType = ""
                 sJoinedWhole = ""
-                sBeforeJoin = Trim(Left(sMemox8, lPos - 1))
+                sBeforeJoin = Trim(Left(sNewFrom, lPos - 1))
                 ' lPos points at the space before JOIN, so this text starts with the word JOIN
                 ' itself.
-                sJoined = Trim(Mid(sMemox8, lPos + 1)) 'спочатку AS з ім'ям табл, потім ON з Inner
+                sJoined = Trim(Mid(sNewFrom, lPos + 1)) 'спочатку AS з ім'ям табл, потім ON з Inner
 
                 If EndsWithAny(sBeforeJoin, New String() {" LEFT", " RIGHT", " FULL", " INNER"}) Then
                     ' The join type word moves from the text before JOIN into this clause, so
                     ' dropping the clause also drops its type.
-                    sTablx2 = AfterSubstrRev(sBeforeJoin, " ")
+                    sJoinType = AfterSubstrRev(sBeforeJoin, " ")
                 ElseIf EndsWithAny(sBeforeJoin, New String() {" LEFT OUTER", " RIGHT OUTER", " FULL OUTER"}) Then
-                    sTablx2 = AfterSubstrRev(Left(sBeforeJoin, Len(sBeforeJoin) - 6), " ") & " OUTER"
+                    sJoinType = AfterSubstrRev(Left(sBeforeJoin, Len(sBeforeJoin) - 6), " ") & " OUTER"
                 End If
-                sJoinedWhole = sTablx2 & " " & sJoined
+                sJoinedWhole = sJoinType & " " & sJoined
 
                 lJoinsIn = lJoinsIn + 1
                 ReDim Preserve sarrJoins(lJoinsIn)
@@ -60,8 +60,8 @@ Partial Public Module MSql
                 If I = 0 Then
                     ' Only the first pass sets the leading table part. Its leading "(" is dropped
                     ' because the nesting is rebuilt later.
-                    sResult = RemoveEndSubstr(sBeforeJoin, sTablx2)
-                    sResult = RemoveAllStartSubstrs(sResult, True, New String() {"("})
+                    sLeadingTable = RemoveEndSubstr(sBeforeJoin, sJoinType)
+                    sLeadingTable = RemoveAllStartSubstrs(sLeadingTable, True, New String() {"("})
                 End If
                 If lJoinsIn > 0 Then
                     ' Each entry is first captured with all the text up to the end of the FROM.
@@ -82,8 +82,8 @@ Partial Public Module MSql
             sJoinedWhole = ""
             sTablx = ""
             sAlias = ""
-            sAlias2 = ""
-            sDelim = ""
+            sAfterAlias = ""
+            sAliasAfterAs = ""
             bIsJoin = False
 
             sJoinedWhole = sarrJoins(I)
@@ -91,11 +91,11 @@ Partial Public Module MSql
             'таблиця
             sTablx = BeforeSubstr(sJoinedWhole, "JOIN")
             sAlias = Trim(BeforePattern(Trim(AfterSubstr(sJoinedWhole, "JOIN ")), "[!A-zА-я0-9]", True, 0, 1, True, False))
-            sAlias2 = Trim(AfterSubstr(sJoinedWhole, sAlias))
-            If sAlias2 Like "AS *" Or sAlias2 Like "[A-z] *" Then
-                sDelim = BeforeSubstr(Trim(RemoveStartSubstr(sAlias2, "AS ")), " ") 'шукається пробіл та виокремлюється ім'я таблиці
-                sAlias = sDelim
-                Debug.Assert(sDelim > "")
+            sAfterAlias = Trim(AfterSubstr(sJoinedWhole, sAlias))
+            If sAfterAlias Like "AS *" Or sAfterAlias Like "[A-z] *" Then
+                sAliasAfterAs = BeforeSubstr(Trim(RemoveStartSubstr(sAfterAlias, "AS ")), " ") 'шукається пробіл та виокремлюється ім'я таблиці
+                sAlias = sAliasAfterAs
+                Debug.Assert(sAliasAfterAs > "")
             End If
 
             If sJoinedWhole.ContainsWholeWord(sContainedWholeWord) Then
@@ -106,44 +106,44 @@ Partial Public Module MSql
 
         Next
 
-        sMemox8 = ""
+        sNewFrom = ""
         ' Without any JOIN the input comes back as given, without the space and bracket changes
         ' above.
         If lJoinsIn = -1 Then
-            sMemox8 = sFrom
+            sNewFrom = sFrom
         Else
             For I = 0 To lJoinsIn
                 sJoinedWhole = sarrJoins(I)
                 If sJoinedWhole > "" Then
-                    Select Case sMemox8
+                    Select Case sNewFrom
                         Case ""
-                            sMemox8 = Trim(sResult & " " & sJoinedWhole)
+                            sNewFrom = Trim(sLeadingTable & " " & sJoinedWhole)
                         Case Else
                             If bMSSQLCurrent Then
-                                sMemox8 = sMemox8 & " " & sJoinedWhole
+                                sNewFrom = sNewFrom & " " & sJoinedWhole
                             Else
                                 ' Outside SQL Server the chain built so far is wrapped in
                                 ' parentheses before each further join, the nesting Access SQL
                                 ' needs for more than one join.
-                                sMemox8 = Parentheses(sMemox8, "(", ")") & " " & sJoinedWhole
+                                sNewFrom = Parentheses(sNewFrom, "(", ")") & " " & sJoinedWhole
                             End If
                     End Select
                 End If
             Next
 
             ' Every join was removed, so only the leading table is left.
-            If sMemox8 = "" Then : sMemox8 = sResult
+            If sNewFrom = "" Then : sNewFrom = sLeadingTable
             End If
         End If
 
         ' Only a single pair is stripped. With more parentheses the first and last may not belong
         ' together, as in "(a) x (b)".
-        If Left(sMemox8, 1) = "(" And Right(sMemox8, 1) = ")" And SubstringCount(sMemox8, "(") = 1 And SubstringCount(sMemox8, ")") = 1 Then
-            sMemox8 = RemoveParentheses(sMemox8)
+        If Left(sNewFrom, 1) = "(" And Right(sNewFrom, 1) = ")" And SubstringCount(sNewFrom, "(") = 1 And SubstringCount(sNewFrom, ")") = 1 Then
+            sNewFrom = RemoveParentheses(sNewFrom)
         End If
 
-        RemoveJoinLineOutOfFrom = sMemox8
-        Debug.Assert(sMemox8 > "")
+        RemoveJoinLineOutOfFrom = sNewFrom
+        Debug.Assert(sNewFrom > "")
 
     End Function
 
