@@ -629,8 +629,8 @@ Report:
     Public Function SurroundASWithSpaces(sExp As String) As String
         On Error Resume Next
 
-        Dim sJoined, sDeparture As String
-        Dim sText, sMemox8 As String
+        Dim sBefore, sDeparture As String
+        Dim sText, sAfter As String
         Dim I, lPos4 As Integer
 
         sText = sExp
@@ -638,20 +638,20 @@ Report:
 
         For I = 0 To 9999 'ugly but to avoid infinite loop
 
-            sJoined = ""
-            sMemox8 = ""
+            sBefore = ""
+            sAfter = ""
             ' The compare is binary, so only upper-case " AS " is matched. Two or more spaces on
             ' either side become one, and Trim also drops spaces at the start and end of the whole
             ' text.
             lPos4 = InStr(lPos4 + 1, sText, " AS ", 0)
 
             If lPos4 > 0 Then
-                sJoined = Left(sText, lPos4 - 1)
-                sMemox8 = Mid(sText, lPos4 + 4)
+                sBefore = Left(sText, lPos4 - 1)
+                sAfter = Mid(sText, lPos4 + 4)
 
-                If sJoined Like "* " Or
-                    sMemox8 Like " *" Then
-                    sText = Trim(sJoined) & " AS " & Trim(sMemox8)
+                If sBefore Like "* " Or
+                    sAfter Like " *" Then
+                    sText = Trim(sBefore) & " AS " & Trim(sAfter)
                 End If
             Else
                 Exit For
@@ -665,8 +665,8 @@ Report:
     Public Function SurroundANDWithSpaces(sExp As String) As String
         On Error Resume Next
 
-        Dim sJoined, sDeparture As String
-        Dim sText, sMemox8 As String
+        Dim sBefore, sDeparture As String
+        Dim sText, sAfter As String
         Dim I, lPos4 As Integer
 
         sText = sExp
@@ -674,19 +674,19 @@ Report:
 
         For I = 0 To 9999 'ugly but to avoid infinite loop
 
-            sJoined = ""
-            sMemox8 = ""
+            sBefore = ""
+            sAfter = ""
             ' As for AS, only upper-case " AND " is matched, and extra spaces around it collapse
             ' to one.
             lPos4 = InStr(lPos4 + 1, sText, " AND ", 0)
 
             If lPos4 > 0 Then
-                sJoined = Left(sText, lPos4 - 1)
-                sMemox8 = Mid(sText, lPos4 + 5)
+                sBefore = Left(sText, lPos4 - 1)
+                sAfter = Mid(sText, lPos4 + 5)
 
-                If sJoined Like "* " Or
-                    sMemox8 Like " *" Then
-                    sText = Trim(sJoined) & " AND " & Trim(sMemox8)
+                If sBefore Like "* " Or
+                    sAfter Like " *" Then
+                    sText = Trim(sBefore) & " AND " & Trim(sAfter)
                 End If
             Else
                 Exit For
@@ -700,8 +700,8 @@ Report:
     Public Function SurroundORWithSpaces(sExp As String) As String
         On Error Resume Next
 
-        Dim sJoined, sDeparture As String
-        Dim sText, sMemox8 As String
+        Dim sBefore, sDeparture As String
+        Dim sText, sAfter As String
         Dim I, lPos4 As Integer
 
         sText = sExp
@@ -709,19 +709,19 @@ Report:
 
         For I = 0 To 9999 'ugly but to avoid infinite loop
 
-            sJoined = ""
-            sMemox8 = ""
+            sBefore = ""
+            sAfter = ""
             ' Only upper-case " OR " with spaces on both sides is matched, so OR inside a word is
             ' not touched.
             lPos4 = InStr(lPos4 + 1, sText, " OR ", 0)
 
             If lPos4 > 0 Then
-                sJoined = Left(sText, lPos4 - 1)
-                sMemox8 = Mid(sText, lPos4 + 4)
+                sBefore = Left(sText, lPos4 - 1)
+                sAfter = Mid(sText, lPos4 + 4)
 
-                If sJoined Like "* " Or
-                    sMemox8 Like " *" Then
-                    sText = Trim(sJoined) & " OR " & Trim(sMemox8)
+                If sBefore Like "* " Or
+                    sAfter Like " *" Then
+                    sText = Trim(sBefore) & " OR " & Trim(sAfter)
                 End If
             Else
                 Exit For
