@@ -329,7 +329,7 @@ Partial Public Module MSql
         'uses: MyIsNumeric (MStr), GetClosingParenthesisIn (Mstr4->MStr8),
 
         Dim bIsExpr As String = ""
-        Dim lPos1, lPos2, lOpenPtnss, lClosingParenths As Integer
+        Dim lPos1, lPos2, lOpeningAngles, lClosingAngles As Integer
         Dim sStr3, sArrival, sDeparture, sCharLeft, sCharRight As String
 
         If Len(Trim(sText)) < 3 Or UCase(Trim(sText)) = "LIKE" Then
@@ -477,11 +477,11 @@ Partial Public Module MSql
             End If
 
             If sText Like ("*<[!0-9]*>*") Then
-                lOpenPtnss = SubstringCount(sText, "<")
-                lClosingParenths = SubstringCount(sText, ">")
+                lOpeningAngles = SubstringCount(sText, "<")
+                lClosingAngles = SubstringCount(sText, ">")
 
-                If lOpenPtnss = 1 And
-                    lClosingParenths = 1 Then
+                If lOpeningAngles = 1 And
+                    lClosingAngles = 1 Then
                     bIsExpr = "1"
                 Else
                     Debug.Assert(Day(Now) = 30)
