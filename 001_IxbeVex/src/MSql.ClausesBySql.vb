@@ -204,11 +204,11 @@ Partial Public Module MSql
         Dim lPos As Integer
         Dim lCount As Integer
         Dim sUsedt As String
-        Dim flst As String
+        Dim sLastRemovedTable As String
         Dim sEndTable As String
         Dim sRes As String
 
-        flst = ""
+        sLastRemovedTable = ""
         RemoveUnusedTablesOutOfFrom = sFrom
         sRes = sFrom
 
@@ -227,7 +227,7 @@ Partial Public Module MSql
 
                 sEndTable = Trim(Mid(sRes, lPos + 6))
                 sEndTable = Trim(BeforePattern(sEndTable, "[!A-zА-я0-9]", True, 0, 1, True, False))
-                If sEndTable <> flst Then
+                If sEndTable <> sLastRemovedTable Then
                     'it is normal that some joins remain, as in "DESTSIMUL & INVANTAR"
 
                     If Not ContainsWholeWord(sSelect, sEndTable, True, "[!A-zА-я0-9_]", 0, "", "") And Not ContainsWholeWord(sWhere, sEndTable, True, "[!A-zА-я0-9_]", 0, "", "") Then
@@ -245,7 +245,7 @@ Partial Public Module MSql
                             sRes = Replace(sRes, "((", "(")
                             sRes = Replace(sRes, "))", ")")
                         End If
-                        flst = sEndTable
+                        sLastRemovedTable = sEndTable
                     Else
                         Exit For
                     End If
