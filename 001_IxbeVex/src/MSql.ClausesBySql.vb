@@ -267,14 +267,12 @@ Partial Public Module MSql
 
         If sSql = "" Then Return ""
 
-        Dim sRes2 As String
         Dim sRes As String
         Dim lPos As Integer
 
         sRes = ""
-        sRes2 = Trim(ReplaceCRs(sSql, " ", True))
         'Clears first SQL words:
-        sRes = RemoveEndSubstrs(sRes2, True, ";")
+        sRes = RemoveEndSubstrs(Trim(ReplaceCRs(sSql, " ", True)), True, ";")
 
         ' This tests the trimmed copy with line breaks replaced.
         If UCase(Left(sRes, 7)) = "UPDATE " Then    '"UPDATE ...
