@@ -183,7 +183,7 @@ Partial Public Module MSql
                                      Optional ByRef sLeft_out As String = "",
                                      Optional ByRef sRight_out As String = "") As Boolean
 
-        Dim lFoundOpeeratorIndex As Boolean, iterOperator As Integer
+        Dim bFoundOperator As Boolean, iterOperator As Integer
         Dim vArray() As String, sOperator As String
         'comment: bSearchForTrimmedOp: in Expressions...they are padded with space. In sqls there are also the words LIKE, Is, Not Like..which must be searched with space...
         On Error Resume Next
@@ -196,7 +196,7 @@ Partial Public Module MSql
             sOperator = vArray(iterOperator)
             If bSearchForTrimmedOp Then
                 If Contains(sText, sOperator, True, lOperatorIn_out) Then
-                    lFoundOpeeratorIndex = True : sOperator_out = Trim(sOperator)
+                    bFoundOperator = True : sOperator_out = Trim(sOperator)
                     Exit For
                 Else
                     GoTo Cont
@@ -205,7 +205,7 @@ Partial Public Module MSql
                 ' Without bSearchForTrimmedOp the operator must be padded with spaces. The +1
                 ' moves the position from the padding space to the operator itself.
                 If Contains(sText, " " & Trim(sOperator) & " ", True, lOperatorIn_out) Then
-                    lFoundOpeeratorIndex = True : sOperator_out = Trim(sOperator) : lOperatorIn_out += 1
+                    bFoundOperator = True : sOperator_out = Trim(sOperator) : lOperatorIn_out += 1
                     Exit For
                 End If
             End If
@@ -217,7 +217,7 @@ Cont:
             If bIncludeIS Then
                 sOperator = "IS"
                 If Contains(sText, " " & sOperator & " ", True, lOperatorIn_out) Then
-                    lFoundOpeeratorIndex = True : sOperator_out = sOperator : lOperatorIn_out += 1
+                    bFoundOperator = True : sOperator_out = sOperator : lOperatorIn_out += 1
                 End If
             End If
         End If
@@ -228,7 +228,7 @@ Cont:
             sRight_out = Mid(sText, lOperatorIn_out + Len(sOperator_out))
         End If
 
-        ContainsOperator = lFoundOpeeratorIndex
+        ContainsOperator = bFoundOperator
     End Function
 
     Public Sub ParseExpression _
