@@ -326,7 +326,7 @@ Cont:
         'in cOBJECT_DEF(lis) the definitions can include '< >' instruction
         'comment: < is a left char, but not left < is a right char. The standard is: no left <.
         Dim bContainsDnrAndName As Boolean, lFirstDnr As Integer, lLastDnr As Integer
-        Dim sManageUnmoveableBkms As String
+        Dim sBookmark As String
         Static sBookmarkInFigureBrackets As String
 
         On Error Resume Next
@@ -350,22 +350,22 @@ Cont:
                 If Not EqualsAny(Mid(sWithoutFunctionArg, lFirstDnr + 1, 1), "=", ">") Then
                     lLastDnr = InStr(lFirstDnr + 1, sWithoutFunctionArg, sRightChar)
                     If lLastDnr > 0 Then
-                        sManageUnmoveableBkms = (Mid(sWithoutFunctionArg, lFirstDnr + 1, lLastDnr - lFirstDnr - 1))
+                        sBookmark = (Mid(sWithoutFunctionArg, lFirstDnr + 1, lLastDnr - lFirstDnr - 1))
                         ' Contents with a space, or contents starting with txt, are not counted as
                         ' bookmarks. The search then moves on to the next left character.
-                        If Contains(sManageUnmoveableBkms, " ", False, 0) Then
+                        If Contains(sBookmark, " ", False, 0) Then
                             Debug.Assert(True)
-                        ElseIf Likes(sManageUnmoveableBkms, "txt*", False) Then
+                        ElseIf Likes(sBookmark, "txt*", False) Then
                             'txt can contain < > for presents
                             Debug.Assert(True)
                         Else
                             'comment: text realization
-                            Debug.Assert(Len(sManageUnmoveableBkms) <= 75 Or Day(Now) = 20)
-                            If sManageUnmoveableBkms > "" Then
+                            Debug.Assert(Len(sBookmark) <= 75 Or Day(Now) = 20)
+                            If sBookmark > "" Then
                                 ' Only word characters count as a name, with an optional trailing
                                 ' "!". For example, "<CustomerName>" and "<Form!>" are bookmarks,
                                 ' but "<a+b>" is not.
-                                If sManageUnmoveableBkms Like "*[!A-zА-я0-9_]*" And (Not EndsWith(sManageUnmoveableBkms, "!", False)) Then
+                                If sBookmark Like "*[!A-zА-я0-9_]*" And (Not EndsWith(sBookmark, "!", False)) Then
                                     'error: it is not a name: after < character
                                     bContainsDnrAndName = False
                                 Else
