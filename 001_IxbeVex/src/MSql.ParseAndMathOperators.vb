@@ -219,34 +219,34 @@ Partial Public Module MSql
     Public Function ContainsCompareOperator(ByVal sText As String, Optional ByRef sOperator_out As String = "", Optional ByRef lOperatorIn_out As Integer = 0, Optional ByVal bIncludeLIKE As Boolean = True) As Boolean
         On Error Resume Next
 
-        Dim sList As String, asFunctions() As String, sFunc As String, lIn As Integer, i As Integer
+        Dim sList As String, asOperators() As String, sOperator As String, lIn As Integer, i As Integer
 
         sOperator_out = "" : lOperatorIn_out = 0
 
         sList = "=|<>|>|<|>=|<="
         ' The spaces around LIKE keep it from matching inside a name.
         If bIncludeLIKE Then sList &= "| LIKE "
-        asFunctions = Split(sList, "|")
+        asOperators = Split(sList, "|")
 
         ' The first match in list order wins, so "a >= 1" returns "=" at position 4.
-        For i = 0 To UBound(asFunctions)
-            sFunc = asFunctions(i)
-            lIn = InStr(1, sText, sFunc)
-            If lIn > 0 Then ContainsCompareOperator = True : sOperator_out = sFunc : lOperatorIn_out = lIn : Exit For
+        For i = 0 To UBound(asOperators)
+            sOperator = asOperators(i)
+            lIn = InStr(1, sText, sOperator)
+            If lIn > 0 Then ContainsCompareOperator = True : sOperator_out = sOperator : lOperatorIn_out = lIn : Exit For
         Next
     End Function
 
     Public Function IsSimpleCompareOperator(ByVal sText As String) As Boolean
         On Error Resume Next
 
-        Dim sList As String, asFunctions() As String, sFunc As String, i As Integer
+        Dim sList As String, asOperators() As String, sOperator As String, i As Integer
 
         sList = "=|<>|>|<|>=|<="
-        asFunctions = Split(sList, "|")
+        asOperators = Split(sList, "|")
 
-        For i = 0 To UBound(asFunctions)
-            sFunc = asFunctions(i)
-            If sText = sFunc Then IsSimpleCompareOperator = True : Exit For
+        For i = 0 To UBound(asOperators)
+            sOperator = asOperators(i)
+            If sText = sOperator Then IsSimpleCompareOperator = True : Exit For
         Next
     End Function
 
