@@ -181,39 +181,39 @@ Partial Public Module MSql
     Public Function ContainsMathOperator(ByVal sText As String, Optional ByRef sOperator_out As String = "", Optional ByRef lIn_out As Integer = 0, Optional ByRef bSurrounedWithSpaces_out As Boolean = False) As Boolean
         On Error Resume Next
 
-        Dim sS As String = "", sE As String, sLeft As String, sRest As String, sAfterOp As String = ""
+        Dim sBeforeOp As String = "", sFound As String, sLeft As String, sRest As String, sAfterOp As String = ""
 
         sOperator_out = "" : lIn_out = 0 : bSurrounedWithSpaces_out = False
 
         ' The checks run in a fixed order and the first operator kind found wins, even if another
         ' operator appears earlier in the text. "*" is checked last.
         lIn_out = InStr(1, sText, "+")
-        If lIn_out > 0 Then sE = "1" : sOperator_out = "+"
-        If sE = "" Then lIn_out = InStr(1, sText, "-") : If lIn_out > 0 Then sE = "1" : sOperator_out = "-"
-        If sE = "" Then lIn_out = InStr(1, sText, "/") : If lIn_out > 0 Then sE = "1" : sOperator_out = "/"
-        If sE = "" Then lIn_out = InStr(1, sText, "&") : If lIn_out > 0 Then sE = "1" : sOperator_out = "&"
-        If sE = "" Then lIn_out = InStr(1, sText, "^") : If lIn_out > 0 Then sE = "1" : sOperator_out = "^"
+        If lIn_out > 0 Then sFound = "1" : sOperator_out = "+"
+        If sFound = "" Then lIn_out = InStr(1, sText, "-") : If lIn_out > 0 Then sFound = "1" : sOperator_out = "-"
+        If sFound = "" Then lIn_out = InStr(1, sText, "/") : If lIn_out > 0 Then sFound = "1" : sOperator_out = "/"
+        If sFound = "" Then lIn_out = InStr(1, sText, "&") : If lIn_out > 0 Then sFound = "1" : sOperator_out = "&"
+        If sFound = "" Then lIn_out = InStr(1, sText, "^") : If lIn_out > 0 Then sFound = "1" : sOperator_out = "^"
 
         ' A backslash counts only when a digit stands directly to its left or right, ignoring
         ' spaces.
-        If sE = "" Then lIn_out = InStr(1, sText, "\") : If lIn_out > 0 Then sLeft = Trim(Left(sText, lIn_out - 1)) : sRest = Trim(Mid(sText, lIn_out + 1)) : If sLeft Like "*#" Or sRest Like "#*" Then sE = True : sOperator_out = "\"
-        If sE = "" Then lIn_out = InStr(1, sText, "*") : If lIn_out > 0 Then sE = "1" : sOperator_out = "*"
+        If sFound = "" Then lIn_out = InStr(1, sText, "\") : If lIn_out > 0 Then sLeft = Trim(Left(sText, lIn_out - 1)) : sRest = Trim(Mid(sText, lIn_out + 1)) : If sLeft Like "*#" Or sRest Like "#*" Then sFound = True : sOperator_out = "\"
+        If sFound = "" Then lIn_out = InStr(1, sText, "*") : If lIn_out > 0 Then sFound = "1" : sOperator_out = "*"
 
-        If sE > "" Then
+        If sFound > "" Then
             ' The flag is set when a space sits on both sides, or on one side with the text edge
             ' on the other. "a + b" and "a +" give True, while "a+b" gives False.
-            If lIn_out > 1 Then sS = Mid(sText, lIn_out - 1, 1)
+            If lIn_out > 1 Then sBeforeOp = Mid(sText, lIn_out - 1, 1)
             sAfterOp = Mid(sText, lIn_out + 1, 1)
-            If sS = " " And sAfterOp = " " Then
+            If sBeforeOp = " " And sAfterOp = " " Then
                 bSurrounedWithSpaces_out = True
-            ElseIf sS = " " And sAfterOp = "" Then
+            ElseIf sBeforeOp = " " And sAfterOp = "" Then
                 bSurrounedWithSpaces_out = True
-            ElseIf sS = "" And sAfterOp = " " Then
+            ElseIf sBeforeOp = "" And sAfterOp = " " Then
                 bSurrounedWithSpaces_out = True
             End If
         End If
 
-        ContainsMathOperator = CBoolPS(sE)
+        ContainsMathOperator = CBoolPS(sFound)
     End Function
 
     Public Function ContainsCompareOperator(ByVal sText As String, Optional ByRef sOperator_out As String = "", Optional ByRef lOperatorIn_out As Integer = 0, Optional ByVal bIncludeLIKE As Boolean = True) As Boolean
