@@ -166,20 +166,20 @@ Partial Public Module MStrings
          Optional ByRef sFoundSubstr_out As String = "") As Integer
 
         On Error Resume Next
-        Dim arrRes_dec() As String, sAny As String
+        Dim asSubstrs() As String, sSubstr As String
 
         Dim lRes As Integer, lResL As Integer
         sFoundSubstr_out = ""
         ' Substrings are tried in list order, not by where they occur. With "AND|OR", the position
         ' of AND is returned even if OR comes first in sString. An empty entry, such as one from a
         ' trailing delimiter, matches at position 1.
-        arrRes_dec = Split(sFullLineOfSubstrs, sDelim)
-        For Each sAny In arrRes_dec
-            lResL = InStr(1, sString, sAny, IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
+        asSubstrs = Split(sFullLineOfSubstrs, sDelim)
+        For Each sSubstr In asSubstrs
+            lResL = InStr(1, sString, sSubstr, IIf(bMatchCase, vbBinaryCompare, vbTextCompare))
 
             If lResL > 0 Then
                 lRes = lResL
-                sFoundSubstr_out = sAny
+                sFoundSubstr_out = sSubstr
                 GetAnySubstrIn = lRes
                 Exit Function
             End If
