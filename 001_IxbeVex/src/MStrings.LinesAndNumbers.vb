@@ -430,17 +430,17 @@ Partial Public Module MStrings
     Optional sException2 As String = "") As Integer
         Dim i As Integer
         Dim sChar As String
-        Dim iResult As String
-        iResult = ""
+        Dim sResult As String
+        sResult = ""
         For i = 1 To Len(sString)
             sChar = Mid(sString, i, 1)
             If IsNumeric(sChar) Then
-                iResult = iResult + sChar
-            ElseIf iResult > "" Then
+                sResult = sResult + sChar
+            ElseIf sResult > "" Then
                 ' Exception characters are accepted only after the first digit. An empty exception
                 ' never equals the one-character sChar, so it matches nothing.
                 If sChar = sException1 Or sChar = sException2 Then
-                    iResult = iResult + sChar
+                    sResult = sResult + sChar
                 Else
                     Exit For
                 End If
@@ -449,7 +449,7 @@ Partial Public Module MStrings
         ' Val reads the leading number and CInt rounds half to even, so "a12.5b" with "." as an
         ' exception gives 12. No digit gives 0, and a value beyond Integer range throws
         ' OverflowException.
-        GetFirstIntegerNumber = CInt(Val(iResult))
+        GetFirstIntegerNumber = CInt(Val(sResult))
     End Function
 
     ' Напр, из "Москва, д. 32, кв. 13" выбирает "кв. 13"
