@@ -565,7 +565,7 @@ Partial Public Module MStrings
         Dim i As Integer
         Dim iChar As Integer
         Dim curSymb As String
-        Dim dumStr As String
+        Dim sCharCode As String
         On Error Resume Next
 
         'iOffset=6 was good letters
@@ -579,8 +579,8 @@ Partial Public Module MStrings
             iChar = 0
             curSymb = Mid(sText, i, 1)
             iChar = Asc(curSymb) + iOffset
-            dumStr = Right("0" & iChar, 3)
-            EncodeMirror = EncodeMirror & dumStr
+            sCharCode = Right("0" & iChar, 3)
+            EncodeMirror = EncodeMirror & sCharCode
         Next
 
         If sAddPrefix > "" Then
@@ -596,7 +596,7 @@ Partial Public Module MStrings
         Dim i As Integer
         Dim iChar As Integer
         Dim curSymb As String
-        Dim dumStr As String
+        Dim sCharCode As String
         On Error Resume Next
 
         'iOffset=6 was good letters
@@ -605,9 +605,9 @@ Partial Public Module MStrings
         DecodeMirror = ""
 
         For i = 1 To Len(sCode) Step 3
-            dumStr = Mid(sCode, i, 3)
-            dumStr = RemoveStartSubstr(dumStr, "0", False, False)
-            iChar = CInt(dumStr)
+            sCharCode = Mid(sCode, i, 3)
+            sCharCode = RemoveStartSubstr(sCharCode, "0", False, False)
+            iChar = CInt(sCharCode)
             iChar = iChar - iOffset
             curSymb = Chr(iChar)
             DecodeMirror = DecodeMirror & curSymb
