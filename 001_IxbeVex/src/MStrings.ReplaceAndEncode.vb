@@ -159,7 +159,7 @@ Partial Public Module MStrings
         Dim curSymb As String
         Dim curWord As String
         Dim res As String
-        Dim isWordDelim As Boolean
+        Dim isWordChar As Boolean
 
         On Error Resume Next
 
@@ -172,11 +172,11 @@ Partial Public Module MStrings
 
         For i = 1 To Len(sExp)
             curSymb = ""
-            isWordDelim = False
+            isWordChar = False
             curSymb = Mid(sExp, i, 1)
-            isWordDelim = curSymb Like "[A-z0-9_]"
+            isWordChar = curSymb Like "[A-z0-9_]"
 
-            If isWordDelim Then
+            If isWordChar Then
                 If IsNumeric(curSymb) Then
                     If curWord > "" Then
                         curWord = curWord & curSymb
