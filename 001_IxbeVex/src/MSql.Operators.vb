@@ -596,13 +596,11 @@ NextZero:
 End Function
 Public Function ProcessCompareWithOne(ByVal sSqlOrExp As String) As String
     ' Same rules with the constant 1, e.g. "'abc' = 1" becomes "'abc' = ''".
-    Dim sOut As String: sOut = ProcessCompareWithZero(sSqlOrExp, "1")
-    ProcessCompareWithOne = sOut
+    ProcessCompareWithOne = ProcessCompareWithZero(sSqlOrExp, "1")
 End Function
 Public Function ProcessCompareWithMinusOne(ByVal sSqlOrExp As String) As String
     ' Same rules with -1. Its length of two is used when cutting the text after it.
-    Dim sOut As String: sOut = ProcessCompareWithZero(sSqlOrExp, "-1")
-    ProcessCompareWithMinusOne = sOut
+    ProcessCompareWithMinusOne = ProcessCompareWithZero(sSqlOrExp, "-1")
 End Function
 
 Function RemoveStartingOperator(sExpression As String) As String
