@@ -774,8 +774,7 @@ Partial Public Module MStrings
         ' With only bRusLetters set, the pattern is "[А-я]*", so "абв12" loses one letter per
         ' pass and becomes "12".
         Dim sPtrn As String = "[" & IIf(bEngLetters, "A-z", "") & IIf(bRusLetters, "А-я", "") & "]*"
-        Dim sRes As String = RemoveAllStartPatterns(sString, True, sPtrn)
-        Return sRes
+        Return RemoveAllStartPatterns(sString, True, sPtrn)
     End Function
 #End Region
 
