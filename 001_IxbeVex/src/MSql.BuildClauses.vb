@@ -12,11 +12,11 @@ Partial Public Module MSql
         Dim lPos As Integer
         Dim i As Integer
         Dim j As Integer
-        Dim lFromPos As Integer
+        Dim lSubqueryPos As Integer
         Dim sItem As String
         Dim sReplace As String
         Dim sBefore As String
-        Dim sReplaceProc As String
+        Dim sSubquery As String
         Dim sRest As String
         Dim sCrSpaceBefore As String
         Dim sCrSpaceAfter As String
@@ -88,32 +88,32 @@ Partial Public Module MSql
         If bSubqueryToLower Then
             For i = 0 To 999
 
-                sReplaceProc = ""
+                sSubquery = ""
                 sBefore = ""
                 sRest = ""
 
-                ' lFromPos is a local with no initial value, so the scan starts at 0 on every
+                ' lSubqueryPos is a local with no initial value, so the scan starts at 0 on every
                 ' call. It moves forward one "(select " per pass, for at most 1000 passes.
-                lFromPos = InStr(lFromPos + 1, AllSqlKeywordsToUpperCase, "(select ", CompareMethod.Text)
+                lSubqueryPos = InStr(lSubqueryPos + 1, AllSqlKeywordsToUpperCase, "(select ", CompareMethod.Text)
 
-                If lFromPos > 0 Then
-                    j = GetClosingParenthesisIn(AllSqlKeywordsToUpperCase, lFromPos, "(", ")")
+                If lSubqueryPos > 0 Then
+                    j = GetClosingParenthesisIn(AllSqlKeywordsToUpperCase, lSubqueryPos, "(", ")")
                     If j > 0 Then
                         ' The bounds assume j is the position of the matching ")". For "x (select
                         ' a) y", "(" is at 3 and ")" at 12, so the inner text is Mid(s, 4, 8) =
                         ' "select a", the before-part is "x (" and the rest is ") y".
-                        sReplaceProc = Mid(AllSqlKeywordsToUpperCase, lFromPos + 1, j - lFromPos - 1)
-                        sBefore = Left(AllSqlKeywordsToUpperCase, lFromPos)
+                        sSubquery = Mid(AllSqlKeywordsToUpperCase, lSubqueryPos + 1, j - lSubqueryPos - 1)
+                        sBefore = Left(AllSqlKeywordsToUpperCase, lSubqueryPos)
                         sRest = Mid(AllSqlKeywordsToUpperCase, j)
 
-                        Debug.Assert(Not IsInParenthesis(sReplaceProc, "(", ")", False, False))
+                        Debug.Assert(Not IsInParenthesis(sSubquery, "(", ")", False, False))
 
                         ' This is a one-level recursion, because bSubqueryToLower is False here.
                         ' Subquery keywords always end up lower case, whatever bToUpperOrLower the
                         ' outer call had.
-                        sReplaceProc = AllSqlKeywordsToUpperCase(sReplaceProc, bToUpperOrLower:=False, bProcessCRs:=False, bSubqueryToLower:=False)
+                        sSubquery = AllSqlKeywordsToUpperCase(sSubquery, bToUpperOrLower:=False, bProcessCRs:=False, bSubqueryToLower:=False)
 
-                        AllSqlKeywordsToUpperCase = sBefore & sReplaceProc & sRest
+                        AllSqlKeywordsToUpperCase = sBefore & sSubquery & sRest
                     Else
                         Exit For
                     End If
