@@ -295,10 +295,6 @@ Partial Public Module MVBScript
     '''    <param name="oObject">The optional object to pass directly as object instance</param>
     '''    <param name="sSuccess_out">If the operation was successfully</param>
     '''    <remarks></remarks>
-    '''    <history>
-    '''    20090410.1250   Fix a bug causing that sometimes the object was no taken from the dicVarsTable
-    '''    15/3/2014 : Check
-    '''    </history>
     Public Function ReadObjectPropertyOrDoMethod(sObjectName As String, sPropertyOrMethod As String _
             , dicVarsTable As Object, Optional oObject As Object = Nothing, Optional ByRef sSuccess_out As String = "" _
            ) As Object
