@@ -215,32 +215,32 @@ Next_oControl:
 
     Function GetElementValue(ByVal sXml As String, ByVal sElement As String, Optional ByVal sDefault As String = "") As String
         On Error Resume Next
-        Dim sElem2 As String = sElement
+        Dim sOpeningTag As String = sElement
         ' The element may be passed as "Name" or as "<Name>".
-        If Not MStrings.IsInAngles(sElement, "<", ">", False) Then sElem2 = "<" & sElement & ">"
-        Dim sElem3 As String = MStrings.RemoveAngles(sElem2, "<", ">")
+        If Not MStrings.IsInAngles(sElement, "<", ">", False) Then sOpeningTag = "<" & sElement & ">"
+        Dim sElementName As String = MStrings.RemoveAngles(sOpeningTag, "<", ">")
         Dim sValue As String
-        sValue = MStrings.AfterSubstr(sXml, sElem2, False, 1, False, False, 1, 0)
-        sValue = MStrings.BeforeSubstr(sValue, "</" & sElem3 & ">", False, 1, True, True, False, 0)
+        sValue = MStrings.AfterSubstr(sXml, sOpeningTag, False, 1, False, False, 1, 0)
+        sValue = MStrings.BeforeSubstr(sValue, "</" & sElementName & ">", False, 1, True, True, False, 0)
         ' An empty result is replaced by sDefault only when sDefault is non-empty.
         If sValue = "" And sDefault > "" Then sValue = sDefault
         Return sValue
     End Function
     Function SetElementValue(ByVal sXml As String, ByVal sElement As String, ByVal sValue As String) As String
         On Error Resume Next
-        Dim sElem2 As String = sElement
-        If Not MStrings.IsInAngles(sElement, "<", ">", False) Then sElem2 = "<" & sElement & ">"
-        Dim sElem3 As String = MStrings.RemoveAngles(sElem2, "<", ">")
+        Dim sOpeningTag As String = sElement
+        If Not MStrings.IsInAngles(sElement, "<", ">", False) Then sOpeningTag = "<" & sElement & ">"
+        Dim sElementName As String = MStrings.RemoveAngles(sOpeningTag, "<", ">")
         Dim sHead As String, sTail As String
         ' This replaces everything from the first opening tag through its closing tag. If the tag
         ' is absent, the element is appended at the very end of sXml, outside any root element.
-        Dim nn As Integer = InStr(1, sXml, sElem2)
+        Dim nn As Integer = InStr(1, sXml, sOpeningTag)
         If nn > 0 Then
             sHead = Left(sXml, nn - 1)
-            sTail = MStrings.AfterSubstr(sXml, "</" & sElem3 & ">", False, 1, False, True, 1, 0)
-            sXml = sHead & sElem2 & sValue & sTail
+            sTail = MStrings.AfterSubstr(sXml, "</" & sElementName & ">", False, 1, False, True, 1, 0)
+            sXml = sHead & sOpeningTag & sValue & sTail
         Else
-            sXml = sXml & sElem2 & sValue & "</" & sElem3 & ">"
+            sXml = sXml & sOpeningTag & sValue & "</" & sElementName & ">"
         End If
         Return sXml
     End Function
