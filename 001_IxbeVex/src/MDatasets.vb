@@ -2070,9 +2070,9 @@ ERM:
     End Function
 
     Public Function GetFieldByPattern(ByRef vRecordsetOrArrayOrString As Object, bMatchCase As Boolean, sPattern As String) As String
-        Dim iFields() As String
+        Dim a_sFields() As String
         Dim bIsArray As Boolean
-        Dim drA As DataTable
+        Dim dtA As DataTable
         Dim i As Integer
         Dim sField, sRes, sDelim As String
         sRes = ""
@@ -2081,25 +2081,25 @@ ERM:
         ' the default, or a DataTable. The first name matching sPattern is returned.
         sRecordsetClassName = TypeName(vRecordsetOrArrayOrString)
         bIsArray = IsArray(vRecordsetOrArrayOrString)
-        If bIsArray Then iFields = vRecordsetOrArrayOrString
+        If bIsArray Then a_sFields = vRecordsetOrArrayOrString
         If sRecordsetClassName = "String" Then
             sDelim = GetDelim(CStr(vRecordsetOrArrayOrString), ";")
-            iFields = Split(CStr(vRecordsetOrArrayOrString), sDelim)
+            a_sFields = Split(CStr(vRecordsetOrArrayOrString), sDelim)
             bIsArray = True
         End If
         If bIsArray Then
-            For i = 0 To UBound(iFields)
-                sField = iFields(i)
+            For i = 0 To UBound(a_sFields)
+                sField = a_sFields(i)
                 If LikesAny(sField, bMatchCase, sPattern) Then
                     sRes = sField
                     If sRes > "" Then Exit For
                 End If
             Next
         ElseIf sRecordsetClassName = "Recordset" Or sRecordsetClassName = "DataTable" Then
-            drA = vRecordsetOrArrayOrString
-            If DataTableIsOpen(drA) Then
-                For i = 0 To drA.Columns.Count - 1
-                    sField = drA.Columns(i).ColumnName
+            dtA = vRecordsetOrArrayOrString
+            If DataTableIsOpen(dtA) Then
+                For i = 0 To dtA.Columns.Count - 1
+                    sField = dtA.Columns(i).ColumnName
                     If LikesAny(sField, bMatchCase, sPattern) Then
                         sRes = sField
                         Exit For
