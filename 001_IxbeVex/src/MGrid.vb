@@ -744,7 +744,6 @@ Public Module MGrid
         On Error GoTo lError
         '---есть проблема с кол-вом пробелов между полем, оператором и значением, а также - с регистром оператора
         Dim arr() As String
-        Dim iResult As Boolean
         Dim oCellObj As Object = Nothing
         Dim sType As String = TypeName(e)
         Dim sCellValue As String
@@ -816,8 +815,7 @@ Public Module MGrid
         '---25may2007
         Dim oLeft As Object = oCellObj
         Dim oRight As Object = oRuleValue
-        iResult = CompareTwoValues(oLeft, oRight, Trim(sOp), sFieldType, True, Nothing)
-        Return iResult
+        Return CompareTwoValues(oLeft, oRight, Trim(sOp), sFieldType, True, Nothing)
 lError:
         ' Any error along the way, including a failed conversion, counts as "does not match".
         Return False
