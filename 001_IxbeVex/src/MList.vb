@@ -444,7 +444,7 @@ next_item:
  ''' <remarks>Если точное значение не найдено и bIfNotFoundSelectLast не задан, выбора не производится</remarks>
  Public Function SetDropDownCurrentItem(ByRef lstA As DropDownList, Optional ByVal sSoughtText As String = "", Optional ByVal sSoughtValue As String = "", Optional ByVal bIfNotFoundSelectLast As Boolean = False) As Boolean
 
-  Dim iRetVal As Boolean
+  Dim bRetVal As Boolean
   Dim oItem As ListItem = Nothing
 
   ' Дополнительная проверка
@@ -459,13 +459,13 @@ next_item:
    ' the found item is marked.
    lstA.ClearSelection()
    oItem.Selected = True
-   iRetVal = True
+   bRetVal = True
   ElseIf bIfNotFoundSelectLast Then
    ' On an empty list this sets -1. The result stays False here; only an exact match returns True.
    lstA.SelectedIndex = lstA.Items.Count - 1
   End If
 
-  Return iRetVal
+  Return bRetVal
  End Function
 
 
