@@ -1055,15 +1055,15 @@ ERM:
     Public Function GetDataTableByCollection(ByRef colCollection As Collection, Optional ByVal sTableName As String = "", Optional ByVal sFieldName As String = "") As DataTable
         Dim dtOut As DataTable
         Dim drNewRow As DataRow
-        Dim sRes As Object
+        Dim oItem As Object
         If colCollection Is Nothing Then Return Nothing
         dtOut = New DataTable
         dtOut.TableName = IIf(sTableName > "", sTableName, "Table1")
         dtOut.Columns.Add(IIf(sFieldName > "", sFieldName, "Field1"), GetType(String))
         For Each istr In colCollection
-            sRes = istr
+            oItem = istr
             drNewRow = dtOut.NewRow
-            drNewRow(0) = sRes
+            drNewRow(0) = oItem
             dtOut.Rows.Add(drNewRow)
         Next
         Return dtOut

@@ -152,7 +152,7 @@ Public Module MDictionary
         Dim vaFields() As String
         Dim vaValues() As String
         Dim I As Integer
-        Dim sParamPos As Integer
+        Dim iParamPos As Integer
         Dim sFieldName As String
         Dim sFieldsList As String
         Dim sFieldValue As String
@@ -170,11 +170,11 @@ Public Module MDictionary
         sInsertTable_out = MStrings.BeforeSpace(sPhrase)
         sPhrase = Trim(MStrings.RemoveStartSubstr(sPhrase, sInsertTable_out, False, False))
         ' ======= NamedParameters
-        sParamPos = InStr(1, sPhrase, ") VALUES (", vbTextCompare)
-        If sParamPos > 0 Then
-            sFieldsList = Left(sPhrase, sParamPos)
+        iParamPos = InStr(1, sPhrase, ") VALUES (", vbTextCompare)
+        If iParamPos > 0 Then
+            sFieldsList = Left(sPhrase, iParamPos)
             sFieldsList = MStrings.RemoveParentheses(sFieldsList, "(", ")")
-            sValuesList = Mid(sPhrase, sParamPos + 9)
+            sValuesList = Mid(sPhrase, iParamPos + 9)
             sValuesList = MStrings.RemoveParentheses(sValuesList, "(", ")")
             Debug.Assert(MStrings.SubstringCount(sFieldsList, ",", False, Nothing) = MStrings.SubstringCount(sValuesList, ",", False, Nothing))
             ' Values are split on every comma, with no regard for quotes. The Debug.Assert above

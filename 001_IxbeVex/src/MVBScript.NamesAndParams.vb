@@ -399,7 +399,7 @@ Partial Public Module MVBScript
         Dim iFirstQuotePos As Integer
         Dim iSecondQuotePos As Integer
         Dim i As Integer
-        Dim sParamContentLen As Integer
+        Dim iParamContentLen As Integer
         Dim sParamContent As String = ""
         Dim sReturnMessage As String = ""
         Dim sVarType As String
@@ -494,8 +494,8 @@ Partial Public Module MVBScript
             For i = 0 To UBound(sParam)
 
                 sParam(i) = Trim(sParam(i))
-                sParamContentLen = Len(sParam(i))
-                sParamContent = Left(sParams, sParamContentLen)
+                iParamContentLen = Len(sParam(i))
+                sParamContent = Left(sParams, iParamContentLen)
                 If StartsWith(sParamContent, "'", False) Or EndsWith(sParamContent, "'", False) Then
 
                     sParamContent = ConsiderConcatenations(sParamContent, "&", dicVarsTable)
@@ -593,7 +593,7 @@ Partial Public Module MVBScript
 
                 End If
 
-                sParams = Trim(Mid(sParams, sParamContentLen + 2))
+                sParams = Trim(Mid(sParams, iParamContentLen + 2))
 
             Next
         End If
