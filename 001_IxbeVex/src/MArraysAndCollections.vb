@@ -632,9 +632,9 @@ Public Module MArraysAndCollections
             ' lPos points at the leading space of the nearer of " AND " and " OR ".
             lPos = GetNearestSubstrIn(sSubstr, False, " AND ", " OR ")
             If lPos > 0 Then
-                Dim sTmpe As String
+                Dim sPart As String
 
-                sTmpe = MyTrim(Left(sSubstr, lPos - 1))
+                sPart = MyTrim(Left(sSubstr, lPos - 1))
                 sDivider = MyTrim(Mid(sSubstr, lPos + 1))
                 ' Skipping that space and taking three characters gives the divider word. For "A=1
                 ' OR B=2", lPos is 4 and the divider is "OR".
@@ -644,7 +644,7 @@ Public Module MArraysAndCollections
                 sDividersLine = IIf(sDividersLine > "", sDividersLine & "|", "") & sDivider
                 lIndex = lIndex + 1
                 ReDim Preserve a_sOut(lIndex)
-                a_sOut(lIndex) = sTmpe
+                a_sOut(lIndex) = sPart
                 sSubstr = MyTrim(Mid(sSubstr, lPos + 1))
             Else
                 lIndex = lIndex + 1
@@ -687,7 +687,7 @@ Public Module MArraysAndCollections
         Dim sDivider As String
         Dim sSubstr As String
         Dim sDividersLine As String
-        Dim sTmpe As String
+        Dim sPart As String
 
         If Trim(sExpression) = "" Then
             ReDim a_sOut(0)
@@ -705,14 +705,14 @@ Public Module MArraysAndCollections
         For lCount = 0 To 99
             lPos = GetNearestSubstrIn(sSubstr, False, " AND ", " OR ")
             If lPos > 0 Then
-                sTmpe = MyTrim(Left(sSubstr, lPos - 1))
-                StartsWith(sTmpe, "BETWEEN ")
+                sPart = MyTrim(Left(sSubstr, lPos - 1))
+                StartsWith(sPart, "BETWEEN ")
                 sDivider = MyTrim(Mid(sSubstr, lPos + 1))
                 sDivider = Trim(Left(sDivider, 3))
                 sDividersLine = IIf(sDividersLine > "", sDividersLine & "|", "") & sDivider
                 lIndex = lIndex + 1
                 ReDim Preserve a_sOut(lIndex)
-                a_sOut(lIndex) = sTmpe
+                a_sOut(lIndex) = sPart
                 sSubstr = MyTrim(Mid(sSubstr, lPos + 1))
             Else
                 lIndex = lIndex + 1
@@ -760,27 +760,27 @@ Public Module MArraysAndCollections
         On Error Resume Next
 
         Dim k As Integer
-        Dim sTmpe As String
+        Dim sItem As String
         Dim lCount As Integer
         Dim bMatches As Boolean
 
         For k = 0 To UBound(vStringArray)
             ' Cleared first so that a failed read leaves an empty string and the element is
             ' skipped, instead of the previous one being counted again.
-            sTmpe = ""
-            sTmpe = vStringArray(k)
-            If sTmpe > "" Then
+            sItem = ""
+            sItem = vStringArray(k)
+            If sItem > "" Then
 
                 If bTakeBeforeApostrophe Then
-                    sTmpe = BeforeSubstr(sTmpe, "'")
+                    sItem = BeforeSubstr(sItem, "'")
                 End If
 
                 If bMatchCase Then
-                    bMatches = (sTmpe Like sPattern)
+                    bMatches = (sItem Like sPattern)
                 Else
                     ' Lowercasing the pattern also lowercases character ranges, so "[A-Z]*"
                     ' becomes "[a-z]*".
-                    bMatches = (LCase(sTmpe) Like LCase(sPattern))
+                    bMatches = (LCase(sItem) Like LCase(sPattern))
                 End If
 
                 If bMatches Then
