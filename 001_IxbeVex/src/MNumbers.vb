@@ -327,12 +327,10 @@ Public Module MNumbers
 		SumOfNumbersInString = sVal
 	End Function
 	Public Function CompareTwoNumbers(ByVal lNumber1 As Integer, ByVal lNumber2 As Integer) As Integer
-		Dim lRez As Integer
 		' The result is the percentage difference relative to lNumber1: 80 and 100 give
 		' |100*100/80 - 100| = 25. A zero lNumber1 gives an infinite quotient, and converting that
 		' to Integer throws.
-		lRez = Math.Abs((lNumber2 * 100 / lNumber1 - 100))
-		CompareTwoNumbers = lRez
+		CompareTwoNumbers = Math.Abs((lNumber2 * 100 / lNumber1 - 100))
 	End Function
 	Public Function CompareTwoValues(ByVal vValue1 As Object, ByVal vValue2 As Object, Optional ByVal sOp As String = "=", Optional ByVal sFieldType As String = "", Optional ByVal bConsiderSemicolon As Boolean = False, Optional ByRef CDB As Object = Nothing) As Boolean
 		'Случилось 2017.08.12
