@@ -311,7 +311,7 @@ Public Module MNumbers
 		End If
 	End Function
 	Public Function SumOfNumbersInString(ByVal sString As String, Optional ByVal sDivider As String = " ", Optional ByVal bRemoveBrackets As Boolean = True) As Double
-		Dim ssVals() As String, lCnt As Integer, sVal As Double
+		Dim ssVals() As String, lCnt As Integer, nSum As Double
 		If sString = "" Then Exit Function
 		ssVals = Split(sString, sDivider)
 		For lCnt = 0 To UBound(ssVals)
@@ -322,9 +322,9 @@ Public Module MNumbers
 				Debug.Assert(False)
 				ssVals(lCnt) = Val(ssVals(lCnt))
 			End If
-			sVal += CDbl(ssVals(lCnt))
+			nSum += CDbl(ssVals(lCnt))
 		Next
-		SumOfNumbersInString = sVal
+		SumOfNumbersInString = nSum
 	End Function
 	Public Function CompareTwoNumbers(ByVal lNumber1 As Integer, ByVal lNumber2 As Integer) As Integer
 		' The result is the percentage difference relative to lNumber1: 80 and 100 give
