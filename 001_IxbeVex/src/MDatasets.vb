@@ -1456,7 +1456,7 @@ ERM:
                         If sOldNumber > "" Then
                             drA = dtA.Rows(iRowIndex - 1)
                             ' Только если одинаковые без номеров, то можно повышать
-                            If CStr(RemoveNumbers(CStr(oValue))) = CStr(RemoveNumbers(CStr(drA(sRenumberField)))) Then
+                            If RemoveNumbers(CStr(oValue)) = RemoveNumbers(CStr(drA(sRenumberField))) Then
                                 sNewNumber = GetFirstIntegerNumber(CStr(drA(sRenumberField)), "", "")
                                 If sNewNumber > "" Then
                                     ' Предыдущая запись имеет номер в обозначении
@@ -1531,7 +1531,7 @@ ERM:
                         If sOldNumber > "" Then
                             drA = dtA.Rows(iRowIndex + 1)
                             ' Только если одинаковые без номеров, то можно изменять
-                            If CStr(RemoveNumbers(CStr(oValue))) = CStr(RemoveNumbers(CStr(drA(sRenumberField)))) Then
+                            If RemoveNumbers(CStr(oValue)) = RemoveNumbers(CStr(drA(sRenumberField))) Then
                                 sNewNumber = GetFirstIntegerNumber(CStr(drA(sRenumberField)), "", "")
                                 If sNewNumber > "" Then
                                     ' Следующая запись имеет номер в обозначении
