@@ -106,16 +106,16 @@ Partial Public Module MVBScript
 
             ' The target has an index, e.g. "arr(3)" or "arr(i)".
             If sValiableName Like "*(?*)" Then
-                Dim s2 As String = BeforeParenthesis(sValiableName, "(", "")
-                Dim i2 As String = GetContentInParenthesis(sValiableName, "(", ")", False)
+                Dim sArrayName As String = BeforeParenthesis(sValiableName, "(", "")
+                Dim sIndex As String = GetContentInParenthesis(sValiableName, "(", ")", False)
 
                 ' A numeric index writes into an array stored under the base name. Otherwise the
                 ' value is stored under the whole name, e.g. key "arr(3)", which ReadValue falls back to.
-                If IsNumeric(i2) Then
+                If IsNumeric(sIndex) Then
                     ' Example: Me.ExcelRange(RowIndexExcel, ActiveBase.GetColumnIndexByName(sColName))
-                    Dim iList As Integer = Val(i2)
-                    If dicVarsTable.ContainsKey(s2) AndAlso IsArray(dicVarsTable(s2)) Then
-                        Dim aList As Object = dicVarsTable(s2)
+                    Dim iList As Integer = Val(sIndex)
+                    If dicVarsTable.ContainsKey(sArrayName) AndAlso IsArray(dicVarsTable(sArrayName)) Then
+                        Dim aList As Object = dicVarsTable(sArrayName)
                         aList(iList) = vVariableValue
                     Else
                         dicVarsTable(sValiableName) = vVariableValue
@@ -124,11 +124,11 @@ Partial Public Module MVBScript
                 Else
                     ' The index is a variable name. It is replaced by that variable's value, e.g.
                     ' "arr(i)" with i = 3 is stored as "arr(3)".
-                    If dicVarsTable.ContainsKey(i2) Then
+                    If dicVarsTable.ContainsKey(sIndex) Then
 
                         Dim iList As Integer
-                        iList = dicVarsTable(i2)
-                        dicVarsTable(s2 & "(" & CStr(iList) & ")") = vVariableValue
+                        iList = dicVarsTable(sIndex)
+                        dicVarsTable(sArrayName & "(" & CStr(iList) & ")") = vVariableValue
                         Exit Sub
 
                     End If
@@ -149,10 +149,10 @@ Partial Public Module MVBScript
                 ' A "#...#" literal loses its sharps only when MyIsDate accepts it. Otherwise the
                 ' text is stored unchanged.
                 If IsInSharps(CStr(vVariableValue)) Then
-                    Dim v2 As String = CStr(vVariableValue)
+                    Dim sValue As String = CStr(vVariableValue)
                     Dim dt As Date
                     Dim bTextIsEstablished As Boolean
-                    If MyIsDate(v2, dt, bTextIsEstablished) = True Then
+                    If MyIsDate(sValue, dt, bTextIsEstablished) = True Then
                         vVariableValue = RemoveSharps(CStr(vVariableValue))
                     End If
                 End If
