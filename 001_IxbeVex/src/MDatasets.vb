@@ -512,12 +512,12 @@ ERM:
         Dim sSort As String
         Dim iPos As Integer
         sSort = ""
-        Dim s2 As String
-        s2 = sSql
+        Dim sResult As String
+        sResult = sSql
         iPos = InStrRev(sSql, " ORDER BY ", , CompareMethod.Text)
         If iPos > 0 Then
             sSort = Mid(sSql, iPos + Len(" ORDER BY "))
-            s2 = Left(sSql, iPos - 1)
+            sResult = Left(sSql, iPos - 1)
         End If
         If sNewSort > "" Then
             If sNewSort = sSort AndAlso Not bStrictSort Then
@@ -531,9 +531,9 @@ ERM:
                     sNewSort = sNewSort & " DESC"
                 End If
             End If
-            s2 = s2 & " ORDER BY " & sNewSort
+            sResult = sResult & " ORDER BY " & sNewSort
         End If
-        ChangeOrderByClause = s2
+        ChangeOrderByClause = sResult
     End Function
 
     ''' <summary>
