@@ -65,7 +65,7 @@ Partial Public Module MVBScript
         Dim aParts() As String
         Dim aParams() As String
         Dim iParam As Integer
-        Dim i2 As Integer
+        Dim iParamEnd As Integer
         Dim iValue As Integer
 
         On Error Resume Next
@@ -168,12 +168,12 @@ Partial Public Module MVBScript
                         sPart = Mid(sParams, iParam) 'and all params
                     ElseIf i = 0 Then
                         iParam = 1
-                        i2 = Val(aParts(i))
-                        sPart = MyMid(sParams, iParam, i2, False)
+                        iParamEnd = Val(aParts(i))
+                        sPart = MyMid(sParams, iParam, iParamEnd, False)
                     Else
                         iParam = CInt(aParts(i - 1))
-                        i2 = Val(aParts(i))
-                        sPart = MyMid(sParams, iParam, i2, False)
+                        iParamEnd = Val(aParts(i))
+                        sPart = MyMid(sParams, iParam, iParamEnd, False)
                     End If
                     ' Each slice runs from one comma position to the next, so it can carry a comma
                     ' at either end; both are stripped before trimming.
