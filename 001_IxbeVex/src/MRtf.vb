@@ -140,7 +140,7 @@ Private Function InsertIntoRtfBookmarksAndWithRepeat(ByVal sUserIdOrRole As Stri
     Dim sErr As String = ""
     Dim sKeyField As String = ""
     Dim sSql As String = ""
-    Dim sTempSql1 As String = ""
+    Dim sCaptionSql As String = ""
     Dim sGridColWidth As String = ""
     Dim sValue As String = ""
     Dim sTargetFile As String = ""
@@ -363,9 +363,9 @@ Private Function InsertIntoRtfBookmarksAndWithRepeat(ByVal sUserIdOrRole As Stri
                         sTempBkFullName = sFromClauseTable & _
                                           "." & sField & _
                                           ".Caption"
-                        sTempSql1 = "SELECT SettingValue FROM tblSettings WHERE SettingName = " & _
+                        sCaptionSql = "SELECT SettingValue FROM tblSettings WHERE SettingName = " & _
                                     Quotes(sTempBkFullName, "'", False, True, "", False)
-                        sCaption = DbExecSqlQuery(sTempSql1, 0, False, False, _
+                        sCaption = DbExecSqlQuery(sCaptionSql, 0, False, False, _
                                                   sErr, oCon, Nothing)
                         ' Если не было найдено заголовка в таблице настроек
                         sCaptions = IIf(sCaptions > "", sCaptions & ";", "") & _
