@@ -376,15 +376,15 @@ Public Module MArraysAndCollections
 
         Dim k As Integer
         Dim a_lDelimPos() As Integer
-        Dim a_sTmp() As String
+        Dim a_sDelimPositions() As String
         Dim a_vRet() As String
         Dim lDelimPos As Integer
         Dim lIndex As Integer
         Dim sSplitted As String
-        Dim sDelimPosPrev As String
+        Dim sDelimPosList As String
         Dim sTmp As String
 
-        sDelimPosPrev = ""
+        sDelimPosList = ""
 
         '---            Prepare a string with delimiters only for correct positions
         If sXxxLine > "" Then
@@ -409,36 +409,36 @@ Public Module MArraysAndCollections
             ' is appended as the final position. For "a,b" with "," the list is "2;3".
             lDelimPos = InStr(lDelimPos + 1, sXxxLine, sDelim)
             If lDelimPos > 0 Then
-                sDelimPosPrev = IIf(sDelimPosPrev > "", sDelimPosPrev & ";", "") & lDelimPos
+                sDelimPosList = IIf(sDelimPosList > "", sDelimPosList & ";", "") & lDelimPos
             Else
                 lDelimPos = Len(sXxxLine)
-                sDelimPosPrev = IIf(sDelimPosPrev > "", sDelimPosPrev & ";", "") & lDelimPos
+                sDelimPosList = IIf(sDelimPosList > "", sDelimPosList & ";", "") & lDelimPos
                 Exit For
             End If
         Next k
 
-        a_sTmp = Split(sDelimPosPrev, ";")
+        a_sDelimPositions = Split(sDelimPosList, ";")
 
         '====================================================================================================
-        For k = 0 To UBound(a_sTmp)
+        For k = 0 To UBound(a_sDelimPositions)
 
-            lDelimPos = a_sTmp(k)
+            lDelimPos = a_sDelimPositions(k)
 
             ' The first part ends just before the first delimiter. When there is no delimiter, the
             ' only position is the length, so the whole string is taken. An empty sString gives
             ' the list "0" and returns one empty element.
             If k = 0 Then
-                If UBound(a_sTmp) = 0 Then
+                If UBound(a_sDelimPositions) = 0 Then
                     sSplitted = Left(sString, lDelimPos)
                 Else
                     sSplitted = Left(sString, lDelimPos - 1)
                 End If
-            ElseIf k = UBound(a_sTmp) Then
+            ElseIf k = UBound(a_sDelimPositions) Then
                 ' The last part runs from just after the previous delimiter to the end, so for
                 ' "a,b" it starts at character 3 and yields "b".
-                sSplitted = Mid(sString, a_sTmp(k - 1) + 1)
+                sSplitted = Mid(sString, a_sDelimPositions(k - 1) + 1)
             Else
-                sSplitted = MyMid(sString, a_sTmp(k - 1) + 1, Val(a_sTmp(k) - 1))
+                sSplitted = MyMid(sString, a_sDelimPositions(k - 1) + 1, Val(a_sDelimPositions(k) - 1))
             End If
 
             lIndex = lIndex + 1
