@@ -78,8 +78,8 @@ Public Module MDictionary
         Dim vaRows() As String
         Dim I As Integer
         Dim sColumnln As String
-        Dim sAccount As String
-        Dim sPassword As String
+        Dim sKey As String
+        Dim sValue As String
         Dim sEmptyVal As String
         GetDictionaryByFullString = New Dictionary(Of String, String)
         ' The sRowDelim argument is always overwritten: "~" when the text contains one, otherwise
@@ -91,13 +91,13 @@ Public Module MDictionary
         End If
         vaRows = Split(sFullString, sRowDelim)
         For I = 0 To UBound(vaRows)
-            sAccount = vaRows(I)
+            sKey = vaRows(I)
             ' Each row is cut at sColumnDelim: the part before it becomes the key and the part after it the
             ' value. SetDicItem keeps the last value when a key repeats.
-            sAccount = MStrings.BeforeSubstr(sAccount, sColumnDelim, True, 1, True, True, False, 0)
-            sPassword = vaRows(I)
-            sPassword = MStrings.AfterSubstr(sPassword, sColumnDelim, True, 1, False, False, 1, 0)
-            Call SetDicItem(GetDictionaryByFullString, sAccount, sPassword)
+            sKey = MStrings.BeforeSubstr(sKey, sColumnDelim, True, 1, True, True, False, 0)
+            sValue = vaRows(I)
+            sValue = MStrings.AfterSubstr(sValue, sColumnDelim, True, 1, False, False, 1, 0)
+            Call SetDicItem(GetDictionaryByFullString, sKey, sValue)
         Next
     End Function
 
