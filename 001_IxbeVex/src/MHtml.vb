@@ -40,9 +40,9 @@ Public Module MHtml
         Dim sReadOnly As String
         Dim sFieldCaptions As String
         Dim sSubTablesHtml As String = ""
-        Dim rsr As String
+        Dim sSubTableEntry As String
         Dim sMainRecordPart As String
-        Dim bmFieldValue As String
+        Dim sMainFieldValue As String
         Dim sNameAndBindVar As String
         Dim sRelationshipEng As String
         Dim sSubTableName As String
@@ -81,11 +81,11 @@ Public Module MHtml
 
         For i As Integer = 0 To UBound(aSubTables)
             dt = Nothing
-            rsr = ""
+            sSubTableEntry = ""
             sSubTableName = ""
             sRelationshipEng = ""
             sMainRecordPart = ""
-            bmFieldValue = ""
+            sMainFieldValue = ""
             sTableCaption = ""
             sTableDescription = ""
             sBoundField = ""
@@ -96,15 +96,15 @@ Public Module MHtml
             sReadOnly = ""
             iRowsCount = 0
 
-            rsr = aSubTables(i)     ' From SubTables
-            a = Split(rsr, "|")
+            sSubTableEntry = aSubTables(i)     ' From SubTables
+            a = Split(sSubTableEntry, "|")
             sSubTableName = a(0)
             sRelationshipEng = TranslateRelationshipInEng(a(1))
             sBoundField = a(2)
             sMainRecordPart = a(4)
 
-            bmFieldValue = AfterSubstr(sMainRecord, sMainRecordPart & ":", False, 1, False, False, 1, 0)
-            bmFieldValue = BeforeSubstr(bmFieldValue, "|", False, 1, True, True, False, 0)
+            sMainFieldValue = AfterSubstr(sMainRecord, sMainRecordPart & ":", False, 1, False, False, 1, 0)
+            sMainFieldValue = BeforeSubstr(sMainFieldValue, "|", False, 1, True, True, False, 0)
 
             dt = dsSorce.Tables(sSubTableName)
             sTableCaption = ReadExtendedProperty(dt, "TableCaption", False)
@@ -153,7 +153,7 @@ Public Module MHtml
             sSubTablesHtml = sSubTablesHtml + "<tr>" & vbCr
             sSubTablesHtml = sSubTablesHtml + "<td colspan=""9"" style=""padding-top: 6px;"">" & vbCr
 
-            sNameAndBindVar = sSubTableName + "|" + sTableCaption + "|" + sKeyField + "|" + sBoundField + "|" + HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(bmFieldValue))
+            sNameAndBindVar = sSubTableName + "|" + sTableCaption + "|" + sKeyField + "|" + sBoundField + "|" + HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(sMainFieldValue))
             sReadOnly = IIf(bFormReadOnly, " disabled=""disabled""", "")
             ' ReadOnly of Form: sub-table can be NOT edited
             sSubTablesHtml = sSubTablesHtml + "<input type=""button"" id=""btnSubTable" & i & "Add"" value=""Добавить"" class=""CSubTableAddButton""" & sReadOnly
