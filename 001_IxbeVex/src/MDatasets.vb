@@ -26,12 +26,9 @@ Public Module MDatasets
     End Function
 
     Public Function FillDictionaryByDataSet(ByVal dsA As DataSet) As Dictionary(Of String, String)
-        Dim dictRes As Dictionary(Of String, String)
-
         ' Only the first table is read. dsA must not be Nothing and must contain at least one
         ' table.
-        dictRes = FillDictionaryByDataTable(dsA.Tables(0))
-        Return dictRes
+        Return FillDictionaryByDataTable(dsA.Tables(0))
     End Function
     Public Function FieldExistsInDataTable(ByRef dtA As DataTable, ByVal sField As String, Optional ByRef sFieldType_out As String = "", _
            Optional ByRef sFields_out As String = "") As Boolean
@@ -234,10 +231,8 @@ Public Module MDatasets
         ' Converts the grid to a table with BuildDataTableByGrid and joins it like
         ' GetFullStringByDataTable, skipping empty rows.
         Dim dtA As DataTable
-        Dim sRes As String
         dtA = BuildDataTableByGrid(grdA, True)
-        sRes = GetFullStringByDataTable(dtA, sRowDelim, sColDelim)
-        Return sRes
+        Return GetFullStringByDataTable(dtA, sRowDelim, sColDelim)
     End Function
 
     ''' <summary>
