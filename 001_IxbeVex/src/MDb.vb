@@ -394,10 +394,9 @@ WayOut1:
         Return dtTbl
     End Function
     Function DbGetDbSetting(sSettingName As String, Optional ByRef sDbOrConn As Object = Nothing) As String
-        Dim sSql As String, sResult As String
+        Dim sSql As String
         sSql = "SELECT SettingValue FROM tblSettings WHERE SettingName = " & Quotes(sSettingName)
-        sResult = DbExecSqlQuery(sSql, , , , , sDbOrConn)
-        Return sResult
+        Return DbExecSqlQuery(sSql, , , , , sDbOrConn)
     End Function
 
     Public Function GetGlobalConstantBySession(ByVal sConstantName As String, Optional ByVal sDefault As String = "", Optional ByRef bFound_out As Boolean = False, Optional ByRef sConstantExpression_out As String = "", Optional ByRef sFieldType_out As String = "", Optional ByRef dtForReplace As DataTable = Nothing, Optional ByRef dtA_out As DataTable = Nothing) As String
