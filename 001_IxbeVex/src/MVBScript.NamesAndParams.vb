@@ -325,7 +325,6 @@ Partial Public Module MVBScript
         Dim sProgramCommands As String
         sProgramCommands = GetProgramCommands()
         Dim iExists As Integer
-        Dim bExists As Boolean
         ' The name is first searched as "~name;", which matches an entry where the name is
         ' followed by ";". If that fails, it is searched as a plain "~name~" entry. The added "~"
         ' and ";" around the list let the first and last entries match.
@@ -345,8 +344,7 @@ Partial Public Module MVBScript
 
         End If
 
-        bExists = bProgramCommandExists
-        Return bExists
+        Return bProgramCommandExists
 
     End Function
 
@@ -359,8 +357,7 @@ Partial Public Module MVBScript
         sVbaFunctions = GetVbaFunctions()
         ' Angle brackets are removed before the whole-word search. Word boundaries are any
         ' characters outside the class passed in the pattern.
-        Dim bIsVbaFunction As Boolean = ContainsWholeWord(sVbaFunctions, RemoveAngles(sText, "<", ">"), False, "[!A-zА-я0-9_]", 0, "", "")
-        Return bIsVbaFunction
+        Return ContainsWholeWord(sVbaFunctions, RemoveAngles(sText, "<", ">"), False, "[!A-zА-я0-9_]", 0, "", "")
     End Function
 
     Public Function ProcedureExists(sText As String) As Boolean
@@ -374,8 +371,7 @@ Partial Public Module MVBScript
     End Function
 
     Public Function IsProgramProcedure(sText As String) As Boolean
-        Dim bExists As Boolean = ProcedureExists(sText)
-        Return bExists
+        Return ProcedureExists(sText)
     End Function
 #End Region
 
