@@ -20,7 +20,7 @@ Partial Public Module MVBScript
            Optional ByVal vParam11 As Object = Nothing, Optional ByVal vParam12 As Object = Nothing, _
            Optional ByVal vParam13 As Object = Nothing, Optional ByVal vParam14 As Object = Nothing) As Object
 
-        Dim bDummy As Boolean
+        Dim bIsDateTimeFormat As Boolean
 
         ' Any runtime error inside a case skips that assignment, so the function returns Nothing
         ' instead of throwing. Callers cannot tell a failed call from a function that returns
@@ -88,8 +88,8 @@ Partial Public Module MVBScript
             Case "FIX" : MyCallByNameStandardVbaFunction = Fix(MyCDbl(vParam1))
             Case "FORMAT" : If CStr(vParam1) Like "*.(""*"").Value" Then
                 End If
-                bDummy = IsDateTimeFormat(vParam2)
-                If bDummy Then
+                bIsDateTimeFormat = IsDateTimeFormat(vParam2)
+                If bIsDateTimeFormat Then
                     If CStr(vParam1) > "" Then
                         If Not IsDate(vParam1) Then vParam1 = MyCDate(vParam1)
                     End If
