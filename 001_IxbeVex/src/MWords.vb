@@ -1448,7 +1448,7 @@ Public Module MWords
 						Optional ByVal sCharToSplitBy As String = " ") As String
 		On Error Resume Next
 		Const lDATE_LEN As Integer = 10
-		Dim a_sWord() As String, lIterator As Integer, lTemp As Integer, lTemp2 As Integer
+		Dim a_sWord() As String, lIterator As Integer, lFirstNumber As Integer, lSecondNumber As Integer
 		FindDate = ""
 		Dim sText_Local As String = sText
 		' Unless the separator is itself a line break, line breaks are first replaced with spaces.
@@ -1475,19 +1475,19 @@ Public Module MWords
 						FindDate = Trim(Left(a_sWord(lIterator), 2)) & "/" & _
 									GetMonthNumberByName(Mid(a_sWord(lIterator), 3)) & "/" & Right(a_sWord(lIterator), 4)
 					ElseIf LikesAny(a_sWord(lIterator), True, "##.##.20##", "#.##.20##", "##-##-20##", "#-##-20##") Then
-						lTemp = CInt(RemoveNonNumbers(Left(a_sWord(lIterator), 2), "", "", "", "", "", ""))
-						lTemp2 = CInt(RemoveNonNumbers(Mid(a_sWord(lIterator), 3, 3), "", "", "", "", "", ""))
+						lFirstNumber = CInt(RemoveNonNumbers(Left(a_sWord(lIterator), 2), "", "", "", "", "", ""))
+						lSecondNumber = CInt(RemoveNonNumbers(Mid(a_sWord(lIterator), 3, 3), "", "", "", "", "", ""))
 						' The first number comes from the first two characters and the second from
 						' characters 3 to 5, with separators dropped. A value over 12 can only be
 						' the day, which settles the order. When neither is over 12, the text is
 						' read as day then month. Examples: "25.12.2023" gives "25/12/2023",
 						' "12.25.2023" gives "25/12/2023", and "03.04.2024" gives "3/4/2024".
-						If lTemp > 12 And lTemp <= 31 And lTemp2 > 0 And lTemp2 <= 12 Then
-							FindDate = lTemp & "/" & lTemp2 & "/" & Right(a_sWord(lIterator), 4)
-						ElseIf lTemp2 > 12 And lTemp2 <= 31 And lTemp > 0 And lTemp <= 12 Then
-							FindDate = lTemp2 & "/" & lTemp & "/" & Right(a_sWord(lIterator), 4)
+						If lFirstNumber > 12 And lFirstNumber <= 31 And lSecondNumber > 0 And lSecondNumber <= 12 Then
+							FindDate = lFirstNumber & "/" & lSecondNumber & "/" & Right(a_sWord(lIterator), 4)
+						ElseIf lSecondNumber > 12 And lSecondNumber <= 31 And lFirstNumber > 0 And lFirstNumber <= 12 Then
+							FindDate = lSecondNumber & "/" & lFirstNumber & "/" & Right(a_sWord(lIterator), 4)
 						Else
-							FindDate = lTemp & "/" & lTemp2 & "/" & Right(a_sWord(lIterator), 4)
+							FindDate = lFirstNumber & "/" & lSecondNumber & "/" & Right(a_sWord(lIterator), 4)
 						End If
 					ElseIf LikesAny(a_sWord(lIterator), True, "##:##") Then
 						' A bare "hh:mm" word is taken as a time on today's date.
