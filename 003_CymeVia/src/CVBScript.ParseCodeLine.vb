@@ -35,14 +35,14 @@ Partial Public Class CVBScript
         Dim sSql As String = ""
 
         Dim sB As String, sC As String, sG As String
-        Dim iLoop3 As Integer, iLoop4 As Integer
+        Dim iLinePart As Integer, iLastLinePart As Integer
         Dim vParams() As Object
 
         Dim bArithmeticOperatorExists As Boolean, bMathOperatorExists As Boolean, bContainsParenthesis As Boolean, bExpression As Boolean
         Dim iOpenPar As Integer
 
-        Dim asd(), asdkke() As String
-        Dim asdke As Integer
+        Dim a_sStatements(), a_sLineParts() As String
+        Dim iStatement As Integer
         Dim sHelp As String
 
         Dim oSession As System.Web.SessionState.HttpSessionState
@@ -69,9 +69,9 @@ Partial Public Class CVBScript
         If Contains(sCodeLineWoutQuotes, ":") Then
             ' Each part runs on its own with the caller's dtA, its result is discarded, and the
             ' whole line returns Nothing.
-            asd = Split(sCodeLine, ":")
-            For asdke = 0 To UBound(asd)
-                sHelp = Trim(asd(asdke))
+            a_sStatements = Split(sCodeLine, ":")
+            For iStatement = 0 To UBound(a_sStatements)
+                sHelp = Trim(a_sStatements(iStatement))
                 ParseCodeLineAndCall(sHelp, bArrayOrObjectSuit, dicVarsTable, dtA, bStartWithSet, oCollection)
             Next
             Return Nothing
@@ -219,13 +219,13 @@ Partial Public Class CVBScript
                     'YOU HAVE TO SPLIT THE LINE AND CONDUCT FOR ALL PARTS
                     '=====================================================
                     If SubstringCount(sCodeLineWoutQuotes, ": ") > 0 Then
-                        asdkke = Split(sCodeLine, ": ") 'MAKE IMPORTANT!
-                        iLoop4 = UBound(asdkke)
+                        a_sLineParts = Split(sCodeLine, ": ") 'MAKE IMPORTANT!
+                        iLastLinePart = UBound(a_sLineParts)
                     End If
 
-                    ' With iLoop4 at 0, the loop runs once on the whole line.
-                    For iLoop3 = 0 To iLoop4
-                        If iLoop4 > 0 Then sCodeLine = Trim(asdkke(iLoop3))
+                    ' With iLastLinePart at 0, the loop runs once on the whole line.
+                    For iLinePart = 0 To iLastLinePart
+                        If iLastLinePart > 0 Then sCodeLine = Trim(a_sLineParts(iLinePart))
                         '====================================================================
                         'PART II.: IF THERE IS ONE OR MORE calls
                         '====================================================================
