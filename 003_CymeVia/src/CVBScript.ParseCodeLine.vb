@@ -122,17 +122,17 @@ Partial Public Class CVBScript
         If EndsWith(sCodeLine, "))") Then
             Dim iLastOpenPar, iFirstCloseBracket As Integer
             Dim iClosingPar As Integer
-            Dim aANs As String
-            Dim asParams() As String
-            Dim iSk, iCodeLineSk As Integer
+            Dim sCall As String
+            Dim asCalls() As String
+            Dim iNestingLevel, iCall As Integer
 
             iClosingPar = -1
 
-            For iSk = 0 To 999
+            For iNestingLevel = 0 To 999
                 If sCodeLineWoutQuotes Like "*)" Then
                     iFirstCloseBracket = 0
                     iLastOpenPar = 0
-                    aANs = ""
+                    sCall = ""
                     iFirstCloseBracket = InStrRev(sCodeLineWoutQuotes, ")")
                     iLastOpenPar = InStr(sCodeLineWoutQuotes, "(")
 
@@ -142,15 +142,15 @@ Partial Public Class CVBScript
                         If iFirstCloseBracket > 0 Then
                             iClosingPar += 1
                             'order here is important!
-                            ReDim Preserve asParams(iClosingPar)
+                            ReDim Preserve asCalls(iClosingPar)
 
                             If sCodeLineWoutQuotes Like "*))" Then 'THIS MEANS THAT PRECIDES ANOTHER OPEN PARENTHESIS!
-                                aANs = Left(sCodeLine, iLastOpenPar - 1)
+                                sCall = Left(sCodeLine, iLastOpenPar - 1)
                             Else
-                                aANs = sCodeLine
+                                sCall = sCodeLine
                             End If
 
-                            asParams(iClosingPar) = aANs
+                            asCalls(iClosingPar) = sCall
                             'CUT PARENTHESIS AND CONTENT
                             sCodeLineWoutQuotes = MyMid(sCodeLineWoutQuotes, (iLastOpenPar + 1), (iFirstCloseBracket - 1))
                             sCodeLine = MyMid(sCodeLine, (iLastOpenPar + 1), (iFirstCloseBracket - 1))
@@ -166,15 +166,15 @@ Partial Public Class CVBScript
             Next
 
             'F(G(D(S(Value1)))) !!! :-))
-            For iCodeLineSk = UBound(asParams) To 0 Step -1
-                If iCodeLineSk = UBound(asParams) Then
-                    aANs = asParams(iCodeLineSk)
-                    ParseCodeLineAndCall = ParseCodeLineAndCall(aANs, False, dicVarsTable)
+            For iCall = UBound(asCalls) To 0 Step -1
+                If iCall = UBound(asCalls) Then
+                    sCall = asCalls(iCall)
+                    ParseCodeLineAndCall = ParseCodeLineAndCall(sCall, False, dicVarsTable)
                 Else
                     ' Each inner result is joined into the outer call as text, so it becomes a
                     ' string before the outer call is parsed.
-                    aANs = asParams(iCodeLineSk) & "(" & ParseCodeLineAndCall & ")"
-                    ParseCodeLineAndCall = ParseCodeLineAndCall(aANs, False, dicVarsTable)
+                    sCall = asCalls(iCall) & "(" & ParseCodeLineAndCall & ")"
+                    ParseCodeLineAndCall = ParseCodeLineAndCall(sCall, False, dicVarsTable)
                 End If
             Next
         ElseIf UCase(sCodeLineFirstChunk) = "DOCUMENTBYTEMPLATE" Then
