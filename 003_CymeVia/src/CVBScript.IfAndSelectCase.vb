@@ -6,7 +6,7 @@ Partial Public Class CVBScript
     ''' Holds the selector expression from the last "Select Case" header. Later "Case" lines
     ''' reuse it, so a header must be processed before any of its Case lines.
     ''' </summary>
-    Private e As String
+    Private m_sSelectCaseSelector As String
 
     ''' <summary>
     ''' Emulation of VBScript construction - For <sCounterVariable_out> = <sStartCounterValue_out> To <sMaxCounterValue_out>
@@ -313,7 +313,7 @@ Partial Public Class CVBScript
 
     ''' <summary>
     ''' Handles one Case per call and recurses on the rest of the block. The recursion relies on
-    ''' e keeping the selector from the header call.
+    ''' m_sSelectCaseSelector keeping the selector from the header call.
     ''' </summary>
     Private Function EmulateSelectCaseConstruction(ByVal sSelectCaseConstruction As String) As Object
         On Error Resume Next
@@ -345,10 +345,10 @@ Partial Public Class CVBScript
         Debug.Assert(sEndIfStatement = "End Select")
 
         If MStrings.StartsWith(sSelect_FirstLine, "SELECT CASE", False) Then
-            Me.e = Trim(MStrings.RemoveStartSubstr(sSelect_FirstLine, "Select Case ", False, False))
-            ' Example: header "Select Case x" with first line "Case 5" gives e = "x" and
+            Me.m_sSelectCaseSelector = Trim(MStrings.RemoveStartSubstr(sSelect_FirstLine, "Select Case ", False, False))
+            ' Example: header "Select Case x" with first line "Case 5" gives m_sSelectCaseSelector = "x" and
             ' sFirstLine = "x Is 5".
-            sFirstLine = Trim(e & " Is " & MStrings.RemoveAllStartSubstrs(sFirstCaseLine, False, New String() {"Case ", "Is "}))
+            sFirstLine = Trim(m_sSelectCaseSelector & " Is " & MStrings.RemoveAllStartSubstrs(sFirstCaseLine, False, New String() {"Case ", "Is "}))
             ParseSelectCaseFirstLine(sFirstLine, sSelectVarValue, sCaseVarValue)
             sSelectVarValue = MVBScript.PrepareCodeSideForCompare(sSelectVarValue, m_dicVarsTable)
             sCaseVarValue = MVBScript.PrepareCodeSideForCompare(sCaseVarValue, m_dicVarsTable)
@@ -361,7 +361,7 @@ Partial Public Class CVBScript
             bCompareRes = True
             sSelectBlock = MStrings.MyTrim(MStrings.RemoveStartSubstr(sSelectBlock, sSelect_FirstLine, False, False), "")
         ElseIf MStrings.StartsWith(sSelect_FirstLine, "CASE ", False) Then
-            sFirstLine = Trim(e & " Is " & MStrings.RemoveAllStartSubstrs(sSelect_FirstLine, False, New String() {"Case ", "Is "}))
+            sFirstLine = Trim(m_sSelectCaseSelector & " Is " & MStrings.RemoveAllStartSubstrs(sSelect_FirstLine, False, New String() {"Case ", "Is "}))
             ParseSelectCaseFirstLine(sFirstLine, sSelectVarValue, sCaseVarValue)
             sSelectVarValue = MVBScript.PrepareCodeSideForCompare(sSelectVarValue, m_dicVarsTable)
             sCaseVarValue = MVBScript.PrepareCodeSideForCompare(sCaseVarValue, m_dicVarsTable)
