@@ -70,7 +70,7 @@ Partial Public Class CVBScript
     Dim nPos As Integer
 
     Dim c As Integer
-    Dim u As Integer
+    Dim nLastParam As Integer
 
     Dim sTemp As String
 
@@ -124,7 +124,7 @@ Partial Public Class CVBScript
 
       vParams = MArraysAndCollections.MySplitEx(sReplaceParams, ",", True, False, """", sTemp)
 
-      u = UBound(vParams)
+      nLastParam = UBound(vParams)
 
       ' An argument that names a variable is replaced by its value. Otherwise a quoted literal
       ' loses its quotes, and anything else is passed as written.
@@ -140,16 +140,16 @@ Partial Public Class CVBScript
         End If
       Next
 
-      ' u is the highest index, so 3 to 6 arguments map onto Replace's expression, find,
+      ' nLastParam is the highest index, so 3 to 6 arguments map onto Replace's expression, find,
       ' replacement, start, count and compare. With fewer or more arguments nothing is assigned
       ' and the result stays Nothing.
-      If u = 2 Then
+      If nLastParam = 2 Then
         ParseAfterEqual = Replace(vParams(0), vParams(1), vParams(2))
-      ElseIf u = 3 Then
+      ElseIf nLastParam = 3 Then
         ParseAfterEqual = Replace(vParams(0), vParams(1), vParams(2), vParams(3))
-      ElseIf u = 4 Then
+      ElseIf nLastParam = 4 Then
         ParseAfterEqual = Replace(vParams(0), vParams(1), vParams(2), vParams(3), vParams(4))
-      ElseIf u = 5 Then
+      ElseIf nLastParam = 5 Then
         ParseAfterEqual = Replace(vParams(0), vParams(1), vParams(2), vParams(3), vParams(4), CType(vParams(5), CompareMethod))
       End If
 
@@ -185,9 +185,9 @@ Partial Public Class CVBScript
         vParams = MArraysAndCollections.MySplitEx(sParams, ", ", True, False, """", sValue)
       End If
 
-      u = UBound(vParams)
+      nLastParam = UBound(vParams)
 
-      Debug.Assert(u = 1)
+      Debug.Assert(nLastParam = 1)
 
       For c = 0 To UBound(vParams)
         sTemp = vParams(c)
@@ -478,7 +478,7 @@ Partial Public Class CVBScript
 
           Dim vChilds() As Object
 
-          Dim oObjectHora As Object
+          Dim oParentObject As Object
 
           ' nPos is reused here as the number of dots outside double quotes: one dot means
           ' var.member or var(i).member, two dots mean var.child.member.
@@ -594,15 +594,15 @@ Partial Public Class CVBScript
 
               sLParent = BeforeSubstr(sLParent, "(")
 
-              oObjectHora = CallByName(m_dicVarsTable(sLCmd), sLParent, CallType.Get)
+              oParentObject = CallByName(m_dicVarsTable(sLCmd), sLParent, CallType.Get)
 
-              If oObjectHora IsNot Nothing Then
+              If oParentObject IsNot Nothing Then
                 ' A numeric item is passed as Integer so the collection indexes by position rather
                 ' than by key.
                 If IsNumeric(sItem) Then
-                  oObject = oObjectHora(CInt(sItem))
+                  oObject = oParentObject(CInt(sItem))
                 Else
-                  oObject = oObjectHora(sItem)
+                  oObject = oParentObject(sItem)
                 End If
 
                 If oObject IsNot Nothing Then
@@ -612,17 +612,17 @@ Partial Public Class CVBScript
             Else
               Debug.Assert(Day(Now) = 23)
 
-              oObjectHora = CallByName(m_dicVarsTable(sLCmd), sLParent, CallType.Get)
+              oParentObject = CallByName(m_dicVarsTable(sLCmd), sLParent, CallType.Get)
 
-              If oObjectHora IsNot Nothing Then
+              If oParentObject IsNot Nothing Then
                 sParams = AfterAndBeforeSubstrRev(sAfterEqual, "(", ")")
 
                 nPos0 = GetCallTypeByPropertyOrMethod(sProperty)
 
                 If bStartsWithSet Then
-                  ParseAfterEqual = CallByName(oObjectHora, sProperty, nPos0, RemoveQuotation(sParams))
+                  ParseAfterEqual = CallByName(oParentObject, sProperty, nPos0, RemoveQuotation(sParams))
                 Else
-                  ParseAfterEqual = CallByName(oObjectHora, sProperty, nPos0, RemoveQuotation(sParams))
+                  ParseAfterEqual = CallByName(oParentObject, sProperty, nPos0, RemoveQuotation(sParams))
                 End If
               End If
             End If
