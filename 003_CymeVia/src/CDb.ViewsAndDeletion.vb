@@ -147,7 +147,7 @@ L0:     ErrorHandler("SetViewSql")
            Optional ByVal sFields As String = "", _
            Optional ByVal sViewSql As String = "") As String
 
-        Dim ax() As String, aField() As String, sMsg As String = ""
+        Dim aFields() As String, aField() As String, sMsg As String = ""
         Dim sName As String, sCaption As String, sFieldSql As String, sDefinition As String
         Dim IX As Integer, nAffected As Integer
 
@@ -159,10 +159,10 @@ L0:     ErrorHandler("SetViewSql")
         If sViewSql = "" Then
             If sFields = "" Then Return "ОШИБКА: Не задано ни одного поля."
 
-            ax = Split(sFields, "~")
-            For IX = 0 To UBound(ax)
+            aFields = Split(sFields, "~")
+            For IX = 0 To UBound(aFields)
                 sName = "" : sCaption = "" : sFieldSql = "" : sDefinition = ""
-                aField = Split(ax(IX), "|")
+                aField = Split(aFields(IX), "|")
                 sName = Trim(aField(0)) : sCaption = Trim(aField(1)) : sFieldSql = Trim(aField(2))
                 sDefinition = GetFieldDefinitionByMyType(sDbTable, sName, sFieldSql, sCaption)
                 If sDefinition > "" Then
@@ -172,9 +172,9 @@ L0:     ErrorHandler("SetViewSql")
             sMsg = "CREATE TABLE " & Brackets(sDbTable) & " (" & sMsg & ")"
             ExecSqlQuery(sMsg, , , nAffected)
 
-            For IX = 0 To UBound(ax)
+            For IX = 0 To UBound(aFields)
                 sName = "" : sCaption = ""
-                aField = Split(ax(IX), "|")
+                aField = Split(aFields(IX), "|")
                 sName = Trim(aField(0)) : sCaption = Trim(aField(1))
                 UpdateFieldCaption(sDbTable, sName, sCaption)
             Next
@@ -287,8 +287,8 @@ L0:     Return "ОШИБКА удаления таблицы: " & RemoveSubstr(E
     ' (only the master query).
     Shared Function DeleteField(ByVal sUserIdOrRole As String, ByVal sDbTable As String, Optional ByVal sFieldCaption As String = "", Optional ByVal sField As String = "") As String
 
-        Dim sSql As String, sOut1 As String = "", sTableType As String, sOut2 As String = "", sIX As String, bResult As Boolean, bDropped As Boolean
-        Dim dT As DataTable, IX As Integer, IX2 As Integer, sSetting As String, sLine As String, sPos2 As String, sBaseTable As String
+        Dim sSql As String, sOut1 As String = "", sTableType As String, sOut2 As String = "", sFormula As String, bResult As Boolean, bDropped As Boolean
+        Dim dT As DataTable, IX As Integer, IX2 As Integer, sSetting As String, sLine As String, sPairTable As String, sBaseTable As String
         Dim nAffected As Integer
 
         On Error GoTo L0
@@ -299,7 +299,7 @@ L0:     Return "ОШИБКА удаления таблицы: " & RemoveSubstr(E
 
             sTableType = GetTableType(sDbTable)
 
-            sIX = GetFieldFormula(sDbTable, sField)
+            sFormula = GetFieldFormula(sDbTable, sField)
 
             If sTableType = "VIEW" Then
                 bResult = DeleteFieldFromView(sDbTable, sField, sDbTable, sOut1, sOut2) 'errlogs its errors
@@ -309,13 +309,13 @@ L0:     Return "ОШИБКА удаления таблицы: " & RemoveSubstr(E
                 ' which is not used in some query, there will be an error for sure
                 ' therefore, try to delete the field from a query 
                 ' that is based on the same table
-                sPos2 = ReplaceStartSubstr(sDbTable, "tbl", "qdf")
-                If DbTableExists(sPos2) Then
-                    bResult = DeleteFieldFromView(sPos2, sField, sDbTable, sOut1, sOut2) 'errlogs its errors
+                sPairTable = ReplaceStartSubstr(sDbTable, "tbl", "qdf")
+                If DbTableExists(sPairTable) Then
+                    bResult = DeleteFieldFromView(sPairTable, sField, sDbTable, sOut1, sOut2) 'errlogs its errors
                 End If
             End If
 
-            If sIX = "" Then
+            If sFormula = "" Then
                 If sTableType = "TABLE" Then
                     sBaseTable = GetBaseDbTable(sDbTable)
                     Debug.Assert(sBaseTable = sDbTable)
@@ -325,9 +325,9 @@ L0:     Return "ОШИБКА удаления таблицы: " & RemoveSubstr(E
                 Else ' this is a query
                     IX = DeleteFieldFromAllViews(sDbTable, sField)
                     ' delete from the base table too
-                    sPos2 = ReplaceStartSubstr(sDbTable, "qdf", "tbl")
+                    sPairTable = ReplaceStartSubstr(sDbTable, "qdf", "tbl")
                     sBaseTable = GetBaseDbTable(sDbTable)
-                    If sPos2 = sBaseTable Then
+                    If sPairTable = sBaseTable Then
                         If FieldExistsInDbTable(sBaseTable, sField) Then
                             IX = DeleteFieldFromAllViews(sBaseTable, sField)
                             DeleteIndexes(sBaseTable, sField)
