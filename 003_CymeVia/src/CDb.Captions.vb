@@ -28,9 +28,9 @@ Partial Public Class CDb
             sSettingName = DSet.Tables(0).Rows(0).Item(0)
             If sSettingName Like "tbl*.Caption" And SubstringCount(sSettingName, ".", False, Nothing) = 1 Then
                 ' For example, "tblOrders.Caption" becomes "qdfOrders.Caption".
-                Dim sTable_ As String = "qdf" & Mid(sSettingName, 4)
+                Dim sPairSettingName As String = "qdf" & Mid(sSettingName, 4)
                 Dim iPos As Integer
-                If DbTableExists(BeforeSubstr(sTable_, ".", False, 1, True, True, False, iPos), False) Then
+                If DbTableExists(BeforeSubstr(sPairSettingName, ".", False, 1, True, True, False, iPos), False) Then
                 End If
             End If
         Else
@@ -198,7 +198,7 @@ Partial Public Class CDb
     Public Shared Function GetFieldCaptions(ByVal sDbTable As String) As String
         If sDbTable = "" Then Return ""
         Dim DTab As DataTable
-        Dim jj As Integer, i As Integer
+        Dim iLastRow As Integer, i As Integer
         Dim sSettingName As String
         Dim sFieldCaption As String
         Dim sResult As String = ""
@@ -208,8 +208,8 @@ Partial Public Class CDb
         DTab = GetDataTableBySql("SELECT * FROM tblSettings" _
                               & " WHERE SettingName LIKE '" & Replace(sDbTable, "'", "''") & ".%.Caption'" & " OR SettingName LIKE '" & Replace(sPairTable, "'", "''") & ".%.Caption'", _
                               Nothing, Nothing, False, False, False, Nothing, "", "", "", 0)
-        jj = DTab.Rows.Count - 1
-        For i = 0 To jj
+        iLastRow = DTab.Rows.Count - 1
+        For i = 0 To iLastRow
             sSettingName = ""
             sFieldCaption = ""
             sSettingName = DTab.Rows(i).Item(0)
@@ -348,9 +348,9 @@ Partial Public Class CDb
         Next i
         ' If no listed table knows the field, the table is resolved from the SQL text.
         If iType = 0 And sSql > "" Then
-            Dim sTable__ As String = GetTableOfFieldBySql(sSql, sField, False, "")
-            If sTable__ > "" Then
-                iType = Val(GetFieldType(sTable__, sField, False, False))
+            Dim sTableBySql As String = GetTableOfFieldBySql(sSql, sField, False, "")
+            If sTableBySql > "" Then
+                iType = Val(GetFieldType(sTableBySql, sField, False, False))
                 Debug.Assert(iType > 0)
             End If
         End If
@@ -384,13 +384,13 @@ Partial Public Class CDb
         ' They cache the last count query, its result and the Timer value at that time.
         Static sPrevSql As String, iPrevCnt As Integer, TimeLast As Single
         Dim iCnt As Integer, sBaseDbTable As String
-        Dim sCnt As String
+        Dim sCountSql As String
         If bInBaseDbTable Then
             sBaseDbTable = GetBaseDbTable(sDbTable, "", "")
             ' The count runs on the base table when requested. sWhere is appended as given.
-            sCnt = "SELECT COUNT(1) FROM " & Brackets(sBaseDbTable, "[", "]") & IIf(sWhere > "", " WHERE " & sWhere, "")
+            sCountSql = "SELECT COUNT(1) FROM " & Brackets(sBaseDbTable, "[", "]") & IIf(sWhere > "", " WHERE " & sWhere, "")
         Else
-            sCnt = "SELECT COUNT(1) FROM " & Brackets(sDbTable, "[", "]") & IIf(sWhere > "", " WHERE " & sWhere, "")
+            sCountSql = "SELECT COUNT(1) FROM " & Brackets(sDbTable, "[", "]") & IIf(sWhere > "", " WHERE " & sWhere, "")
         End If
         If bConsiderCaching Then
             'Разрешаем повторное использование приблизительно одного и того же запроса в течение секунды
@@ -398,7 +398,7 @@ Partial Public Class CDb
             ' The cached count is reused only for identical SQL text within one second of the last
             ' call. Each hit resets TimeLast, so repeated calls keep the cache alive.
             If cSeconds <= 1 Then
-                If sPrevSql = sCnt Then
+                If sPrevSql = sCountSql Then
                     TimeLast = Timer
                     iCnt = iPrevCnt
                 End If
@@ -406,8 +406,8 @@ Partial Public Class CDb
         End If
         ' A cached count of 0 cannot be told apart from a cache miss, so empty results are always
         ' queried again.
-        If iCnt = 0 Then iCnt = ExecSqlQuery(sCnt, Nothing, Nothing, 0, False, "", False, "", False, False, False, "", "", False)
-        sPrevSql = sCnt
+        If iCnt = 0 Then iCnt = ExecSqlQuery(sCountSql, Nothing, Nothing, 0, False, "", False, "", False, False, False, "", "", False)
+        sPrevSql = sCountSql
         iPrevCnt = iCnt
         TimeLast = Timer
         Return iCnt
