@@ -8,7 +8,7 @@ Imports IxbeVex.MDictionary
 Imports IxbeVex.MDatasets
 
 Partial Public Class CDb
-    Private Shared c As Integer
+    Private Shared m_iAdminUserId As Integer
 
     Public Shared Function CreateAccessDb(ByVal sUserIdOrRole As String, ByVal sNewDbName As String, ByVal sClearTables As String _
         , Optional ByVal bRecreateDbStructure As Boolean = False) As String
@@ -353,13 +353,13 @@ ErrHandler:
 
 
     Public Shared Function AdminUserID() As Integer
-        If c = 0 Then
-            c = GetValid(ExecSqlQuery("SELECT MIN(ID) FROM tblUsers WHERE UserRole = 'Администратор'"))
-            If c = 0 Then
-                c = 1
+        If m_iAdminUserId = 0 Then
+            m_iAdminUserId = GetValid(ExecSqlQuery("SELECT MIN(ID) FROM tblUsers WHERE UserRole = 'Администратор'"))
+            If m_iAdminUserId = 0 Then
+                m_iAdminUserId = 1
             End If
         End If
-        Return c
+        Return m_iAdminUserId
     End Function
 
     Public Shared Function UserIdentifier() As String
