@@ -35,10 +35,10 @@ Public Shared Function ReplaceSubqueriesWithValues(ByVal sSql As String, Optiona
     Dim iAffected As Integer, k As Integer
     On Error GoTo ErrHandler
     Dim i As Integer
-    Dim rr As DataTable, rj As Integer, rl As Integer
+    Dim dtSubselect As DataTable, iClosingPar As Integer, rl As Integer
     Dim sSelect As String, sDbTable As String, sFieldForSubselect As String
-    Dim sNewValue As String, sFieldTypeForSubselect As String, vValue As Object
-    Dim sSubsqlField As String, sVals As String, sCurVal As String, sNewSubselect As String, sNewField As String
+    Dim sSetField As String, sFieldTypeForSubselect As String, vValue As Object
+    Dim sSubsqlField As String, sSubselectWhere As String, sCurVal As String, sNewSubselect As String, sSqlWithoutSubselect As String
 
     Dim sSqlCopy As String = sSql
 
@@ -51,22 +51,22 @@ Public Shared Function ReplaceSubqueriesWithValues(ByVal sSql As String, Optiona
         sSubsqlField = ""
         k = InStr(k + 1, sSqlCopy, "(SELECT ", vbTextCompare)
         If k > 0 Then
-            rj = GetClosingParenthesisIn(sSqlCopy, k)
-            If rj > 0 Then
-                sSelect = Mid(sSqlCopy, k, rj - k + 1)
+            iClosingPar = GetClosingParenthesisIn(sSqlCopy, k)
+            If iClosingPar > 0 Then
+                sSelect = Mid(sSqlCopy, k, iClosingPar - k + 1)
                 sSelect = RemoveParentheses(sSelect)
                 sNewSubselect = Trim(Left(sSqlCopy, k - 1))
                 If Not EndsWith(sNewSubselect, " EXISTS") Then
 
                     If sOperation = "Triggers" Then
-                        sNewField = Replace(sSqlCopy, sSelect, "", 1, -1, vbBinaryCompare)
-                        sDbTable = GetDbTableFromSql(sNewField)
-                        sNewValue = GetStartingFieldInExp(Trim(AfterSubstr(sNewField, " SET ")))
-                        If Not Contains(sNewField, "WHERE ") Then
-                            sVals = AfterSubstrRev(sSelect, "WHERE ")
-                            If sVals > "" Then
-                                If Not sVals Like "*#*" Then
-                                    If sVals Like "*" & sDbTable & "*" Then
+                        sSqlWithoutSubselect = Replace(sSqlCopy, sSelect, "", 1, -1, vbBinaryCompare)
+                        sDbTable = GetDbTableFromSql(sSqlWithoutSubselect)
+                        sSetField = GetStartingFieldInExp(Trim(AfterSubstr(sSqlWithoutSubselect, " SET ")))
+                        If Not Contains(sSqlWithoutSubselect, "WHERE ") Then
+                            sSubselectWhere = AfterSubstrRev(sSelect, "WHERE ")
+                            If sSubselectWhere > "" Then
+                                If Not sSubselectWhere Like "*#*" Then
+                                    If sSubselectWhere Like "*" & sDbTable & "*" Then
                                         sNewSubselect = Trim(BeforeSubstrRev(sSelect, "WHERE "))
                                         Dim rsNew As DataTable, sNewSql2 As String
                                         rsNew = GetDataTableBySql("SELECT * FROM " & sDbTable)
@@ -76,10 +76,10 @@ Public Shared Function ReplaceSubqueriesWithValues(ByVal sSql As String, Optiona
                                                 sNewSql2 = ""
                                                 vValue = Nothing
                                                 sCurVal = rsNew.Rows(rl).Item("ID")
-                                                sNewSql2 = sNewSubselect & " WHERE " & Replace(sVals, sDbTable & ".ID", sCurVal)
+                                                sNewSql2 = sNewSubselect & " WHERE " & Replace(sSubselectWhere, sDbTable & ".ID", sCurVal)
                                                 vValue = ExecSqlQuery(sNewSql2)
-                                                sFieldTypeForSubselect = rsNew.Columns(sNewValue).DataType.Name
-                                                ExecSqlQuery("UPDATE " & sDbTable & " SET " & sNewValue & " = " & MDatasets.Surround(vValue & "", sFieldTypeForSubselect) & " WHERE ID = " & MDatasets.Surround(sCurVal, rsNew.Columns("ID").DataType.Name), , , iAffected)
+                                                sFieldTypeForSubselect = rsNew.Columns(sSetField).DataType.Name
+                                                ExecSqlQuery("UPDATE " & sDbTable & " SET " & sSetField & " = " & MDatasets.Surround(vValue & "", sFieldTypeForSubselect) & " WHERE ID = " & MDatasets.Surround(sCurVal, rsNew.Columns("ID").DataType.Name), , , iAffected)
                                                 If iAffected > 0 Then
                                                     iAffected_out = iAffected_out + iAffected
                                                 End If
@@ -92,17 +92,17 @@ Public Shared Function ReplaceSubqueriesWithValues(ByVal sSql As String, Optiona
                         End If
                     End If
 
-                    rr = GetDataTableBySql(sSelect)
-                    If IxbeVex.MDatasets.DataTableIsOpen(rr) Then
-                        If rr.Rows.Count > 0 Then
-                            vValue = rr.Rows(0).Item(0)
+                    dtSubselect = GetDataTableBySql(sSelect)
+                    If IxbeVex.MDatasets.DataTableIsOpen(dtSubselect) Then
+                        If dtSubselect.Rows.Count > 0 Then
+                            vValue = dtSubselect.Rows(0).Item(0)
                             sDbTable = GetDbTableFromSql(sSql)
                             sFieldForSubselect = GetFieldForSubquery(sSql, sSelect, sSubsqlField)
                             If Not sFieldForSubselect = "" And Not sSubsqlField = "" Then
                                 sFieldTypeForSubselect = GetFieldType(sSubsqlField, sFieldForSubselect)
                                 Debug.Assert(Not sFieldTypeForSubselect = "")
                             Else
-                                sFieldTypeForSubselect = rr.Columns(0).DataType.Name
+                                sFieldTypeForSubselect = dtSubselect.Columns(0).DataType.Name
                             End If
                             If Not sFieldTypeForSubselect > "" Then
                                 sFieldTypeForSubselect = GetFieldType(sDbTable, sFieldForSubselect)
@@ -117,16 +117,16 @@ Public Shared Function ReplaceSubqueriesWithValues(ByVal sSql As String, Optiona
                                 End If
                             Else
                                 vValue = MDatasets.Surround(CStr(vValue), sFieldTypeForSubselect)
-                                If IxbeVex.MDatasets.DateTimeFieldType(sFieldTypeForSubselect) And IsDate(rr.Rows(0).Item(0)) Then
+                                If IxbeVex.MDatasets.DateTimeFieldType(sFieldTypeForSubselect) And IsDate(dtSubselect.Rows(0).Item(0)) Then
                                     If MsSqlCurrent Then
-                                        vValue = "CONVERT(DATETIME, " & "'" & Format(rr.Rows(0).Item(0), "yyyyMMdd HH\:mm\:ss\.fff") & "'" & ")"
+                                        vValue = "CONVERT(DATETIME, " & "'" & Format(dtSubselect.Rows(0).Item(0), "yyyyMMdd HH\:mm\:ss\.fff") & "'" & ")"
                                     End If
                                 End If
                             End If
                         Else
                             vValue = sIfSubqueryNoRecordsValue
                         End If
-                        sSqlCopy = Left(sSqlCopy, k - 1) & CStr(vValue) & Mid(sSqlCopy, rj + 1)
+                        sSqlCopy = Left(sSqlCopy, k - 1) & CStr(vValue) & Mid(sSqlCopy, iClosingPar + 1)
                     End If
                 End If
             Else
