@@ -53,14 +53,14 @@ Partial Public Class CDb
     ''' </summary>
     Public Shared Function GetFieldsFullString(ByVal sDbTable As String, ByVal iUserID As Integer) As String
         On Error Resume Next
-        Dim vllFields, vllOneField As String, fnd, bCheck As Boolean
+        Dim vllFields, sFieldItem As String, fnd, bCheck As Boolean
         Dim i As Integer
         Dim sReturn As String
         Dim colAllFields As String
         Dim sDelim As String
         Dim arrFields() As String, arrOneField() As String
-        Dim sInternalName As String, sCaption As String, sOneRozpLine As String
-        Dim kol As Dictionary(Of String, String)
+        Dim sInternalName As String, sCaptionSettingName As String, sFieldCaption As String
+        Dim dicCaptions As Dictionary(Of String, String)
         Dim rst As DataTable
         Dim sBySql As String
         sReturn = ""
@@ -71,30 +71,30 @@ Partial Public Class CDb
         ' selects settings named "<table>.<field>.Caption".
         sBySql = "SELECT * FROM tblSettings WHERE SettingName LIKE '" & Replace(sDbTable, "'", "''") & ".%.Caption'"
         rst = GetDataTableBySql(sBySql, Nothing, Nothing, False, False, False, Nothing, "", "", "", 0)
-        kol = GetDictionaryByDataTable(rst)
+        dicCaptions = GetDictionaryByDataTable(rst)
         For i = 0 To UBound(arrFields)
             sInternalName = ""
             bCheck = False
-            sOneRozpLine = ""
-            sCaption = ""
-            vllOneField = ""
+            sFieldCaption = ""
+            sCaptionSettingName = ""
+            sFieldItem = ""
             arrOneField = Split(arrFields(i), "=")
             sInternalName = arrOneField(0)
             ' CBool accepts "1"/"0" as well as "True"/"False". If an item has no "=", the index
             ' fails, the error is skipped, and bCheck stays False.
             bCheck = CBool(arrOneField(1)) 'если последний эл-т = 1, т.е. "checked", то bCheck = True  
-            sCaption = sDbTable & "." & sInternalName & ".Caption"
-            If kol.ContainsKey(sCaption) Then
-                sOneRozpLine = kol(sCaption)
+            sCaptionSettingName = sDbTable & "." & sInternalName & ".Caption"
+            If dicCaptions.ContainsKey(sCaptionSettingName) Then
+                sFieldCaption = dicCaptions(sCaptionSettingName)
             End If
             ' Abs turns True (-1 in VB) into 1, so an item reads e.g. "Amount|Сумма|1". With no
             ' caption setting, the internal name is repeated: "Amount|Amount|0".
-            vllOneField = sInternalName & "|" & IIf(sOneRozpLine > "", sOneRozpLine, sInternalName) & "|" & Abs(CInt(bCheck))
-            sReturn = sReturn & IIf(sReturn > "", "~", "") & vllOneField
+            sFieldItem = sInternalName & "|" & IIf(sFieldCaption > "", sFieldCaption, sInternalName) & "|" & Abs(CInt(bCheck))
+            sReturn = sReturn & IIf(sReturn > "", "~", "") & sFieldItem
         Next
         GetFieldsFullString = sReturn
         rst = Nothing
-        kol = Nothing
+        dicCaptions = Nothing
     End Function
 
     Public Shared ReadOnly Property ViewsFullLine() As String
