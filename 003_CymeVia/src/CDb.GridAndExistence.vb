@@ -139,12 +139,10 @@ Partial Public Class CDb
 
     Public Shared Function GetFilters(ByVal sDbTable As String, ByVal sUserIdOrRole As String) As String
         Dim sKey As String
-        Dim sFilters As String
 
         ' Filters have no role fallback; the key is exactly user.table.Filters.
         sKey = sUserIdOrRole & "." & sDbTable & ".Filters"
-        sFilters = ReadDbSetting(sKey)
-        Return sFilters
+        Return ReadDbSetting(sKey)
     End Function
 
     Public Shared Sub SaveFilters(ByVal sDbTable As String, ByVal sUserIdOrRole As String, ByVal sValue As String)

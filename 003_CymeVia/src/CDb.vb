@@ -389,8 +389,7 @@ PROC_ERR:
     'get datasets
     Public Shared Function GetUsersDataSet(ByVal sUserIdOrRole As String) As Data.DataSet
         Dim sSql As String = "SELECT * FROM tblUsers ORDER BY ID"
-        Dim dsUs = GetDataSetBySql(sSql, Nothing, Nothing, False, False, False, Nothing, "Users", "", False, "", False, True)
-        Return dsUs
+        Return GetDataSetBySql(sSql, Nothing, Nothing, False, False, False, Nothing, "Users", "", False, "", False, True)
     End Function
 
     Public Shared Function GetDatabases(ByVal sUserIdOrRole As String, ByVal sFolder As String) As DataTable
