@@ -32,7 +32,7 @@ Partial Public Class CVBScript
 
     Dim sSeptor As String = ","
 
-    Dim bConcat0 As Boolean
+    Dim bCombinationFound As Boolean
     Dim bIsNumericFieldType As Boolean
     Dim bNextIsEmpty As Boolean
 
@@ -65,7 +65,7 @@ Partial Public Class CVBScript
     Dim sMathOperator As String
     Dim sExpressionOperator As String
 
-    Dim nPos0 As Integer
+    Dim nCallType As Integer
 
     Dim nPos As Integer
 
@@ -314,12 +314,12 @@ Partial Public Class CVBScript
 
         If bIsString Then
           ParseAfterEqual = sAfterEqual
-          ParseAfterEqual = ConsiderConcatenationCombinations(sAfterEqual, m_dicVarsTable, bConcat0)
+          ParseAfterEqual = ConsiderConcatenationCombinations(sAfterEqual, m_dicVarsTable, bCombinationFound)
 
           sSeptorType = TypeName(ParseAfterEqual)
 
-          ' bConcat0 means the concatenation was fully resolved, so no further parsing is done.
-          If bConcat0 Then
+          ' bCombinationFound means the concatenation was fully resolved, so no further parsing is done.
+          If bCombinationFound Then
             GoTo ExitPoint
           End If
         End If
@@ -533,7 +533,7 @@ Partial Public Class CVBScript
                   vChilds = ParseParamsIntoArray(sContentE, m_dicVarsTable)
 
                   ' вызываю метод объекта, который лежит в переменной (1-ем уровне вложенности)
-                  nPos0 = GetCallTypeByPropertyOrMethod(sProperty)
+                  nCallType = GetCallTypeByPropertyOrMethod(sProperty)
 
                   ' A single argument is always passed as a string by a method call. Two or more
                   ' use the call type derived from the member name, and past four the whole array
@@ -552,27 +552,27 @@ Partial Public Class CVBScript
                     End If
                   ElseIf bStartsWithSet Then
                     If UBound(vChilds) = 0 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0))
                     ElseIf UBound(vChilds) = 1 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0), vChilds(1))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0), vChilds(1))
                     ElseIf UBound(vChilds) = 2 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0), vChilds(1), vChilds(2))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0), vChilds(1), vChilds(2))
                     ElseIf UBound(vChilds) = 3 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0), vChilds(1), vChilds(2), vChilds(3))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0), vChilds(1), vChilds(2), vChilds(3))
                     Else
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds)
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds)
                     End If
                   Else
                     If UBound(vChilds) = 0 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0))
                     ElseIf UBound(vChilds) = 1 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0), vChilds(1))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0), vChilds(1))
                     ElseIf UBound(vChilds) = 2 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0), vChilds(1), vChilds(2))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0), vChilds(1), vChilds(2))
                     ElseIf UBound(vChilds) = 3 Then
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds(0), vChilds(1), vChilds(2), vChilds(3))
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds(0), vChilds(1), vChilds(2), vChilds(3))
                     Else
-                      ParseAfterEqual = CallByName(oObject, sProperty, nPos0, vChilds)
+                      ParseAfterEqual = CallByName(oObject, sProperty, nCallType, vChilds)
                     End If
                   End If
                 End If
@@ -617,12 +617,12 @@ Partial Public Class CVBScript
               If oParentObject IsNot Nothing Then
                 sParams = AfterAndBeforeSubstrRev(sAfterEqual, "(", ")")
 
-                nPos0 = GetCallTypeByPropertyOrMethod(sProperty)
+                nCallType = GetCallTypeByPropertyOrMethod(sProperty)
 
                 If bStartsWithSet Then
-                  ParseAfterEqual = CallByName(oParentObject, sProperty, nPos0, RemoveQuotation(sParams))
+                  ParseAfterEqual = CallByName(oParentObject, sProperty, nCallType, RemoveQuotation(sParams))
                 Else
-                  ParseAfterEqual = CallByName(oParentObject, sProperty, nPos0, RemoveQuotation(sParams))
+                  ParseAfterEqual = CallByName(oParentObject, sProperty, nCallType, RemoveQuotation(sParams))
                 End If
               End If
             End If
