@@ -191,7 +191,7 @@ Partial Public Class CVBScript
         Dim sProcedureParams As String = ""
         Dim sDbTable As String
         Dim sID As String
-        Dim sS As String
+        Dim sUrl As String
         Dim oVBS As CVBScript
 
         iAffected_out = 0
@@ -228,9 +228,9 @@ Partial Public Class CVBScript
                     if IxbeVex.MStrings.BookmarksInAnglesExist(sID)
                         sID = MReplace.ReplaceSomethingInAngles(sID, dtA, 0, "ExecuteProcedure", "1", True, True, True)
                     End If
-                    sS = "Details.aspx?DbTable=" & sDbTable & "&ID=" & sID
+                    sUrl = "Details.aspx?DbTable=" & sDbTable & "&ID=" & sID
                     System.Web.HttpContext.Current.Session("DbTable") = sDbTable
-                    System.Web.HttpContext.Current.Response.Redirect(sS, True)
+                    System.Web.HttpContext.Current.Response.Redirect(sUrl, True)
                 End If
                 Return Nothing
             Else
