@@ -444,7 +444,7 @@ PROC_ERR:
             On Error Resume Next
             Dim sResult As String = ""
             Dim dic As Dictionary(Of String, String)
-            Dim datatable1 As DataTable, datatable2 As DataTable, datatable3 As DataTable, datatable0 As DataTable
+            Dim dtColumns As DataTable, dtIndexes As DataTable, datatable3 As DataTable, dtTables As DataTable
             Dim lRow0 As Integer, lRow As Integer
             Dim sTableName As String, sFieldName As String, sFieldCaption As String, sFieldFullTypeName As String
             Dim sTableType As String
@@ -472,16 +472,16 @@ PROC_ERR:
                 m_sViewsFullLine = ""
 
                 On Error GoTo PROC_ERR
-                datatable0 = Con.GetSchema("TABLES")
-                datatable1 = Con.GetSchema("COLUMNS")
-                datatable2 = Con.GetSchema("INDEXES")
+                dtTables = Con.GetSchema("TABLES")
+                dtColumns = Con.GetSchema("COLUMNS")
+                dtIndexes = Con.GetSchema("INDEXES")
                 ' Settings are read fresh here rather than through Settings, so a rebuild sees the
                 ' current captions.
                 dic = GetDictionaryBySql("SELECT * FROM tblSettings WHERE SettingName LIKE '[tq][bd][lf]%'")
 
-                For lRow0 = 0 To datatable0.Rows.Count - 1
+                For lRow0 = 0 To dtTables.Rows.Count - 1
                     sColumnsNames = "" : sColumnsTypes = ""
-                    With datatable0.Rows(lRow0)
+                    With dtTables.Rows(lRow0)
                         sTableName = .Item("TABLE_NAME").ToString
                         sTableType = .Item("TABLE_TYPE").ToString
                         If sTableName = "" Then
@@ -496,14 +496,14 @@ PROC_ERR:
                                 sIndexFieldNames = ""
                                 sPairTableName = ""
                                 sTableCaption = ""
-                                datatable1.DefaultView.RowFilter = "[TABLE_NAME] = " & Quotes(sTableName, "'", False, True, "", False)
+                                dtColumns.DefaultView.RowFilter = "[TABLE_NAME] = " & Quotes(sTableName, "'", False, True, "", False)
                                 ' Sorting by ORDINAL_POSITION keeps columns in table order. Names,
                                 ' types and captions are appended in the same loop, so the Nth
                                 ' entry of each list belongs to the same column.
-                                datatable1.DefaultView.Sort = "ORDINAL_POSITION"
-                                For lRow = 0 To datatable1.DefaultView.Count - 1
-                                    sFieldName = datatable1.DefaultView(lRow).Item("COLUMN_NAME").ToString
-                                    sFieldFullTypeName = datatable1.DefaultView(lRow).Item("DATA_TYPE").ToString
+                                dtColumns.DefaultView.Sort = "ORDINAL_POSITION"
+                                For lRow = 0 To dtColumns.DefaultView.Count - 1
+                                    sFieldName = dtColumns.DefaultView(lRow).Item("COLUMN_NAME").ToString
+                                    sFieldFullTypeName = dtColumns.DefaultView(lRow).Item("DATA_TYPE").ToString
                                     ' A caption stored under Table.Field.Caption wins. Otherwise
                                     ' FillProp is asked with the pair table, which is looked up at
                                     ' most once per table and reused for the table caption below.
@@ -534,12 +534,12 @@ PROC_ERR:
                                     sTableCaption = FillProp(dic, "Caption", sTableName, sPairTableName, "", "", "")
                                 End If
 
-                                datatable2.DefaultView.RowFilter = "[TABLE_NAME] = " & Quotes(sTableName, "'", False, True, "", False)
-                                For lRow = 0 To datatable2.DefaultView.Count - 1
+                                dtIndexes.DefaultView.RowFilter = "[TABLE_NAME] = " & Quotes(sTableName, "'", False, True, "", False)
+                                For lRow = 0 To dtIndexes.DefaultView.Count - 1
                                     ' Each INDEXES schema row adds its column name, so a column
                                     ' used by several indexes appears once per such row. Index
                                     ' names themselves are not kept.
-                                    sIndexName = datatable2.DefaultView(lRow).Item("COLUMN_NAME").ToString
+                                    sIndexName = dtIndexes.DefaultView(lRow).Item("COLUMN_NAME").ToString
                                     sIndexFieldNames = sIndexFieldNames & IIf(sIndexFieldNames > "", ";", "") & sIndexName
                                 Next
 
@@ -574,7 +574,7 @@ PROC_ERR:
                 m_sViewsFullLine = sViewsFullLine
                 m_sDbTablesFullLine = sTablesFullLine & ROWD & sViewsFullLine
 
-                datatable0 = Nothing : datatable3 = Nothing : datatable1 = Nothing
+                dtTables = Nothing : datatable3 = Nothing : dtColumns = Nothing
 
                 ' Saved to the session so later requests of the same session read the outline
                 ' without querying the schema again.
