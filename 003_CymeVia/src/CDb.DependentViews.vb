@@ -12,7 +12,7 @@ Partial Public Class CDb
     ''' <remarks></remarks>
     Public Shared Function DeleteFieldFromAllViews(ByVal sDbTable As String, ByVal sField As String, _
         Optional ByVal sExcepDbTable As String = "") As Integer
-        Dim aViewsLine As String, aView() As String, i As Integer
+        Dim sViewsLine As String, aView() As String, i As Integer
         Dim sView As String
         Dim sBaseDbTable As String, iRowsAffected As Integer, sSql As String
         Dim bOkDeleteCurrentField As Boolean
@@ -20,13 +20,13 @@ Partial Public Class CDb
         ' With a closed connection nothing is touched and the result stays 0.
         If Con.State = ConnectionState.Closed Then Exit Function
 
-        aViewsLine = ViewsFullLine
+        sViewsLine = ViewsFullLine
 
-        If aViewsLine > "" Then
+        If sViewsLine > "" Then
             ' The table from GetBaseTableOfFieldBySql is compared with this reduced name, while
             ' the base and FROM tables are compared with sDbTable as passed.
             sBaseDbTable = GetBaseDbTable(sDbTable) 'убираем протокол или путь к БД
-            aView = Split(aViewsLine, ROWD)
+            aView = Split(sViewsLine, ROWD)
 
             For i = 0 To UBound(aView)
                 Dim sSqlOriginal As String, sOtherTable_out As String
@@ -42,12 +42,12 @@ Partial Public Class CDb
 
                 ' Each row of ViewsFullLine is split on COLD into seven fields: 0 is the view
                 ' name, 5 its base table and 6 its SELECT text. Rows are separated by ROWD.
-                Dim aiView() As String = Split(aView(i), COLD)
-                Debug.Assert(UBound(aiView) = 6)
-                sView = aiView(0)
-                sSqlOriginal = aiView(6)
+                Dim aViewCols() As String = Split(aView(i), COLD)
+                Debug.Assert(UBound(aViewCols) = 6)
+                sView = aViewCols(0)
+                sSqlOriginal = aViewCols(6)
                 Debug.Assert(sSqlOriginal Like "SELECT*")
-                sBaseTable = aiView(5)
+                sBaseTable = aViewCols(5)
                 sFromClauseTable = IxbeVex.MSql.GetFromClauseTable(sSqlOriginal, MApp.g_oConfig.MsSqlCurrent)
 
                 ' Views with an empty name, or the excepted table, are skipped and never counted.
