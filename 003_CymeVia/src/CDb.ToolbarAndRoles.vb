@@ -16,11 +16,11 @@ Partial Public Class CDb
         sToolbarKey_out = ""
         Dim bPermissionsByRoles As Boolean = HttpContext.Current.Session("PermissionsByRoles")
         Dim i As Integer, sToolbarKey As String, sPairTable As String, sToolbarString As String, sPos As String, sSecondPart As String
-        Dim sAdapt As String = IIf(bDetailsToolbar, "DetailsToolbarFullString", "ToolbarFullString")
+        Dim sToolbarSetting As String = IIf(bDetailsToolbar, "DetailsToolbarFullString", "ToolbarFullString")
         ' The lookup order is: own key, then the first user of the role (or the admin user), then
         ' the admin key if the role is Администратор, then the pair table under the same user or
         ' role, then the default (main toolbar only).
-        sToolbarKey = sUserIdOrRole & "." & sDbTable & "." & sAdapt
+        sToolbarKey = sUserIdOrRole & "." & sDbTable & "." & sToolbarSetting
         sToolbarString = ReadDbSetting(sToolbarKey, "", Nothing, Nothing, False, False, False)
         If sToolbarString = "" AndAlso sToolbarString = "" Then
             If bPermissionsByRoles Then
@@ -28,11 +28,11 @@ Partial Public Class CDb
                 i = Val(GetFirstUserOfRole(sUserIdOrRole, True))
                 System.Diagnostics.Debug.Assert(i <> 0 Or Day(Now) = 7)
                 'If no user of sUserIdOrRole, get from role
-                sToolbarKey = i & "." & sDbTable & "." & sAdapt
+                sToolbarKey = i & "." & sDbTable & "." & sToolbarSetting
                 sToolbarString = MyTrim(ReadDbSetting(sToolbarKey, "", Nothing, Nothing, False, False, False), "")
             Else
                 'Get toolbar by UserID
-                sToolbarKey = AdminUserID() & "." & sDbTable & "." & sAdapt
+                sToolbarKey = AdminUserID() & "." & sDbTable & "." & sToolbarSetting
                 sToolbarString = ReadDbSetting(sToolbarKey, "", Nothing, Nothing, False, False, False)
             End If
         End If
@@ -40,7 +40,7 @@ Partial Public Class CDb
         If sToolbarString = "" AndAlso sUserIdOrRole <> CStr(AdminUserID()) Then
             If GetUserRole("", 0, sUserIdOrRole) = "Администратор" Then
                 'Get toolbar for Administrator
-                sToolbarKey = AdminUserID() & "." & sDbTable & "." & sAdapt
+                sToolbarKey = AdminUserID() & "." & sDbTable & "." & sToolbarSetting
                 sToolbarString = ReadDbSetting(sToolbarKey, "", Nothing, Nothing, False, False, False)
             End If
         End If
@@ -48,7 +48,7 @@ Partial Public Class CDb
         If sToolbarString = "" Then
             'Get toolbar of pair table
             sPairTable = GetPairTable(sDbTable, True)
-            sToolbarKey = sUserIdOrRole & "." & sPairTable & "." & sAdapt
+            sToolbarKey = sUserIdOrRole & "." & sPairTable & "." & sToolbarSetting
             sToolbarString = ReadDbSetting(sToolbarKey, "", Nothing, Nothing, False, False, False)
         End If
         If sToolbarString = "" Then
