@@ -10,7 +10,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
         Dim lOpeningCount As Integer, lStartPos As Integer, lLoop As Integer, lClosingCount As Integer, lErrorPos As Integer
         Dim iButtons As Integer, lFoundPos As Integer, lLoopEndExpr As Integer, lLoopEndExprPos As Integer, lDeclaredParamsCount As Integer
         Dim oObject As Object
-        Dim sBefore As String, sConstantValue As String, sDefault As String, sLastErrorDescription As String, sOR As String
+        Dim sBefore As String, sConstantValue As String, sDefault As String, sLastErrorDescription As String, sIfFirstLine As String
         Dim sCodeLine As String, sExpression As String, sFoundSubstr As String, sOperator As String, sProcedureDeclaration As String
         Dim sProcedureName As String, sValue As String, sDataTypeName As String, sDelimiter As String, sSuccess As String
         Dim sTitle As String, sUndeclaredVariable As String, sAssigned As String
@@ -292,7 +292,7 @@ Optional ByVal oGridOrForm As Object = Nothing, Optional ByVal sCallLine As Stri
                 ElseIf MStrings.Likes(sCodeLine, "If * Then", False) Then
                     sConditionEditedText = GetIfThenConstructionBody(a_sLines, lPos)
                     If sConditionEditedText > "" Then
-                        vResult = EmulateIfThenConstruction(sConditionEditedText, sOR, bProcedureExit, oGridOrForm)
+                        vResult = EmulateIfThenConstruction(sConditionEditedText, sIfFirstLine, bProcedureExit, oGridOrForm)
                         If Not IsNothing(vResult) Or MStrings.EqualsAny(sExitFor, "RETURN", "EXIT") Then
                             ExecuteVBScript = vResult
                             sExitFor = ""
