@@ -28,7 +28,7 @@ Partial Public Module MDatasets
         Dim rown As Object
         Dim nVal As Object
         Dim SourceFieldType As String
-        Dim tmp1 As String
+        Dim sValueField As String
         Dim sTemp As String
 
         Dim sSql As String
@@ -96,10 +96,10 @@ Partial Public Module MDatasets
         nVal = oRoolValue
         If IsInBrackets(nVal, "[", "]", True) Then
 
-            tmp1 = RemoveBrackets(nVal, "[", "]")
-            If FieldExistsInDataTable(dtA, tmp1, "", "") Then
+            sValueField = RemoveBrackets(nVal, "[", "]")
+            If FieldExistsInDataTable(dtA, sValueField, "", "") Then
 
-                nVal = GetFieldValue(dtA, tmp1, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
+                nVal = GetFieldValue(dtA, sValueField, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
 
             Else
 
@@ -109,10 +109,10 @@ Partial Public Module MDatasets
 
         ElseIf IsInAngles(nVal, "<", ">", True) Then
 
-            tmp1 = RemoveAngles(nVal, "<", ">")
-            If FieldExistsInDataTable(dtA, tmp1, "", "") Then
+            sValueField = RemoveAngles(nVal, "<", ">")
+            If FieldExistsInDataTable(dtA, sValueField, "", "") Then
 
-                nVal = GetFieldValue(dtA, tmp1, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
+                nVal = GetFieldValue(dtA, sValueField, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
 
             Else
 
@@ -192,10 +192,10 @@ Partial Public Module MDatasets
 
         ElseIf IsInBrackets(nVal, "[", "]", True) Then
 
-            tmp1 = RemoveBrackets(nVal, "[", "]")
-            If FieldExistsInDataTable(dtA, tmp1, "", "") Then
+            sValueField = RemoveBrackets(nVal, "[", "]")
+            If FieldExistsInDataTable(dtA, sValueField, "", "") Then
 
-                nVal = GetFieldValue(dtA, tmp1, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
+                nVal = GetFieldValue(dtA, sValueField, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
 
             End If
 
