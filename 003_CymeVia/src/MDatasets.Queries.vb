@@ -579,14 +579,14 @@ Partial Public Module MDatasets
     ''' </summary>
     Public Function GetDataSetBySqls(ByVal ParamArray a_sSubstrs() As Object) As DataSet
         Dim dtSubTable As DataTable
-        Dim dsSupranet As DataSet
+        Dim dsResult As DataSet
         Dim iStr As Integer
         Dim objAdp As New OleDbDataAdapter
         Dim iInnerElem As Integer
         Dim objCmd As New OleDbCommand
         Dim sSql As String
 
-        dsSupranet = New DataSet
+        dsResult = New DataSet
 
         objCmd.Connection = CDb.Con
 
@@ -604,7 +604,7 @@ Partial Public Module MDatasets
                     dtSubTable = New DataTable
 
                     objAdp.Fill(dtSubTable)
-                    dsSupranet.Tables.Add(dtSubTable)
+                    dsResult.Tables.Add(dtSubTable)
 
                 Next
             Else
@@ -617,7 +617,7 @@ Partial Public Module MDatasets
                 dtSubTable = New DataTable
 
                 objAdp.Fill(dtSubTable)
-                dsSupranet.Tables.Add(dtSubTable)
+                dsResult.Tables.Add(dtSubTable)
 
             End If
 
@@ -627,7 +627,7 @@ Partial Public Module MDatasets
         objAdp = Nothing
         dtSubTable = Nothing
 
-        Return dsSupranet
+        Return dsResult
     End Function
 
     ''' <summary>
