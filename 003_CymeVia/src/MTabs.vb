@@ -19,19 +19,19 @@ Public Module MTabs
         Dim bChecked As Boolean
 
         Dim dtSets As DataTable
-        Dim a As String
+        Dim sSettingName As String
         Dim b As String
 
         Dim l As Integer
-        Dim c() As String
-        Dim d() As String
+        Dim a_sRecords() As String
+        Dim a_sFields() As String
 
         Dim sTabs As String
         Dim sCaption As String
 
 
-        Dim u As String
-        Dim f As String
+        Dim sSessionKey As String
+        Dim sFirstRecord As String
         Dim u_Role As String
 
         Dim sKey As String
@@ -46,28 +46,28 @@ Public Module MTabs
         If sUserIdOrRole = "AdminUserID" Then sUserIdOrRole = CDb.AdminUserID
         u_Role = CDb.UserIdentifierOrRole
 
-        u = sUserIdOrRole & ".Tabs"
+        sSessionKey = sUserIdOrRole & ".Tabs"
         ' A cached layout is returned unchanged, so bWithCaptions has no effect here and sKey_out
         ' stays empty.
-        If Web.HttpContext.Current.Session(u) > "" Then
-            sKey = Web.HttpContext.Current.Session(u)
-            f = BeforeTilda(sKey)
-            b = SubstringCount(f, "|")
+        If Web.HttpContext.Current.Session(sSessionKey) > "" Then
+            sKey = Web.HttpContext.Current.Session(sSessionKey)
+            sFirstRecord = BeforeTilda(sKey)
+            b = SubstringCount(sFirstRecord, "|")
             Return sKey
         End If
 
 
-        a = u
+        sSettingName = sSessionKey
         b = ""
 
-        sKey = CDb.ReadDbSetting(a, b)
+        sKey = CDb.ReadDbSetting(sSettingName, b)
 
         ' Fall back to the administrator's layout and copy it into the requested id's own setting.
         If sKey = "" Then
-            u = CDb.AdminUserID & ".Tabs"
-            a = u
+            sSessionKey = CDb.AdminUserID & ".Tabs"
+            sSettingName = sSessionKey
             b = ""
-            sKey = CDb.ReadDbSetting(a, b)
+            sKey = CDb.ReadDbSetting(sSettingName, b)
             bAdd = (sKey > "")
         End If
 
@@ -87,12 +87,12 @@ Public Module MTabs
         If bWithCaptions And sKey > "" Then
             ' First pass collects every "<tab>.Caption" name so all captions come from one query;
             ' "a|1~b|0" yields 'a.Caption', 'b.Caption'.
-            c = Split(sKey, "~")
-            l = UBound(c)
+            a_sRecords = Split(sKey, "~")
+            l = UBound(a_sRecords)
             For iCount = 0 To l
-                v = c(iCount)
-                d = Split(v, "|")
-                sTabs = d(0)
+                v = a_sRecords(iCount)
+                a_sFields = Split(v, "|")
+                sTabs = a_sFields(0)
                 If sAllCaptions > "" Then sAllCaptions = sAllCaptions & ", "
                 sAllCaptions = sAllCaptions & Quotes(sTabs & ".Caption", "'", False, True, "", False)
             Next
@@ -102,39 +102,39 @@ Public Module MTabs
             Dim iRecAff As Integer
             dtSets = GetDataTableBySql(s, Nothing, Nothing, False, False, False, Nothing, "", "", "", iRecAff)
 
-            c = Split(sKey, "~")
-            l = UBound(c)
+            a_sRecords = Split(sKey, "~")
+            l = UBound(a_sRecords)
             For iCount = 0 To l
                 sCaption = ""
-                v = c(iCount)
+                v = a_sRecords(iCount)
                 If Contains(sAllTabs, v, False) Then
                     Debug.Assert(True)
                 Else
-                    d = Split(v, "|")
-                    sTabs = d(0)
+                    a_sFields = Split(v, "|")
+                    sTabs = a_sFields(0)
                     ' Each record needs a second field that converts to Boolean; the caption is
                     ' the SettingValue stored under "<tab>.Caption".
-                    bChecked = d(1)
+                    bChecked = a_sFields(1)
                     sCaption = FindValue(dtSets, sTabs & ".Caption", "", "SettingName", "SettingValue")
                     v = sTabs & "|" & sCaption & "|" & MyAbs(bChecked)
-                    c(iCount) = v
+                    a_sRecords(iCount) = v
                 End If
                 sAllTabs = sAllTabs & IIf(sAllTabs > "", "~", "") & v
             Next
-            sKey = Join(c, "~")
+            sKey = Join(a_sRecords, "~")
         End If
 
         Debug.Assert(Contains(sKey, "~", False))
 
-        f = BeforeTilda(sKey)
-        b = SubstringCount(f, "|")
+        sFirstRecord = BeforeTilda(sKey)
+        b = SubstringCount(sFirstRecord, "|")
         Debug.Assert(b = 2)
-        Debug.Assert(u > "")
-        ' After a fallback u holds the administrator's key, so the result is cached under that
+        Debug.Assert(sSessionKey > "")
+        ' After a fallback sSessionKey holds the administrator's key, so the result is cached under that
         ' key, not the requested id.
-        Web.HttpContext.Current.Session(u) = sKey
+        Web.HttpContext.Current.Session(sSessionKey) = sKey
         Debug.Assert(SubstringCount(sKey, "~") >= 1)
-        sKey_out = u
+        sKey_out = sSessionKey
         Return sKey
     End Function
 
