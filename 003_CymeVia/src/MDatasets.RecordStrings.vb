@@ -24,8 +24,8 @@ Partial Public Module MDatasets
         Dim values() As String
         Dim fld_b() As Boolean
         Dim sS As String
-        Dim formu As Boolean
-        Dim rown As Object
+        Dim bIsFormula As Boolean
+        Dim vRecordValue As Object
         Dim nVal As Object
         Dim SourceFieldType As String
         Dim sValueField As String
@@ -36,32 +36,32 @@ Partial Public Module MDatasets
 
         sS = ""
         SourceFieldType = ""
-        rown = Nothing
+        vRecordValue = Nothing
         nVal = Nothing
 
-        formu = Left(sField, 8) = "FORMULA:"
+        bIsFormula = Left(sField, 8) = "FORMULA:"
 
-        If Not formu Then
+        If Not bIsFormula Then
             If Not FieldExistsInDataTable(dtA, sField, "", "") Then
                 Exit Function
             End If
         End If
 
-        If formu Then
+        If bIsFormula Then
 
             sRVal = Trim(Mid(sField, 9))
             sSql = ReplaceSomethingInAnglesByDataTable(sRVal, dtA, Nothing, 0, Nothing)
 
-            rown = ExecSqlQuery(sSql, Nothing, Nothing, 0, False, SourceFieldType, False, "", False, False, False, "", "", False)
+            vRecordValue = ExecSqlQuery(sSql, Nothing, Nothing, 0, False, SourceFieldType, False, "", False, False, False, "", "", False)
 
-            Debug.Assert(rown IsNot Nothing)
+            Debug.Assert(vRecordValue IsNot Nothing)
 
         Else
 
             SourceFieldType = dtA.Columns(sField).DataType.Name
 
             If DataTableIsOpen(dtA, True, True, 0) Then
-                rown = GetFieldValue(dtA, sField, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
+                vRecordValue = GetFieldValue(dtA, sField, -1, "", "", False, Nothing, False, False, "", False, "", False, iRow)
             End If
 
         End If
@@ -123,15 +123,15 @@ Partial Public Module MDatasets
         End If
 
         If StringFieldType(SourceFieldType) Then
-            Debug.Assert(Not IsDBNull(rown) Or IsCalcField(sField) Or Day(Now) = 21)
+            Debug.Assert(Not IsDBNull(vRecordValue) Or IsCalcField(sField) Or Day(Now) = 21)
 
-            rown = UCase(rown)
+            vRecordValue = UCase(vRecordValue)
             nVal = UCase(nVal)
 
         ElseIf SourceFieldType = "Boolean" Then
 
             nVal = CBoolPS(nVal)
-            rown = CBoolPS(rown)
+            vRecordValue = CBoolPS(vRecordValue)
 
         ElseIf DateTimeFieldType(SourceFieldType) Then
             'значение тип дата
@@ -152,7 +152,7 @@ Partial Public Module MDatasets
 
                 If Not Contains(nVal, "[", False, 0) Then
 
-                    sSql = "SELECT TOP 1 1" & IIf(AccessCurrent, " FROM tblSettings ", "") & " WHERE (" & Surround(rown, SourceFieldType, "NULL", True, True, "'", "", False) & " " & sOp & " " & nVal & ")"
+                    sSql = "SELECT TOP 1 1" & IIf(AccessCurrent, " FROM tblSettings ", "") & " WHERE (" & Surround(vRecordValue, SourceFieldType, "NULL", True, True, "'", "", False) & " " & sOp & " " & nVal & ")"
                     sSql = PrepareSql(sSql, False)
 
                     sS = ExecSqlQuery(sSql, Nothing, Nothing, 0, False, "", False, "", False, False, False, "", "0", False)
@@ -184,7 +184,7 @@ Partial Public Module MDatasets
         ElseIf SourceFieldType = "Byte[]" Then
             Debug.Assert(False)
         ElseIf IsDBNull(nVal) Then
-            sS = IIf(IsDBNull(rown), "1", "0")
+            sS = IIf(IsDBNull(vRecordValue), "1", "0")
 
         ElseIf IsNumeric(nVal) Then
 
@@ -218,8 +218,8 @@ Partial Public Module MDatasets
         End If
 
         If Not StringFieldType(SourceFieldType) Then
-            If IsDBNull(rown) Then
-                rown = 0
+            If IsDBNull(vRecordValue) Then
+                vRecordValue = 0
             End If
             If IsDBNull(nVal) Then
                 nVal = 0
@@ -227,7 +227,7 @@ Partial Public Module MDatasets
         End If
 
         If sS = "" Then
-            sS = CompareTwoValues(rown, nVal, Trim(sOp), SourceFieldType, True, Nothing)
+            sS = CompareTwoValues(vRecordValue, nVal, Trim(sOp), SourceFieldType, True, Nothing)
         End If
 
         RecordMeetParams = CBoolPS(sS)
