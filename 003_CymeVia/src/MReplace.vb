@@ -32,7 +32,7 @@ Public Module MReplace
         Dim sLastTable As String
         Dim sMainTableKeyField As String
         Dim sMainTableFieldText As String
-        Dim sFieldNewNew As String
+        Dim sComparedField As String
         Dim bSearchInRelatedTables As Boolean
         Dim bHadQuotes As Boolean
         Dim sCurrentTable As String
@@ -153,11 +153,11 @@ Public Module MReplace
                         If bHadQuotes Then
                             If Not sReplaceTableField Like "*ID" Then
                                 If EndsWithOperator(sLeft) Then
-                                    sFieldNewNew = GetEndingFieldInExp(RemoveEndingOperator(sLeft))
-                                    sTable = MSql.GetTableOfFieldBySql(ReplaceSomethingInAngles, sFieldNewNew)
+                                    sComparedField = GetEndingFieldInExp(RemoveEndingOperator(sLeft))
+                                    sTable = MSql.GetTableOfFieldBySql(ReplaceSomethingInAngles, sComparedField)
                                     Debug.Assert(sTable Like "[tq][bd][lf]*")
 
-                                    sFieldType = CDb.GetFieldType(sTable, sFieldNewNew)
+                                    sFieldType = CDb.GetFieldType(sTable, sComparedField)
                                 End If
 
                                 sReplaceWith = DoSurroundOrNot(sReplaceTableField, sReplaceWith, sExp, sLeft, sRight, sTable, sField, sFieldType, sSurround, , , sOperation)
@@ -354,7 +354,7 @@ Cont:
                                                          Optional iRowIndex As Integer = 0, Optional drRow As DataRow = Nothing) As String
         On Error Resume Next
 
-        Dim drWe As DataRow
+        Dim drB As DataRow
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
@@ -375,7 +375,7 @@ Cont:
         ElseIf dtA Is Nothing Then
             dtA = drRow.Table
         End If
-        drWe = IxbeVex.MDatasets.GetDataRow(dtB, iRowIndex)
+        drB = IxbeVex.MDatasets.GetDataRow(dtB, iRowIndex)
 
         For j = 0 To 999
             sField = ""
@@ -398,7 +398,7 @@ Cont:
                                 sReplaceWith = DoSurroundOrNot(sField, sReplaceWith, ReplaceSomethingInAnglesByDataTable, sLeft, sRight, "", "", sFieldType, "?")
                                 ReplaceSomethingInAnglesByDataTable = sLeft & sReplaceWith & Mid(ReplaceSomethingInAnglesByDataTable, i + 1)
                             ElseIf IxbeVex.MDatasets.FieldExistsInDataTable(dtB, sField, sFieldType) Then
-                                sReplaceWith = drWe.Item(sField).ToString
+                                sReplaceWith = drB.Item(sField).ToString
                                 sReplaceWith = DoSurroundOrNot(sField, sReplaceWith, ReplaceSomethingInAnglesByDataTable, sLeft, sRight, "", "", sFieldType, "?")
                                 ReplaceSomethingInAnglesByDataTable = sLeft & sReplaceWith & sRight
                             ElseIf CDb.GlobalConstantExists(sField, sReplaceWith) Then
@@ -1520,13 +1520,13 @@ L0:
         Dim sResult_Ext As String
         Dim arrQuery
         Dim sAllTables As String
-        Dim ssFld As String
+        Dim sFieldName As String
         Dim sQuery As String
         Dim sTables As String
         Dim sBeforeBkmrk As String
         Dim sAfterBkmrk As String
-        Dim ssFld_1 As String
-        Dim sResult As String
+        Dim sFieldValue As String
+        Dim sSqlVerb As String
         Dim obj As Object
 
         sResult_Ext = ""
@@ -1536,50 +1536,50 @@ L0:
             sQuery = Mid(sQuery, 2)
         ElseIf StartsWithApostrophe(sQuery) Then
         End If
-        sResult = UCase(BeforeSubstr(sQuery, " "))
-        If sResult Like """*" Then
-            sResult = Mid(sResult, 2)
+        sSqlVerb = UCase(BeforeSubstr(sQuery, " "))
+        If sSqlVerb Like """*" Then
+            sSqlVerb = Mid(sSqlVerb, 2)
         End If
         sAllTables = GetFromClauseTables(sQuery)
         sTables = BeforeSubstr(sAllTables, ";")
 
-        If sResult = "INSERT" Then
+        If sSqlVerb = "INSERT" Then
             obj = ParseInsertIntoAndGetDictionary(sQuery)
             j = obj.Count
             arrQuery = obj.Keys
             For i = 0 To j - 1
-                ssFld = arrQuery(i)
-                ssFld_1 = obj(ssFld)
+                sFieldName = arrQuery(i)
+                sFieldValue = obj(sFieldName)
 
-                If MStrings.Contains(ssFld_1, sBookmark) Then
-                    sResult_Ext = CDb.GetFieldType(sTables, ssFld)
-                    sField_out = ssFld
+                If MStrings.Contains(sFieldValue, sBookmark) Then
+                    sResult_Ext = CDb.GetFieldType(sTables, sFieldName)
+                    sField_out = sFieldName
                     Exit For
                 End If
             Next
-        ElseIf sResult = "UPDATE" Then
+        ElseIf sSqlVerb = "UPDATE" Then
             j = InStr(sQuery, sBookmark)
             If j > 0 Then
                 sBeforeBkmrk = Trim(Left(sQuery, j - 1))
                 sBeforeBkmrk = Trim(BeforeSubstrRev(sBeforeBkmrk, "="))
-                ssFld = GetEndingFieldInExp(sBeforeBkmrk)
-                If ssFld > "" Then
-                    sResult_Ext = CDb.GetFieldType(sTables, ssFld)
-                    sField_out = ssFld
+                sFieldName = GetEndingFieldInExp(sBeforeBkmrk)
+                If sFieldName > "" Then
+                    sResult_Ext = CDb.GetFieldType(sTables, sFieldName)
+                    sField_out = sFieldName
                 End If
             End If
-        ElseIf sResult = "DELETE" Then
+        ElseIf sSqlVerb = "DELETE" Then
             j = InStr(sQuery, sBookmark)
             If j > 0 Then
                 sBeforeBkmrk = Trim(Left(sQuery, j - 1))
                 sBeforeBkmrk = Trim(BeforeSubstrRev(sBeforeBkmrk, "="))
-                ssFld = GetEndingFieldInExp(sBeforeBkmrk)
-                If ssFld > "" Then
-                    sResult_Ext = CDb.GetFieldType(sTables, ssFld)
-                    sField_out = ssFld
+                sFieldName = GetEndingFieldInExp(sBeforeBkmrk)
+                If sFieldName > "" Then
+                    sResult_Ext = CDb.GetFieldType(sTables, sFieldName)
+                    sField_out = sFieldName
                 End If
             End If
-        ElseIf sResult = "SELECT" Then
+        ElseIf sSqlVerb = "SELECT" Then
             sBeforeBkmrk = Trim(Left(sQuery, GetFromClauseIn(sQuery) - 1))
             j = InStr(sBeforeBkmrk, sBookmark)
             If j > 0 Then
@@ -1596,9 +1596,9 @@ L0:
                 sAfterBkmrk = Trim(Mid(sQuery, j + Len(sBookmark)))
 
                 If EndsWith(sBeforeBkmrk, "=") Then
-                    ssFld = GetEndingFieldInExp(RemoveEndSubstr(sBeforeBkmrk, "="))
-                    sResult_Ext = CDb.GetFieldType(sTables, ssFld)
-                    sField_out = ssFld
+                    sFieldName = GetEndingFieldInExp(RemoveEndSubstr(sBeforeBkmrk, "="))
+                    sResult_Ext = CDb.GetFieldType(sTables, sFieldName)
+                    sField_out = sFieldName
 
                 ElseIf EndsWith(sBeforeBkmrk, "&") Or StartsWith(sAfterBkmrk, "&") Then
                     sResult_Ext = "String"
