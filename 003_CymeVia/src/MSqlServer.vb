@@ -181,7 +181,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
         If sAccessSql = "" Then Return ""
 
         Dim bWasChanged As Boolean
-        Dim q As Int32, i As Int32, j As Int32
+        Dim iClosePos As Int32, i As Int32, j As Int32
 
         Dim sWord As String, sTable As String, sTempl As String, sField As String, sFirst As String, sLast As String
         Dim sSubStr As String, sSubStr2 As String
@@ -346,8 +346,8 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                     If IxbeVex.MStrings.StartsWith(sSubStr, "CONVERT", False) Then
                         ' Position 8 of "CONVERT(..." is its opening parenthesis, so the whole
                         ' CONVERT call up to its matching ")" is wrapped again as one operand.
-                        q = IxbeVex.MStrings.GetClosingParenthesisIn(sSubStr, 8, "(", ")")
-                        sFirst = Left(sSubStr, q)
+                        iClosePos = IxbeVex.MStrings.GetClosingParenthesisIn(sSubStr, 8, "(", ")")
+                        sFirst = Left(sSubStr, iClosePos)
                         sLast = "CONVERT(INT, " & sFirst & ")"
                         sSubStr2 = Replace(sSubStr2, sFirst, sLast)
                     Else
@@ -525,7 +525,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
     Public Function MidToSubstring(ByVal sSql As String) As String
 
         On Error Resume Next
-        Dim qq As Int32, iEnd As Int32, iStart As Int32
+        Dim iCommaCount As Int32, iEnd As Int32, iStart As Int32
         Dim sSQL_clean As String, sTempl As String
 
         MidToSubstring = sSql
@@ -550,11 +550,11 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                         ' Counts only top-level commas: the outer parentheses are removed and
                         ' nested content is blanked. MID(t.Name, 2, 3) gives 2 and MID(t.Name, 2)
                         ' gives 1.
-                        qq = IxbeVex.MStrings.SubstringCount(IxbeVex.MSql.ReplaceContentInParenthesesWithChars(IxbeVex.MStrings.RemoveParentheses(sSQL_clean, "(", ")"), True, " "), ",", False, Nothing)
-                        Debug.Assert(qq > 0)
-                        If qq = 2 Then
+                        iCommaCount = IxbeVex.MStrings.SubstringCount(IxbeVex.MSql.ReplaceContentInParenthesesWithChars(IxbeVex.MStrings.RemoveParentheses(sSQL_clean, "(", ")"), True, " "), ",", False, Nothing)
+                        Debug.Assert(iCommaCount > 0)
+                        If iCommaCount = 2 Then
                             MidToSubstring = sTempl & "SUBSTRING" & sSQL_clean & Mid(MidToSubstring, iEnd + 1)
-                        ElseIf qq = 1 Then
+                        ElseIf iCommaCount = 1 Then
                             ' T-SQL SUBSTRING always takes a length, so a two-argument MID gets
                             ' 4000: "(t.Name, 2)" becomes "(t.Name, 2, 4000)".
                             sSQL_clean = Left(sSQL_clean, Len(sSQL_clean) - 1) & ", 4000)"
@@ -1423,7 +1423,7 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
 
         On Error Resume Next
 
-        Dim q As Int32, i As Int32
+        Dim iFieldType As Int32, i As Int32
         Dim sTable As String = ""
         Dim sField As String, sParameter As String, sPrevious As String, sLast As String, sExp As String
         Dim sNewExp As String = sSqlOrExp
@@ -1443,13 +1443,13 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                     sField = IxbeVex.MWords.GetEndingFieldInExp(Trim(sParameter), False)
                     If sField > "" Then
                         If sTable = "" Then sTable = IxbeVex.MSql.GetDbTableFromSql(sNewExp)
-                        q = CInt(CDb.GetFieldType(sTable, sField, False, False))
+                        iFieldType = CInt(CDb.GetFieldType(sTable, sField, False, False))
 
-                        If q = 0 Then
+                        If iFieldType = 0 Then
                             sMissingTable = MSql.GetTableOfFieldBySql(sNewExp, sField, False, "")
-                            q = CInt(CDb.GetFieldType(sMissingTable, sField, False, False))
+                            iFieldType = CInt(CDb.GetFieldType(sMissingTable, sField, False, False))
                         End If
-                        If q = 11 Then sNewExp = sParameter & " = 1" & sLast
+                        If iFieldType = 11 Then sNewExp = sParameter & " = 1" & sLast
                     End If
                 Else
                     Exit Do
