@@ -25,14 +25,6 @@ Module MSms
                             ByVal sDbTable As String, ByVal sPhoneField As String, ByVal sUpdateAfterSendFullString As String,
                             ByVal sUserIdOrRole As String,
                             Optional ByVal drForReplace As DataRow = Nothing) As String
-        '***************************************************************************************
-        'Task #####: 22.04.14  13:19  Function created
-        'Task 2541: 15.09.14  18:27
-        'Task #####: 24.09.14  18:42
-        'Task #####: 12.01.15  17:07
-        'Task #####: 22.02.16  15:07
-        '***************************************************************************************
-
         On Error Resume Next
 
         If Trim(sTo) = "" Then
@@ -150,13 +142,6 @@ Module MSms
     ''' </summary>
     Public Function DoSendSms(ByVal sSmsTo As String, ByVal sSmsFrom As String, ByVal sSender As String,
                               ByVal sMessage As String) As Integer
-        '************************************************************************
-        'Task #####: 18.03.14  22:53  Function created
-        'Task #3069: 23.01.15  12:36
-        'Task #3069: 01.02.15  02:50
-        'Task #3069: 20.10.15  00:46
-        '************************************************************************
-
         On Error GoTo ErrHandler
 
         If sSmsTo = "" Then
@@ -261,11 +246,6 @@ ErrHandler:
                                      Optional ByVal bWriteInLog As Boolean = False,
                                      Optional ByVal bShowInStatus As Boolean = False,
                                      Optional ByVal sSmsProvider As String = "") As String
-        '***************************************************************************
-        'Task #####: 18.03.14  23:24  Function created
-        'Task #3069: 06.02.15  22:06
-        '***************************************************************************
-
         'https://gate.prostor-sms.ru/send/?
         'user=<Логин>&
         'pass=<Пароль>&
@@ -344,10 +324,6 @@ ErrHandler:
     End Function
 
     Public Function CorrectPhoneForSms(ByVal sPhone As String) As String
-        '****************************************************************
-        'Task #2541: 23.09.14  19:37  Function created
-        '****************************************************************
-
         On Error Resume Next
 
         Dim ifrom As Integer
@@ -358,7 +334,7 @@ ErrHandler:
 
         ifrom = InStr(1, CorrectPhoneForSms, " ")
         If ifrom > 11 Then
-            'Task #####: 23.08.15  16:38  Проверяем, чтобы если длина номера больше 11 цифр, то обрезаем его
+            'Проверяем, чтобы если длина номера больше 11 цифр, то обрезаем его
             CorrectPhoneForSms = Left(CorrectPhoneForSms, ifrom - 1)
         Else
             CorrectPhoneForSms = Replace(CorrectPhoneForSms, " ", "")
@@ -398,10 +374,6 @@ ErrHandler:
     End Function
 
     Public Function GetSendSmsResult(ByVal sServerAnswer As String, Optional ByVal sProvider As String = "") As Boolean
-        '****************************************************************
-        'Task #2541: 18.09.14  22:33  Function created
-        '****************************************************************
-
         On Error Resume Next
 
         Dim sCondition As String
@@ -518,10 +490,6 @@ ErrHandler:
     Public Function SendSmsMessageByPostEpochtasms(ByVal sUrl As String, ByVal login As String, ByVal password As String,
                                                    ByVal sender As String, ByVal text As String,
                                                    ByVal number As String) As String
-        '*************************************************************************************
-        'Task #####: 23.09.14  23:58  Функция создана
-        '*************************************************************************************
-
         If sUrl = "" Then
             SendSmsMessageByPostEpochtasms = ""
             Exit Function
@@ -564,11 +532,6 @@ ErrHandler:
 
     Public Function GetSendSmsParamsExample(Optional ByVal sRowDelim As String = vbCr,
                                             Optional ByVal sColDelim As String = ": ") As String
-        '*********************************************************************************
-        'Task #3069: 23.01.15  14:00  Function created
-        'Task #3069: 01.02.15  02:50
-        '*********************************************************************************
-
         On Error Resume Next
 
         GetSendSmsParamsExample = "SmsTo" & sColDelim & "79991234567"
@@ -580,14 +543,6 @@ ErrHandler:
     Public Function ParseSmsInfoAndSend(ByVal sInfo As String, Optional ByVal dtForReplace As DataTable = Nothing,
                                         Optional ByVal sOperation As String = "",
                                         Optional ByRef dicVarsTable As Dictionary(Of String, String) = Nothing) As Boolean
-        '**********************************************************************************
-        'Task #3069: 23.01.15  15:09  Function created
-        'Task #3069: 07.02.15  21:02
-        'Task #3069: 19.03.15  00:02
-        'Task #####: 15.01.17  01:18
-        'Task #####: 06.02.17  17:56
-        '**********************************************************************************
-
         On Error Resume Next
 
         If sInfo = "" Then
@@ -608,7 +563,7 @@ ErrHandler:
             s = "Отправка SMS..."
         End If
 
-        'Task 3069: Если есть ";", то разбираем строку, где указан номер телефона и сообщение, по отдельности
+        'Если есть ";", то разбираем строку, где указан номер телефона и сообщение, по отдельности
         If LikesAny(sInfo, False, "SmsTo:*") Then
             ParseSms(sInfo, sSmsTo, sMessage, sMessageForLog, dtForReplace)
 
@@ -631,7 +586,7 @@ ErrHandler:
                 End If
             End If
         Else
-            'Task #####: 22.01.17  15:12  Приводим к одному виду все случаи, когда для отправки указано 2 номера телефона
+            'Приводим к одному виду все случаи, когда для отправки указано 2 номера телефона
             Debug.Assert(Microsoft.VisualBasic.Day(Now) = 29)
             If ContainsAny(sInfo, True, ";", ",") Then
                 If InStr(sInfo, ";") > 0 And (InStr(sInfo, ",") = 0 Or InStr(sInfo, ";") < InStr(sInfo, ",")) Then
@@ -663,7 +618,6 @@ ErrHandler:
             i = DoSendSms(sSmsTo, sFrom, sFrom, sMessage)
         End If
 
-        'Task #3069: 07.02.15  20:59
         If sMessageForLog > "" Then
             If i = 1 Then
                 sMessageForLog = ArrangeSql(sMessageForLog, False, True, True, "", "", "")
@@ -680,13 +634,6 @@ ErrHandler:
     Public Sub ParseSms(ByVal sInfo As String, Optional ByRef sSmsTo_out As String = "",
                         Optional ByRef sMessage_out As String = "", Optional ByRef sSql_out As String = "",
                         Optional ByRef dtForReplace As DataTable = Nothing)
-        '************************************************************************************
-        'Task #3069: 19.03.15  00:02
-        'Task #####: 05.06.15  00:16
-        'Task #####: 03.05.16  12:02
-        'Task #####: 15.01.17  01:18
-        '************************************************************************************
-
         On Error Resume Next
 
         sSmsTo_out = ""
@@ -698,14 +645,11 @@ ErrHandler:
 
         Dim sAll As String = sInfo
 
-        'Task #####: 20.05.15  23:17
-        'Task #####: 24.03.2016  21:24
         If ContainsAll(sAll, "[", "]") Then
             sAll = ReplaceBracketsForAnglesEx(sAll, dtForReplace)
         End If
 
         If dtForReplace Is Nothing Then
-            'Task #####: 24.03.2016  21:20
             sAll = ReplaceSomethingInAngles(sAll, dtForReplace, 0, "", "?", True, True, True)
         Else
             sAll = ReplaceSomethingInAnglesByDataTable(sAll, dtForReplace, Nothing, 0, Nothing)
