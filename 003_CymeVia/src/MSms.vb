@@ -326,16 +326,16 @@ ErrHandler:
     Public Function CorrectPhoneForSms(ByVal sPhone As String) As String
         On Error Resume Next
 
-        Dim ifrom As Integer
+        Dim iSpacePos As Integer
 
         CorrectPhoneForSms = sPhone
         CorrectPhoneForSms = BeforeNearestSubstr(CorrectPhoneForSms, True, ",", ";", "/")
         CorrectPhoneForSms = RemoveSubstrs(CorrectPhoneForSms, True, "-", "(", ")")
 
-        ifrom = InStr(1, CorrectPhoneForSms, " ")
-        If ifrom > 11 Then
+        iSpacePos = InStr(1, CorrectPhoneForSms, " ")
+        If iSpacePos > 11 Then
             'Проверяем, чтобы если длина номера больше 11 цифр, то обрезаем его
-            CorrectPhoneForSms = Left(CorrectPhoneForSms, ifrom - 1)
+            CorrectPhoneForSms = Left(CorrectPhoneForSms, iSpacePos - 1)
         Else
             CorrectPhoneForSms = Replace(CorrectPhoneForSms, " ", "")
         End If
@@ -460,15 +460,15 @@ ErrHandler:
         Dim xmlRoot : xmlRoot = xml.createProcessingInstruction("xml", "version=""1.0"" encoding=""utf-8""")
         Call xml.InsertBefore(xmlRoot, xml.ChildNodes(0))
 
-        Dim h : h = CreateObject("MSXML2.XMLHTTP", "")
-        Call h.Open("POST", CDb.ReadDbSetting("SmsPostUrl", "http://xml.sms16.ru/xml/"), False)
-        Call h.setRequestHeader("Content-Type", "text/xml")
-        Call h.setRequestHeader("charset", "utf-8")
-        Call h.send(xml)
+        Dim oHttpReq : oHttpReq = CreateObject("MSXML2.XMLHTTP", "")
+        Call oHttpReq.Open("POST", CDb.ReadDbSetting("SmsPostUrl", "http://xml.sms16.ru/xml/"), False)
+        Call oHttpReq.setRequestHeader("Content-Type", "text/xml")
+        Call oHttpReq.setRequestHeader("charset", "utf-8")
+        Call oHttpReq.send(xml)
 
         'запрос на сервер
         xml.resolveExternals = False
-        Call xml.loadXML(h.responseText)
+        Call xml.loadXML(oHttpReq.responseText)
 
         'Подготовка ответа
         Dim ids : ids = xml.getElementsByTagName("information")
@@ -641,7 +641,7 @@ ErrHandler:
         sSql_out = ""
         If sInfo = "" Then Exit Sub
 
-        Dim i1 As Integer, sError As String, sSql As String, sSqlReplaced As String
+        Dim iMessagePos As Integer, sError As String, sSql As String, sSqlReplaced As String
 
         Dim sAll As String = sInfo
 
@@ -666,9 +666,9 @@ ErrHandler:
         End If
 
         If sSmsTo_out > "" Then
-            i1 = GetNearestSubstrIn(sSmsTo_out, False, "Message:", "SMS:")
-            If i1 > 0 Then
-                sSmsTo_out = MyTrim(Left(sSmsTo_out, i1 - 1), "")
+            iMessagePos = GetNearestSubstrIn(sSmsTo_out, False, "Message:", "SMS:")
+            If iMessagePos > 0 Then
+                sSmsTo_out = MyTrim(Left(sSmsTo_out, iMessagePos - 1), "")
             Else
                 sSmsTo_out = MyTrim(BeforeAnySubstr(sSmsTo_out, True, vbCr, " "), "")
             End If
