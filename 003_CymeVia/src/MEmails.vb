@@ -399,7 +399,7 @@ ErrParseSend:
                    Optional ByRef sSql_out As String = "", Optional ByRef iAccountID_out As Integer = 0, _
                    Optional ByRef iTemplateID_out As Integer = 0, Optional ByRef dtForReplace As DataTable = Nothing)
 
-        Dim i4 As Integer, iTmplIndex As Integer, iAccountIndex As Integer
+        Dim iNextLabelPos As Integer, iTmplIndex As Integer, iAccountIndex As Integer
         Dim sMessageNoSql, sTableName, s2, sEmailToSql, sEmailToSqlReplaced, sEmailToError As String
 
         sEmailTo_out = ""
@@ -442,9 +442,9 @@ ErrParseSend:
 
         If sEmailTo_out > "" Then
             sEmailTo_out = RemoveStartSubstr(sEmailTo_out, "=")
-            i4 = GetNearestSubstrIn(sEmailTo_out, False, {"Subject:", "Message:"})
-            If i4 > 0 Then
-                sEmailTo_out = MyTrim(Left(sEmailTo_out, i4 - 1))
+            iNextLabelPos = GetNearestSubstrIn(sEmailTo_out, False, {"Subject:", "Message:"})
+            If iNextLabelPos > 0 Then
+                sEmailTo_out = MyTrim(Left(sEmailTo_out, iNextLabelPos - 1))
             Else
                 sEmailTo_out = MyTrim(BeforeAnySubstr(sEmailTo_out, True, {vbCr, " "}))
             End If
