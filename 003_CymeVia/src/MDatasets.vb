@@ -74,7 +74,7 @@ Partial Public Module MDatasets
         Dim sFieldWithNO As String = ""
         Dim sFieldsWithNO As String
         Dim sColDelim As String
-        Dim SGridColOrder1 As String()
+        Dim asColVisible As String()
         Dim iColNum As Integer
         Dim sFieldCaption As String
         Dim sFieldEnd As String = ""
@@ -388,16 +388,16 @@ Partial Public Module MDatasets
             ' It is necessary to correct implode for a case implode is not executed, only attributes are set.
 
             sColDelim = IxbeVex.MStrings.GetDelimSemicolonOrSpace(sColVisible, ";")
-            SGridColOrder1 = Split(sColVisible, sColDelim)
+            asColVisible = Split(sColVisible, sColDelim)
 
-            For iColNum = 0 To UBound(SGridColOrder1)
+            For iColNum = 0 To UBound(asColVisible)
                 sSubTable = ""
                 sFieldName = ""
                 sFieldCaption = ""
                 sFieldEnd = ""
 
-                sFieldName = IxbeVex.MStrings.BeforeSubstr(SGridColOrder1(iColNum), "=", False, 1, True, True, False, 0)
-                sFieldEnd = CType(IxbeVex.MNumbers.MyAbs(IxbeVex.MNumbers.CBoolPS(IxbeVex.MStrings.AfterSubstr(SGridColOrder1(iColNum), "=", False, 1, False, False, 1, 0))), String)
+                sFieldName = IxbeVex.MStrings.BeforeSubstr(asColVisible(iColNum), "=", False, 1, True, True, False, 0)
+                sFieldEnd = CType(IxbeVex.MNumbers.MyAbs(IxbeVex.MNumbers.CBoolPS(IxbeVex.MStrings.AfterSubstr(asColVisible(iColNum), "=", False, 1, False, False, 1, 0))), String)
 
                 ' Если поле присутствует, то будет установленно его заголовок. Если нет, то перед отображением
                 '       в DsGrid.ExtendedProperties его заголовок будет установлен
