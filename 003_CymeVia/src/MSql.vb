@@ -442,8 +442,6 @@ Public Module MSql
 
         If sMainTable = "" Or sSubTable = "" Then Return ""
 
-        Dim sSubTableSql_loc As String
-
         Dim sBoundTblForManyToMany As String, sSelectPart As String, sFromPart As String, sDbTblName As String, sWherePart As String, sOrderPart As String
         Dim bNotFound As Boolean
         Dim dtRelationships As DataTable, sSubTables As String
@@ -543,9 +541,7 @@ Public Module MSql
 
         sOrderPart = CDb.GetGridSort(sUserIdOrRole, sMainTable, sSubTable, "")
 
-        sSubTableSql_loc = sSelectPart & sFromPart & IIf(sWherePart > "", " WHERE " & sWherePart, "") & " ORDER BY " & IIf(sOrderPart = "", "1", sOrderPart)
-
-        Return sSubTableSql_loc
+        Return sSelectPart & sFromPart & IIf(sWherePart > "", " WHERE " & sWherePart, "") & " ORDER BY " & IIf(sOrderPart = "", "1", sOrderPart)
 
     End Function
 
