@@ -552,15 +552,15 @@ Public Module MSql
         Dim sTailPart As String
         Dim sEndPart As String
         Dim sFlds As String
-        Dim iDummy As Integer
+        Dim iStarPos As Integer
 
         sFullsForShown = ""
         sTailPart = sSql
         Do
-            iDummy = InStr(iDummy + 1, sTailPart, ".*")
-            If iDummy > 0 Then
+            iStarPos = InStr(iStarPos + 1, sTailPart, ".*")
+            If iStarPos > 0 Then
 
-                sEndPart = Left(sTailPart, iDummy - 1)
+                sEndPart = Left(sTailPart, iStarPos - 1)
 
                 sTable = GetEndingFieldInExp(sEndPart, False)
                 If sTable Like "[tq][bd][lf]*" Then
@@ -585,7 +585,7 @@ Public Module MSql
                     sEndPart = ReplaceEndSubstr(sEndPart, True, Brackets(sTable, "[", "]"), sFlds)
                     sEndPart = ReplaceEndSubstr(sEndPart, True, sTable, sFlds)
 
-                    sTailPart = sEndPart & Mid(sTailPart, iDummy + 2)
+                    sTailPart = sEndPart & Mid(sTailPart, iStarPos + 2)
                 End If
 
             Else
