@@ -542,22 +542,22 @@ Public Module MDateTime
 
         On Error Resume Next
 
-        Dim re As Integer
+        Dim iOffset As Integer
         Dim s As String = LCase(sCurrentLastBeforeLastNext)
 
         If LikesAny(s, True, "текущий *", "current *") Then
-            re = 0
+            iOffset = 0
         ElseIf LikesAny(s, True, "прошлый *", "last *") Then
-            re = -1
+            iOffset = -1
         ElseIf LikesAny(s, True, "позапрошлый *", "before last *") Then
-            re = -2
+            iOffset = -2
         ElseIf LikesAny(s, True, "следующий *", "next *") Then
-            re = 1
+            iOffset = 1
         ElseIf LikesAny(s, True, "*после следующего*", "*before *next*") Then
-            re = 2
+            iOffset = 2
         End If
 
-        Return re
+        Return iOffset
 
     End Function
 
@@ -571,24 +571,24 @@ Public Module MDateTime
 
         On Error Resume Next
 
-        Dim re As Integer
+        Dim iOffset As Integer
         Dim s As String = LCase(sTodayYesterdayBeforeYesterdayTomorrowAfterTomorrow)
 
         s = Replace(s, " ", "")
 
         If EqualsAny(s, "сегодня", "today") Then
-            re = 0
+            iOffset = 0
         ElseIf EqualsAny(s, "вчера", "yesterday") Then
-            re = -1
+            iOffset = -1
         ElseIf LikesAny(s, True, "позавчера", "beforeyesterday", "*daybeforeyesterday") Then
-            re = -2
+            iOffset = -2
         ElseIf EqualsAny(s, "завтра", "tomorrow") Then
-            re = 1
+            iOffset = 1
         ElseIf LikesAny(s, True, "послезавтра", "aftertomorrow", "*dayaftertomorrow") Then
-            re = 2
+            iOffset = 2
         End If
 
-        Return re
+        Return iOffset
 
     End Function
 
