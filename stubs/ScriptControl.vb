@@ -23,7 +23,7 @@ Public Class ScriptControl
         GetType(Information), GetType(Interaction), GetType(VBMath), GetType(Financial), GetType(Math)}
 
     Public Function Eval(ByVal Expression As String) As Object
-        m_sText = CStr(Expression) : m_iPos = 0
+        m_sText = Expression : m_iPos = 0
         Dim oValue As Object = ParseLevel(0)
         SkipSpaces()
         If m_iPos < m_sText.Length Then Err.Raise(1025, "ScriptControl", "Expected end of statement")

@@ -29,7 +29,7 @@ Public Module MVBScript1
         sTrimmedText = Trim(sText)
         bLookForSpaces = True
 
-        sPotentialFunctionNameToBeChecked = Trim(BeforeNearestSubstr(sTrimmedText, CBool(bLookForSpaces), "(", " "))
+        sPotentialFunctionNameToBeChecked = Trim(BeforeNearestSubstr(sTrimmedText, bLookForSpaces, "(", " "))
         bIsFunction = IsKnownFunction(sPotentialFunctionNameToBeChecked, sFunctionType_out)
 
         If bIsFunction Then
