@@ -1240,7 +1240,7 @@ L0:
     Public Function GoToUrl(Optional ByVal vUrl As Object = "",
                             Optional ByVal bSilent As Boolean = False) As String
         On Error Resume Next
-        Dim sResult As String, sTmp As String, sUrl As String
+        Dim sResult As String, sUrl As String
 
         Dim objXMLHTTP As Object
         objXMLHTTP = CreateObject("Microsoft.XMLHTTP", "")
@@ -1251,9 +1251,7 @@ L0:
         objXMLHTTP.Open("GET", sUrl, False)
         objXMLHTTP.send()
 
-        sTmp = objXMLHTTP.responseText
-
-        sResult = sTmp
+        sResult = objXMLHTTP.responseText
 
         Return sResult
 
