@@ -75,18 +75,18 @@ Label_Next_ColIndex:
         On Error Resume Next
 
         Dim Col As Integer
-        Dim ColName, Obj1, Obj2 As String
+        Dim ColName, sValue1, sValue2 As String
         Dim sResult As String = ""
 
         For Col = 0 To rRow1.Table.Columns.Count - 1
             ColName = rRow1.Table.Columns(Col).ColumnName
-            Obj1 = rRow1(ColName).ToString
-            Obj1 = Replace(Obj1, ",0000", "")
+            sValue1 = rRow1(ColName).ToString
+            sValue1 = Replace(sValue1, ",0000", "")
             If PSD.FieldExistsInDataTable(rRow2.Table, ColName) Then
-                Obj2 = rRow2(ColName).ToString
-                Obj2 = Replace(Obj2, ",0000", "")
-                If Obj1 <> Obj2 Then
-                    sResult += IIf(sResult > "", vbCr, "") & ColName & ": " & Obj1 & IIf(Obj1 > "", " -> ", "") & Obj2
+                sValue2 = rRow2(ColName).ToString
+                sValue2 = Replace(sValue2, ",0000", "")
+                If sValue1 <> sValue2 Then
+                    sResult += IIf(sResult > "", vbCr, "") & ColName & ": " & sValue1 & IIf(sValue1 > "", " -> ", "") & sValue2
                 End If
             End If
         Next
