@@ -115,7 +115,7 @@ Module MEmails
 
         On Error GoTo ErrParseSend
 
-        Dim i As Integer, dtRecepients As DataTable, dtEmailInfo As DataTable, UUb As Integer, UU As Integer
+        Dim i As Integer, dtRecepients As DataTable, dtEmailInfo As DataTable, iAccountRows As Integer, iLastEmail As Integer
         Dim iAccountID, iTemplateID, iAffected, iSmtpPort, iSentCount As Integer
         Dim sEmailTo, sEmailFrom, sSubject, sMessage, sAttachement, sSql, sRowId, sResult, sEmailSentTo, sUpdateAfterSendSql As String
         Dim sSubjectNow, sBodyNow, sAttachmentNow, s1, sTableName, sFilterCondition, sTemplateID, sForAll, sTableFields As String
@@ -154,8 +154,8 @@ Module MEmails
             If iAccountID = 0 Then iAccountID = 1 ' Используем 1-й аккаунт по-умолчанию, unless it's explicitely set
             iAccountID_out = iAccountID
             dtEmailInfo = GetDataTableBySql("SELECT * FROM tblEmailAccounts WHERE ID = " & iAccountID)
-            UUb = dtEmailInfo.Rows.Count
-            If UUb > 0 Then
+            iAccountRows = dtEmailInfo.Rows.Count
+            If iAccountRows > 0 Then
                 sSmtpServer = GetFieldValue(dtEmailInfo, "SmtpServer")
                 sSmtpServerLogin = GetFieldValue(dtEmailInfo, "SmtpUserName")
                 sSmtpServerPassword = GetFieldValue(dtEmailInfo, "SmtpPassword")
@@ -356,8 +356,8 @@ Module MEmails
                 sSeparator = ","
             End If
             arrEmails = Split(Trim(sEmailTo), sSeparator)
-            UU = UBound(arrEmails)
-            For i = 0 To UU
+            iLastEmail = UBound(arrEmails)
+            For i = 0 To iLastEmail
                 sEmailTo = Trim(arrEmails(i))
                 sEmailTo = RemoveQuotes(sEmailTo)
                 System.Diagnostics.Debug.Assert(True)
