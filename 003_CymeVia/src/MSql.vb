@@ -1053,7 +1053,7 @@ Public Module MSql
         On Error Resume Next
 
         If sExpression = "" Then Return False
-        Dim iOpenT As Integer, iCloseT As Integer, sRt As String
+        Dim iOpenT As Integer, iCloseT As Integer, sBookmark As String
         Dim sAuxChar As String, sName As String
 
         Dim sExpClean As String
@@ -1071,26 +1071,26 @@ Public Module MSql
 
                     iCloseT = InStr(iOpenT + 1, sExpClean, sRightChar)
                     If iCloseT > 0 Then
-                        sRt = Mid(sExpClean, iOpenT + 1, iCloseT - iOpenT - 1)
-                        If Contains(sRt, " ", False, 0) Then
+                        sBookmark = Mid(sExpClean, iOpenT + 1, iCloseT - iOpenT - 1)
+                        If Contains(sBookmark, " ", False, 0) Then
                             Debug.Assert(True)
                         Else
 
-                            If Likes(sRt, "txt*", False) Then
+                            If Likes(sBookmark, "txt*", False) Then
                                 'ie. < txt Save cancel >Are you sure you want to save?
                                 Debug.Assert(True)
                             Else
-                                Debug.Assert(Len(sRt) <= 75 Or Day(Now) = 20)
+                                Debug.Assert(Len(sBookmark) <= 75 Or Day(Now) = 20)
 
-                                If sRt > "" Then
-                                    If sRt Like "*[!A-zА-я0-9_]*" Then
+                                If sBookmark > "" Then
+                                    If sBookmark Like "*[!A-zА-я0-9_]*" Then
                                         'Spaces or invalid chars: a #, a parenthesis, squarebrace or any operator
                                         ContainsBookmarksInAngles = False
                                     Else
 
                                         If bIgnoreGlobalConstants Then
                                             sName = ""
-                                            If CDb.GlobalConstantExists(sRt, sName) Then
+                                            If CDb.GlobalConstantExists(sBookmark, sName) Then
                                                 ContainsBookmarksInAngles = False
                                             Else
                                                 ContainsBookmarksInAngles = True
