@@ -80,10 +80,7 @@ Public Class CMenu
     End Function
 
     Public Shared Function GetMenuStringByDataTable(ByVal dtA As DataTable) As String
-        Dim sMenuString As String
-
-        sMenuString = IxbeVex.MDatasets.GetFullStringByDataTable(dtA, ROWD, "|", "", True)
-        Return sMenuString
+        Return IxbeVex.MDatasets.GetFullStringByDataTable(dtA, ROWD, "|", "", True)
     End Function
 
     Public Shared Sub UpdateMenu(ByVal sUserIdOrRole As String, Optional ByVal sMenuString As String = "")
@@ -756,9 +753,7 @@ L0:
         IxbeVex.MDatasets.ReNumberDataTable(dTable, "Name", "mnuTablesItems")
         IxbeVex.MDatasets.ReNumberDataTable(dTable, "Name", "mnuReportsItems")
 
-        Dim sReturnMenuString As String
-        sReturnMenuString = GetMenuStringByDataTable(dTable)
-        Return sReturnMenuString
+        Return GetMenuStringByDataTable(dTable)
     End Function
 
     Private Shared Function GetReportNamesString() As String

@@ -291,7 +291,6 @@ Partial Public Module MDatasets
                                         ByVal bSortLookups As Boolean, _
                                       Optional ByVal sFormat As String = "") As String
         Dim dtLookup As DataTable
-        Dim sReturn As String = ""
         Dim sSql As String
         Dim oCon As OleDbConnection
         Dim oTran As OleDbTransaction
@@ -319,8 +318,7 @@ Partial Public Module MDatasets
             End If
             dtLookup = GetDataTableBySql(sSql, oCon, oTran, False, False, False, Nothing, "", sErrorMessage, sError, 0)
         End If
-        sReturn = EnumDataTableRecords(dtLookup, sLookupsTableField, "~", sFormat)
-        Return sReturn
+        Return EnumDataTableRecords(dtLookup, sLookupsTableField, "~", sFormat)
     End Function
 
     ''' <summary>
@@ -329,7 +327,6 @@ Partial Public Module MDatasets
     ''' </summary>
     Private Function BuildGridColVisibleBySelFields(ByVal sGridColVisible As String, _
                                                     ByVal sFields As String) As String
-        Dim sReturn As String
         Dim sDelim As String
         Dim asColVisible() As String
         Dim sColVisible As String
@@ -348,8 +345,7 @@ Partial Public Module MDatasets
             End If
             asColVisible(i) = sColVisible & "=" & sElement
         Next
-        sReturn = Join(asColVisible, sDelim)
-        Return sReturn
+        Return Join(asColVisible, sDelim)
     End Function
 
     ''' <summary>

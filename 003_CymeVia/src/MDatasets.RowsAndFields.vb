@@ -240,14 +240,11 @@ Label_Next_ColIndex:
     Public Function GetFieldsFullStringByDbTable(sDbTable As String, Optional sDelim As String = " ") As String
 
         Dim dtMain As DataTable
-        Dim sFieldList As String
         Dim sSql As String
 
         sSql = "SELECT * FROM " & Brackets(sDbTable) & " WHERE 0 = 1"
         dtMain = GetDataTableBySql(sSql)
-        sFieldList = PSD.EnumDataTableFields(dtMain, sDelim)
-
-        Return sFieldList
+        Return PSD.EnumDataTableFields(dtMain, sDelim)
 
     End Function
 
