@@ -172,9 +172,7 @@ Partial Public Module MDatasets
     Public Function Surround3(ByVal sValue As String, ByVal sDbTable As String, ByVal sField As String) As String
 
         Dim sFieldType = CDb.GetFieldType(sDbTable, sField)
-        Dim sRet As String = Surround(sValue, sFieldType)
-
-        Return sRet
+        Return Surround(sValue, sFieldType)
     End Function
 
 
@@ -204,8 +202,7 @@ Partial Public Module MDatasets
             Return Nothing
         End If
 
-        Dim sRet As Object = vRet
-        Return sRet
+        Return vRet
     End Function
 
 End Module
