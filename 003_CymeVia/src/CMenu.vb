@@ -346,7 +346,7 @@ L0:
         sAfterTables = AfterSubstr(m_sMenuString, "mnuTablesItems", True, 1, False, True, 1)
         sBeforeReports = BeforeSubstr(sAfterTables, "mnuReports|", True, 1, True, True, False)
         i = GetPatternInRev(sBeforeReports, "mnuTablesItems*|#|#|-||" & ROWD & "mnuTablesItems*|#|#|Добавить таблицу...|AddTable|", True)
-        If i = 0 Then '26.12.14 Это было если сначала идёт разделитель, а последний пункт - Добавить таблицу, а только мешает реальному удалению последнего пункта после разделителя
+        If i = 0 Then 'Это было если сначала идёт разделитель, а последний пункт - Добавить таблицу, а только мешает реальному удалению последнего пункта после разделителя
             i = GetPatternInRev(sBeforeReports, "mnuTablesItems*|#|#|*|AddTable|", False)
         End If
         If i > 0 Then
@@ -512,7 +512,7 @@ L0:
 
         i = GetPatternInRev(sBeforeReports, "mnuReportsItems*|#|#|-||" & ROWD & _
                                             "mnuReportsItems*|#|#|Добавить отчет...|AddReport|", True)
-        If i = 0 Then '26.12.14 Это было если сначала идёт разделитель, а последний пункт - Добавить отчет, а только мешает реальному удалению последнего пункта после разделителя
+        If i = 0 Then 'Это было если сначала идёт разделитель, а последний пункт - Добавить отчет, а только мешает реальному удалению последнего пункта после разделителя
             i = GetPatternInRev(sBeforeReports, "mnuReportsItems*|#|#|*|AddReport|", False)
         End If
         If i > 0 Then
@@ -794,7 +794,7 @@ L0:
 
         i = GetPatternInRev(sTablesMenu, "mnuTablesItems*|#|#|-||" & ROWD & _
                                          "mnuTablesItems*|#|#|Добавить таблицу...|AddTable|", True)
-        If i = 0 Then '26.12.14 Это было если сначала идёт разделитель, а последний пункт - Добавить таблицу, а только мешает реальному удалению последнего пункта после разделителя
+        If i = 0 Then 'Это было если сначала идёт разделитель, а последний пункт - Добавить таблицу, а только мешает реальному удалению последнего пункта после разделителя
             Debug.Assert(Day(Now()) = 26)
             i = GetPatternInRev(sTablesMenu, "mnuTablesItems*|#|#|*|AddTable|", False)
             Debug.Assert(i > 0)

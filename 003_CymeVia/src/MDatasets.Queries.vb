@@ -741,10 +741,8 @@ Partial Public Module MDatasets
 
 
         If oCon Is Nothing Then
-            ' 2012.09.12
             Return Nothing
         ElseIf oCon.State <> ConnectionState.Open Then
-            ' 2012.09.12
             Return Nothing
         End If
 
