@@ -24,13 +24,12 @@ Public Module MControlsAndObjects
 
 
         '-- Get DataTable of SQL
-        Dim sSqlA As String = sSql
         Dim dt As DataTable
         Dim I As Integer
         Dim sKey, sValue As String
 
 
-        dt = GetDataTableBySql(sSqlA, Nothing, Nothing, False, False, False, Nothing, "", "", "", 0)
+        dt = GetDataTableBySql(sSql, Nothing, Nothing, False, False, False, Nothing, "", "", "", 0)
 
         ' A null table gives Nothing rather than an empty dictionary.
         If dt Is Nothing Then
