@@ -326,7 +326,7 @@ L2:
     Public Function FormatValueForExcel(ByVal vValue As Object, ByVal sField As String, ByVal sFieldType As String, _
      Optional ByVal sFormat As String = "", Optional ByVal bDoNotFormatNumbers As Boolean = False) As Object
         Dim bIsDateTime As Boolean
-        Dim bTemp As Boolean
+        Dim bFractional As Boolean
         Dim vTemp As Object
         On Error Resume Next
 
@@ -345,8 +345,8 @@ L2:
             FormatValueForExcel = IIf(CBoolPS(FormatValueForExcel), "Да", "Нет")
         ElseIf IxbeVex.MDatasets.DateTimeFieldType(sFieldType) Then
             bIsDateTime = True
-        ElseIf IxbeVex.MDatasets.NumericFieldType(sFieldType, False, False, bTemp) Then
-            If bTemp Then
+        ElseIf IxbeVex.MDatasets.NumericFieldType(sFieldType, False, False, bFractional) Then
+            If bFractional Then
                 If FormatValueForExcel <> "" Then
                     FormatValueForExcel = CDbl(FormatValueForExcel)
                 End If

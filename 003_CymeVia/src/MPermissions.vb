@@ -177,7 +177,7 @@ ErrHandler:
 		On Error Resume Next
 		Dim sarrPermissions(), sarrSetting() As String, iPermission As Integer, bHasRows As Boolean
 		Dim sSetting, sField, sOp, sToValue, sConstValue, sPermission, sRecordsPermissions, sBaseDbTable, sToType, ToValue As String
-		Dim bTemp As Boolean
+		Dim bFound As Boolean
 
 		sRecordsPermissions = GetRecordsPermissions(sUserIdOrRole)
 		If sRecordsPermissions = "" Then Return True
@@ -197,13 +197,13 @@ ErrHandler:
 					sPermission = sarrSetting(4)
 					If PS.MStrings.IsInAngles(sToValue, "<", ">", False) Then
 						ToValue = PS.MStrings.RemoveAngles(sToValue, "<", ">")
-						sConstValue = PS.MDb.GetGlobalConstantBySession(ToValue, "", bTemp, "", "", Nothing, Nothing)
-						If bTemp Then
+						sConstValue = PS.MDb.GetGlobalConstantBySession(ToValue, "", bFound, "", "", Nothing, Nothing)
+						If bFound Then
 							sToValue = sConstValue
 						End If
 					ElseIf MSql.ContainsBookmarksInAngles(sToValue, "<", ">", False, True) Then
-						sConstValue = PS.MDb.GetGlobalConstantBySession("CurrentUser", "", bTemp, "", sToType, Nothing, Nothing)
-						If bTemp Then sToValue = Replace(sToValue, "<CurrentUser>", MDatasets.Surround(sConstValue, sToType, "NULL", True, True, "'", "", False))
+						sConstValue = PS.MDb.GetGlobalConstantBySession("CurrentUser", "", bFound, "", sToType, Nothing, Nothing)
+						If bFound Then sToValue = Replace(sToValue, "<CurrentUser>", MDatasets.Surround(sConstValue, sToType, "NULL", True, True, "'", "", False))
 					End If
 					If sField = "" And sOp = "" And sToValue = "" And sPermission = "NO" Then
 						sRecordPermission_out = sPermission
