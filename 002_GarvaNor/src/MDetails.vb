@@ -325,7 +325,7 @@ Module MDetails
                                     fileUpload = sValue
                                     If sValue.FileName > "" And sValue.ContentLength > 0 Then
                                         sFolderPath = pagx.Session("DocumentsFolder")
-                                        sSaveFileName = GetShortFileName(fileUpload.FileName, True)
+                                        sSaveFileName = System.IO.Path.GetFileName(GetShortFileName(fileUpload.FileName, True))
 
                                         sFilePath = BuildPath(sFolderPath, sSaveFileName)
 
