@@ -394,43 +394,43 @@ Partial Public Module MSql
 
     sRes = ""
     If sExp1 > "" Then
-      ' An expression with " OR " is wrapped so the joiner cannot bind into it. It is left alone
-      ' when it ends in ")" after an OR, which counts as already grouped. Example: "a=1 OR b=2"
-      ' and "c=3" give "(a=1 OR b=2) AND c=3".
-      If MStrings.Contains(sExp1, " OR ", False, 0) And Not sExp1 Like "* OR *)" And bParenthesisIfContainsOR Then
-        sRes = MStrings.Parentheses(sExp1, "(", ")", True)
+      ' An expression with " OR " outside parentheses is wrapped so the joiner cannot bind into
+      ' it; one already in a pair of parentheses is left alone. Example: "a=1 OR b IN (1,2)" and
+      ' "c=3" give "(a=1 OR b IN (1,2)) AND c=3".
+      If MStrings.Contains(ReplaceContentInParenthesesWithSpaces(sExp1, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+        sRes = "(" & Trim(sExp1) & ")"
       Else
         sRes = sExp1
       End If
     End If
 
     If sExp2 > "" Then
-      If MStrings.Contains(sExp2, " OR ", False, 0) And Not sExp2 Like "* OR *)" And bParenthesisIfContainsOR Then
-        sRes = ConcatenateTwoExp(sRes, MStrings.Parentheses(sExp2, "(", ")", True), sJoiner)
+      If MStrings.Contains(ReplaceContentInParenthesesWithSpaces(sExp2, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+        sRes = ConcatenateTwoExp(sRes, "(" & Trim(sExp2) & ")", sJoiner)
       Else
         sRes = ConcatenateTwoExp(sRes, sExp2, sJoiner)
       End If
     End If
 
     If sExp3 > "" Then
-      If MStrings.Contains(sExp3, " OR ", False, 0) And Not sExp3 Like "* OR *)" And bParenthesisIfContainsOR Then
-        sRes = ConcatenateTwoExp(sRes, MStrings.Parentheses(sExp3, "(", ")", True), sJoiner)
+      If MStrings.Contains(ReplaceContentInParenthesesWithSpaces(sExp3, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+        sRes = ConcatenateTwoExp(sRes, "(" & Trim(sExp3) & ")", sJoiner)
       Else
         sRes = ConcatenateTwoExp(sRes, sExp3, sJoiner)
       End If
     End If
 
     If sExp4 > "" Then
-      If MStrings.Contains(sExp4, " OR ", False, 0) And Not sExp4 Like "* OR *)" And bParenthesisIfContainsOR Then
-        sRes = ConcatenateTwoExp(sRes, MStrings.Parentheses(sExp4, "(", ")", True), sJoiner)
+      If MStrings.Contains(ReplaceContentInParenthesesWithSpaces(sExp4, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+        sRes = ConcatenateTwoExp(sRes, "(" & Trim(sExp4) & ")", sJoiner)
       Else
         sRes = ConcatenateTwoExp(sRes, sExp4, sJoiner)
       End If
     End If
 
     If sExp5 > "" Then
-      If MStrings.Contains(sExp5, " OR ", False, 0) And Not sExp5 Like "* OR *)" And bParenthesisIfContainsOR Then
-        sRes = ConcatenateTwoExp(sRes, MStrings.Parentheses(sExp5, "(", ")", True), sJoiner)
+      If MStrings.Contains(ReplaceContentInParenthesesWithSpaces(sExp5, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+        sRes = ConcatenateTwoExp(sRes, "(" & Trim(sExp5) & ")", sJoiner)
       Else
         sRes = ConcatenateTwoExp(sRes, sExp5, sJoiner)
       End If
@@ -444,7 +444,7 @@ Partial Public Module MSql
 
     Dim bAlreadyInWhere As Boolean
     Dim sSqlCleared As String, sFromToGroupByPart As String
-    Dim sBeforeFromToOrderBy As String, sSqlClearedNoSubqueries As String
+    Dim sBeforeFromToOrderBy As String, sSqlClearedNoSubqueries As String, sOldWhere As String
     Dim lPos As Integer
 
     ' Empty SQL gives an empty result rather than a bare WHERE.
@@ -481,7 +481,9 @@ Partial Public Module MSql
       If Not MStrings.Contains(sFromToGroupByPart, sWhere, False, 0) Then
 
         ' The new condition goes first. Example: "... FROM t WHERE a=1" plus "b=2" gives "... FROM
-        ' t WHERE b=2 AND a=1".
+        ' t WHERE b=2 AND a=1". An existing condition with OR is put in parentheses first.
+        sOldWhere = GetWhereClauseBySql(sFromToGroupByPart)
+        sFromToGroupByPart = Replace(sFromToGroupByPart, sOldWhere, ConcatenateExpressions(sOldWhere, ""), 1, 1)
         lPos = FindOuterSubstr(sFromToGroupByPart, " WHERE ", False)
         If lPos > 0 Then sFromToGroupByPart = Left(sFromToGroupByPart, lPos - 1) & " " & Trim(sWhere) & " AND " & Mid(sFromToGroupByPart, lPos + Len(" WHERE "))
       End If

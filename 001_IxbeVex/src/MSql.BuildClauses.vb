@@ -212,6 +212,7 @@ Partial Public Module MSql
     Public Function AddConditionToWhere(ByVal sSql As String _
                                       , ByVal sWhere As String) As String
         On Error Resume Next
+        Dim sOldWhere As String
 
         AddConditionToWhere = sSql
 
@@ -219,7 +220,10 @@ Partial Public Module MSql
         If Contains(AddConditionToWhere, " WHERE ", False, 0) Then
             ' Replace changes every " WHERE ", subqueries included. It is case-sensitive by
             ' default, so keywords should be upper case. The new condition goes first: "... WHERE
-            ' a=1" plus "b=2" gives "... WHERE b=2 AND a=1".
+            ' a=1" plus "b=2" gives "... WHERE b=2 AND a=1". An outer condition with OR is put in
+            ' parentheses first: "a=1 OR c=3" gives "... WHERE b=2 AND (a=1 OR c=3)".
+            sOldWhere = GetWhereClauseBySql(AddConditionToWhere)
+            AddConditionToWhere = Replace(AddConditionToWhere, sOldWhere, ConcatenateExpressions(sOldWhere, ""), 1, 1)
             AddConditionToWhere = Replace(AddConditionToWhere, " WHERE ", sWhere & " AND ")
         ElseIf Contains(AddConditionToWhere, " GROUP BY ", False, 0) Then
             AddConditionToWhere = Replace(AddConditionToWhere, " GROUP BY ", sWhere & " GROUP BY ")

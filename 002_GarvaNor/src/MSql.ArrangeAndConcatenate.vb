@@ -355,43 +355,43 @@ Partial Public Module MSql
 
         sRet = ""
         If sExp1 > "" Then
-            ' An expression with " OR " is put in parentheses so AND joining keeps its meaning.
-            ' "x=1 OR y=2" becomes "(x=1 OR y=2)", while "(x=1 OR y=2)" matches "* OR *)" and is
-            ' not wrapped again.
-            If Contains(sExp1, " OR ", False, 0) And Not sExp1 Like "* OR *)" And bParenthesisIfContainsOR Then
-                sRet = Parentheses(sExp1, "(", ")", True)
+            ' An expression with " OR " outside parentheses is put in parentheses so AND joining
+            ' keeps its meaning. "x=1 OR y IN (1,2)" becomes "(x=1 OR y IN (1,2))", while
+            ' "(x=1 OR y=2)" is not wrapped again.
+            If Contains(ReplaceContentInParenthesesWithSpaces(sExp1, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+                sRet = "(" & Trim(sExp1) & ")"
             Else
                 sRet = sExp1
             End If
         End If
 
         If sExp2 > "" Then
-            If Contains(sExp2, " OR ", False, 0) And Not sExp2 Like "* OR *)" And bParenthesisIfContainsOR Then
-                sRet = ConcatenateTwoExp(sRet, Parentheses(sExp2, "(", ")", True), sJoiner)
+            If Contains(ReplaceContentInParenthesesWithSpaces(sExp2, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+                sRet = ConcatenateTwoExp(sRet, "(" & Trim(sExp2) & ")", sJoiner)
             Else
                 sRet = ConcatenateTwoExp(sRet, sExp2, sJoiner)
             End If
         End If
 
         If sExp3 > "" Then
-            If Contains(sExp3, " OR ", False, 0) And Not sExp3 Like "* OR *)" And bParenthesisIfContainsOR Then
-                sRet = ConcatenateTwoExp(sRet, Parentheses(sExp3, "(", ")", True), sJoiner)
+            If Contains(ReplaceContentInParenthesesWithSpaces(sExp3, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+                sRet = ConcatenateTwoExp(sRet, "(" & Trim(sExp3) & ")", sJoiner)
             Else
                 sRet = ConcatenateTwoExp(sRet, sExp3, sJoiner)
             End If
         End If
 
         If sExp4 > "" Then
-            If Contains(sExp4, " OR ", False, 0) And Not sExp4 Like "* OR *)" And bParenthesisIfContainsOR Then
-                sRet = ConcatenateTwoExp(sRet, Parentheses(sExp4, "(", ")", True), sJoiner)
+            If Contains(ReplaceContentInParenthesesWithSpaces(sExp4, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+                sRet = ConcatenateTwoExp(sRet, "(" & Trim(sExp4) & ")", sJoiner)
             Else
                 sRet = ConcatenateTwoExp(sRet, sExp4, sJoiner)
             End If
         End If
 
         If sExp5 > "" Then
-            If Contains(sExp5, " OR ", False, 0) And Not sExp5 Like "* OR *)" And bParenthesisIfContainsOR Then
-                sRet = ConcatenateTwoExp(sRet, Parentheses(sExp5, "(", ")", True), sJoiner)
+            If Contains(ReplaceContentInParenthesesWithSpaces(sExp5, False, "~"), " OR ", False, 0) And bParenthesisIfContainsOR Then
+                sRet = ConcatenateTwoExp(sRet, "(" & Trim(sExp5) & ")", sJoiner)
             Else
                 sRet = ConcatenateTwoExp(sRet, sExp5, sJoiner)
             End If
@@ -408,6 +408,8 @@ Partial Public Module MSql
         Dim sSqlClean As String
         Dim sSqlNoSubqueries As String
         Dim bHasWhereClause As Boolean
+        Dim sOldWhere As String
+        Dim lPos As Integer
 
         If sSql = "" Then
             AddExpToWhere = ""
@@ -425,10 +427,15 @@ Partial Public Module MSql
         ' the outer query's.
         sSqlNoSubqueries = RemoveSubqueriesInParentheses(sSqlClean, False)
 
-        ' The reverse search takes the part from the last top-level " FROM ". The head is then cut
-        ' from the cleaned text, so subqueries before that FROM stay unchanged.
+        ' The reverse search takes the part from the last top-level " FROM ". Head and tail are
+        ' then cut from the cleaned text at that place, so subqueries on either side stay whole.
         sPostGroupBy = AfterSubstrRev(sSqlNoSubqueries, " FROM ", False, False, True, -1, 0)
         sPreGroupBy = BeforeSubstrRev(sSqlClean, sPostGroupBy, False, False)
+        lPos = FindOuterSubstr(sSqlClean, " FROM ", True)
+        If lPos > 0 Then
+            sPreGroupBy = Left(sSqlClean, lPos + Len(" FROM ") - 1)
+            sPostGroupBy = Mid(sSqlClean, lPos + Len(" FROM "))
+        End If
 
         bHasWhereClause = Contains(sSqlNoSubqueries, " WHERE ", False, 0)
         If bHasWhereClause Then
@@ -436,17 +443,20 @@ Partial Public Module MSql
             If Not Contains(sPostGroupBy, sWhere, False, 0) Then
 
                 ' The new condition is placed before the existing one. For example, "… FROM t
-                ' WHERE a=1" with "b=2" becomes "… FROM t WHERE b=2 AND a=1".
-                sPostGroupBy = Replace(sPostGroupBy, " WHERE ", " " & Trim(sWhere) & " AND ")
+                ' WHERE a=1" with "b=2" becomes "… FROM t WHERE b=2 AND a=1". An existing condition
+                ' with OR is put in parentheses first.
+                sOldWhere = GetWhereClauseBySql(sPostGroupBy)
+                sPostGroupBy = Replace(sPostGroupBy, sOldWhere, ConcatenateExpressions(sOldWhere, ""), 1, 1)
+                lPos = FindOuterSubstr(sPostGroupBy, " WHERE ", False)
+                If lPos > 0 Then sPostGroupBy = Left(sPostGroupBy, lPos - 1) & " " & Trim(sWhere) & " AND " & Mid(sPostGroupBy, lPos + Len(" WHERE "))
             End If
         Else
             ' Without a WHERE, the clause must come before GROUP BY, or else before ORDER BY.
             ' Otherwise it is added at the end.
-            If Contains(sPostGroupBy, " GROUP BY ", False, 0) Then
-                sPostGroupBy = Replace(sPostGroupBy, " GROUP BY ", " " & Trim(sWhere) & " GROUP BY ")
-
-            ElseIf Contains(sPostGroupBy, " ORDER BY ", False, 0) Then
-                sPostGroupBy = Replace(sPostGroupBy, " ORDER BY ", " " & Trim(sWhere) & " ORDER BY ")
+            lPos = FindOuterSubstr(sPostGroupBy, " GROUP BY ", False)
+            If lPos = 0 Then lPos = FindOuterSubstr(sPostGroupBy, " ORDER BY ", False)
+            If lPos > 0 Then
+                sPostGroupBy = Left(sPostGroupBy, lPos - 1) & " " & Trim(sWhere) & Mid(sPostGroupBy, lPos)
             Else
                 sPostGroupBy = sPostGroupBy & " " & Trim(sWhere)
             End If
@@ -455,6 +465,21 @@ Partial Public Module MSql
         sSqlClean = sPreGroupBy & sPostGroupBy
 
         AddExpToWhere = sSqlClean
+
+    End Function
+
+    ' Returns the position of sSub in sText outside any parentheses, ignoring case; the last such
+    ' position when bLast is True, else the first; 0 when there is none.
+    Private Function FindOuterSubstr(sText As String, sSub As String, bLast As Boolean) As Integer
+
+        ' Parenthesised groups are blanked with "~" of the same length, so positions match sText.
+        Dim sOuter As String = ReplaceContentInParenthesesWithSpaces(sText, False, "~")
+
+        If bLast Then
+            FindOuterSubstr = InStrRev(sOuter, sSub, , vbTextCompare)
+        Else
+            FindOuterSubstr = InStr(1, sOuter, sSub, vbTextCompare)
+        End If
 
     End Function
 

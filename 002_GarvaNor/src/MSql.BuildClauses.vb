@@ -208,10 +208,14 @@ Partial Public Module MSql
     ''' </summary>
     Function AddConditionToWhere(ByVal sSql As String, ByVal sWhere As String) As String
         On Error Resume Next
+        Dim sOldWhere As String
         AddConditionToWhere = sSql
         If Not StartsWith(Trim(sWhere), "WHERE ", False) Then sWhere = " WHERE " & Trim(sWhere) Else sWhere = " " & Trim(sWhere)
-        ' Replace changes every " WHERE " in the text, subqueries included.
+        ' Replace changes every " WHERE " in the text, subqueries included. An outer condition with
+        ' OR is put in parentheses first, so the new condition applies to all of it.
         If Contains(sSql, " WHERE ", False, 0) Then
+            sOldWhere = GetWhereClauseBySql(AddConditionToWhere)
+            AddConditionToWhere = Replace(AddConditionToWhere, sOldWhere, ConcatenateExpressions(sOldWhere, ""), 1, 1)
             AddConditionToWhere = Replace(AddConditionToWhere, " WHERE ", sWhere & " AND ")
         Else
             If Contains(sSql, " GROUP BY ", False, 0) Then

@@ -467,8 +467,9 @@ L0:     Debug.Print(Err.Number & ": " & Err.Description)
                     Else
                         If sWord = "GETXxxx" Then
                             ' For GETDATE, iStart is at "Xxxx" inside "GETXxxx", so Left(...,
-                            ' iStart - 4) ends just before "GET".
-                            sExp_Clean = Left(sExp_Clean, iStart - 4) & "CONVERT(VARCHAR, GETXxxx" & Replace(Mid(sExp_Clean, iStart + 4), ")", "))", 1, 1)
+                            ' iStart - 4) ends just before "GET". GETDATE is held without its
+                            ' "()" here, so CONVERT is closed right after it.
+                            sExp_Clean = Left(sExp_Clean, iStart - 4) & "CONVERT(VARCHAR, GETXxxx)" & Mid(sExp_Clean, iStart + 4)
                         End If
                     End If
                 End If
