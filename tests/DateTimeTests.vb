@@ -20,6 +20,7 @@ Public Class DateTimeTests
         MDateTime.ParseDateTimeValueBEFORE("За 3 часа", iNumber, sInterval, vNow)
         Assert.Equal(3, iNumber)
         Assert.Equal("h", sInterval)
+        Assert.Equal("03:04:05", MMisc.MyFormat(#1/2/2020 3:04:05 AM#, "HH:MM:SS", "DateTime"))
     End Sub
 
 End Class

@@ -96,12 +96,11 @@ Public Module MMisc
                         Return MyFormat
                     End If
                 End If
-                ' The time comes from the system clock. oValue is not read for time-only formats.
+                ' A time-only format gives the time of oValue.
                 If UCase(sFormat) = "HH:MM:SS" Then
-                    'TimeString gives the current time.
-                    MyFormat = TimeString
+                    MyFormat = Format(MyCDate(oValue), "HH:mm:ss")
                 ElseIf UCase(sFormat) = "HH:MM" Then
-                    MyFormat = TimeString
+                    MyFormat = Format(MyCDate(oValue), "HH:mm:ss")
                     MyFormat = Left(MyFormat, 5)
                 End If
                 If UCase(sFormat) Like "YYYY?MM?DD*" Then
@@ -137,10 +136,9 @@ Public Module MMisc
                 ' These are case-sensitive lowercase checks that repeat the uppercase checks
                 ' above.
                 If sFormat = "hh:mm:ss" Then
-                    'TimeString gives the current time.
-                    MyFormat = TimeString
+                    MyFormat = Format(MyCDate(oValue), "HH:mm:ss")
                 ElseIf sFormat = "hh:mm" Then
-                    MyFormat = TimeString
+                    MyFormat = Format(MyCDate(oValue), "HH:mm:ss")
                     MyFormat = Left(MyFormat, 5)
                 End If
 

@@ -139,11 +139,10 @@ Public Module MMisc
                End If
             End If
             If UCase(sFormat) = "HH:MM:SS" Then
-                ' TimeString is the current system time; oValue is not read in these time-only
-                ' branches.
-                sOut = TimeString
+                ' A time-only format gives the time of oValue.
+                sOut = Format(MyCDate(oValue), "HH:mm:ss")
             ElseIf UCase(sFormat) = "HH:MM" Then
-                sOut = TimeString
+                sOut = Format(MyCDate(oValue), "HH:mm:ss")
                 sOut = Left(sOut, 5)
             End If
             
@@ -170,7 +169,7 @@ Public Module MMisc
                   If UCase(sHHMM) = "HH:MM" Then
                      sTime = Right("0" & lHour, 2) & ":" & _
                                     Right("0" & lMin, 2)
-                  ElseIf sHHMM = "HH:MM:SS" Then
+                  ElseIf UCase(sHHMM) = "HH:MM:SS" Then
                      sTime = Right("0" & lHour, 2) & ":" & _
                                     Right("0" & lMin, 2) & ":" & _
                                     Right("0" & lSec, 2)
@@ -180,9 +179,9 @@ Public Module MMisc
             End If
             
             If sFormat = "hh:mm:ss" Then
-                sOut = TimeString
+                sOut = Format(MyCDate(oValue), "HH:mm:ss")
             ElseIf sFormat = "hh:mm" Then
-                sOut = TimeString
+                sOut = Format(MyCDate(oValue), "HH:mm:ss")
                 sOut = Left(sOut, 5)
             End If
          End If
