@@ -197,6 +197,9 @@ Public Class DataJobsBTests
         Assert.Equal("3", CStr(CymeVia.CService1.ExecuteProcedure("CountOrders")))
         Assert.Equal("Иванов;Петров;Архив", Names(CymeVia.CService1.GetDataTableBySql("SELECT Customer FROM tblOrders ORDER BY ID", "1"), "Customer"))
         Assert.Null(CymeVia.CService1.ExecuteProcedure("NoSuchProcedure"))
+        CymeVia.CService1.ExecSqlQuery("INSERT INTO tblProcedures (ProcedureName, ProcedureType, ProcedureCode) VALUES ('RenameFirst', 'VBScript', 'ExecuteSQL(""UPDATE tblOrders SET OrderName = ''Первый'' WHERE ID = 1"")')")
+        CymeVia.CService1.ExecuteProcedure("RenameFirst")
+        Assert.Equal("Первый", Scalar("SELECT OrderName FROM tblOrders WHERE ID = 1"))
 
         Dim dtTables As DataTable = CymeVia.CService1.GetDbTablesDataSet("1").Tables("DbTables")
         Assert.Equal("Заказы TABLE", dtTables.Select("DbTable = 'tblOrders'")(0)("Caption") & " " & dtTables.Select("DbTable = 'tblOrders'")(0)("TableType"))

@@ -220,18 +220,18 @@ Partial Public Class CVBScript
             Debug.Assert(True)
             If sCode Like "*(*)" Then
                 DivideProcedureAndParams(sCode, sProcedure, sProcedureParams)
-                If sProcedure = "OpenDetailsForm" Then
-                    sProcedureParams = IxbeVex.MStrings.RemoveAllQuotes(sProcedureParams, True)
-                    sDbTable = IxbeVex.MStrings.BeforeComma(sProcedureParams)
-                    sID = Trim(IxbeVex.MStrings.AfterComma(sProcedureParams))
-                    sID = IxbeVex.MStrings.AfterSubstr(sID, "=", False, 1, True)
-                    if IxbeVex.MStrings.BookmarksInAnglesExist(sID)
-                        sID = MReplace.ReplaceSomethingInAngles(sID, dtA, 0, "ExecuteProcedure", "1", True, True, True)
-                    End If
-                    sUrl = "Details.aspx?DbTable=" & sDbTable & "&ID=" & sID
-                    System.Web.HttpContext.Current.Session("DbTable") = sDbTable
-                    System.Web.HttpContext.Current.Response.Redirect(sUrl, True)
+            End If
+            If sProcedure = "OpenDetailsForm" Then
+                sProcedureParams = IxbeVex.MStrings.RemoveAllQuotes(sProcedureParams, True)
+                sDbTable = IxbeVex.MStrings.BeforeComma(sProcedureParams)
+                sID = Trim(IxbeVex.MStrings.AfterComma(sProcedureParams))
+                sID = IxbeVex.MStrings.AfterSubstr(sID, "=", False, 1, True)
+                if IxbeVex.MStrings.BookmarksInAnglesExist(sID)
+                    sID = MReplace.ReplaceSomethingInAngles(sID, dtA, 0, "ExecuteProcedure", "1", True, True, True)
                 End If
+                sUrl = "Details.aspx?DbTable=" & sDbTable & "&ID=" & sID
+                System.Web.HttpContext.Current.Session("DbTable") = sDbTable
+                System.Web.HttpContext.Current.Response.Redirect(sUrl, True)
                 Return Nothing
             Else
                 oVBS = New CVBScript
