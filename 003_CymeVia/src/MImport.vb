@@ -251,6 +251,11 @@ Public Module MImport
                                         sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & Abs(CInt(oValue))
                                         oCmd.Parameters.AddWithValue(sImportField, Abs(CInt(oValue)))
 
+                                    Else
+
+                                        sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & "NULL"
+                                        oCmd.Parameters.AddWithValue(sImportField, DBNull.Value)
+
                                     End If
 
                                 ElseIf sValueType = "DateTime" Then
@@ -259,6 +264,11 @@ Public Module MImport
 
                                         sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & Surround(CStr(MyCDate(CStr(oValue))), sValueType, "NULL", True, True)
                                         oCmd.Parameters.AddWithValue(sImportField, MyCDate(CStr(oValue)))
+
+                                    Else
+
+                                        sValuesList = IIf(sValuesList > "", sValuesList & ", ", "") & "NULL"
+                                        oCmd.Parameters.AddWithValue(sImportField, DBNull.Value)
 
                                     End If
 
