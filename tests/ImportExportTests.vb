@@ -20,6 +20,11 @@ Public Class ImportExportTests
         Assert.Equal("Импорт успешно завершен. Всего было добавлено записей: 1", CymeVia.CService1.DoImport(sFile, dsImport.Tables("Mapping"), "tblClients", "Клиент", True))
         Assert.Equal("1|900,5|Омск", String.Join("|", CymeVia.CService1.GetDataTableBySql("SELECT COUNT(*), SUM(Amount), MAX(City) FROM tblClients WHERE ClientName = 'ИП Петров'", "1").Rows(0).ItemArray))
         Assert.Equal(100.25, CDbl(CymeVia.CService1.ExecSqlQuery("SELECT Amount FROM tblClients WHERE ClientName = 'ООО ""Новый""'")))
+
+        ' A row with an empty date cell is added with no date.
+        IO.File.WriteAllText(sFile, "Клиент;Первый заказ" & vbCrLf & "ООО ""Без даты"";" & vbCrLf & "ООО ""С датой"";01.02.2024" & vbCrLf, Text.Encoding.GetEncoding(1251))
+        dsImport = CymeVia.CService1.ReadImportFile("1", sFile, True, ";", "tblClients")
+        Assert.Equal("Импорт успешно завершен. Всего было добавлено записей: 2", CymeVia.CService1.DoImport(sFile, dsImport.Tables("Mapping"), "tblClients", "", False))
     End Sub
 
     <Fact>
@@ -119,12 +124,17 @@ Public Class ImportExportTests
         sFile = CymeVia.CService1.ExportToExcelByTemplate("1", "tblClients", "3", IO.Path.GetFileName(dsForm.ExtendedProperties("Template")), dsForm.ExtendedProperties("FileOrFolder"), True, False, False)
         Assert.Equal(ExcelCells(sFile), "Клиент|АО ""Северный ветер""|Город|Санкт-Петербург|Сумма|98000")
 
-        ' A cell with text and two fields keeps its text and gets both values.
+        ' A cell with text and two fields keeps its text and gets both values; a global constant
+        ' and, for a view, a field of its table fill their cells.
+        CymeVia.CService1.ExecSqlQuery("CREATE VIEW qdfClients AS SELECT ID, ClientName FROM tblClients")
         Dim oBook As Excel.Workbook = New Excel.Application().Workbooks.Add()
         oBook.Worksheets(1).Cells(1, 1).Value = "Клиент [ClientName] из [City]"
+        oBook.Worksheets(1).Cells(2, 1).Value = "[APPNAME]"
+        oBook.Worksheets(1).Cells(3, 1).Value = "[tblClients.City]"
         oBook.SaveAs(IO.Path.Combine(IO.Path.GetDirectoryName(dsForm.ExtendedProperties("Template")), "text.xlsx"))
         sFile = CymeVia.CService1.ExportToExcelByTemplate("1", "tblClients", "2", "text.xlsx", "text2.xlsx", True, False, False)
-        Assert.Equal("Клиент ИП Иванов И.И. из Казань", ExcelCells(sFile))
+        Assert.Equal("Клиент ИП Иванов И.И. из Казань|Простой сайт|[tblClients.City]", ExcelCells(sFile))
+        Assert.Equal("Клиент ИП Иванов И.И. из [City]|Простой сайт|Казань", ExcelCells(CymeVia.CService1.ExportToExcelByTemplate("1", "qdfClients", "2", "text.xlsx", "text3.xlsx", True, False, False)))
     End Sub
 
     <Fact>

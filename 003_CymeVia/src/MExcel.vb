@@ -200,7 +200,7 @@ L2:
                     If IxbeVex.MDatasets.DataTableIsOpen(dtA, True, False, 0) Then
                         dtA.DefaultView.RowFilter = "[ID] = " & sKeyFieldValue
                         Debug.Assert(dtA.DefaultView.Count > 0)
-                        bResult = InsertIntoExcelRange(oExcelApp, oExcelSheet, oRange, dtA.DataSet, sField, Nothing, bManyBookmarksInCell, sBookmark, bSpellNumber)
+                        bResult = InsertIntoExcelRange(oExcelApp, oExcelSheet, oRange, dtA.DataSet, sFieldName, Nothing, bManyBookmarksInCell, sBookmark, bSpellNumber)
                         dtA = Nothing
                     End If
                 End If
@@ -251,7 +251,7 @@ L2:
         On Error Resume Next
 
         InsertIntoExcelRange = False
-        If dsA Is Nothing Or oExcelApp Is Nothing Or oExcelSheet Is Nothing Or (sField = "" And oValue Is Nothing) Then Return False
+        If (dsA Is Nothing And oValue Is Nothing) Or oExcelApp Is Nothing Or oExcelSheet Is Nothing Or (sField = "" And oValue Is Nothing) Then Return False
 
         dtA = dsA.Tables(0)
         sFieldType = dtA.Columns(sField).DataType.Name
@@ -259,13 +259,13 @@ L2:
         Else
             If oValue Is Nothing Then
                 If sFieldType = "Boolean" Then
-                    oValue = IIf(IsDBNull(dtA.Rows(0)(sField)), 0, dtA.Rows(0)(sField))
+                    oValue = IIf(IsDBNull(dtA.DefaultView(0)(sField)), 0, dtA.DefaultView(0)(sField))
                     oValue = IIf(CBool(oValue), "Да", "Нет")
                 ElseIf sBookmark Like "*_Footer*" Then
                     MApp.SendEmailToAdmins("MExcel.InsertIntoExcelRange", "line 362", "НЕ ДОЛЖНО БЫТЬ")
                 Else
                     sFormat = ReadExtendedProperty(dtA.Columns(sField), "Format", False)
-                    oValue = dtA.Rows(0)(sField)
+                    oValue = dtA.DefaultView(0)(sField)
                 End If
             End If
 
