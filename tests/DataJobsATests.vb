@@ -155,6 +155,11 @@ Public Class DataJobsATests
         Assert.Equal({"Phone|NO", "Amount|RO"}, Rows(ds.Tables("FieldsPermissions")).Select(Function(r) r("Field") & "|" & r("Permission")).ToArray())
         Assert.Equal("Тула", ds.Tables("RecordsPermissions").Rows(0)("Value"))
         Assert.Equal(0, CymeVia.CService1.GetFormPermissions("1").Tables("FieldsPermissions").Rows.Count)
+        ' With permissions by roles, a role's own settings are shown.
+        CymeVia.CService1.ExecSqlQuery("INSERT INTO tblSettings (SettingName, SettingValue) VALUES ('Оператор.FieldsPermissions', 'tblClients|City|RO')")
+        System.Web.HttpContext.Current.Session("PermissionsByRoles") = True
+        Assert.Equal("City", CymeVia.CService1.GetFormPermissions("Оператор").Tables("FieldsPermissions").Rows(0)("Field"))
+        System.Web.HttpContext.Current.Session("PermissionsByRoles") = False
 
         Assert.Equal("ОШИБКА: Пользователь 'nobody' не найден.", CymeVia.CService1.UpdatePermissions("1", "nobody", "", ""))
     End Sub

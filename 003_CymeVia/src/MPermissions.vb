@@ -40,12 +40,12 @@ Public Module MPermissions
 			PS.MArraysAndCollections.WriteExtendedProperty(dsResult, "SettingsUserID", CStr(iReadFromSetting), False)
 		End If
 
-		Dim sSetting As String = CStr(iReadFromSetting) & ".FieldsPermissions"
+		Dim sSetting As String = IIf(bPermissionsByRoles, sUserIdOrRole, CStr(iReadFromSetting)) & ".FieldsPermissions"
 		sFieldsPermissions = CDb.ReadDbSetting(sSetting, "", Nothing, Nothing, False, False, False)
 		dtFieldsPermissions = PS.MDatasets.BuildDataTableByFullString(sFieldsPermissions, "~", "|", "FieldsPermissions", "Table Field Permission")
 		dsResult.Tables.Add(dtFieldsPermissions)
 
-		sSetting = CStr(iReadFromSetting) & ".RecordsPermissions"
+		sSetting = IIf(bPermissionsByRoles, sUserIdOrRole, CStr(iReadFromSetting)) & ".RecordsPermissions"
 		sRecordsPermissions = CDb.ReadDbSetting(sSetting, "", Nothing, Nothing, False, False, False)
 		dtRecordsPermissions = PS.MDatasets.BuildDataTableByFullString(sRecordsPermissions, "~", "|", "RecordsPermissions", "Table Field Op Value Permission")
 		dsResult.Tables.Add(dtRecordsPermissions)
