@@ -33,6 +33,10 @@ Public Class DbTests
         oConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;data source=" & sDb
         oConn.Open()
         Assert.Equal(2, MDb.DbGetDataTableBySql("SELECT * FROM tblSettings", oConn).Rows.Count)
+        ' The identity of an insert is read on its own connection, whatever was added since.
+        MDb.DbExecSqlQuery("INSERT INTO tblSettings (SettingName) VALUES ('A')", , , , sError, oConn)
+        MDb.DbExecSqlQuery("INSERT INTO tblSettings (SettingName) VALUES ('B')", , , , sError, sDb)
+        Assert.Equal("3", MDb.GetIdentity("tblSettings", "ID", oConn))
         oConn.Close()
         Assert.Equal("tblSettings", MDb.DbGetDataSetBySql("SELECT * FROM tblSettings", , sDb).Tables(0).TableName)
     End Sub

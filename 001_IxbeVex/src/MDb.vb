@@ -239,13 +239,15 @@ WayOut:
         Return sError_out
     End Function
 
-    Function GetIdentity(sDbTable As String, Optional sIDField As String = "ID")
+    ' @@IDENTITY is read on oDbOrConn, the connection of the insert; without one a new connection
+    ' sees no insert and the table's largest sIDField is taken.
+    Function GetIdentity(sDbTable As String, Optional sIDField As String = "ID", Optional ByRef oDbOrConn As Object = Nothing)
         Dim vID As Object
         On Error Resume Next
 
         Dim bAccess As Boolean = True
         If bAccess Then
-            vID = DbExecSqlQuery("SELECT @@IDENTITY")
+            vID = DbExecSqlQuery("SELECT @@IDENTITY", , , , , oDbOrConn)
             Debug.Assert(vID <> 1 Or Day(Now) = 19)
         Else
             vID = DbExecSqlQuery("SELECT IDENT_CURRENT('" & sDbTable & "')")

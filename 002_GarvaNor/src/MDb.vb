@@ -294,15 +294,15 @@ ErrorHandler:
         Return sError_out
     End Function
 
-    '-- Extract field value of the last added record
-    Function GetIdentity(ByVal sDbTable As String, Optional ByVal sIDField As String = "ID")
+    '-- Extract field value of the last added record, read on oDbOrConn, the connection of the insert
+    Function GetIdentity(ByVal sDbTable As String, Optional ByVal sIDField As String = "ID", Optional ByRef oDbOrConn As Object = Nothing)
         On Error Resume Next
 
         Dim bUseIdentity As Boolean = True
 
         If bUseIdentity Then
             Dim sSql As String = "SELECT @@IDENTITY"
-            GetIdentity = DbExecSqlQuery(sSql)
+            GetIdentity = DbExecSqlQuery(sSql, , , , , oDbOrConn)
             Debug.Assert(GetIdentity <> 1 Or Day(Now) = 19)
 
         Else

@@ -411,7 +411,7 @@ Partial Public Module MDatasets
             If bIDField Then
 
                 '--------------------------------------------------------------------------------------
-                retCode = GetIdentity(DbTable)
+                retCode = CDb.GetIdentity(DbTable)
                 '------------------------------------------------------------------------------
                 sSend = ProcessTriggers("add", xTbl, 0, "", EmailAddress)
 
