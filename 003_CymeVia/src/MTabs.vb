@@ -47,13 +47,13 @@ Public Module MTabs
         u_Role = CDb.UserIdentifierOrRole
 
         sSessionKey = sUserIdOrRole & ".Tabs"
-        ' A cached layout is returned unchanged, so bWithCaptions has no effect here and sKey_out
-        ' stays empty.
+        ' A cached layout is returned unchanged when its records have the fields that bWithCaptions
+        ' asks for (three with captions, else two); sKey_out then stays empty.
         If Web.HttpContext.Current.Session(sSessionKey) > "" Then
             sKey = Web.HttpContext.Current.Session(sSessionKey)
             sFirstRecord = BeforeTilda(sKey)
             b = SubstringCount(sFirstRecord, "|")
-            Return sKey
+            If (b = 2) = bWithCaptions Then Return sKey
         End If
 
 
