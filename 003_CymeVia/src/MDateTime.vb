@@ -31,7 +31,7 @@ Public Module MDateTime
             ByVal sOp As String, _
             ByVal sValue As String, _
             ByVal sDbTable As String, _
-            Optional ByVal sValue_out As String = "") As String
+            Optional ByRef sValue_out As String = "") As String
         On Error Resume Next
 
         Dim sResult As String = ""
