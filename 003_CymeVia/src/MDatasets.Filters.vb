@@ -275,7 +275,7 @@ Partial Public Module MDatasets
                     Case Else
                         If sExpWhere = "" Then
                             If sField.ContainsAny(True, New String() {"(", ")"}) Or bExpField Then
-                                sExpWhere = sField & sOp & sValue
+                                sExpWhere = sField & sOp & Quotes(sValue, "'", False, True, "", False)
                             Else
                                 If bValueCanBeExp And IsExpression(sValue, True, "", "", "") Then
                                     sExpWhere = sField & sOp & sValue
