@@ -223,12 +223,13 @@ Partial Public Module MSql
 
         sOperator_out = "" : lOperatorIn_out = 0
 
-        sList = "=|<>|>|<|>=|<="
+        sList = "<>|>=|<=|=|>|<"
         ' The spaces around LIKE keep it from matching inside a name.
         If bIncludeLIKE Then sList &= "| LIKE "
         asOperators = Split(sList, "|")
 
-        ' The first match in list order wins, so "a >= 1" returns "=" at position 4.
+        ' The first match in list order wins. The two-character operators come first, so "a >= 1"
+        ' returns ">=" at position 3.
         For i = 0 To UBound(asOperators)
             sOperator = asOperators(i)
             lIn = InStr(1, sText, sOperator)

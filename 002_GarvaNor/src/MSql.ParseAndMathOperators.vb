@@ -414,9 +414,9 @@ Partial Public Module MSql
 		Dim bFound As Boolean
 		Dim lIdx As Integer, lIn As Integer
 		Dim sOpTmp As String
-		' "=" is checked before ">=" and "<=", so for "a>=1" the result is "=" at position 3. Only
-		' "<>" is reported as a two-character operator.
-		Dim sOperators As String = "=|<>|>|<|>=|<="
+		' The two-character operators are checked first, so for "a>=1" the result is ">=" at
+		' position 2.
+		Dim sOperators As String = "<>|>=|<=|=|>|<"
 		If bIncludeLIKE Then
 			' The spaces make LIKE match only as a separate word.
 			sOperators &= "| LIKE "
