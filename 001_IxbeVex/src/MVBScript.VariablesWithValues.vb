@@ -9,7 +9,7 @@ Partial Public Module MVBScript
     ''' concatenations, array items, recordset fields and object members. The values inserted are
     ''' collected in vArgs_out.
     ''' </summary>
-    Public Function FindAndReplaceVariablesWithValues(ByVal sCodeLine As String, ByRef dicVarsTable As Dictionary(Of String, String), Optional ByVal sIsExpression As String = "", Optional ByVal bOnlySimpleTypes As Boolean = False, Optional ByVal a_vArgs_out As Object = Nothing) As String
+    Public Function FindAndReplaceVariablesWithValues(ByVal sCodeLine As String, ByRef dicVarsTable As Dictionary(Of String, String), Optional ByVal sIsExpression As String = "", Optional ByVal bOnlySimpleTypes As Boolean = False, Optional ByRef a_vArgs_out As Object = Nothing) As String
         'поиск переменных в коде и подстановка вместо имени переменной ее значения из таблицы
         On Error Resume Next
         ' An empty line exits without assigning the result, so Nothing is returned.
