@@ -701,12 +701,12 @@ Public Module MArraysAndCollections
 
         sSubstr = sExpression
 
-        '---            Here is e.g. fired "AND" if it finds 'BETWEEN' followed by "AND" - this is not a divider!
         For lCount = 0 To 99
             lPos = GetNearestSubstrIn(sSubstr, False, " AND ", " OR ")
+            ' The "AND" that follows a 'BETWEEN' is not a divider, so the next one after it is taken.
+            If lPos > 0 AndAlso UCase(Mid(sSubstr, lPos, 5)) = " AND " AndAlso InStrRev(Left(sSubstr, lPos), " BETWEEN ", -1, vbTextCompare) > InStrRev(Left(sSubstr, lPos), " AND ", -1, vbTextCompare) Then lPos = GetNearestSubstrInEx(sSubstr, False, lPos + 1, " AND ", " OR ")
             If lPos > 0 Then
                 sPart = MyTrim(Left(sSubstr, lPos - 1))
-                StartsWith(sPart, "BETWEEN ")
                 sDivider = MyTrim(Mid(sSubstr, lPos + 1))
                 sDivider = Trim(Left(sDivider, 3))
                 sDividersLine = IIf(sDividersLine > "", sDividersLine & "|", "") & sDivider

@@ -542,11 +542,10 @@ Public Module MArraysAndCollections
         sTemp = sExpression
         For x = 0 To 99
             lStart = GetNearestSubstrIn(sTemp, False, " AND ", " OR ")
+            ' The "AND" that follows a BETWEEN is not a divider, so the next one after it is taken.
+            If lStart > 0 AndAlso UCase(Mid(sTemp, lStart, 5)) = " AND " AndAlso InStrRev(Left(sTemp, lStart), " BETWEEN ", -1, vbTextCompare) > InStrRev(Left(sTemp, lStart), " AND ", -1, vbTextCompare) Then lStart = GetNearestSubstrInEx(sTemp, False, lStart + 1, " AND ", " OR ")
             If lStart > 0 Then
                 sRange = MyTrim(Left(sTemp, lStart - 1), "")
-                If StartsWith(sRange, "BETWEEN ", False) Then
-                
-                End If 
                 sDivider = Trim(Left(MyTrim(Mid(sTemp, lStart + 1), ""), 3))
                 sDividersLine = IIf(sDividersLine > "", sDividersLine & "|", "") & sDivider
                 iCheckLen = iCheckLen + 1
