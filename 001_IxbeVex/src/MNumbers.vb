@@ -632,8 +632,10 @@ Public Module MNumbers
 				End If
 				If sFieldType = "" Then
 					If IsExpression(CStr(vValue1), False, "", "") Then
+						' ParseExpression hands back the left side, the right side and the operator. An
+						' expression with no compare operator keeps its text.
 						ParseExpression(CStr(vValue1), "", sRetType, sTable, sField)
-						vValue1 = CompareTwoValues(sRetType, sTable, sField, "", False)
+						If sField > "" Then vValue1 = CompareTwoValues(sRetType, sTable, sField, "", False)
 					End If
 					' And binds tighter than Or: this is "both are TRUE/FALSE" or "a yes/no word
 					' was seen".
