@@ -185,23 +185,14 @@ Public Module MControlsAndObjects
             If iCounter = 0 Then
                 oVariable1 = asElements(iCounter)
             ElseIf iCounter = 1 Then
-                ' An optional output is filled only when the caller passed a non-Nothing value;
-                ' elements after the fifth are ignored.
-                If Not oVariable2 Is Nothing Then
-                    oVariable2 = asElements(iCounter)
-                End If
+                ' Elements after the fifth are ignored.
+                oVariable2 = asElements(iCounter)
             ElseIf iCounter = 2 Then
-                If Not oVariable3 Is Nothing Then
-                    oVariable3 = asElements(iCounter)
-                End If
+                oVariable3 = asElements(iCounter)
             ElseIf iCounter = 3 Then
-                If Not oVariable4 Is Nothing Then
-                    oVariable4 = asElements(iCounter)
-                End If
+                oVariable4 = asElements(iCounter)
             ElseIf iCounter = 4 Then
-                If Not oVariable5 Is Nothing Then
-                    oVariable5 = asElements(iCounter)
-                End If
+                oVariable5 = asElements(iCounter)
             End If
         Next
     End Sub
@@ -209,9 +200,9 @@ Public Module MControlsAndObjects
         'this reads from a line presuming four elements Left, Top, Width and Height
         On Error Resume Next
 
-        ' Outputs are reset first so missing fields, and values that CInt cannot convert, read as
-        ' 0. For example, "*10,20" gives 10, 20, 0, 0.
-        iLeft_out = 0 : iTop_out = 0 : iWidth_out = 0 : iHeight_out = 0
+        ' Outputs are reset first to -1, which PositionControl leaves unchanged, so missing fields,
+        ' and values that CInt cannot convert, read as -1. For example, "*10,20" gives 10, 20, -1, -1.
+        iLeft_out = -1 : iTop_out = -1 : iWidth_out = -1 : iHeight_out = -1
         If Trim(sLine) = "" Then Return
 
         If Not IsNumeric(Left(sLine, 1)) Then

@@ -164,19 +164,17 @@ Public Module MControlsAndObjects
                 oVariable1 = asPieces(iLoop)
 
             ElseIf iLoop = 1 Then
-                ' Only optional variables the caller set to something other than Nothing
-                ' receive a piece; omitted ones stay Nothing, and pieces past the fifth are
-                ' dropped.
-                If oVariable2 IsNot Nothing Then oVariable2 = asPieces(iLoop)
+                ' Pieces past the fifth are dropped.
+                oVariable2 = asPieces(iLoop)
 
             ElseIf iLoop = 2 Then
-                If oVariable3 IsNot Nothing Then oVariable3 = asPieces(iLoop)
+                oVariable3 = asPieces(iLoop)
 
             ElseIf iLoop = 3 Then
-                If oVariable4 IsNot Nothing Then oVariable4 = asPieces(iLoop)
+                oVariable4 = asPieces(iLoop)
 
             ElseIf iLoop = 4 Then
-                If oVariable5 IsNot Nothing Then oVariable5 = asPieces(iLoop)
+                oVariable5 = asPieces(iLoop)
 
             End If
         Next iLoop
@@ -188,12 +186,12 @@ Public Module MControlsAndObjects
         Dim asValues() As String
 
         On Error Resume Next
-        ' Outputs start at 0, so parts that are missing or fail conversion stay 0. For
-        ' example, "10,20,300" gives 10, 20, 300, 0.
-        iLeft_out = 0
-        iTop_out = 0
-        iWidth_out = 0
-        iHeight_out = 0
+        ' Outputs start at -1, which PositionControl leaves unchanged, so parts that are missing
+        ' or fail conversion stay -1. For example, "10,20,300" gives 10, 20, 300, -1.
+        iLeft_out = -1
+        iTop_out = -1
+        iWidth_out = -1
+        iHeight_out = -1
 
         If Trim(sLine) = "" Then Exit Sub
         If IsNumeric(Left(sLine, 1)) = False Then
@@ -217,8 +215,7 @@ Public Module MControlsAndObjects
                                Optional bUseControlProperty As Boolean = False, Optional bDoConvertTwipsToPixels As Boolean = False)
         Dim bSetToDefault As Boolean
 
-        ' Parts missing from sByLine come back as 0 rather than -1, so they are applied
-        ' instead of skipped.
+        ' Parts missing from sByLine come back as -1, so they are skipped.
         If sByLine > "" Then ParseLeftTopWidthHeight(sByLine, iLeft, iTop, iWidth, iHeight)
 
         ' sByLine takes precedence, then iLeft&iTop, then def
