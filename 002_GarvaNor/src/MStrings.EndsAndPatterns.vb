@@ -148,10 +148,10 @@ Partial Public Module MStrings
 
         sRes = sString
         Do Until sRes = ""
-            ' sSubstr is used as a Like pattern, not as literal text. Each pass drops one
-            ' character and tests again. Example: "abc!!" with "!" gives "abc".
+            ' sSubstr is used as a Like pattern, not as literal text. Each pass drops Len(sSubstr)
+            ' characters and tests again. Example: "abc!!" with "!" gives "abc".
             If sRes Like "*" & sSubstr Then
-                sRes = Left(sRes, Len(sRes) - 1)
+                sRes = Left(sRes, Len(sRes) - Len(sSubstr))
             Else
                 Exit Do
             End If
