@@ -691,16 +691,20 @@ Partial Public Module MStrings
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReplacePatterns(sString As String, sReplaceWith As String, bMatchCase As Boolean, ParamArray a_sPatterns() As String) As String
-        Dim i As Integer, lPos As Integer, lStart As Integer
+        Dim i As Integer, lPos As Integer, lStart As Integer, lLen As Integer
         ReplacePatterns = sString
         For i = 0 To UBound(a_sPatterns, 1)
             lStart = 1
             While True
                 lPos = GetPatternIn(ReplacePatterns, a_sPatterns(i), bMatchCase, lStart)
                 If lPos = 0 Then Exit While
-                ' Exactly Len(pattern) characters are replaced, so the matched text must be as
-                ' long as the pattern text. Each pass searches on after the inserted sReplaceWith.
-                ReplacePatterns = Left(ReplacePatterns, lPos - 1) + sReplaceWith + Mid(ReplacePatterns, lPos + Len(a_sPatterns(i)))
+                ' The shortest text at lPos that is Like the pattern is replaced, as wildcards and
+                ' ranges make it shorter or longer than the pattern text. Each pass searches on
+                ' after the inserted sReplaceWith.
+                For lLen = 1 To Len(ReplacePatterns) - lPos
+                    If LikesAny(Mid(ReplacePatterns, lPos, lLen), bMatchCase, a_sPatterns(i)) Then Exit For
+                Next
+                ReplacePatterns = Left(ReplacePatterns, lPos - 1) + sReplaceWith + Mid(ReplacePatterns, lPos + lLen)
                 lStart = lPos + Len(sReplaceWith)
             End While
         Next

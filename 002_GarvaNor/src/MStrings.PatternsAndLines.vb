@@ -48,7 +48,7 @@ Partial Public Module MStrings
     ''' <returns>Строка с замененными шаблонами</returns>
     ''' <remarks>Зависимые функции: GetPatternIn</remarks>
     Public Function ReplacePatterns(ByVal sString As String, ByVal sReplaceWith As String, ByVal bMatchCase As Boolean, ParamArray a_sPatterns() As String) As String
-        Dim lPos As Integer, i As Integer, sRes As String, lStart As Integer
+        Dim lPos As Integer, i As Integer, sRes As String, lStart As Integer, lLen As Integer
 
         sRes = sString
 
@@ -59,9 +59,12 @@ Partial Public Module MStrings
                 ' in by sReplaceWith is not searched again.
                 lPos = GetPatternIn(sRes, a_sPatterns(i), bMatchCase, lStart)
                 If lPos = 0 Then Exit Do
-                ' The cut length is the length of the pattern text. For a literal pattern "ab" at
-                ' position 3 of "xxabyy" with "Z", the result is "xxZyy".
-                sRes = VB.Left$(sRes, lPos - 1) & sReplaceWith & VB.Mid$(sRes, lPos + VB.Len(a_sPatterns(i)))
+                ' The cut length is that of the shortest text at lPos that is Like the pattern. For
+                ' "[0-9]" at position 3 of "xx1yy" with "Z", the result is "xxZyy".
+                For lLen = 1 To VB.Len(sRes) - lPos
+                    If LikesAny(VB.Mid$(sRes, lPos, lLen), bMatchCase, a_sPatterns(i)) Then Exit For
+                Next
+                sRes = VB.Left$(sRes, lPos - 1) & sReplaceWith & VB.Mid$(sRes, lPos + lLen)
                 lStart = lPos + VB.Len(sReplaceWith)
             Loop
         Next
