@@ -523,11 +523,12 @@ Cont:
         lOperatorIndex = aLinkOpIn(lMinLinkOpIn)
         If lOperatorIndex > 0 Then
             sOperator = vSplittedPart(lMinLinkOpIn)
-            ' Both parts are cut from the masked text sSearched, not from sExp.
-            sLeftPart = Trim(Left(sSearched, lOperatorIndex - 1))
+            ' Both parts are cut from sExp, at the position found in the masked text of the same
+            ' length, so a bookmark keeps its text.
+            sLeftPart = Trim(Left(sExp, lOperatorIndex - 1))
             SearchForOperator = sOperator
             sLeftPart_out = sLeftPart
-            sRightPart_out = Trim(RemoveStartSubstr(Mid(sSearched, lOperatorIndex), sOperator, False, False))
+            sRightPart_out = Trim(RemoveStartSubstr(Mid(sExp, lOperatorIndex), sOperator, False, False))
         End If
     End Function
 

@@ -659,7 +659,7 @@ Partial Public Module MSql
 
         sExpWithoutInsert = sExp
         ' Angle-bracket content is masked with "#" at the same length, so operators inside
-        ' bookmarks are ignored. The returned left and right parts come from this masked text.
+        ' bookmarks are ignored. The returned left and right parts are cut from sExp.
         sExpWithoutInsert = ReplaceContentInAnglesWithChars(sExpWithoutInsert, True, "#")
 
         ReDim asPos(UBound(asOps))
@@ -686,11 +686,11 @@ Partial Public Module MSql
         lPos = asPos(lMinIn)
         If lPos > 0 Then
             sOp = asOps(lMinIn)
-            sLeftPart = Trim(Left(sExpWithoutInsert, lPos - 1))
+            sLeftPart = Trim(Left(sExp, lPos - 1))
             SearchForOperator = sOp
 
             sLeftPart_out = sLeftPart
-            sRightPart_out = Trim(RemoveStartSubstr(Mid(sExpWithoutInsert, lPos), sOp))
+            sRightPart_out = Trim(RemoveStartSubstr(Mid(sExp, lPos), sOp))
         End If
 
     End Function
