@@ -495,6 +495,9 @@ Public Function InsertIntoTextBookmarksAndWithRepeat(ByVal sContent As String, _
                 sRepeatResult = IIf(sRepeatResult > "", sRepeatResult & vbCrLf, "") & sRowContent
             Next
             sResult = sBefore & vbCrLf & sRepeatResult & vbCrLf & sAfter
+        Else
+            ' A sub-repeat block is kept as written, marks included, between the filled parts.
+            sResult = sBefore & Mid(sContent, lIn, lEndIn - lIn + lPos + Len(sEndRepeatMark)) & vbCrLf & sAfter
         End If
     End If
 

@@ -382,10 +382,11 @@ PROC_ERR:
         Else
             sBefore = SearchBookmarksAndInsert(sBefore, dtA, iRow, sDbTable, bTableFieldHeaders, bTableFieldFooters, sOperation, lFilledBookmarksCount_out, bIsRtf)
             sAfter = SearchBookmarksAndInsert(sAfter, dtA, iRow, sDbTable, bTableFieldHeaders, bTableFieldFooters, sOperation, lFilledBookmarksCount_out, bIsRtf)
+            ' A sub-repeat block is kept as written, marks included, between the filled parts.
             If RemoveBrackets(sRepeatMark, "[", "]") Like "REPEATSUB_[tq][bd][lf]*" Then
-
+                sResult = sBefore & Mid(sContent, lIn, lEndIn - lIn + lEndMarkPos + Len(sEndMark)) & vbCrLf & sAfter
             ElseIf RemoveBrackets(sRepeatMark, "[", "]") = "REPEATSUB" Then
-
+                sResult = sBefore & Mid(sContent, lIn, lEndIn - lIn + lEndMarkPos + Len(sEndMark)) & vbCrLf & sAfter
             Else
                 'Повторяем блок для каждой строки таблицы
                 For iRowNo = 0 To dtA.Rows.Count - 1
