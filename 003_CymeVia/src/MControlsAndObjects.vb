@@ -113,7 +113,8 @@ Public Module MControlsAndObjects
         Dim sCommand As String
 
 
-        sResult = ""
+        ' A request with no RequestType or curl method line is sent as GET.
+        sResult = "GET"
         sUrlPostData = ""
         oHttpReq = Nothing
 
