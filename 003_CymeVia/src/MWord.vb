@@ -164,6 +164,12 @@ PROC_ERR:
             If sField = "" Then sWord = CDb.GetGlobalConstant(sBookmark, "", False, "", "", Nothing, Nothing) : If sWord > "" Then oBookmark.Select() : If Err.Number = 0 Then sField = sWord : oWordApp.Selection.TypeText(sField)
 
             If sField = "" Then dsA = CDb.GetSubTablesDataSet(CStr(iUserID), iUserID, sDbTable, sKeyFieldValue, "", Nothing, "") : sField = GetExistingField(dsA, sBookmark)
+            ' A subtable's field gets the value of the first row of the subtable that holds it.
+            If Not dsA Is Nothing And sField > "" Then
+                For Each dtData In dsA.Tables
+                    If dtData.Columns.Contains(sField) And dtData.Rows.Count > 0 Then dsA = New DataSet : dsA.Tables.Add(dtData.Copy()) : InsertIntoWordBookmark(oWordApp, oBookmark, dsA, sField, bSpellNumber, Nothing) : Exit For
+                Next
+            End If
             bRes = sField > ""
         End If
 
