@@ -119,6 +119,15 @@ Public Class ImportExportTests
         Using oDoc = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(CymeVia.CService1.ExportToWordByTemplate("1", "tblClients", "4", dsForm.ExtendedProperties("Template"), "4.docx", True, False, False), False)
             Assert.Equal("Карточка клиентаКлиент: ООО ""Вектор""Город: Сумма: 1200", oDoc.MainDocumentPart.Document.Body.InnerText)
         End Using
+        ' A field that only a subtable holds gets the value of the subtable's first row.
+        Dim sOrderTemplate As String = IO.Path.Combine(IO.Path.GetDirectoryName(dsForm.ExtendedProperties("Template")), "order.docx")
+        Using oDoc = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Create(sOrderTemplate, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+            oDoc.AddMainDocumentPart().Document = New DocumentFormat.OpenXml.Wordprocessing.Document(New DocumentFormat.OpenXml.Wordprocessing.Body(New DocumentFormat.OpenXml.Wordprocessing.Paragraph(
+                New DocumentFormat.OpenXml.Wordprocessing.BookmarkStart With {.Name = "ItemName", .Id = "1"}, New DocumentFormat.OpenXml.Wordprocessing.BookmarkEnd With {.Id = "1"})))
+        End Using
+        Using oDoc = DocumentFormat.OpenXml.Packaging.WordprocessingDocument.Open(CymeVia.CService1.ExportToWordByTemplate("1", "tblOrders", "1", sOrderTemplate, "order1.docx", True, False, False), False)
+            Assert.Equal("Бумага", oDoc.MainDocumentPart.Document.Body.InnerText)
+        End Using
 
         dsForm = CymeVia.CService1.GetFormExportByTemplate("tblClients", "Excel", ".xlsx", "3", "1")
         sFile = CymeVia.CService1.ExportToExcelByTemplate("1", "tblClients", "3", IO.Path.GetFileName(dsForm.ExtendedProperties("Template")), dsForm.ExtendedProperties("FileOrFolder"), True, False, False)

@@ -17,6 +17,8 @@ Public Class NumbersTests
         Assert.Equal(255, MConvert.ConvertColorToInteger("rgb(255, 0, 0)"))
         Assert.Equal(System.Drawing.Color.Red.ToArgb(), MConvert.ConvertColorToHtml("rgb(255, 0, 0)").ToArgb())
         Assert.Equal(20, MConvert.ConvertTwipsToPixels(300))
+        ' An operand that reads as an expression but holds no comparison keeps its text.
+        Assert.True(MNumbers.CompareTwoValues("10 - 20", "10 - 20", "="))
     End Sub
 
 End Class

@@ -29,6 +29,11 @@ Public Class RtfTests
         IO.File.WriteAllText(sTemplate, "{\rtf1\ansi{\fonttbl{\f0 Arial;}}" & vbCrLf & "[REPEAT] [#]. [Name]\par [/REPEAT]}", Text.Encoding.GetEncoding(1251))
         Assert.Equal(sTarget, MRtf.ExportToRtf("admin", "tblClients", "1", sTemplate, sTarget, True, False, , , , , dsData, oCon))
         Assert.Contains("2. Петров", IO.File.ReadAllText(sTarget, Text.Encoding.GetEncoding(1251)))
+
+        ' The record's bookmarks around a sub-repeat block are filled; the block stays as written.
+        IO.File.WriteAllText(sTemplate, "{\rtf1\ansi{\fonttbl{\f0 Arial;}}" & vbCrLf & "[Name]\par [REPEATSUB] [Item]\par [/REPEATSUB] [City]}", Text.Encoding.GetEncoding(1251))
+        MRtf.ExportToRtf("admin", "tblClients", "1", sTemplate, sTarget, True, False, , , , , dsData, oCon)
+        Assert.Contains("Иванов\par [REPEATSUB] [Item]\par [/REPEATSUB]" & vbCrLf & "Москва}", IO.File.ReadAllText(sTarget, Text.Encoding.GetEncoding(1251)))
     End Sub
 
 End Class

@@ -18,6 +18,12 @@ Public Class SqlTests
         Assert.Equal("tblOrders", MSql.GetDbTableFromSql("UPDATE tblOrders SET a = 1"))
         Assert.Equal("Bob", MSql.GetFieldValueFromSql("[Name]='Bob', [Age]=3", "[Name]"))
         Assert.Equal("tblOrganizations", MSql.GuessDbTableByForignKeyField("OrganizationID"))
+        Dim sOp As String = "", iPos As Integer, sRight As String = ""
+        Assert.True(MSql.ContainsCompareOperator("a >= 1", sOp, iPos))
+        Assert.Equal(">= 3", sOp & " " & iPos)
+        Assert.Equal({"x BETWEEN 1 AND 5", "AND y = 2"}, MArraysAndCollections.SplitExpressionByAndOr("x BETWEEN 1 AND 5 AND y = 2"))
+        Assert.Equal("=", MSql.SearchForOperator("Name = <ClientName>", "", sRight))
+        Assert.Equal("<ClientName>", sRight)
     End Sub
 
     <Fact>

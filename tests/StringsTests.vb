@@ -16,6 +16,7 @@ Public Class StringsTests
         Assert.Equal("a dog sat on the dog", MStrings.ReplaceSubstr("a cat sat on the cat", "cat", "dog"))
         Assert.Equal("x := 1, y := 2", MStrings.ReplaceSubstr("x = 1, y = 2", "=", ":="))
         Assert.Equal("IDabc", MStrings.RemovePattern("ID123abc", False, "#"))
+        Assert.Equal("ab##cd", MStrings.ReplacePatterns("ab12cd", "#", False, "[0-9]"))
         Assert.Equal("", MStrings.RemoveStartNonNumbers("street"))
         Dim sHits As String = ""
         Assert.Equal(2, MStrings.SubstringCount("a,b,c", ",", False, sHits))

@@ -13,6 +13,15 @@ Public Class WebControlsTests
         Dim iLeft, iTop, iWidth, iHeight As Integer
         MControlsAndObjects.ParseLeftTopWidthHeight("*10,20,300,40", iLeft, iTop, iWidth, iHeight)
         Assert.Equal({10, 20, 300, 40}, {iLeft, iTop, iWidth, iHeight})
+        MControlsAndObjects.ParseLeftTopWidthHeight("10,20", iLeft, iTop, iWidth, iHeight)
+        Assert.Equal({10, 20, -1, -1}, {iLeft, iTop, iWidth, iHeight})
+        Dim oFirst As Object = Nothing, oSecond As Object = Nothing
+        MControlsAndObjects.SplitIntoVariables("x;y", ";", oFirst, oSecond)
+        Assert.Equal("x y", oFirst & " " & oSecond)
+        Using oGateway As New SmsGateway("http://127.0.0.1:2526/")
+            ' A request of a URL alone is sent as GET.
+            Assert.Equal("1001=accepted", CymeVia.MControlsAndObjects.DoHttpRequest("http://127.0.0.1:2526/?user=demo&pass=1&phone=79990000001&text=Hi"))
+        End Using
         Assert.Equal("/app/files/doc.txt", MWeb.TranslateToWebUrl("C:\inetpub\wwwroot\app\files", "C:\temp\doc.txt"))
         Dim oPage As New System.Web.UI.Page()
         Dim lbl As New System.Web.UI.WebControls.Label() With {.ID = "lblTitle"}
