@@ -167,7 +167,13 @@ PROC_ERR:
             ' A subtable's field gets the value of the first row of the subtable that holds it.
             If Not dsA Is Nothing And sField > "" Then
                 For Each dtData In dsA.Tables
-                    If dtData.Columns.Contains(sField) And dtData.Rows.Count > 0 Then dsA = New DataSet : dsA.Tables.Add(dtData.Copy()) : InsertIntoWordBookmark(oWordApp, oBookmark, dsA, sField, bSpellNumber, Nothing) : Exit For
+                    If dtData.Columns.Contains(sField) And dtData.Rows.Count > 0 Then
+                        ' InsertIntoWordBookmark reads the first table of the set it is given.
+                        Dim dsSubTable As New DataSet
+                        dsSubTable.Tables.Add(dtData.Copy())
+                        InsertIntoWordBookmark(oWordApp, oBookmark, dsSubTable, sField, bSpellNumber, Nothing)
+                        Exit For
+                    End If
                 Next
             End If
             bRes = sField > ""
