@@ -106,6 +106,7 @@ Public Module MFiles
                             Return Nothing
                         End If
                         If UCase(sFunction_Name) = "MSGBOX" Then
+                            VBS.ParseMsgBoxParameters(sNewCommand, sMsgBoxText, iMsgButtons, sMsgBoxTitle, dtAngles, dicVarsTable)
                             MsgBox(sMsgBoxText, iMsgButtons, sMsgBoxTitle)
                             Return Nothing
                         End If
