@@ -21,6 +21,8 @@ Public Class StringsTests
         Dim sHits As String = ""
         Assert.Equal(2, MStrings.SubstringCount("a,b,c", ",", False, sHits))
         Assert.Equal("2|4", sHits)
+        Assert.True(MStrings.ContainsSqlKeywords("x = (SELECT 1)", sHits))
+        Assert.Equal("SELECT", sHits)
     End Sub
 
 End Class

@@ -666,7 +666,7 @@ Partial Public Module MStrings
         On Error Resume Next
 
         sFoundSubstr_out = ""
-        ContainsSqlKeywords = ContainsAnySubstrOfLineRev(sString, False, "SELECT|INSERT|UPDATE|DELETE|CREATE|ALTER|DROP|TRUNCATE|TRANSFORM|PIVOT", "|", True, 0, Nothing)
+        ContainsSqlKeywords = ContainsAnySubstrOfLineRev(sString, False, "SELECT|INSERT|UPDATE|DELETE|CREATE|ALTER|DROP|TRUNCATE|TRANSFORM|PIVOT", "|", True, 0, sFoundSubstr_out)
     End Function
 
     Public Function GetNearestSubstr(ByVal sString As String, ParamArray a_sSubstrs() As String) As String

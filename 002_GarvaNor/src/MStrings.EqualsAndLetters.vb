@@ -201,7 +201,7 @@ Partial Public Module MStrings
                                                      "TRUNCATE" & "|" & _
                                                      "TRANSFORM" & "|" & _
                                                      "PIVOT", _
-                                                     "|", True, 0, Nothing)
+                                                     "|", True, 0, sFoundSubstr_out)
 
   End Function 'ContainsSqlKeywords
 
