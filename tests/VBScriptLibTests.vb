@@ -16,6 +16,9 @@ Public Class VBScriptLibTests
         Assert.Equal({"a", "b"}, aParams.Select(Function(o) CStr(o)).ToArray())
         Assert.True(MVBScript.IsVbaFunction("Trim"))
         Assert.Equal("2 + 1", MVBScript.FindAndReplaceVariablesWithValues("n + 1", New Dictionary(Of String, String) From {{"n", "2"}}))
+        Dim dicArray As New Dictionary(Of String, String) From {{"arr", Nothing}, {"i", "1"}}
+        MVBScript.AssignValue("arr(i)", "x", dicArray)
+        Assert.Equal("x!", MVBScript.FindAndReplaceVariablesWithValues("arr(i) & ""!""", dicArray))
     End Sub
 
     <Fact>

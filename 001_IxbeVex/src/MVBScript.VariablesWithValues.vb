@@ -108,7 +108,8 @@ Partial Public Module MVBScript
                         Else
                             ' sFirst is an array item such as "arr(i)". The index is a literal
                             ' number or another variable's value, and lng stays 0 if neither
-                            ' applies.
+                            ' applies. The item is read under the key "arr(1)", where
+                            ' AssignValue stores it.
                             If dicVarsTable.ContainsKey(BeforeParenthesis(sFirst, "(", sSecondArg)) Then
                                 'массив
                                 If IsNumeric(sSecondArg) Then
@@ -118,7 +119,7 @@ Partial Public Module MVBScript
                                         lng = dicVarsTable(sSecondArg)
                                     End If
                                 End If
-                                sArrayItemValue = dicVarsTable(BeforeParenthesis(sFirst, "(", ""))(lng)
+                                sArrayItemValue = dicVarsTable(BeforeParenthesis(sFirst, "(", "") & "(" & lng & ")")
                                 If sSecond = "vbCr" Then
                                     sCodeLineWork = sArrayItemValue & vbCr
                                     GoTo OnExit
